@@ -1,0 +1,69 @@
+Option Explicit On 
+Option Strict On
+
+Imports CustomControl
+Imports System.Windows.Forms
+
+Namespace FunctionFlags
+    ''' <summary>
+    ''' Backup function whose only setting is a folder path, kept in StringVal1.
+    ''' </summary>
+    Public Class cBackupProgram
+        Inherits cBaseFunctionFlags
+
+#Region "Enums"
+        Public Enum Flags
+            ''' <summary>
+            ''' Placeholder so GetFlag has a type. This class never shows the flags control.
+            ''' </summary>
+            NONE = 1
+        End Enum
+
+#End Region   'Enums
+
+#Region "FlagAccessor"
+        '----------------------------------------------------------------------------------
+        Default Public ReadOnly Property GetFlag(ByVal eFlag As Flags) As Boolean
+            Get
+                Return m_arrFlag1(CInt(eFlag))
+            End Get
+        End Property
+
+#End Region   'FlagAccessor
+
+#Region "Fields"
+        '---------------------------------------------------------------------------------
+
+        Public m_szFolder As String
+
+#End Region 'Fields
+
+#Region "Methods"
+        '---------------------------------------------------------------------------------
+
+        Public Overrides Sub InitSetupScreen(ByVal objrec As cFunctionsRec)
+            ' A max length of 0 gives the 100-character default, which also caps the folder path
+            ' length.
+            StringValue1Enabled("Folder:", InputBox.MaskOptions.Str, 0, 0)
+            MyBase.InitSetupScreen(objrec)
+        End Sub
+
+#End Region   'Methods
+
+#Region "Constructors"
+        '----------------------------------------------------------------------------------
+
+        Public Sub New(ByVal objrec As cFunctionsRec)
+            MyBase.New(objrec)
+
+            ' Stays empty when no record is given.
+            m_szFolder = String.Empty
+            If m_objRec Is Nothing = False Then
+                m_szFolder = m_objRec.m_szStringVal1
+            End If
+        End Sub
+
+#End Region
+
+    End Class 'cBackupProgram
+End Namespace
