@@ -519,11 +519,6 @@ Partial Public Class cRecordset
         Return objResult
     End Function
 
-    Public Enum eSQLAuthMode
-        eUnknown
-        eWindowsAuthentication
-        eMixed
-    End Enum
 
     ''' <summary>
     ''' Reads the server's login mode through master.sys.xp_loginconfig. "mixed" in any case gives

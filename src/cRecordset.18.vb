@@ -316,8 +316,6 @@ Partial Public Class cRecordset
         Public m_bUnique As Boolean
     End Class
 
-    Private Delegate Sub DelegateUpdateControlText(ByVal objControl As System.Windows.Forms.Control, ByVal szText As String)
-    Private Delegate Sub DelegateUpdateProgressBar(ByVal objControl As System.Windows.Forms.ProgressBar, ByVal iVal As Integer)
 
     Public Structure ERROR_STRUCT
         Public ErrorCode As Long

@@ -248,11 +248,6 @@ Partial Public Class cTransItem : Implements ICloneable : Implements IComparer
         End Sub
     End Class
 
-    Public Class cGetAdjustedValueResult
-        Public m_dAdjustedTotal As Decimal
-        Public m_dDiscount As Decimal
-        Public m_dServiceCharge As Decimal
-    End Class
 
     Public Class cRoomPostTotals
         Public bAddLine As Boolean

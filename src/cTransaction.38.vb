@@ -5,14 +5,12 @@ Imports System.Windows.Forms
 Partial Public Class cTransaction
 
 #Region "Variables"
-    Private m_collTransactions As New cCollection
     Private m_iCurrentTransaction As Integer = 0
     Private m_collJournalItems As New ArrayList
 
     Private m_szTrasnsactionGUID As String = String.Empty
     Private m_szRecalledTrasnsactionGUID As String = String.Empty
     Private m_lRCount As Long = 0
-    Private m_collLinkedTransactions As New ArrayList
     Private m_lTransNo As Long = 0
     Private m_szDateCreated As String = String.Empty
     Private m_szTimeCreated As String = String.Empty

@@ -9,11 +9,6 @@ Imports System.Data.Common
 
 Partial Public Class cTransaction
     
-    ''' <summary>
-    ''' Excluded from binary serialization, so a deserialized copy holds Nothing here and the
-    ''' held-transaction totals come back empty until the collection is set again.
-    ''' </summary>
-    <System.NonSerialized()> Private m_collTransactions As EposDatabase.cCollection
 
     ''' <summary>
     ''' Totals only the held transactions whose TransPos equals iTransPOS. Every matching

@@ -810,11 +810,6 @@ Partial Public Class cTransaction
 
     End Function
 
-    Public Class cRemovedItemsResult
-        Public m_objTrans As cTransactionItems
-        Public m_arrRemovedItems() As cTransItem
-
-    End Class
 
     Public Function GetRemovedItems(ByVal objOriginalTransaction As cTransaction) As cRemovedItemsResult()
         Dim arrRet() As cRemovedItemsResult = Nothing
