@@ -102,7 +102,7 @@ Partial Public Class cTransaction
          ' Slots run from 1 to eMaxPrinters inclusive. Every slot is flagged to send, with nothing
          ' counted as sent yet.
          For iPrinter = 1 To eMaxPrinters
-            objItem.KPQty(iPrinter) = 0
+            objItem.LastSentKPQty(iPrinter) = 0
             objItem.NeedToSendToKP(iPrinter) = True
             objItem.LastSentKVQty(iPrinter) = 0
             objItem.NeedToSendToKV(iPrinter) = True

@@ -213,7 +213,7 @@ Imports System.Data.SqlServerCe
     ''' adjustment 12. The setter stores the value as given, and an empty value still reads back
     ''' as that fallback.
     ''' </summary>
-    Public Property Description(ByVal bUseReceiptDesc As Boolean) As String
+    Default Public Property Description(ByVal bUseReceiptDesc As Boolean) As String
         Get
             If bUseReceiptDesc = True Then
                 If ReceiptDescription.Length > 0 Then

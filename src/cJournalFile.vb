@@ -380,7 +380,7 @@ Public Class cJournalFile
             ' This goes through the overload without a transaction and runs on a background
             ' thread, so ResetJournal can return before the line is written. In handheld mode the
             ' line goes to a handheld file instead of Journal.txt.
-            AddJournalEntry(szAppPath, "** " & cUsrTxt.Txt("RESET ALL SALES") & " **", cTransaction.eManualJournalTypes.eSalesReset, objThisEcr, objClerk, Nothing, True, 0, 0, Nothing, iSessionNo, 0)
+            AddJournalEntry(szAppPath, "** " & cUsrTxt.Txt("RESET ALL SALES") & " **", cTransaction.eManualJournalTypes.eClearAllSales, objThisEcr, objClerk, Nothing, True, 0, 0, Nothing, iSessionNo, 0)
         End If
 
         'now delete all files greater that 24 hours old (makes no difference if we have been renvadex reset)

@@ -148,7 +148,7 @@ Public Class cLoyaltyStampCardHeaderRec
                         Dim iCost As Integer = 0
                         ' The subtotal includes every line that adds to the subtotal, whether or
                         ' not the line qualifies for stamps.
-                        For Each pItem As cTransItem In objTrans.ConsolidatedTransactionItems(True).Items
+                        For Each pItem As cTransItem In objTrans.ConsolidatedItems().Items
                             If pItem.AddToSubTotal Then
                                 objResults.m_dSubTotal += pItem.TotalValue
                             End If

@@ -675,19 +675,19 @@ Partial Public Class cReportSummary
             ' that level.
             For i = 1 To 3
 
-                If eOffsetType1 = objReportRec.Offset(i) Then
+                If eOffsetType1 = objReportRec.OffsetType(i) Then
                     iIndexOffset1 = i
                 End If
 
-                If eOffsetType2 = objReportRec.Offset(i) Then
+                If eOffsetType2 = objReportRec.OffsetType(i) Then
                     iIndexOffset2 = i
                 End If
 
-                If eOffsetType3 = objReportRec.Offset(i) Then
+                If eOffsetType3 = objReportRec.OffsetType(i) Then
                     iIndexOffset3 = i
                 End If
 
-                If objReportRec.Offset(i) = cReportTotals.eNumMainOffsetTypes.TimeZones Then
+                If objReportRec.OffsetType(i) = cReportTotals.eNumMainOffsetTypes.TimeZones Then
                     ' m_arrSortedList may be replaced here, so grouping below runs over the
                     ' remapped list.
                     m_arrSortedList = cReportTotals.TimeBands.FixOffsets(i, m_arrSortedList, objReportRec.ReportNo)

@@ -109,7 +109,7 @@ Partial Public Class cReportSummary
                     Case eNumMainOffsetTypes.Adjustment
                         With New cAdjustments().FindCache(m_lOffset)
                             If (.IsNotNothing) Then
-                                objRet.m_szDesc = .Text(False)
+                                objRet.m_szDesc = .Description(False)
                             End If
                         End With
                         ' Used when no cached adjustment exists or its text is empty. Offset 7

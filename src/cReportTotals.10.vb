@@ -261,6 +261,7 @@ Partial Public Class cReportTotals
         eExtraCharge = 28
         eRecallTransaction = 29
         eDRSPaidOut = 30
+        eClock = 31
     End Enum
 
     ''' <summary>

@@ -53,7 +53,7 @@ Partial Public Class cReportTotals
         cLog.Log(szAppPath, eLogid, "In FixTable")
 
         ' Opened read-only because the rows are only copied into cLevelTotal objects here.
-        If Open("Select * From " & TableName & " WHERE ReportType=" & cReportTotals.eNumReports.GrandTotals & " AND ReportOffset=2", True) Then
+        If Open("Select * From " & TableName & " WHERE ReportType=" & cReportTotals.eNumReports.GrossTotals & " AND ReportOffset=2", True) Then
             If Not EOF Then
 
                 While Not EOF
@@ -229,7 +229,7 @@ Partial Public Class cReportTotals
 
         If (bResetGT2 = False) Then
 
-            szSql = "Select * From " & TableName & " WHERE ReportType=" & cReportTotals.eNumReports.GrandTotals
+            szSql = "Select * From " & TableName & " WHERE ReportType=" & cReportTotals.eNumReports.GrossTotals
             szSql &= " AND ReportOffset=2"
 
             ' Each saved row adds its ID and value to two parallel lists, so arrID(i) and
@@ -850,7 +850,7 @@ Partial Public Class cReportTotals
     ''' order as FindAllSales. Filters follow the same rules as DeleteSales, so a terminal of 0 or
     ''' less returns every terminal's rows.
     ''' </summary>
-    Public Function Find(ByVal iTerminalNo As Integer, _
+    Public Overloads Function Find(ByVal iTerminalNo As Integer, _
                          ByVal eReport As eNumReports, _
                          ByVal lReportOffset As Long, _
                          ByVal lSubReportOffset As Long, _

@@ -47,7 +47,7 @@ Partial Public Class cReportTotals
             If objItemStruct.m_eLineSalesType <> 0 Then
                 Exit Function
             End If
-            If objItemStruct.m_eLineSalesMode <> cTransItem.eLineSalesMode.eNone Then
+            If objItemStruct.m_eLineSalesMode <> cTransItem.eLineSalesMode.eNormal Then
                 Exit Function
             End If
         End If
@@ -150,7 +150,7 @@ Partial Public Class cReportTotals
             Case cReportsDet.eExamineJournalLines.eWastageTotalLines
                 If objItemStruct.m_eLineType = cTransItem.eLineTypes.eFinalLine Then
                     If objItemStruct.m_eLineSalesType = cTransItem.eLineSaleType.eWasteage Then
-                        If objItemStruct.m_eLineSalesMode = cTransItem.eLineSalesMode.eNone Then
+                        If objItemStruct.m_eLineSalesMode = cTransItem.eLineSalesMode.eNormal Then
                             bTransLine = True
                         End If
                     End If
@@ -247,7 +247,7 @@ Partial Public Class cReportTotals
             ' training mode.
             Case cReportsDet.eExamineJournalLines.eTrainingTotalLines
                 If objItemStruct.m_eLineType = cTransItem.eLineTypes.eFinalLine Then
-                    If objItemStruct.m_eLineSalesType = cTransItem.eLineSaleType.eSale Then
+                    If objItemStruct.m_eLineSalesType = cTransItem.eLineSaleType.eNormal Then
                         If objItemStruct.m_eLineSalesMode = cTransItem.eLineSalesMode.eTraining Then   'training mode not transactions carried out in training tbales
                             bTransLine = True
                         End If
@@ -276,7 +276,7 @@ Partial Public Class cReportTotals
             ' eRefundedLines and the no-stock lines of eVoidedLines.
             Case cReportsDet.eExamineJournalLines.eRefundedWithReason
                 If objItemStruct.m_eLineType = cTransItem.eLineTypes.eFinalLine Then
-                    If objItemStruct.m_eRefundType <> cTransItem.eRefundType.eNone Then
+                    If objItemStruct.m_eRefundType <> cTransItem.eRefundType.eNotRefunded Then
                         If objItemStruct.TrainingOrWastage = False Then
                             bTransLine = True
                         End If
@@ -285,7 +285,7 @@ Partial Public Class cReportTotals
 
             Case cReportsDet.eExamineJournalLines.eRefundedPLUWithReason
                 If objItemStruct.m_eLineType = cTransItem.eLineTypes.ePLU Then
-                    If objItemStruct.m_eRefundType <> cTransItem.eRefundType.eNone Then
+                    If objItemStruct.m_eRefundType <> cTransItem.eRefundType.eNotRefunded Then
                         If objItemStruct.TrainingOrWastage = False Then
                             bTransLine = True
                         End If

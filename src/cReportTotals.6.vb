@@ -175,7 +175,7 @@ Partial Public Class cReportTotals
                         bOK = True
 
                         If (objDataBaseRec.ReportType = cReportTotals.eNumReports.GrossTotals) Then
-                            If (objDataBaseRec.ReportOffset = cReport.eGrossTotalReports.GT2CollInOutUnit) Then
+                            If (objDataBaseRec.ReportOffset = cReports.eGrossTotalReports.GT2CollInOutUnit) Then
                                 bOK = False
                                 ' GT2CollInOutUnit records are never written through the generic
                                 ' write below. A line is written only when an UpdateQtyVal result

@@ -187,10 +187,10 @@ Partial Public Class cReportTotals
                                 End If
 
                             ' The four labour reports read the same clerk function counts, limited
-                            ' to FClock, and copy each row unchanged except ReportType, which
+                            ' to eClock, and copy each row unchanged except ReportType, which
                             ' comes from the requested report. No level filter is applied.
                             Case eNumReports.LabourCost
-                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCountType.FClock, -1) Then
+                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCounts.eClock, -1) Then
                                     While Me.EOF = False
                                         ' A row is kept when either its quantity or its value is
                                         ' non-zero. Weight alone does not keep it.
@@ -215,7 +215,7 @@ Partial Public Class cReportTotals
                                 Me.Close()
 
                             Case eNumReports.LabourClerkSales
-                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCountType.FClock, -1) Then
+                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCounts.eClock, -1) Then
                                     While Me.EOF = False
                                         If (Me.DoubleValue(szRepQtyField) = 0 And Me.DoubleValue(szRepValField) = 0) = False Then
                                             If oThisSumRec Is Nothing Then oThisSumRec = New cReportSummary
@@ -236,7 +236,7 @@ Partial Public Class cReportTotals
                                 Me.Close()
 
                             Case eNumReports.LabourClerkTotalSales
-                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCountType.FClock, -1) Then
+                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCounts.eClock, -1) Then
                                     While Me.EOF = False
                                         If (Me.DoubleValue(szRepQtyField) = 0 And Me.DoubleValue(szRepValField) = 0) = False Then
                                             If oThisSumRec Is Nothing Then oThisSumRec = New cReportSummary
@@ -257,7 +257,7 @@ Partial Public Class cReportTotals
                                 Me.Close()
 
                             Case eNumReports.LabourClockedOn
-                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCountType.FClock, -1) Then
+                                If FindSales(eNumReports.FunctionCountsByClerk, -1, cReportTotals.eFunctionCounts.eClock, -1) Then
                                     While Me.EOF = False
                                         If (Me.DoubleValue(szRepQtyField) = 0 And Me.DoubleValue(szRepValField) = 0) = False Then
                                             If oThisSumRec Is Nothing Then oThisSumRec = New cReportSummary

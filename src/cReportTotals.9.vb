@@ -93,6 +93,14 @@ Partial Public Class cReportTotals
 
     End Class
     <Serializable()> Public Class cReports
+        ''' <summary>
+        ''' The ReportOffset of a GrossTotals row: the GT number that row totals.
+        ''' </summary>
+        Public Enum eGrossTotalReports As Integer
+            GT1 = 1
+            GT2CollInOutUnit = 2
+        End Enum
+
         Public ReadOnly Property ReportNo() As cReportTotals.eNumReports
             Get
                 Return m_eReportNo

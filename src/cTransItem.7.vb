@@ -710,7 +710,7 @@ Partial Public Class cTransItem
     ''' </summary>
     Public Sub SetCorrectedDetails(ByVal objThisEcr As cECRRec)
 
-        If Me.CorrectedStatus <> cTransItem.enumCorrectionStatus.NOTCORRECTED Then
+        If Me.CorrectedStatus <> cTransItem.eCorrectionType.eNotCorrected Then
             If Not objThisEcr Is Nothing Then
                 Dim lEcrNo As Integer = objThisEcr.EcrNo
                 ' The business date is written as day/month/year without zero padding.

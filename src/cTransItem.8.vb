@@ -346,6 +346,17 @@ Partial Public Class cTransItem : Implements ICloneable : Implements IComparer
         eSystemCorrected = 2
         eTransactionVoid = 3
         eClerkCorrectedAfterStore = 4
+        eErrorCorrect = 5
+        eNormalAdjustment = 6
+        eRemoveOff = 7
+        eRecallCorrected = 8
+    End Enum
+
+    ''' <summary>
+    ''' Kept in CIDType; 0 means the line carries no customer ID.
+    ''' </summary>
+    Public Enum eCustomerIDType As Integer
+        cidNone = 0
     End Enum
 
     ''' <summary>
@@ -487,6 +498,13 @@ Partial Public Class cTransItem : Implements ICloneable : Implements IComparer
         eDRSPaidOut = 91
         eEagleEyeStampCard = 92
         eEagleEyeRewardCard = 93
+        eKioskData = 94
+        ePayment = 95
+        eTranDiscount = 96
+        eDeptKey = 97
+        eItemID = 98
+        eDescriptionText = 99
+        eOldStyleVoidLastTransaction = 100
     End Enum
 
     Public Enum eRefundType As Integer

@@ -675,7 +675,7 @@ Partial Public Class cTransItem
         ' The correcting clerk is written only for a corrected line with a clerk ID above zero.
         ' The name element is added only when that clerk is found in the cache, so readers must
         ' treat it as optional.
-        If CorrectedStatus <> cTransItem.eCorrectionType.ENone AndAlso ClerkCorrectedItem > 0 Then
+        If CorrectedStatus <> cTransItem.eCorrectionType.eNotCorrected AndAlso ClerkCorrectedItem > 0 Then
             szTemp2.Append("    <ClerkIDCorrectedItem>" + CStr(ClerkCorrectedItem) + "</ClerkIDCorrectedItem>" + szLF)
             objClerkRec = objClerk.FindCache(ClerkCorrectedItem)
             If Not objClerkRec Is Nothing Then szTemp2.Append("    <ClerkNameCorrectedItem>" + objClerkRec.Description + "</ClerkNameCorrectedItem>" + szLF)

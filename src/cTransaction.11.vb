@@ -495,7 +495,7 @@ Partial Public Class cTransaction
             ' Highest priority comes first. Since each adjustment number is triggered at most
             ' once below, a linked adjustment is handled as part of the highest-priority group
             ' that reaches it.
-            collAdjustments = objAdjustments.GetAdjustmentsByPriorityOrder(cAdjustments.cAdjustmentSort.eSortOrder.eSortPriorityHighToLow)
+            collAdjustments = objAdjustments.SortedPriorityCache(cAdjustments.cAdjustmentSort.eSortOrder.eSortPriorityHighToLow)
 
             Dim lEcrLocation As Long = GetLastEcrLocationUsed(objEcr)
             If Not objEcr Is Nothing AndAlso objEcr.EcrLocation <> lEcrLocation Then
@@ -619,7 +619,7 @@ Partial Public Class cTransaction
                                     ' A trigger counts as a change only when it returns OK and
                                     ' produces at least one line. A refusal, or an OK result
                                     ' with no lines, leaves bAnyAdjustments unchanged.
-                                    If objAdjustmentResult.ReturnCode = eReturnCode.eOK AndAlso objAdjustmentResult.AdjustmentLines IsNot Nothing AndAlso objAdjustmentResult.AdjustmentLines.Count > 0 Then
+                                    If objAdjustmentResult.ReturnCode = enumErrorStatus.eNoError AndAlso objAdjustmentResult.AdjustmentLines IsNot Nothing AndAlso objAdjustmentResult.AdjustmentLines.Count > 0 Then
                                         bAnyAdjustments = True
                                     End If
                                 End If

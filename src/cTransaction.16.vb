@@ -139,9 +139,9 @@ Partial Public Class cTransaction
                     sb.Append(cUtilities.AddJSONField("seatingarea", SeatingArea, False, True) & szLF)
                     sb.Append(cUtilities.AddJSONField("tablebookingid", ResCheckID, True, True) & szLF)
                     If szDeviceID.Length > 0 Then sb.Append(cUtilities.AddJSONField("deviceid", szDeviceID, True, True) & szLF)
-                    ' A track type of ecNone in the argument means the sale's own TrackType is
+                    ' A track type of eNone in the argument means the sale's own TrackType is
                     ' used. Any other value overrides it.
-                    If eTrackType <> cTransaction.eTrackType.ecNone Then
+                    If eTrackType <> cTransaction.eTrackType.eNone Then
                         sb.Append(cUtilities.AddJSONField("tracktype", eTrackType, False, True) & szLF)
                     Else
                         sb.Append(cUtilities.AddJSONField("tracktype", TrackType, False, True) & szLF)

@@ -690,7 +690,7 @@ ByVal value As Integer)
                 If objAdjItem Is Nothing Then
                     objAdjItem = New cAdjustmentsItem
                     objAdjItem.m_lAdjustMentNo = lAdjustmentNo
-                    objAdjItem.Description = szDescription
+                    objAdjItem.Description(False) = szDescription
                 End If
 
                 If (arrApplyItems Is Nothing) Then

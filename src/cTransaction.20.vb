@@ -253,14 +253,14 @@ Partial Public Class cTransaction
                 For iIndex As Integer = 1 To 16
                     ' Sent counts are zeroed so the new item is treated as not yet sent
                     ' anywhere.
-                    objItem.KPQty(iIndex) = 0
-                    objItem.NeedToSendToKP(iIndex) = Me.IntervalFlags.KPFlag(iIndex)
+                    objItem.LastSentKPQty(iIndex) = 0
+                    objItem.NeedToSendToKP(iIndex) = Me.IntervalFlags.SendToKP(iIndex)
                 Next iIndex
 
             Else
 
                 For iIndex As Integer = 1 To 16
-                    objItem.KPQty(iIndex) = 0
+                    objItem.LastSentKPQty(iIndex) = 0
                     objItem.NeedToSendToKP(iIndex) = objLastPluSold.NeedToSendToKP(iIndex)
                 Next iIndex
 

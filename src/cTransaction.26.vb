@@ -57,7 +57,7 @@ Partial Public Class cTransaction
                     ' seat.
                     If objItem.SeatNo > 0 AndAlso SeatExists(objItem.SeatNo) = False Then
                         'Copy accross the seating info
-                        Dim objSeat As cSeatInfo = objOldTrans.Item(objItem.SeatNo)
+                        Dim objSeat As cSeatInfo = objOldTrans.Seat(objItem.SeatNo)
                         AddSeatInfo(objSeat)
                     End If
                 End If
@@ -213,7 +213,7 @@ Partial Public Class cTransaction
 
         For Each objSavedItem As cTransItem In Transaction.Items.Items
             objSavedItem.IsRecalled = True
-            If Not (objSavedItem.CorrectedStatus = cTransItem.eCorrectionType.eNone) Then
+            If Not (objSavedItem.CorrectedStatus = cTransItem.eCorrectionType.eNotCorrected) Then
                 objSavedItem.CorrectedBeforeRecall = True
             End If
         Next
@@ -259,7 +259,7 @@ Partial Public Class cTransaction
                 Dim objJournalFile As New cJournalFile
 
                 For Each objItem As cTransItem In objOldTrans.Transaction.Items.Items()
-                    If objItem.CorrectedStatus = cTransItem.eCorrectionType.eNone Then
+                    If objItem.CorrectedStatus = cTransItem.eCorrectionType.eNotCorrected Then
                         Dim objNewItem As cTransItem = objItem.CreateCopy
                         objNewItem.CorrectedStatus = cTransItem.eCorrectionType.eSystemCorrected
                         ' Without a current clerk the corrected copy carries no correcting clerk

@@ -115,13 +115,13 @@ Partial Public Class cTransaction
         Else
             'Watch Level Sort
             If objAdjustment.m_bDiscountMostExpensiveItemsFirst Then
-                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.eNumRewardMethod.eDiscountOneItem Then
+                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.eNumRewardMethod.eNumRewardPercentDiscCheapestItem Then
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceLowToHigh
                 Else
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceHighToLow
                 End If
             Else
-                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.eNumRewardMethod.eDiscountOneItem Then
+                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.eNumRewardMethod.eNumRewardPercentDiscCheapestItem Then
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceHighToLow
                 Else
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceLowToHigh
@@ -523,7 +523,7 @@ Partial Public Class cTransaction
                 End If
 
                 'Check Applys To Track
-                If objAdjustment.m_eApplysToTrack <> cAdjustmentsItem.eApplysToTrackType.eNotSet Then
+                If objAdjustment.m_eApplysToTrack <> cTransaction.eTrackType.eNone Then
                     If Me.TrackType <> objAdjustment.m_eApplysToTrack Then
                         objReturn.ReturnCode = enumErrorStatus.eError
                         objReturn.MsgBoxTitle = objAdjustment(False) & " Error"

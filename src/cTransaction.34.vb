@@ -230,7 +230,7 @@ Partial Public Class cTransaction
         Dim objCache As Hashtable
         Dim objRecEnum As IDictionaryEnumerator
         Dim objRec As System.Collections.DictionaryEntry
-        Dim objEvaluate As cEvaluate
+        Dim objEvaluate As cAdjustMentGroupsRec.cIsItemInGroup
 
         If objItem Is Nothing = False Then
             If objItem.LineType = cTransItem.eLineTypes.ePLU Then
@@ -382,9 +382,9 @@ Partial Public Class cTransaction
                 Me.m_CollSeats = New cCollection
             End If
 
-            ' Item must return a seat record for the current seat number; SeatName is read without
+            ' Seat returns a seat record for the current seat number; SeatName is read without
             ' a null check.
-            objSeatInfo = Me.Item(Me.CurrentSeatNo)
+            objSeatInfo = Me.Seat(Me.CurrentSeatNo)
 
             objNewItem = New cTransItem
             objNewItem.SetEcrDetails(objThisEcr)
@@ -616,7 +616,7 @@ Partial Public Class cTransaction
 
                 '   Seat View not in Current Seat View arrangement
                 If Me.CurrentSeatNo > 0 Then
-                    objSeatInfo = Me.Item(Me.CurrentSeatNo)
+                    objSeatInfo = Me.Seat(Me.CurrentSeatNo)
                     objNewItem = New cTransItem
                     objNewItem.SetEcrDetails(objThisEcr)
                     objNewItem.LineType = cTransItem.eLineTypes.eTextInfo

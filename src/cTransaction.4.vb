@@ -185,7 +185,7 @@ Partial Public Class cTransaction
             End If
 
             For Each objITem As cTransItem In collErrorCorrect
-                ErrorCorrect(szAppPath, eLog, objJournal, szCurrencysymbol, objITem, objClerk, objThisEcr, objSalesBroadcast, cTransItem.eCorrectionType.eVoided, Nothing, Nothing, Nothing, True, 0, False, False, 0, False, False)
+                ErrorCorrect(szAppPath, eLog, objJournal, szCurrencysymbol, objITem, objClerk, objThisEcr, objSalesBroadcast, cTransItem.eCorrectionType.eTransactionVoid, Nothing, Nothing, Nothing, True, 0, False, False, 0, False, False)
             Next
 
             ' The void line is only written when at least one line was corrected; an empty sale

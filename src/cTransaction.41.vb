@@ -2,6 +2,20 @@ Imports Newtonsoft.Json
 
 Partial Public Class cTransaction
 
+    ''' <summary>
+    ''' Kitchen printer slots run from 1 to this number.
+    ''' </summary>
+    Private Const eMaxPrinters As Integer = 16
+
+    ''' <summary>
+    ''' Stored in OrderKPStatus; 0 is what a track with no timed order holds.
+    ''' </summary>
+    Public Enum eOrderKPStatus
+        none = 0
+        waiting = 1
+        printed = 2
+    End Enum
+
     Public Enum eTrackStatus
         eOK = 0
         eWasMasterNowLocal = 1
@@ -39,6 +53,7 @@ Partial Public Class cTransaction
         eCleaning
         eCleaned
         eClosed
+        eHoldMode
     End Enum
 
     Public Enum eNumResType
@@ -63,6 +78,7 @@ Partial Public Class cTransaction
         eCollection = 2
         eInStoreAtTable = 3
         eKiosk = 4
+        ecWebOrderInvalid = 5
     End Enum
 
     Public Enum eNumOrderType
@@ -89,6 +105,7 @@ Partial Public Class cTransaction
         eActionAuthorized = 1048576
         eCashDrawerClosed = 2097152
         eCashDrawerOpen = 4194304
+        eErrorCorrection = 8388608
     End Enum
 
     <JsonObject(MemberSerialization.Fields)> _

@@ -99,7 +99,7 @@ Partial Public Class cTransaction
                     If Me.TransItems.Items Is Nothing = False Then
                         For Each objLine As cTransItem In Me.TransItems.Items
                             If objLine Is Nothing = False Then
-                                If objLine.ErrorCorrected = False AndAlso objLine.CreditType = cTransItem.eCreditType.eNormal AndAlso objLine.LineType = cTransItem.eLineTypes.eMedia Then
+                                If objLine.ErrorCorrected = False AndAlso objLine.CreditType = cTransItem.eCreditType.eNONE AndAlso objLine.LineType = cTransItem.eLineTypes.eMedia Then
                                     If objLine.NoLoyaltyPointsOnItem = True Then Return True
                                 End If
                             End If
@@ -135,7 +135,7 @@ Partial Public Class cTransaction
                         If objLine Is Nothing = False Then
                             ' Corrected, recalled and non-normal credit lines take no part in the
                             ' points calculation.
-                            If objLine.ErrorCorrected = False AndAlso objLine.IsRecalled = False AndAlso objLine.CreditType = cTransItem.eCreditType.eNormal Then
+                            If objLine.ErrorCorrected = False AndAlso objLine.IsRecalled = False AndAlso objLine.CreditType = cTransItem.eCreditType.eNONE Then
 
                                 iItemPoints = objLine.LoyaltyBonusPoints  'PRJ-1215
                                 ' Only positive bonus points are reversed on a refund; zero or
@@ -390,7 +390,7 @@ Partial Public Class cTransaction
                         For Each objLine As cTransItem In objTransaction.Items.Items
                             If objLine Is Nothing = False AndAlso objLine.ErrorCorrected = False Then
                                 'Get all if lline has no type
-                                If eLineType = cTransItem.eLineTypes.NotSet Then
+                                If eLineType = cTransItem.eLineTypes.eUnknown Then
                                     arrItems.Add(objLine)
                                 Else
                                     If objLine.LineType = eLineType Then
@@ -424,7 +424,7 @@ Partial Public Class cTransaction
                         For Each objLine As cTransItem In objTransaction.Items.Items
                             If objLine.ErrorCorrected = False AndAlso objLine.IsRecalled = False Then
                                 'Get all if lline has no type
-                                If eLineType = cTransItem.eLineTypes.NotSet Then
+                                If eLineType = cTransItem.eLineTypes.eUnknown Then
                                     arrItems.Add(objLine)
                                 Else
                                     If objLine.LineType = eLineType Then

@@ -64,7 +64,7 @@ Partial Public Class cTransaction
 
 
     ''' <summary>
-    ''' Passing eNone returns every uncorrected line, whatever its type.
+    ''' Passing eUnknown returns every uncorrected line, whatever its type.
     ''' </summary>
     Public Function GetLineItemsNotCorrected(ByVal eLineType As cTransItem.eLineTypes) As ArrayList
 
@@ -77,7 +77,7 @@ Partial Public Class cTransaction
 
                 If Not oItem.ErrorCorrected() Then
 
-                    If (eLineType <> cTransItem.eLineTypes.eNone) Then
+                    If (eLineType <> cTransItem.eLineTypes.eUnknown) Then
                         If oItem.LineType = eLineType Then
                             collLineItems.Add(oItem)
                         End If
@@ -434,7 +434,7 @@ Partial Public Class cTransaction
                 objItem.TotalValue = objLoyDetails.CashAvailable
                 objItem.FormatValueAsLong = False
 
-                If GetOption(eFlagOptions.DontShowCurrencySymbolOnItems) = False Then
+                If cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.DontShowCurrencySymbolOnItems) = False Then
                     objItem.CurrencySymbol = szCurrencySymbol
                 End If
 
@@ -442,7 +442,7 @@ Partial Public Class cTransaction
                 objItem.TotalValue = objLoyDetails.CashAvailable
                 objItem.FormatValueAsLong = False
 
-                If GetOption(eFlagOptions.DontShowCurrencySymbolOnItems) = False Then
+                If cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.DontShowCurrencySymbolOnItems) = False Then
                     objItem.CurrencySymbol = szCurrencySymbol
                 End If
 
@@ -450,7 +450,7 @@ Partial Public Class cTransaction
                 objItem.TotalValue = objLoyDetails.CashAvailable
                 objItem.FormatValueAsLong = False
 
-                If GetOption(eFlagOptions.DontShowCurrencySymbolOnItems) = False Then
+                If cGlobalFlags.GetOption(cGlobalFlags.eFlagOptions.DontShowCurrencySymbolOnItems) = False Then
                     objItem.CurrencySymbol = szCurrencySymbol
                 End If
 

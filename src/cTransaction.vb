@@ -932,7 +932,7 @@ Partial Public Class cTransaction
                         If Not objItem Is Nothing Then
                             If objItem.ErrorCorrected = False AndAlso objItem.LineType = cTransItem.eLineTypes.ePLU Then
                                 For iKp = 1 To 16
-                                    If objItem.NeedToSendToKP(iKp) AndAlso objItem.NumKPSToSendTo(iKp) <> 0 Then
+                                    If objItem.NeedToSendToKP(iKp) AndAlso objItem.LastSentKPQty(iKp) <> 0 Then
                                         arrItm(iKp) = True
                                     End If
                                 Next

@@ -1265,7 +1265,7 @@ Public Class cTransactionItems
                 Dim objItem As cTransItem
                 ' The subtotal for the minimum-spend test comes from the consolidated lines marked
                 ' AddToSubTotal. It is built in the same pass that counts qualifying quantities.
-                For Each objItem In objTrans.ConsolidatedTransactionItems(True).Items
+                For Each objItem In objTrans.ConsolidatedItems().Items
                   If objItem.AddToSubTotal Then
                     dSubTotal += objItem.TotalValue
                   End If
