@@ -61,18 +61,18 @@ Public Class cEFTDevices
       eVerifonePsdk = 23
    End Enum
 
-   Public Overrides ReadOnly Property IndexInfo() As CustomControl.cCollection
+   Public Overrides ReadOnly Property IndexInfo() As cCollection
       Get
          Return m_CollIndexes
       End Get
    End Property
 
-   Public Overrides ReadOnly Property ProgramInfo() As CustomControl.cCollection
+   Public Overrides ReadOnly Property ProgramInfo() As cCollection
       Get
          Return m_CollProgramInfo
       End Get
    End Property
-   Public Overrides ReadOnly Property FieldInfo() As CustomControl.cCollection
+   Public Overrides ReadOnly Property FieldInfo() As cCollection
       Get
          Return m_FieldInfo
       End Get

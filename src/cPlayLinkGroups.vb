@@ -19,13 +19,13 @@ Public Class cPlayLinkGroups
         End Get
     End Property
 
-    Public Overrides ReadOnly Property ProgramInfo() As Global.Access.Win.cCollection
+    Public Overrides ReadOnly Property ProgramInfo() As cCollection
         Get
             Return m_CollProgramInfo
         End Get
     End Property
 
-    Public Overrides ReadOnly Property FieldInfo() As Global.Access.Win.cCollection
+    Public Overrides ReadOnly Property FieldInfo() As cCollection
         Get
             Return m_FieldInfo
         End Get

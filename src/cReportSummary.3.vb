@@ -2,7 +2,6 @@ Imports System.Drawing
 Imports CustomControl
 Imports CustomControl.cFonts
 Imports CustomControl.ReportView
-Imports CustomControl.ReportViewCol
 Imports CustomControl.ReportViewLine
 Imports EposDatabase.cReportTotalsRec
 Imports EposDatabase.cTransItem

@@ -62,7 +62,7 @@ Partial Public Class cTransaction
                 For Each objItems In objBills.Items.Items
                     ' Only PLU lines that are not error corrected are sent. Media, text and other
                     ' non-sale lines are left out.
-                    If (objItems.ErrorCorrected = False) AndAlso (objItems.LineType = CustomControl.cTransItem.eLineTypes.ePLU) Then
+                    If (objItems.ErrorCorrected = False) AndAlso (objItems.LineType = cTransItem.eLineTypes.ePLU) Then
                         objItemslist.Add(objItems)
                     End If
                 Next
