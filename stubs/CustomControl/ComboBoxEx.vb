@@ -23,23 +23,23 @@ Namespace CustomControl
             ItemData = objItemData
         End Sub
 
-        ''' <summary>Cell at column iCol of line iLine; an unset cell reads as Nothing.</summary>
-        Default Public Property Item(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
+        ''' <summary>Cell at column eColIdx of line iLine; an unset cell reads as Nothing.</summary>
+        Default Public Property Item(ByVal eColIdx As Integer, Optional ByVal iLine As Integer = 1) As Object
             Get
                 If iLine < 1 OrElse iLine > m_arrLines.Count Then Return Nothing
                 Dim arrCols As List(Of Object) = m_arrLines(iLine - 1)
-                If iCol < 1 OrElse iCol > arrCols.Count Then Return Nothing
-                Return arrCols(iCol - 1)
+                If eColIdx < 1 OrElse eColIdx > arrCols.Count Then Return Nothing
+                Return arrCols(eColIdx - 1)
             End Get
             Set(ByVal Value As Object)
                 Do While m_arrLines.Count < iLine
                     m_arrLines.Add(New List(Of Object))
                 Loop
                 Dim arrCols As List(Of Object) = m_arrLines(iLine - 1)
-                Do While arrCols.Count < iCol
+                Do While arrCols.Count < eColIdx
                     arrCols.Add(Nothing)
                 Loop
-                arrCols(iCol - 1) = Value
+                arrCols(eColIdx - 1) = Value
             End Set
         End Property
 
