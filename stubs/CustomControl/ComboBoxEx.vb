@@ -43,100 +43,67 @@ Namespace CustomControl
             End Set
         End Property
 
-        Public Property Col(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property Col(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property Cols(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property Cols(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property Cell(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property Cell(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property Text(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property Text(Optional ByVal iCol As Integer = 1, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property SubItem(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property SubItem(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property SubItems(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property SubItems(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property Value(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property Value(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property Values(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property Values(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property iItem(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property iItem(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property ItemText(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property ItemText(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set
         End Property
 
-        Public Property FormattedText(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
-            Get
-                Return Item(iCol, iLine)
-            End Get
+        Public WriteOnly Property FormattedText(ByVal iCol As Integer, Optional ByVal iLine As Integer = 1) As Object
             Set(ByVal Value As Object)
                 Item(iCol, iLine) = Value
             End Set

@@ -39,7 +39,7 @@ Namespace CustomControl
                 Public ErrorCorrected As Boolean
             End Class
 
-            Private ReadOnly m_arrItems As New List(Of cItem)
+            Public ReadOnly Items As New List(Of cItem)
 
             Public JournalLineType As eJournalLineType
             Public FontName As String
@@ -96,15 +96,9 @@ Namespace CustomControl
                 LinkedPluModGUID = szLinkedPluModGUID
             End Sub
 
-            Public ReadOnly Property Items() As List(Of cItem)
-                Get
-                    Return m_arrItems
-                End Get
-            End Property
-
             ''' <summary>The item with key szKey on this line, or Nothing.</summary>
             Public Function GetItem(ByVal szKey As String) As cItem
-                Return m_arrItems.Find(Function(objItem) objItem.Key = szKey)
+                Return Items.Find(Function(objItem) objItem.Key = szKey)
             End Function
 
             Friend Sub AddItem(ByVal szKey As String, ByVal iQuantity As Integer, ByVal dValue As Double, ByVal bErrorCorrected As Boolean)
@@ -113,13 +107,13 @@ Namespace CustomControl
                 objItem.Quantity = iQuantity
                 objItem.Value = dValue
                 objItem.ErrorCorrected = bErrorCorrected
-                m_arrItems.Add(objItem)
+                Items.Add(objItem)
                 If VisibleKey.Length = 0 Then VisibleKey = szKey
             End Sub
 
         End Class
 
-        Private ReadOnly m_arrItems As New List(Of CJournalItem)
+        Public ReadOnly Items As New List(Of CJournalItem)
         Private m_objSelected As CJournalItem
         Private m_szMessage As String = String.Empty
         Private m_bMessageHighlighted As Boolean
@@ -137,12 +131,6 @@ Namespace CustomControl
         Public TransactionName As String = String.Empty
         Public TransactionOffsetNo As Long
         Public TransactionType As Integer
-
-        Public ReadOnly Property Items() As List(Of CJournalItem)
-            Get
-                Return m_arrItems
-            End Get
-        End Property
 
         Public ReadOnly Property SelectedItem() As CJournalItem
             Get
@@ -168,7 +156,7 @@ Namespace CustomControl
         ''' <summary>Appends objItem as the line for transaction item szKey.</summary>
         Public Sub AddItem(ByVal objItem As CJournalItem, ByVal szKey As String, ByVal iQuantity As Integer, ByVal dValue As Double, _
          ByVal bErrorCorrected As Boolean, ByVal bSelect As Boolean, ByVal bScrollToLast As Boolean, ByVal bNoUpdate As Boolean)
-            InsertItemAt(m_arrItems.Count, objItem, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast, bNoUpdate)
+            InsertItemAt(Items.Count, objItem, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast, bNoUpdate)
         End Sub
 
         ''' <summary>
@@ -176,14 +164,14 @@ Namespace CustomControl
         ''' </summary>
         Public Sub InsertItemAfter(ByVal objItem As CJournalItem, ByVal szAfterKey As String, ByVal szKey As String, ByVal iQuantity As Integer, _
          ByVal dValue As Double, ByVal bErrorCorrected As Boolean, ByVal bSelect As Boolean, ByVal bScrollToLast As Boolean)
-            Dim iIndex As Integer = m_arrItems.IndexOf(GetItem(szAfterKey))
-            InsertItemAt(If(iIndex < 0, m_arrItems.Count, iIndex + 1), objItem, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast, False)
+            Dim iIndex As Integer = Items.IndexOf(GetItem(szAfterKey))
+            InsertItemAt(If(iIndex < 0, Items.Count, iIndex + 1), objItem, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast, False)
         End Sub
 
         Private Sub InsertItemAt(ByVal iIndex As Integer, ByVal objItem As CJournalItem, ByVal szKey As String, ByVal iQuantity As Integer, ByVal dValue As Double, _
          ByVal bErrorCorrected As Boolean, ByVal bSelect As Boolean, ByVal bScrollToLast As Boolean, ByVal bNoUpdate As Boolean)
             objItem.AddItem(szKey, iQuantity, dValue, bErrorCorrected)
-            m_arrItems.Insert(iIndex, objItem)
+            Items.Insert(iIndex, objItem)
             If bSelect Then m_objSelected = objItem
             If bScrollToLast Then ScrollToLast(bSelect)
             If Not bNoUpdate Then SafeUpdate()
@@ -191,11 +179,11 @@ Namespace CustomControl
 
         ''' <summary>The line holding transaction item szKey, or Nothing.</summary>
         Public Function GetItem(ByVal szKey As String) As CJournalItem
-            Return m_arrItems.Find(Function(objLine) objLine.GetItem(szKey) IsNot Nothing)
+            Return Items.Find(Function(objLine) objLine.GetItem(szKey) IsNot Nothing)
         End Function
 
         Public Sub RemoveItem(ByVal objItem As CJournalItem)
-            m_arrItems.Remove(objItem)
+            Items.Remove(objItem)
             If m_objSelected Is objItem Then m_objSelected = Nothing
             SafeUpdate()
         End Sub
@@ -206,7 +194,7 @@ Namespace CustomControl
         End Sub
 
         Public Sub ClearItems()
-            m_arrItems.Clear()
+            Items.Clear()
             m_objSelected = Nothing
             SubTotal = 0
             SafeUpdate()
@@ -232,7 +220,7 @@ Namespace CustomControl
 
         ''' <summary>Shows the last line; bSelectLast also makes it the selected line.</summary>
         Public Sub ScrollToLast(ByVal bSelectLast As Boolean)
-            If bSelectLast AndAlso m_arrItems.Count > 0 Then m_objSelected = m_arrItems(m_arrItems.Count - 1)
+            If bSelectLast AndAlso Items.Count > 0 Then m_objSelected = Items(Items.Count - 1)
             SafeUpdate()
         End Sub
 

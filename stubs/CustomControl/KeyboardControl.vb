@@ -69,23 +69,17 @@ Namespace CustomControl
 
         End Class
 
-        Private ReadOnly m_dictDepressed As New Dictionary(Of String, Integer)
+        ''' <summary>The keys showing as pressed, with the quantity shown on each.</summary>
+        Public ReadOnly DepressedKeys As New Dictionary(Of String, Integer)
 
         Public PaneText2 As String = String.Empty
 
-        ''' <summary>The keys showing as pressed, with the quantity shown on each.</summary>
-        Public ReadOnly Property DepressedKeys() As Dictionary(Of String, Integer)
-            Get
-                Return m_dictDepressed
-            End Get
-        End Property
-
         Public Sub SetDepressedKey(ByVal szButtonKey As String, ByVal iQuantity As Integer)
-            m_dictDepressed(szButtonKey) = iQuantity
+            DepressedKeys(szButtonKey) = iQuantity
         End Sub
 
         Public Sub ClearDepressedKeys(ByVal bRedraw As Boolean)
-            m_dictDepressed.Clear()
+            DepressedKeys.Clear()
             If bRedraw Then SafeInvalidate()
         End Sub
 

@@ -22,7 +22,7 @@ Namespace CustomControl
         End Class
 
         Private ReadOnly m_objCols As cColumnLayout
-        Private ReadOnly m_arrItems As New List(Of RoundedListViewItem)
+        Public ReadOnly Items As New List(Of RoundedListViewItem)
         Private ReadOnly m_arrSelected As New List(Of RoundedListViewItem)
         Private m_iUpdateCount As Integer = 0
 
@@ -37,37 +37,31 @@ Namespace CustomControl
             m_objCols = New cColumnLayout(Me)
         End Sub
 
-        Public ReadOnly Property Items() As List(Of RoundedListViewItem)
-            Get
-                Return m_arrItems
-            End Get
-        End Property
-
         Public ReadOnly Property SelectedItems() As List(Of RoundedListViewItem)
             Get
-                m_arrSelected.RemoveAll(Function(objItem) Not m_arrItems.Contains(objItem))
+                m_arrSelected.RemoveAll(Function(objItem) Not Items.Contains(objItem))
                 Return m_arrSelected
             End Get
         End Property
 
         Public Sub AddItem(ByVal objItem As RoundedListViewItem)
-            m_arrItems.Add(objItem)
+            Items.Add(objItem)
             SafeInvalidate()
         End Sub
 
         Public Sub ClearItems()
-            m_arrItems.Clear()
+            Items.Clear()
             m_arrSelected.Clear()
             SafeInvalidate()
         End Sub
 
         Public Function GetItems() As List(Of RoundedListViewItem)
-            Return New List(Of RoundedListViewItem)(m_arrItems)
+            Return New List(Of RoundedListViewItem)(Items)
         End Function
 
         ''' <summary>The rows whose toggle column is ticked, in list order.</summary>
         Public Function GetSelectedToggledItems() As List(Of RoundedListViewItem)
-            Return m_arrItems.FindAll(Function(objItem) objItem.ToggleState)
+            Return Items.FindAll(Function(objItem) objItem.ToggleState)
         End Function
 
         Public Sub AddCol(ByVal iCol As Integer, ByVal iLine As Integer, ByVal fWidth As Single, ByVal eAlign As StringAlignment, Optional ByVal szHeading As String = "")
@@ -116,7 +110,7 @@ Namespace CustomControl
 
         ''' <summary>Orders the rows by the text of column iCol.</summary>
         Public Sub Sort(ByVal iCol As Integer, ByVal eOrder As RoundedListViewItem.eSortOrder)
-            m_arrItems.Sort(Function(objA, objB) String.Compare(CStr(objA(iCol)), CStr(objB(iCol)), StringComparison.CurrentCultureIgnoreCase))
+            Items.Sort(Function(objA, objB) String.Compare(CStr(objA(iCol)), CStr(objB(iCol)), StringComparison.CurrentCultureIgnoreCase))
         End Sub
 
         Public Sub BeginUpdate()

@@ -116,7 +116,7 @@ Namespace CustomControl
         Public Const PRINTER_LINE_REJECT_ON_EJECT As ReportViewLine.enumPrinterLineTypes = CType(1L << 42, ReportViewLine.enumPrinterLineTypes)
 
         Private ReadOnly m_dictCols As New SortedDictionary(Of Integer, ReportViewCol)
-        Private ReadOnly m_arrLines As New List(Of ReportViewLine)
+        Public ReadOnly Lines As New List(Of ReportViewLine)
         Private m_iHeadingLines As Integer = 0
 
         Public ShowScrollKeys As Boolean
@@ -139,15 +139,9 @@ Namespace CustomControl
         End Sub
 
         Public Sub ClearReport()
-            m_arrLines.Clear()
+            Lines.Clear()
             m_iHeadingLines = 0
         End Sub
-
-        Public ReadOnly Property Lines() As List(Of ReportViewLine)
-            Get
-                Return m_arrLines
-            End Get
-        End Property
 
         Public ReadOnly Property HeadingLines() As Integer
             Get
@@ -181,7 +175,7 @@ Namespace CustomControl
 
         Public Sub AddLine(ByVal arrText As String(), ByVal eLineType As ReportViewLine.enumPrinterLineTypes, Optional ByVal szCurrencySymbol As String = "")
             AddLine(arrText, String.Empty, -1, FontStyle.Regular, Color.Black, eLineType, False)
-            m_arrLines(m_arrLines.Count - 1).m_szCurrencySymbol = szCurrencySymbol
+            Lines(Lines.Count - 1).m_szCurrencySymbol = szCurrencySymbol
         End Sub
 
         ''' <summary>Adds a line whose texts take the alignments in arrAlign, column by column.</summary>
@@ -195,14 +189,14 @@ Namespace CustomControl
             objLine.m_Colour = If(objColour.IsEmpty, Color.Black, objColour)
             objLine.m_eLineType = eLineType
             objLine.m_bIsJournalData = bIsJournalData
-            m_arrLines.Add(objLine)
+            Lines.Add(objLine)
             RoundedListview.SafeInvalidateControl(Me)
         End Sub
 
         ''' <summary>Adds a line that underlines the columns whose flag in arrUnderLine is True.</summary>
         Public Sub AddUnderLine(ByVal arrUnderLine As Boolean(), Optional ByVal szFontName As String = "", Optional ByVal iFontSize As Integer = 0, Optional ByVal eStyle As FontStyle = FontStyle.Regular, Optional ByVal bAlwaysPrinted As Boolean = True)
             AddLine(Nothing, szFontName, iFontSize, eStyle, Color.Black, If(bAlwaysPrinted, ReportViewLine.enumPrinterLineTypes.eAlwaysPrinted, ReportViewLine.enumPrinterLineTypes.eNormal), False)
-            m_arrLines(m_arrLines.Count - 1).m_arrUnderLine = arrUnderLine
+            Lines(Lines.Count - 1).m_arrUnderLine = arrUnderLine
         End Sub
 
         ''' <summary>
@@ -214,7 +208,7 @@ Namespace CustomControl
             For Each objEntry As KeyValuePair(Of Integer, ReportViewCol) In m_dictCols
                 Dim objCol As ReportViewCol = objEntry.Value
                 If objCol.Width <= 0 Then
-                    For Each objLine As ReportViewLine In m_arrLines
+                    For Each objLine As ReportViewLine In Lines
                         If objLine.m_arrText IsNot Nothing AndAlso objEntry.Key <= objLine.m_arrText.Length Then
                             Using objFont As New Font(objLine.m_szFontName, objLine.m_iFontSize, objLine.m_eStyle)
                                 objCol.Width = Math.Max(objCol.Width, TextRenderer.MeasureText(If(objLine.m_arrText(objEntry.Key - 1), String.Empty), objFont).Width)

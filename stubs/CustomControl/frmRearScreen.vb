@@ -27,15 +27,9 @@ Namespace CustomControl
             Public m_eLineType As eLineType
         End Class
 
-        Private ReadOnly m_objJournal As New CustomJournal
+        Public ReadOnly Journal As New CustomJournal
         Public ReadOnly Line1 As New cDisplayLine
         Public ReadOnly Line2 As New cDisplayLine
-
-        Public ReadOnly Property Journal() As CustomJournal
-            Get
-                Return m_objJournal
-            End Get
-        End Property
 
         Public Sub AddLine1WithValue(ByVal szText As String, ByVal szCurrencySymbol As String, ByVal iQuantity As Integer, ByVal dValue As Double, _
          ByVal bShowValue As Boolean, Optional ByVal eType As eLineType = eLineType.eNormalLine)
@@ -60,37 +54,37 @@ Namespace CustomControl
 
         Public Sub AddJournalItem(ByVal objItem As CustomJournal.CJournalItem, ByVal szKey As String, ByVal iQuantity As Integer, ByVal dValue As Double, _
          ByVal bErrorCorrected As Boolean, ByVal bSelect As Boolean, ByVal bScrollToLast As Boolean, ByVal bNoUpdate As Boolean)
-            m_objJournal.AddItem(objItem, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast, bNoUpdate)
+            Journal.AddItem(objItem, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast, bNoUpdate)
         End Sub
 
         Public Sub InsertJournalItemAfter(ByVal objItem As CustomJournal.CJournalItem, ByVal szAfterKey As String, ByVal szKey As String, ByVal iQuantity As Integer, _
          ByVal dValue As Double, ByVal bErrorCorrected As Boolean, ByVal bSelect As Boolean, ByVal bScrollToLast As Boolean)
-            m_objJournal.InsertItemAfter(objItem, szAfterKey, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast)
+            Journal.InsertItemAfter(objItem, szAfterKey, szKey, iQuantity, dValue, bErrorCorrected, bSelect, bScrollToLast)
         End Sub
 
         Public Sub SetErrorCorrect(ByVal szKey As String, ByVal bCorrected As Boolean)
-            m_objJournal.SetErrorCorrect(szKey, bCorrected)
+            Journal.SetErrorCorrect(szKey, bCorrected)
         End Sub
 
         Public Sub AddSubTotal(ByVal dValue As Double)
-            m_objJournal.SubTotal += dValue
+            Journal.SubTotal += dValue
         End Sub
 
         Public Sub SetSubTotal(ByVal dValue As Double)
-            m_objJournal.SubTotal = dValue
+            Journal.SubTotal = dValue
         End Sub
 
         Public Sub ClearJournal()
-            m_objJournal.ClearItems()
+            Journal.ClearItems()
         End Sub
 
         ''' <summary>Makes the rear journal a copy of objJournal's lines and sub total.</summary>
         Public Sub FillJournal(ByVal objJournal As CustomJournal)
-            m_objJournal.Items.Clear()
+            Journal.Items.Clear()
             If objJournal Is Nothing Then Return
-            m_objJournal.Items.AddRange(objJournal.Items)
-            m_objJournal.SubTotal = objJournal.SubTotal
-            m_objJournal.SafeUpdate()
+            Journal.Items.AddRange(objJournal.Items)
+            Journal.SubTotal = objJournal.SubTotal
+            Journal.SafeUpdate()
         End Sub
 
     End Class
