@@ -212,6 +212,12 @@ Namespace CustomControl
             Return m_objCols.GetCharWidth(szText, fFontSize, eStyle)
         End Function
 
+        Public ReadOnly Property ColSize(ByVal iCol As Integer) As Single
+            Get
+                Return m_objCols.ColSize(iCol)
+            End Get
+        End Property
+
         ''' <summary>
         ''' Item data of the selected row (Nothing when none). Setting it selects the first row
         ''' whose item data equals the value, or clears the selection when none does.

@@ -124,6 +124,8 @@ Namespace CustomControl
     Public Class TriStateTreeViewEx
         Inherits TreeView
 
+        Private ReadOnly m_setNoBox As New HashSet(Of TreeNode)
+
         Public Sub New()
             CheckBoxes = True
         End Sub
@@ -135,11 +137,19 @@ Namespace CustomControl
             objNode.ImageIndex = iImageIndex
             objNode.Tag = objTag
             objNode.Checked = (eState = CheckBoxState.Checked)
+            If eState = CheckBoxState.None Then m_setNoBox.Add(objNode)
             Return objNode
         End Function
 
+        ''' <summary>
+        ''' A leaf's own state (None when added without a tick box); a parent's is its children's
+        ''' common state, or Mixed.
+        ''' </summary>
         Public Function GetTreeNodeState(ByVal objNode As TreeNode) As CheckBoxState
-            If objNode.Nodes.Count = 0 Then Return If(objNode.Checked, CheckBoxState.Checked, CheckBoxState.Unchecked)
+            If objNode.Nodes.Count = 0 Then
+                If m_setNoBox.Contains(objNode) Then Return CheckBoxState.None
+                Return If(objNode.Checked, CheckBoxState.Checked, CheckBoxState.Unchecked)
+            End If
             Dim eState As CheckBoxState = GetTreeNodeState(objNode.Nodes(0))
             For Each objChild As TreeNode In objNode.Nodes
                 If GetTreeNodeState(objChild) <> eState Then Return CheckBoxState.Mixed

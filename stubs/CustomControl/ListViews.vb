@@ -159,6 +159,12 @@ Namespace CustomControl
             m_objCols.AddCol(iCol, iLine, fWidth, eAlign, szHeading)
         End Sub
 
+        Public ReadOnly Property ColSize(ByVal iCol As Integer) As Single
+            Get
+                Return m_objCols.ColSize(iCol)
+            End Get
+        End Property
+
     End Class
 
     ''' <summary>
