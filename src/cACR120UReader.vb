@@ -28,7 +28,7 @@ Public Class cACR120UReader
     Public Const ERR_READER_VALUE_ACCESS_FAILURE As Integer = -4034
 
     ''' <summary>
-    ''' These values are cast to NativeMethods.KEYTYPES at login, so they must match that enum.
+    ''' The login call takes these values as they are, so they must match the reader's key codes.
     ''' </summary>
     Enum KEYTYPES
         ' // Login using KEY A, this is default KEYTYPE_A of various block
@@ -263,14 +263,14 @@ Public Class cACR120UReader
             For i = 0 To 7
                 If cUtilities.Is64BitOperatingSystem() Then
                     Try
-                        m_iHandle = ACR120U64.ACR120_Open(CType(i, NativeMethods.PORTS))
+                        m_iHandle = ACR120U64.ACR120_Open(CType(i, PORTS))
                     Catch ex As Exception
                         szMsg.m_bError = True
                         szMsg.m_szError = ex.Message
                     End Try
                 Else
                     Try
-                        m_iHandle = ACR120U32.ACR120_Open(CType(i, NativeMethods.PORTS))
+                        m_iHandle = ACR120U32.ACR120_Open(CType(i, PORTS))
                     Catch ex As Exception
                         szMsg.m_bError = True
                         szMsg.m_szError = ex.Message
@@ -286,14 +286,14 @@ Public Class cACR120UReader
             '// port specified
             If cUtilities.Is64BitOperatingSystem() Then
                 Try
-                    m_iHandle = ACR120U64.ACR120_Open(CType(objExternalDeviceRec.m_iUSBPort - 1, NativeMethods.PORTS))
+                    m_iHandle = ACR120U64.ACR120_Open(CType(objExternalDeviceRec.m_iUSBPort - 1, PORTS))
                 Catch ex As Exception
                     szMsg.m_bError = True
                     szMsg.m_szError = ex.Message
                 End Try
             Else
                 Try
-                    m_iHandle = ACR120U32.ACR120_Open(CType(objExternalDeviceRec.m_iUSBPort - 1, NativeMethods.PORTS))
+                    m_iHandle = ACR120U32.ACR120_Open(CType(objExternalDeviceRec.m_iUSBPort - 1, PORTS))
                 Catch ex As Exception
                     szMsg.m_bError = True
                     szMsg.m_szError = ex.Message
@@ -489,18 +489,16 @@ Public Class cACR120UReader
 
                 '=== write serial no
                 If szResult.SerialNo.Length > 0 Then
-                    ' The KEYTYPES value is converted to NativeMethods.KEYTYPES by number, so both
-                    ' enums must keep the same values.
                     If cUtilities.Is64BitOperatingSystem() Then
                         Try
-                            bResult = ACR120U64.ACR120_Login(iHandle, iSector, CType(eKeyType, NativeMethods.KEYTYPES), 0, bKey(0))
+                            bResult = ACR120U64.ACR120_Login(iHandle, iSector, eKeyType, 0, bKey(0))
                         Catch ex As Exception
                             szResult.m_bError = True
                             szResult.m_szError = ex.Message
                         End Try
                     Else
                         Try
-                            bResult = ACR120U32.ACR120_Login(iHandle, iSector, CType(eKeyType, NativeMethods.KEYTYPES), 0, bKey(0))
+                            bResult = ACR120U32.ACR120_Login(iHandle, iSector, eKeyType, 0, bKey(0))
                         Catch ex As Exception
                             szResult.m_bError = True
                             szResult.m_szError = ex.Message

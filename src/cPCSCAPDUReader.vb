@@ -11,8 +11,8 @@ Public Class cPCSCAPDUReader
     ''' <summary>
     ''' Card events are passed on with the wrapper's own sender.
     ''' </summary>
-    Private Sub dev_OnCard(ByVal sender As Object, ByVal szCardData As String) Handles m_objDevice.onCardData
-        RaiseEvent onCardData(sender, szCardData)
+    Private Sub dev_OnCard(ByVal sender As Object, ByVal cardData As cACR120UReader.RFIDTag) Handles m_objDevice.onCardData
+        RaiseEvent onCardData(sender, cardData.TagString)
     End Sub
 
 #Region "Functions For Getting Card Detail - PUBLIC"
@@ -90,7 +90,7 @@ Public Class cPCSCAPDUReader
     Public Function GetCardData(ByVal bBeepOnRead As Boolean) As cProximityReaders.cGetCardDataResult
         Dim objResult As New cProximityReaders.cGetCardDataResult
         If Not m_objDevice Is Nothing Then
-            Dim objRFIDTag As SCardWrapper.RFIDTag
+            Dim objRFIDTag As cACR120UReader.RFIDTag
             Try
                 If m_objDevice.TagPresent = True Then
 

@@ -267,7 +267,7 @@ Public Class cProximityReaders
     ''' Errored reads and empty tags are dropped, so OnCardRead only ever carries non-empty data.
     ''' The sender passed on is the inner reader, not this object.
     ''' </summary>
-    Private Sub m_objAPDUReader_onCardData(ByVal sender As Object, ByVal cardData As EposDatabase.SimpleApduSender.SCardWrapper.RFIDTag) Handles m_objAPDUReader.onCardData
+    Private Sub m_objAPDUReader_onCardData(ByVal sender As Object, ByVal cardData As cACR120UReader.RFIDTag) Handles m_objAPDUReader.onCardData
         If cardData.IsError = False Then
             If cardData.TagString.Length > 0 Then
                 Dim szTrackData As String = cardData.TagString
