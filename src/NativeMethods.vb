@@ -106,7 +106,15 @@ Public Class NativeMethods
     End Function
 
     <DllImport("kernel32.dll", CharSet:=CharSet.Ansi, SetLastError:=True)>
-    Private Shared Function GetProcAddress(ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
+    Public Shared Function GetProcAddress(ByVal hModule As IntPtr, ByVal lpProcName As String) As IntPtr
+    End Function
+
+    <DllImport("kernel32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function LoadLibrary(ByVal lpFileName As String) As IntPtr
+    End Function
+
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Public Shared Function FreeLibrary(ByVal hModule As IntPtr) As Boolean
     End Function
 
     ''' <summary>
@@ -194,6 +202,135 @@ Public Class NativeMethods
             End Try
         End Sub
     End Class
+
+#End Region
+
+#Region "HID devices (hid.dll, setupapi.dll)"
+
+    Public Const DIGCF_PRESENT As Integer = &H2
+    Public Const DIGCF_DEVICEINTERFACE As Integer = &H10
+    Public Const FILE_FLAG_OVERLAPPED As Integer = &H40000000
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure SP_DEVICE_INTERFACE_DATA
+        Public cbSize As Integer
+        Public InterfaceClassGuid As Guid
+        Public Flags As Integer
+        Public Reserved As IntPtr
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure HIDP_CAPS
+        Public Usage As Short
+        Public UsagePage As Short
+        Public InputReportByteLength As Short
+        Public OutputReportByteLength As Short
+        Public FeatureReportByteLength As Short
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=17)>
+        Public Reserved() As Short
+        Public NumberLinkCollectionNodes As Short
+        Public NumberInputButtonCaps As Short
+        Public NumberInputValueCaps As Short
+        Public NumberInputDataIndices As Short
+        Public NumberOutputButtonCaps As Short
+        Public NumberOutputValueCaps As Short
+        Public NumberOutputDataIndices As Short
+        Public NumberFeatureButtonCaps As Short
+        Public NumberFeatureValueCaps As Short
+        Public NumberFeatureDataIndices As Short
+    End Structure
+
+    <DllImport("hid.dll")>
+    Public Shared Sub HidD_GetHidGuid(ByRef HidGuid As Guid)
+    End Sub
+
+    <DllImport("hid.dll", SetLastError:=True)>
+    Public Shared Function HidD_GetPreparsedData(ByVal HidDeviceObject As IntPtr, ByRef PreparsedData As IntPtr) As Boolean
+    End Function
+
+    <DllImport("hid.dll", SetLastError:=True)>
+    Public Shared Function HidD_FreePreparsedData(ByVal PreparsedData As IntPtr) As Boolean
+    End Function
+
+    <DllImport("hid.dll", SetLastError:=True)>
+    Public Shared Function HidP_GetCaps(ByVal PreparsedData As IntPtr, ByRef Capabilities As HIDP_CAPS) As Integer
+    End Function
+
+    <DllImport("hid.dll", SetLastError:=True)>
+    Public Shared Function HidD_FlushQueue(ByVal HidDeviceObject As IntPtr) As Boolean
+    End Function
+
+    <DllImport("setupapi.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function SetupDiGetClassDevs(ByRef ClassGuid As Guid, ByVal Enumerator As IntPtr, ByVal hwndParent As IntPtr, ByVal Flags As Integer) As IntPtr
+    End Function
+
+    <DllImport("setupapi.dll", SetLastError:=True)>
+    Public Shared Function SetupDiEnumDeviceInterfaces(ByVal DeviceInfoSet As IntPtr, ByVal DeviceInfoData As IntPtr, ByRef InterfaceClassGuid As Guid,
+                                                       ByVal MemberIndex As Integer, ByRef DeviceInterfaceData As SP_DEVICE_INTERFACE_DATA) As Boolean
+    End Function
+
+    <DllImport("setupapi.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function SetupDiGetDeviceInterfaceDetail(ByVal DeviceInfoSet As IntPtr, ByRef DeviceInterfaceData As SP_DEVICE_INTERFACE_DATA,
+                                                           ByVal DeviceInterfaceDetailData As IntPtr, ByVal DeviceInterfaceDetailDataSize As Integer,
+                                                           ByRef RequiredSize As Integer, ByVal DeviceInfoData As IntPtr) As Boolean
+    End Function
+
+    <DllImport("setupapi.dll", SetLastError:=True)>
+    Public Shared Function SetupDiDestroyDeviceInfoList(ByVal DeviceInfoSet As IntPtr) As Boolean
+    End Function
+
+#End Region
+
+#Region "Raw input (cRawKeyboardInput)"
+
+    Public Const RIDEV_REMOVE As Integer = &H1
+    Public Const RIDEV_INPUTSINK As Integer = &H100
+    Public Const RID_INPUT As Integer = &H10000003
+    Public Const RIDI_DEVICENAME As Integer = &H20000007
+    Public Const RIM_TYPEKEYBOARD As Integer = 1
+    Public Const RI_KEY_BREAK As Short = 1
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure RAWINPUTDEVICE
+        Public usUsagePage As Short
+        Public usUsage As Short
+        Public dwFlags As Integer
+        Public hwndTarget As IntPtr
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure RAWINPUTHEADER
+        Public dwType As Integer
+        Public dwSize As Integer
+        Public hDevice As IntPtr
+        Public wParam As IntPtr
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Public Structure RAWKEYBOARD
+        Public MakeCode As Short
+        Public Flags As Short
+        Public Reserved As Short
+        Public VKey As Short
+        Public Message As Integer
+        Public ExtraInformation As Integer
+    End Structure
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Public Shared Function RegisterRawInputDevices(ByVal pRawInputDevices() As RAWINPUTDEVICE, ByVal uiNumDevices As Integer, ByVal cbSize As Integer) As Boolean
+    End Function
+
+    <DllImport("user32.dll", SetLastError:=True)>
+    Public Shared Function GetRawInputData(ByVal hRawInput As IntPtr, ByVal uiCommand As Integer, ByVal pData As IntPtr, ByRef pcbSize As Integer, ByVal cbSizeHeader As Integer) As Integer
+    End Function
+
+    <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)>
+    Public Shared Function GetRawInputDeviceInfo(ByVal hDevice As IntPtr, ByVal uiCommand As Integer, ByVal pData As IntPtr, ByRef pcbSize As Integer) As Integer
+    End Function
+
+    <DllImport("user32.dll")>
+    Public Shared Function MapVirtualKey(ByVal uCode As Integer, ByVal uMapType As Integer) As Integer
+    End Function
 
 #End Region
 

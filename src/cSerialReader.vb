@@ -220,7 +220,7 @@ Public Class cSerialReader
         End If
     End Sub
 
-    Private Shared Function HexToDecimal(ByVal szStr As String) As String
+    Friend Shared Function HexToDecimal(ByVal szStr As String) As String
         ' If the text cannot be parsed as hexadecimal, or overflows a Long, the input is
         ' returned unchanged instead of throwing. For example, "1A" gives "26".
         Dim szRet As String = szStr
