@@ -152,6 +152,10 @@ Public Class NativeMethods
     Public Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByRef lParam As COPYDATASTRUCT) As Integer
     End Function
 
+    <DllImport("user32.dll", CharSet:=CharSet.Auto)>
+    Public Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+    End Function
+
     ''' <summary>
     ''' The WM_COPYDATA payload: dwData is a caller tag, lpData points at cbData bytes.
     ''' </summary>

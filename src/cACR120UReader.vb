@@ -561,10 +561,10 @@ Public Class cACR120UReader
                                         Next
                                         If bReadOK Then
                                             For i = 0 To szResult.m_arrBytes.Length - 1
-                                                szResult.Item(iReadNo) = szResult.Item(iReadNo) & CStr(Chr(szResult.m_arrBytes(i)))
+                                                szResult(iReadNo) = szResult(iReadNo) & CStr(Chr(szResult.m_arrBytes(i)))
                                             Next
                                         Else
-                                            szResult.Item(iReadNo) = String.Empty
+                                            szResult(iReadNo) = String.Empty
                                         End If
                                     End If
                                     ' Any non-zero result, negative or positive, ends the reads,

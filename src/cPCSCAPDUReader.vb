@@ -96,9 +96,9 @@ Public Class cPCSCAPDUReader
 
                     objRFIDTag = m_objDevice.GetLastTag("45D92712E129", "A", 0, 4, 7, 10, 16, True)
 
-                    objResult.m_szUniqueNumber = ConvertHexToNo(objRFIDTag.TagString)
+                    objResult(1) = ConvertHexToNo(objRFIDTag.TagString)
                 Else
-                    objResult.m_szUniqueNumber = String.Empty
+                    objResult(1) = String.Empty
 
                 End If
             Catch ex As Exception

@@ -175,12 +175,12 @@ Public Class cPhidgetsReader
             objTag = m_objDevice.GetLastTag()
 
             If m_objDevice.TagAsHex = True Then
-              objGetCardDataResult.m_szSwipeCard = objTag.TagString
+              objGetCardDataResult(1) = objTag.TagString
             Else
-              objGetCardDataResult.m_szSwipeCard = ConvertHexToNo(objTag.TagString)
+              objGetCardDataResult(1) = ConvertHexToNo(objTag.TagString)
             End If
           Else
-            objGetCardDataResult.m_szSwipeCard = String.Empty
+            objGetCardDataResult(1) = String.Empty
           End If
         End If
       Catch ex As Exception

@@ -621,7 +621,7 @@ Partial Public Class cUtilities
     Public Shared Function TurnOffOnLCD(ByVal bOff As Boolean) As cTurnOffOnLCDResult
         Dim objRet As cTurnOffOnLCDResult = New cTurnOffOnLCDResult()
         Try
-            objRet.m_lHandle = FindWindow(vbNullString, vbNullString)
+            objRet.m_lHandle = NativeMethods.FindWindow(vbNullString, vbNullString)
         Catch ex As Exception
             objRet.m_szError = ex.Message
             objRet.m_lHandle = IntPtr.Zero
@@ -629,7 +629,7 @@ Partial Public Class cUtilities
         If (bOff) Then
             If (objRet.m_lHandle <> IntPtr.Zero) Then
                 Try
-                    objRet.m_iNum = SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, 2)
+                    objRet.m_iNum = NativeMethods.SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, 2)
                 Catch ex As Exception
                     objRet.m_szError = ex.Message
                 End Try
@@ -637,7 +637,7 @@ Partial Public Class cUtilities
         Else
             If (objRet.m_lHandle <> IntPtr.Zero) Then
                 Try
-                    objRet.m_iNum = SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, -1)
+                    objRet.m_iNum = NativeMethods.SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, -1)
                 Catch ex As Exception
                     objRet.m_szError = ex.Message
                 End Try
