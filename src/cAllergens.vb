@@ -353,11 +353,11 @@ Public Class cAllergens
         If Open("SELECT Offset,Description FROM " + Me.TableName + szFilterList + " ORDER BY " + szSortList, True) Then
             Do While EOF = False
                 ' Rows with Offset 0 or less are left out of the list.
-                If Me.get_LongValue("Offset") > 0 Then
+                If Me.LongValue("Offset") > 0 Then
                     objItem = New CustomControl.RoundedListview.RoundedListViewItem
-                    objItem(1, 1) = Me.get_LongValue("Offset")
-                    objItem(2, 1) = Me.get_StringValue("Description")
-                    objItem.ItemData = Me.get_LongValue("Offset")
+                    objItem(1, 1) = Me.LongValue("Offset")
+                    objItem(2, 1) = Me.StringValue("Description")
+                    objItem.ItemData = Me.LongValue("Offset")
                     objView.AddItem(objItem)
                 End If
                 MoveNext()
@@ -378,12 +378,12 @@ Public Class cAllergens
         If Open("SELECT " + "Offset,Description FROM " + Me.TableName + " ORDER BY Offset", False) Then
             Do While EOF = False
 
-                If Me.get_LongValue("Offset") > 0 Then   ' Dont add zero offset records
+                If Me.LongValue("Offset") > 0 Then   ' Dont add zero offset records
                     Dim objNewItem As New CustomControl.ListBoxEx.ListBoxExItem()
 
-                    objNewItem(1, 1) = Me.get_LongValue("Offset")
-                    objNewItem(2, 1) = Me.get_StringValue("Description")
-                    objNewItem.ItemData = Me.get_LongValue("Offset")
+                    objNewItem(1, 1) = Me.LongValue("Offset")
+                    objNewItem(2, 1) = Me.StringValue("Description")
+                    objNewItem.ItemData = Me.LongValue("Offset")
 
                     objView.Items.Add(objNewItem)
                 End If
@@ -421,11 +421,11 @@ Public Class cAllergens
 
         If Open("SELECT " + "Offset,Description FROM " + Me.TableName + " ORDER BY Offset", True) Then
             Do While EOF = False
-                If lExcludeOffset <> get_LongValue("Offset") Then
+                If lExcludeOffset <> LongValue("Offset") Then
                     objItem = New ComboBoxExItem()
-                    objItem(1) = get_LongValue("Offset")
-                    objItem(2) = get_StringValue("Description")
-                    objItem.ItemData = get_LongValue("Offset")
+                    objItem(1) = LongValue("Offset")
+                    objItem(2) = StringValue("Description")
+                    objItem.ItemData = LongValue("Offset")
                     objCombo.Items.Add(objItem)
                 End If
                 MoveNext()
@@ -455,9 +455,9 @@ Public Class cAllergens
         If Open("SELECT " + "Offset,Description FROM " + Me.TableName + " ORDER BY Offset", True) Then
             Do While EOF = False
                 objItem = New ComboBoxExItem()
-                objItem(1) = get_LongValue("Offset")
-                objItem(2) = get_StringValue("Description")
-                objItem.ItemData = get_LongValue("Offset")
+                objItem(1) = LongValue("Offset")
+                objItem(2) = StringValue("Description")
+                objItem.ItemData = LongValue("Offset")
                 objCombo.Items.Add(objItem)
                 MoveNext()
             Loop
@@ -481,7 +481,7 @@ Public Class cAllergens
     Public Overrides ReadOnly Property CacheKey() As String
         Get
             ' Offset as text, the form RemoveCacheRec converts back to Long.
-            Return get_LongValue("Offset").ToString()
+            Return LongValue("Offset").ToString()
         End Get
     End Property
 
@@ -492,7 +492,7 @@ Public Class cAllergens
     Public Overrides Sub UpdateCache()
         Dim Allergen As cAllergenRec
 
-        Dim lAllergen As Long = get_LongValue("Offset")
+        Dim lAllergen As Long = LongValue("Offset")
 
         If m_Cache Is Nothing Then
             m_Cache = New Hashtable
@@ -638,13 +638,13 @@ Public Class cAllergens
         ''' Overwrites every field, Offset included, from the current row of dbRec.
         ''' </summary>
         Public Sub InitFromDatabase(ByVal dbRec As cRecordset)
-            m_lOffset = dbRec.get_LongValue("Offset")
-            m_lLinkedAllergen = dbRec.get_LongValue("LinkedAllergen")
-            m_szDescription = dbRec.get_StringValue("Description")
-            m_szShortName = dbRec.get_StringValue("Shortname")
-            m_szThumbURL = dbRec.get_StringValue("ThumbURL")
-            m_szIconURL = dbRec.get_StringValue("IconURL")
-            m_szTooltip = dbRec.get_StringValue("Tooltip")
+            m_lOffset = dbRec.LongValue("Offset")
+            m_lLinkedAllergen = dbRec.LongValue("LinkedAllergen")
+            m_szDescription = dbRec.StringValue("Description")
+            m_szShortName = dbRec.StringValue("Shortname")
+            m_szThumbURL = dbRec.StringValue("ThumbURL")
+            m_szIconURL = dbRec.StringValue("IconURL")
+            m_szTooltip = dbRec.StringValue("Tooltip")
 
         End Sub
     End Class

@@ -246,13 +246,13 @@ Public Class cDateRestrictions
             While Not EOF
                 ' Uses the same key as CacheKey, so after cleanup each row maps to exactly one
                 ' cache entry.
-                szGroupKey = get_LongValue("RestrictionType") & ":" & get_LongValue("TypeOffset") & ":" & get_LongValue("LineNum")
+                szGroupKey = LongValue("RestrictionType") & ":" & LongValue("TypeOffset") & ":" & LongValue("LineNum")
                 ' Rows are read in ID order, so the lowest ID in a group is kept and later
                 ' duplicates are queued.
                 If Not arrUniqueGroups.ContainsKey(szGroupKey) Then
                     arrUniqueGroups.Add(szGroupKey, Nothing)
                 Else
-                    arrIDs.Add(get_LongValue("ID"))
+                    arrIDs.Add(LongValue("ID"))
                 End If
                 MoveNext()
             End While
@@ -276,7 +276,7 @@ Public Class cDateRestrictions
         Get
             ' Format is "type:offset:line", for example "1:5:2". ClearCache depends on the type
             ' being the first part.
-            Return get_LongValue("RestrictionType") & ":" & get_LongValue("TypeOffset") & ":" & get_LongValue("LineNum")
+            Return LongValue("RestrictionType") & ":" & LongValue("TypeOffset") & ":" & LongValue("LineNum")
         End Get
     End Property
 
@@ -307,7 +307,7 @@ Public Class cDateRestrictions
         Dim objRest As cDateRestrictionsRec
 
         ' Built from the current row, so the recordset must be positioned on a row.
-        szKey = get_LongValue("RestrictionType") & ":" & get_LongValue("TypeOffset") & ":" & get_LongValue("LineNum")
+        szKey = LongValue("RestrictionType") & ":" & LongValue("TypeOffset") & ":" & LongValue("LineNum")
         If m_Cache Is Nothing Then
             m_Cache = New Hashtable
         End If

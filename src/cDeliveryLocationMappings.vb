@@ -142,9 +142,9 @@ Public Class cDeliveryLocationMappings
                     lOff = MaxNo("Offset")
                     If (lOff > -1) Then
                         lOff = lOff + 1
-                        set_Fields("Offset", Nothing, lOff)
-                        set_Fields("MappingType", Nothing, eCode)
-                        set_Fields("MappingOffset", Nothing, lOffset)
+                        Fields("Offset") = lOff
+                        Fields("MappingType") = eCode
+                        Fields("MappingOffset") = lOffset
                     End If
                 Else
                     Edit()
@@ -154,8 +154,8 @@ Public Class cDeliveryLocationMappings
                 End If
 
                 If (lOff > 0) Then
-                    set_Fields("DeliveryLocation", Nothing, szDeliveryLocation)
-                    set_Fields("Code", Nothing, szCode)
+                    Fields("DeliveryLocation") = szDeliveryLocation
+                    Fields("Code") = szCode
                     UpdateMappingFromCode = Update()
                 End If
 

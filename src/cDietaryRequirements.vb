@@ -207,13 +207,13 @@ Public Class cDietaryRequirements
             Do While (EOF = False)
 
                 ' Rows with an Offset of 0 or less are not listed.
-                If get_LongValue(szSortBy) > 0 Then
+                If LongValue(szSortBy) > 0 Then
                     objItem = New RoundedListview.RoundedListViewItem
 
-                    objItem.Text(1, 1) = get_LongValue(szSortBy)
-                    objItem.Text(2, 1) = get_StringValue("Description")
+                    objItem.Text(1, 1) = LongValue(szSortBy)
+                    objItem.Text(2, 1) = StringValue("Description")
 
-                    objItem.ItemData = get_LongValue(szSortBy)
+                    objItem.ItemData = LongValue(szSortBy)
 
                     objView.AddItem(objItem)
                 End If
@@ -235,13 +235,13 @@ Public Class cDietaryRequirements
 
             Do While (EOF = False)
 
-                If get_LongValue("Offset") > 0 Then
+                If LongValue("Offset") > 0 Then
                     objItem = New CustomControl.ListBoxEx.ListBoxExItem
 
-                    objItem.Text(1, 1) = get_LongValue("Offset")
-                    objItem.Text(2, 1) = get_StringValue("Description")
+                    objItem.Text(1, 1) = LongValue("Offset")
+                    objItem.Text(2, 1) = StringValue("Description")
 
-                    objItem.ItemData = get_LongValue("Offset")
+                    objItem.ItemData = LongValue("Offset")
 
 
                     objView.Items.Add(objItem)
@@ -287,10 +287,10 @@ Public Class cDietaryRequirements
 
                 objItem = New ComboBoxExItem
 
-                objItem.SubItem(1) = get_LongValue("Offset")
-                objItem.SubItem(2) = get_StringValue("Description")
+                objItem.SubItem(1) = LongValue("Offset")
+                objItem.SubItem(2) = StringValue("Description")
 
-                objItem.ItemData = get_LongValue("Offset")
+                objItem.ItemData = LongValue("Offset")
 
 
                 objCombo.Items.Add(objItem)
@@ -325,7 +325,7 @@ Public Class cDietaryRequirements
     End Sub
     Public Overrides ReadOnly Property CacheKey() As String
         Get
-            Return Me.get_LongValue("Offset").ToString
+            Return Me.LongValue("Offset").ToString
         End Get
     End Property
     ''' <summary>
@@ -336,7 +336,7 @@ Public Class cDietaryRequirements
         Dim oCache As cDietaryRequirementsRec = Nothing
         Dim lOffset As Long
 
-        lOffset = Me.get_LongValue("Offset")
+        lOffset = Me.LongValue("Offset")
 
         If m_Cache Is Nothing Then m_Cache = New Hashtable
 

@@ -35,10 +35,10 @@ Public Class cDietaryRequirementsRec
     ''' The recordset must be positioned on a row that has these columns.
     ''' </summary>
     Public Sub InitFromDatabase(ByVal dbRec As cRecordset)
-        m_lOffset = dbRec.get_LongValue("Offset")
-        m_szDescription = dbRec.get_StringValue("Description")
-        m_szImageFileName = dbRec.get_StringValue("ImageFileName")
-        m_bInUse = dbRec.get_BoolValue("InUse")
-        m_bAppliesToAll = dbRec.get_BoolValue("AppliesToAll")
+        m_lOffset = dbRec.LongValue("Offset")
+        m_szDescription = dbRec.StringValue("Description")
+        m_szImageFileName = dbRec.StringValue("ImageFileName")
+        m_bInUse = dbRec.BoolValue("InUse")
+        m_bAppliesToAll = dbRec.BoolValue("AppliesToAll")
     End Sub
 End Class

@@ -48,12 +48,12 @@ Public Class cDietarySuitabilityRec
     ''' Overwrites every field from the current row of dbRec.
     ''' </summary>
     Public Sub InitFromDatabase(ByVal dbRec As cRecordset)
-        m_lOffset = dbRec.get_LongValue("Offset")
-        m_szDescription = dbRec.get_StringValue("Description")
-        m_szShortName = dbRec.get_StringValue("Shortname")
-        m_szThumbURL = dbRec.get_StringValue("ThumbURL")
-        m_szIconURL = dbRec.get_StringValue("IconURL")
-        m_szTooltip = dbRec.get_StringValue("Tooltip")
+        m_lOffset = dbRec.LongValue("Offset")
+        m_szDescription = dbRec.StringValue("Description")
+        m_szShortName = dbRec.StringValue("Shortname")
+        m_szThumbURL = dbRec.StringValue("ThumbURL")
+        m_szIconURL = dbRec.StringValue("IconURL")
+        m_szTooltip = dbRec.StringValue("Tooltip")
 
     End Sub
 

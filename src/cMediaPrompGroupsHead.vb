@@ -214,9 +214,9 @@ Public Class cMediaPrompGroupsHead
       If Open("SELECT PromptGroupNo,Description FROM " & Me.TableName & " ORDER BY PromptGroupNo", True) = True Then
          While Me.EOF = False
             item = New ComboBoxExItem
-            item(1) = get_LongValue("PromptGroupNo")
-            item(2) = get_StringValue("Description")
-            item.ItemData = get_LongValue("PromptGroupNo")
+            item(1) = LongValue("PromptGroupNo")
+            item(2) = StringValue("Description")
+            item.ItemData = LongValue("PromptGroupNo")
             objCombo.Items.Add(item)
             Me.MoveNext()
          End While
@@ -244,9 +244,9 @@ Public Class cMediaPrompGroupsHead
       If Open("SELECT PromptGroupNo,Description FROM " & Me.TableName & " ORDER BY PromptGroupNo", True) = True Then
          While Me.EOF = False
             item = New ComboBoxExItem
-            item(1) = get_LongValue("PromptGroupNo")
-            item(2) = get_StringValue("Description")
-            item.ItemData = get_LongValue("PromptGroupNo")
+            item(1) = LongValue("PromptGroupNo")
+            item(2) = StringValue("Description")
+            item.ItemData = LongValue("PromptGroupNo")
             objCombo.Items.Add(item)
             Me.MoveNext()
          End While
@@ -267,9 +267,9 @@ Public Class cMediaPrompGroupsHead
       If Open("SELECT PromptGroupNo,Description FROM " & Me.TableName & " ORDER BY PromptGroupNo", True) = True Then
          While Me.EOF = False
             Dim item As ComboBoxExItem = New ComboBoxExItem
-            item(1) = get_LongValue("PromptGroupNo")
-            item(2) = get_StringValue("Description")
-            item.ItemData = get_LongValue("PromptGroupNo")
+            item(1) = LongValue("PromptGroupNo")
+            item(2) = StringValue("Description")
+            item.ItemData = LongValue("PromptGroupNo")
             cCombo.Items.Add(item)
             Me.MoveNext()
          End While
@@ -284,11 +284,11 @@ Public Class cMediaPrompGroupsHead
          While EOF = False
             ' Group numbers of 0 or below are left out of the list. The function returns True even
             ' if Open fails.
-            If get_LongValue("PromptGroupNo") > 0 Then
+            If LongValue("PromptGroupNo") > 0 Then
                Dim item As New ListBoxEx.ListBoxExItem
-               item(1, 1) = get_LongValue("PromptGroupNo")
-               item(2, 1) = get_StringValue("Description")
-               item.ItemData = get_LongValue("PromptGroupNo")
+               item(1, 1) = LongValue("PromptGroupNo")
+               item(2, 1) = StringValue("Description")
+               item.ItemData = LongValue("PromptGroupNo")
                objView.Items.Add(item)
             End If
             MoveNext()
@@ -309,11 +309,11 @@ Public Class cMediaPrompGroupsHead
       If Open("SELECT PromptGroupNo,Description FROM " & TableName & szFilt & " ORDER BY " & szOrderBy, True) = True Then
          While EOF = False
             ' Group numbers of 0 or below are not shown.
-            If get_LongValue(szOrderBy) > 0 Then
+            If LongValue(szOrderBy) > 0 Then
                item = New RoundedListview.RoundedListViewItem
-               item(1, 1) = get_LongValue(szOrderBy)
-               item(2, 1) = get_StringValue("Description")
-               item.ItemData = get_LongValue(szOrderBy)
+               item(1, 1) = LongValue(szOrderBy)
+               item(2, 1) = StringValue("Description")
+               item.ItemData = LongValue(szOrderBy)
                objView.AddItem(item)
             End If
             MoveNext()

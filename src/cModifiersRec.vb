@@ -61,11 +61,11 @@ Public Class cModifiersRec
 
 
    Public Sub InitFromDatabase(ByVal dbRec As cRecordset)
-      m_iModifierNo = dbRec.get_IntValue("ModifierNo")
-      m_szDescription = dbRec.get_StringValue("Description")
-      m_dModFactor = dbRec.get_DoubleValue("Factor")
-      m_szItemPrefix = dbRec.get_StringValue("ItemPrefix")
-      m_szItemSuffix = dbRec.get_StringValue("ItemSuffix")
+      m_iModifierNo = dbRec.IntValue("ModifierNo")
+      m_szDescription = dbRec.StringValue("Description")
+      m_dModFactor = dbRec.DoubleValue("Factor")
+      m_szItemPrefix = dbRec.StringValue("ItemPrefix")
+      m_szItemSuffix = dbRec.StringValue("ItemSuffix")
    End Sub
 
 End Class

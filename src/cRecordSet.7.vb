@@ -290,7 +290,7 @@ Partial Public Class cRecordset
 
 #Region "AGGREGATION"
 
-    Public Function MaxNo(ByVal szField As String, ByVal szWhereClause As String) As Long
+    Public Function MaxNo(ByVal szField As String, Optional ByVal szWhereClause As String = "") As Long
 
         ' Purpose:      Return the maximum value for a field in a table. 
         '               Check to see if a WHERE clause has been specified.
@@ -437,7 +437,7 @@ Partial Public Class cRecordset
 
     End Function
 
-    Public Function Count(ByVal szField As String, ByVal szWhereClause As String) As Long
+    Public Function Count(ByVal szField As String, Optional ByVal szWhereClause As String = "") As Long
 
         ' Purpose:      Count for a field in a table. 
         '               Check to see if a WHERE clause has been specified.

@@ -9,13 +9,13 @@ Partial Public Class cRecordset
     ''' wins and later ones are ignored.
     ''' </summary>
     Friend Sub AddProg(ByVal eProgramNo As cProgramItems.enumProgramOptions,
-                       ByVal szDesc As String, ByVal szSetupForm As String,
-                       ByVal lMaxEntrys As Long, ByVal bHasOffsets As Boolean,
-                       ByVal bFullScreen As Boolean, ByVal bCanAddTo As Boolean,
-                       ByVal bCanSend As Boolean, ByVal bLinkedItem As Boolean,
-                       ByVal bCanEdit As Boolean, ByVal bCanSendToRenvaDex As Boolean,
-                       ByVal bIsImageProgram As Boolean, ByVal szWhereClause As String,
-                       ByVal bCanDelete As Boolean, ByVal szRenvaDexWhereClause As String)
+                       ByVal szDesc As String, Optional ByVal szSetupForm As String = "",
+                       Optional ByVal lMaxEntrys As Long = 0, Optional ByVal bHasOffsets As Boolean = True,
+                       Optional ByVal bFullScreen As Boolean = True, Optional ByVal bCanAddTo As Boolean = True,
+                       Optional ByVal bCanSend As Boolean = True, Optional ByVal bLinkedItem As Boolean = True,
+                       Optional ByVal bCanEdit As Boolean = True, Optional ByVal bCanSendToRenvaDex As Boolean = True,
+                       Optional ByVal bIsImageProgram As Boolean = False, Optional ByVal szWhereClause As String = "",
+                       Optional ByVal bCanDelete As Boolean = True, Optional ByVal szRenvaDexWhereClause As String = "")
         Dim objProgInfo As cProgInfo = New cProgInfo
         If szWhereClause.Length > 0 Then
             If szRenvaDexWhereClause.Length > 0 Then
@@ -93,9 +93,9 @@ Partial Public Class cRecordset
     ''' Registers a column under its upper-cased name and maps its field type to the SqlDbType used
     ''' for it.
     ''' </summary>
-    Friend Sub AddField(ByVal szField As String, ByVal eType As cFieldInfo.enumdbFieldType,
-                        ByVal lPlaces As Long, ByVal lLength As Long,
-                        ByVal bOffsetField As Boolean, ByVal szRenvaDexFieldName As String)
+    Friend Sub AddField(ByVal szField As String, Optional ByVal eType As cFieldInfo.enumdbFieldType = cFieldInfo.enumdbFieldType.NumericField,
+                        Optional ByVal lPlaces As Long = 0, Optional ByVal lLength As Long = 0,
+                        Optional ByVal bOffsetField As Boolean = False, Optional ByVal szRenvaDexFieldName As String = "")
         Dim objField As cFieldInfo
         If szRenvaDexFieldName.Length > 0 Then
             If FieldInfo IsNot Nothing Then
@@ -534,7 +534,7 @@ Partial Public Class cRecordset
                             ' and each failed try is logged after it.
                             cLog.Log(szAppPath, cLog.eLogType.eRecordSet, "SqlCompact Valid Connection String: " & MaskedConnectionString(szConnect))
                         End If
-                        cLog.Log(szAppPath, cLog.eLogType.eDatabase, "SqlCompact Valid Connection Error: " & objResult.m_szError & " - Retry " & iTries & " Of " & m_iMaxRetrys & " State: " & objConnect.State.ToString)
+                        cLog.Log(szAppPath, cLog.eLogType.eRecordSet, "SqlCompact Valid Connection Error: " & objResult.m_szError & " - Retry " & iTries & " Of " & m_iMaxRetrys & " State: " & objConnect.State.ToString)
                     End Try
                     If objConnect.State = ConnectionState.Open Then
                         objResult.m_bOK = True

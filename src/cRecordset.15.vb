@@ -236,7 +236,7 @@ Partial Public Class cRecordset
         Dim arrDatabases As New ArrayList
 
         Try
-            SQL_Connection.ConnectionString = ConnectionString
+            SQL_Connection.ConnectionString = ConnectionString(False)
         Catch ex As Exception
             Dim sz As String = ex.Message
         End Try

@@ -283,7 +283,7 @@ Partial Public Class cRecordset
                 If Not m_ObjCompactConnection Is Nothing Then
                     If m_ObjCompactConnection.State <> ConnectionState.Open Then
                         m_Error.Description = sMsg
-                        cLog.Log(m_szAppPath, cLog.eLogType.eSQLERR, "Out EPOS DB CONN Error: " & sMsg & " State: " & m_ObjCompactConnection.State.ToString)
+                        cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Out EPOS DB CONN Error: " & sMsg & " State: " & m_ObjCompactConnection.State.ToString)
                         Return False
                     End If
                     m_bFirstTime = False
@@ -302,7 +302,7 @@ Partial Public Class cRecordset
                 If Not m_ObjFullConnection Is Nothing Then
                     If m_ObjFullConnection.State <> ConnectionState.Open Then
                         m_Error.Description = sMsg
-                        cLog.Log(m_szAppPath, cLog.eLogType.eSQLERR, "Out EPOS DB CONN Error: " & sMsg & " State: " & m_ObjFullConnection.State.ToString)
+                        cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Out EPOS DB CONN Error: " & sMsg & " State: " & m_ObjFullConnection.State.ToString)
                         Return False
                     End If
                     m_bFirstTime = False
@@ -320,7 +320,7 @@ Partial Public Class cRecordset
                 If Not m_ObjFullConnection Is Nothing Then
                     If m_ObjFullConnection.State <> ConnectionState.Open Then
                         m_Error.Description = sMsg
-                        cLog.Log(m_szAppPath, cLog.eLogType.eSQLERR, "Out EPOS DB CONN Error: " & sMsg & " State: " & m_ObjFullConnection.State.ToString)
+                        cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Out EPOS DB CONN Error: " & sMsg & " State: " & m_ObjFullConnection.State.ToString)
                         Return False
                     End If
                     m_bFirstTime = False

@@ -96,7 +96,7 @@ Partial Public Class cRecordset
     End Property
 
 
-    Public Sub AddIndex(ByVal lKey As Long, ByVal arrFields As System.Array, ByVal bUnique As Boolean)
+    Public Sub AddIndex(ByVal lKey As Long, ByVal arrFields As System.Array, Optional ByVal bUnique As Boolean = False)
         Dim szKey As String = lKey.ToString()
         If Me.IndexInfo.Contains(szKey) = False Then
             Dim objIndexRec As New cIndexRec

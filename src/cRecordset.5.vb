@@ -27,7 +27,7 @@ Partial Public Class cRecordset
         szLine2 = String.Empty
         If szArr.Length = arrFields.Count Then
             For lField = 0 To arrFields.Count - 1
-                objField = CType(arrFields(lField), cRecordset.cFieldInfo)
+                objField = CType(arrFields(lField), cFieldInfo)
                 If objField IsNot Nothing AndAlso objField.OffsetField = True Then
                     If szWhereClause.Length > 0 Then
                         szWhereClause = szWhereClause & " AND "
@@ -75,7 +75,7 @@ Partial Public Class cRecordset
                 End If
                 'Write Record
                 For lField = 0 To arrFields.Count - 1
-                    objField = CType(arrFields(lField), cRecordset.cFieldInfo)
+                    objField = CType(arrFields(lField), cFieldInfo)
                     If objField IsNot Nothing Then
                         szLine2 = szArr(lField)
                         Select Case objField.Type
@@ -201,7 +201,7 @@ Partial Public Class cRecordset
 
         col = Me.FieldInfo
         For lField = 0 To col.Count - 1
-            objField = CType(col.Item(lField), cRecordset.cFieldInfo)
+            objField = CType(col.Item(lField), cFieldInfo)
             If objField.Type <> cFieldInfo.enumdbFieldType.KeyField Then
                 szSQLString = szSQLString & objField.FieldName
                 szFields = szFields & objField.FieldName
@@ -258,7 +258,7 @@ Partial Public Class cRecordset
                     End If
                     szSQLString = String.Empty
                     For lField = 0 To col.Count - 1
-                        objField = CType(col.Item(lField), cRecordset.cFieldInfo)
+                        objField = CType(col.Item(lField), cFieldInfo)
                         If objField.Type <> cFieldInfo.enumdbFieldType.KeyField Then
                             szSQLString = String.Empty
                             Dim szValue As String = String.Empty
@@ -331,7 +331,7 @@ Partial Public Class cRecordset
 
         For i = 0 To col.Count - 1
             objField = CType(col.Item(i), cFieldInfo)
-            If objField.Type <> cRecordset.cFieldInfo.enumdbFieldType.KeyField Then
+            If objField.Type <> cFieldInfo.enumdbFieldType.KeyField Then
                 szSQLString = szSQLString & objField.FieldName
                 szInsertString = szInsertString & objField.FieldName
                 If i <> col.Count - 1 Then
@@ -398,7 +398,7 @@ Partial Public Class cRecordset
                     objField = CType(col.Items(i), cFieldInfo)
 
                     ' Fields without a RenvaDexFieldName are left out of D lines.
-                    If objField.Type <> cRecordset.cFieldInfo.enumdbFieldType.KeyField AndAlso objField.RenvaDexFieldName.Length > 0 Then
+                    If objField.Type <> cFieldInfo.enumdbFieldType.KeyField AndAlso objField.RenvaDexFieldName.Length > 0 Then
                         Select Case objField.Type
                             Case cFieldInfo.enumdbFieldType.StringField
                                 szRenvaDexFieldValue = Me.Fields(objField.FieldName, Nothing)
@@ -497,7 +497,7 @@ Partial Public Class cRecordset
 
         For i = 0 To col.Count - 1
             objField = CType(col.Item(i), cFieldInfo)
-            If objField.Type <> cRecordset.cFieldInfo.enumdbFieldType.KeyField Then
+            If objField.Type <> cFieldInfo.enumdbFieldType.KeyField Then
                 szSQLString = szSQLString & objField.FieldName
                 szInsertString = szInsertString & objField.FieldName
                 If i <> col.Count - 1 Then
@@ -567,7 +567,7 @@ Partial Public Class cRecordset
                 For i = 0 To col.Count - 1
                     objField = CType(col.Items(i), cFieldInfo)
 
-                    If objField.Type <> cRecordset.cFieldInfo.enumdbFieldType.KeyField AndAlso objField.RenvaDexFieldName.Length > 0 Then
+                    If objField.Type <> cFieldInfo.enumdbFieldType.KeyField AndAlso objField.RenvaDexFieldName.Length > 0 Then
                         Select Case objField.Type
                             Case cFieldInfo.enumdbFieldType.StringField
                                 szRenvaDexFieldValue = Me.Fields(objField.FieldName, Nothing)
@@ -717,7 +717,7 @@ Partial Public Class cRecordset
         End If
         For i = 0 To col.Count - 1
             objField = CType(col.Item(i), cFieldInfo)
-            If objField.Type <> cRecordset.cFieldInfo.enumdbFieldType.KeyField Then
+            If objField.Type <> cFieldInfo.enumdbFieldType.KeyField Then
                 szSQLString = szSQLString & objField.FieldName
                 szInsertString = szInsertString & objField.FieldName
                 szFieldNames = szFieldNames & objField.FieldName
@@ -762,7 +762,7 @@ Partial Public Class cRecordset
                 For i = 0 To col.Count - 1
                     objField = CType(col.Items(i), cFieldInfo)
 
-                    If objField.Type <> cRecordset.cFieldInfo.enumdbFieldType.KeyField Then
+                    If objField.Type <> cFieldInfo.enumdbFieldType.KeyField Then
                         Select Case objField.Type
                             Case cFieldInfo.enumdbFieldType.StringField
                                 szRenvaDexFieldValue = Me.Fields(objField.FieldName, Nothing)

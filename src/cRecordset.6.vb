@@ -15,7 +15,7 @@ Partial Public Class cRecordset
     ''' <param name="szWhereClause">The where clause to specify the records you want to count</param>
     ''' <returns>The number of records in the recordset</returns>
     ''' -----------------------------------------------------------------------------
-    Public Function GetRecordCount(ByVal szWhereClause As String) As Long
+    Public Function GetRecordCount(Optional ByVal szWhereClause As String = "") As Long
 
         ' -1 is returned when the connection does not open, the command or the read fails, or no
         ' row comes back. A DBNull count becomes 0.
@@ -366,7 +366,7 @@ Partial Public Class cRecordset
     ''' <param name="szDatabase">The name of the database</param>
     ''' <returns>A hashtable of all the table names</returns>
     ''' -----------------------------------------------------------------------------
-    Public Function GetTablesList(ByVal szDatabase As String, ByVal iConnectionTries As Integer) As Hashtable
+    Public Function GetTablesList(ByVal szDatabase As String, Optional ByVal iConnectionTries As Integer = 1) As Hashtable
 
         Dim szColumnName As String = String.Empty
         Dim szSQL As String = String.Empty

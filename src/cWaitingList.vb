@@ -62,8 +62,8 @@ Public Class cWaitingList
 		' recordset is still reading them.
 		If Open("Select * from " & TableName & " order by ID", True) Then
 			Do While Not EOF
-				If get_StringValue("GUID").Length = 0 Then
-					collDeleted.Add(get_LongValue("ID"))
+				If StringValue("GUID").Length = 0 Then
+					collDeleted.Add(LongValue("ID"))
 				End If
 				MoveNext()
 			Loop
@@ -163,21 +163,21 @@ Public Class cWaitingList
         ''' rst.Update.
         ''' </summary>
         Public Function UpdateRecordSet(ByVal rst As cWaitingList) As Boolean
-            rst.set_Fields("GUID", , m_szGUID)
-            rst.set_Fields("AreaNo", , m_iAreaNo)
-            rst.set_Fields("ArivalTime", , m_dtArivalTime)
-            rst.set_Fields("ServingTime", , ServingTime)
+            rst.Fields("GUID") = m_szGUID
+            rst.Fields("AreaNo") = m_iAreaNo
+            rst.Fields("ArivalTime") = m_dtArivalTime
+            rst.Fields("ServingTime") = ServingTime
 
-            rst.set_Fields("CustomerName", , m_szCustomerName)
-            rst.set_Fields("Covers", , m_iCovers)
-            rst.set_Fields("PhoneNo", , m_szPhoneNo)
-            rst.set_Fields("TableNo", , m_lTableNo)
-            rst.set_Fields("Notes", , m_szNotes)
+            rst.Fields("CustomerName") = m_szCustomerName
+            rst.Fields("Covers") = m_iCovers
+            rst.Fields("PhoneNo") = m_szPhoneNo
+            rst.Fields("TableNo") = m_lTableNo
+            rst.Fields("Notes") = m_szNotes
 
-            rst.set_Fields("SMSStatus", , m_eSMSStatus)
-            rst.set_Fields("PagerID", , m_lPagerID)
+            rst.Fields("SMSStatus") = m_eSMSStatus
+            rst.Fields("PagerID") = m_lPagerID
 
-            rst.set_Fields("BillNo", , m_szBillNo)
+            rst.Fields("BillNo") = m_szBillNo
             Return rst.Update
         End Function
 
@@ -228,23 +228,23 @@ Public Class cWaitingList
         End Function
 
         Public Sub InitFromDataBase(ByVal rst As cWaitingList)
-            m_lID = rst.get_LongValue("ID")
-            m_szGUID = rst.get_StringValue("GUID")
-            m_iAreaNo = rst.get_IntValue("AreaNo")
-            m_dtArivalTime = rst.get_DateValue("ArivalTime")
-            ServingTime = rst.get_DateValue("ServingTime")
+            m_lID = rst.LongValue("ID")
+            m_szGUID = rst.StringValue("GUID")
+            m_iAreaNo = rst.IntValue("AreaNo")
+            m_dtArivalTime = rst.DateValue("ArivalTime")
+            ServingTime = rst.DateValue("ServingTime")
 
-            m_szCustomerName = rst.get_StringValue("CustomerName")
-            m_iCovers = rst.get_IntValue("Covers")
-            m_szPhoneNo = rst.get_StringValue("PhoneNo")
-            m_lTableNo = rst.get_LongValue("TableNo")
-            m_szNotes = rst.get_StringValue("Notes")
+            m_szCustomerName = rst.StringValue("CustomerName")
+            m_iCovers = rst.IntValue("Covers")
+            m_szPhoneNo = rst.StringValue("PhoneNo")
+            m_lTableNo = rst.LongValue("TableNo")
+            m_szNotes = rst.StringValue("Notes")
 
             ' The integer is stored without a range check. SmsStatusString returns "" for any
             ' value outside 0–4.
-            m_eSMSStatus = rst.get_IntValue("SMSStatus")
-            m_lPagerID = rst.get_LongValue("PagerID")
-            m_szBillNo = rst.get_StringValue("BillNo")
+            m_eSMSStatus = rst.IntValue("SMSStatus")
+            m_lPagerID = rst.LongValue("PagerID")
+            m_szBillNo = rst.StringValue("BillNo")
         End Sub
 
         ''' <summary>
