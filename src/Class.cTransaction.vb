@@ -564,8 +564,8 @@ Partial Public Class cTransaction
       objNewTransItem.LinkedReference = szLinkedReference
       objNewTransItem.PepperLocationID = szPepperLocationId
       objNewTransItem.AuthCode = szAuthCode
-      objNewTransItem.AuthDate = MakeDateString(dtAuthDateTime)
-      objNewTransItem.AuthTime = MakeTimeString(dtAuthDateTime)
+      objNewTransItem.AuthDate = cUtilities.FormatDate(dtAuthDateTime)
+      objNewTransItem.AuthTime = cUtilities.FormatTimeString(dtAuthDateTime, True)
       objNewTransItem.EFTCurrency = szEFTCurrency
       objNewTransItem.CardIssueCode = szCardIssueCode
       objNewTransItem.CardIssueCodeDesc = szCardIssueCodeDesc

@@ -1273,7 +1273,7 @@ Public Class cOpos
             Dim szWowNode As String = String.Empty
             ' On 64-bit Windows, 32-bit COM classes are registered under WOW6432Node, so the
             ' search looks there.
-            If cUtilities.Is64BitOperatingSystem Then
+            If cLicenceInfo.Is64BitOperatingSystem Then
                 szWowNode = "WOW6432Node\CLSID"
             Else
                 szWowNode = "CLSID"
@@ -1382,7 +1382,7 @@ Public Class cOpos
 
 
         'Get All OPOS Compliant Printers, Cash Drawers, Scanners And Displays
-        If cUtilities.Is64BitOperatingSystem Then
+        If cLicenceInfo.Is64BitOperatingSystem Then
             'Get Registry Key
             Try
                 regSoftware = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software", False)

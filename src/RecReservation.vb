@@ -523,7 +523,7 @@ Public Class cSalesBroadcast
             szData = szData & objTransItem.LineKey & ChrW(31)
 
             ' 118 Wasted or timeout item
-            szData = szData & cUtilities.BoolToNumber(bWastage) & ChrW(31)
+            szData = szData & cRecordset.BoolToInt(bWastage) & ChrW(31)
 
             ' Always true here because the terminal number was written first; the CRLF ends the
             ' record.

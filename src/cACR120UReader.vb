@@ -192,7 +192,7 @@ Public Class cACR120UReader
         If m_iHandle = 0 Then Exit Sub
         ' The 64-bit check picks between the ACR120U64 and ACR120U32 imports; each native call
         ' here repeats this branch.
-        If cUtilities.Is64BitOperatingSystem() Then
+        If cLicenceInfo.Is64BitOperatingSystem() Then
             Try
                 ACR120U64.ACR120_Close(m_iHandle)
             Catch ex As Exception
@@ -261,7 +261,7 @@ Public Class cACR120UReader
         If objExternalDeviceRec.m_iUSBPort = 0 Then
             '// ACR120 we want to try to connect with 1-8
             For i = 0 To 7
-                If cUtilities.Is64BitOperatingSystem() Then
+                If cLicenceInfo.Is64BitOperatingSystem() Then
                     Try
                         m_iHandle = ACR120U64.ACR120_Open(CType(i, NativeMethods.PORTS))
                     Catch ex As Exception
@@ -284,7 +284,7 @@ Public Class cACR120UReader
             Next
         Else
             '// port specified
-            If cUtilities.Is64BitOperatingSystem() Then
+            If cLicenceInfo.Is64BitOperatingSystem() Then
                 Try
                     m_iHandle = ACR120U64.ACR120_Open(CType(objExternalDeviceRec.m_iUSBPort - 1, NativeMethods.PORTS))
                 Catch ex As Exception
@@ -306,7 +306,7 @@ Public Class cACR120UReader
                 szMsg.m_szError = ErrDef(m_iHandle)
                 szMsg.m_bError = True
             Else
-                If cUtilities.Is64BitOperatingSystem() Then ' // get the dll version
+                If cLicenceInfo.Is64BitOperatingSystem() Then ' // get the dll version
                     Try
                         ACR120U64.ACR120_RequestDLLVersion(bSize, bDLLVersion(0))
                     Catch ex As Exception
@@ -330,7 +330,7 @@ Public Class cACR120UReader
                         End If
                     Next i
 
-                    If cUtilities.Is64BitOperatingSystem() Then
+                    If cLicenceInfo.Is64BitOperatingSystem() Then
                         Try
                             ACR120U64.ACR120_Status(m_iHandle, bDevFirmware(0), bStatus)
                         Catch ex As Exception
@@ -437,7 +437,7 @@ Public Class cACR120UReader
         szResult.m_szError = String.Empty
         szResult.m_arrBytes = New Byte(16) {}
 
-        If cUtilities.Is64BitOperatingSystem() Then
+        If cLicenceInfo.Is64BitOperatingSystem() Then
             Try
                 bResult = ACR120U64.ACR120_Select(iHandle, bData(0), bTagType, bTagID(0))
             Catch ex As Exception
@@ -491,7 +491,7 @@ Public Class cACR120UReader
                 If szResult.SerialNo.Length > 0 Then
                     ' The KEYTYPES value is converted to NativeMethods.KEYTYPES by number, so both
                     ' enums must keep the same values.
-                    If cUtilities.Is64BitOperatingSystem() Then
+                    If cLicenceInfo.Is64BitOperatingSystem() Then
                         Try
                             bResult = ACR120U64.ACR120_Login(iHandle, iSector, CType(eKeyType, NativeMethods.KEYTYPES), 0, bKey(0))
                         Catch ex As Exception
@@ -528,7 +528,7 @@ Public Class cACR120UReader
                                 End If
 
                                 If Not szResult.m_bError Then
-                                    If cUtilities.Is64BitOperatingSystem() Then
+                                    If cLicenceInfo.Is64BitOperatingSystem() Then
                                         Try
                                             bResult = ACR120U64.ACR120_Read(iHandle, CByte(bBlockNo), szResult.m_arrBytes(0))
                                         Catch ex As Exception

@@ -116,7 +116,7 @@ Public Class cEFTReceipt
 
             ' Empty when no date time has been set. Otherwise the stored value is decoded as an
             ' XML date time and only its date part is returned, separated with "/".
-            If (m_szTxnDateTime IsNot Nothing) Then szRet = cUtilities.FormatDateString(cUtilities.DecodeXMLDate(m_szTxnDateTime), False, "/")
+            If (m_szTxnDateTime IsNot Nothing) Then szRet = cUtilities.FormatDateString(cUtilities.DecodeXMLDate2(m_szTxnDateTime), False, "/")
 
             Return (szRet)
         End Get
@@ -449,7 +449,7 @@ Public Class cEFTReceipt
 
             ' Reads the same combined date time field as TransactionDate and returns only its time
             ' part.
-            If (m_szTxnDateTime IsNot Nothing) Then szRet = cUtilities.FormatTimeString(cUtilities.DecodeXMLDate(m_szTxnDateTime), True)
+            If (m_szTxnDateTime IsNot Nothing) Then szRet = cUtilities.FormatTimeString(cUtilities.DecodeXMLDate2(m_szTxnDateTime), True)
 
             Return (szRet)
         End Get

@@ -532,7 +532,7 @@ Public Class cKVDocDet
         Public Sub DecodePacket(ByVal szData As String)
             ' A null szData throws here, outside the Try blocks. String.Split always returns at
             ' least one element.
-            Dim szDataArray() As String = szData.Split(cProcessPOSData.cSeparators.US)
+            Dim szDataArray() As String = szData.Split(ASCII.US)
             If Not szDataArray Is Nothing Then
                 If szDataArray.Length > 0 Then
                     For lCount As Integer = 0 To szDataArray.Length - 1
@@ -543,7 +543,7 @@ Public Class cKVDocDet
                             Select Case szDataArray(lCount)
                                 ' A field whose whole text equals STX is skipped at any position,
                                 ' so its member is not updated.
-                                Case cProcessPOSData.cSeparators.STX
+                                Case ASCII.STX
                                 Case Else
                                     Select Case lCount
                                         ' Field 0 is read but never stored.
@@ -570,7 +570,7 @@ Public Class cKVDocDet
                                         Case 9
                                             m_lModifier = CLng(szDataArray(lCount))
                                         Case 10
-                                            m_bErrorCorrected = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bErrorCorrected = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 11
                                             m_lTextColour = CLng(szDataArray(lCount))
                                         Case 12
@@ -584,37 +584,37 @@ Public Class cKVDocDet
                                         Case 16
                                             m_dWeight = CDbl(szDataArray(lCount))
                                         Case 17
-                                            m_bAppliesToKV(1) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(1) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 18
-                                            m_bAppliesToKV(2) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(2) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 19
-                                            m_bAppliesToKV(3) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(3) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 20
-                                            m_bAppliesToKV(4) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(4) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 21
-                                            m_bAppliesToKV(5) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(5) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 22
-                                            m_bAppliesToKV(6) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(6) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 23
-                                            m_bAppliesToKV(7) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(7) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 24
-                                            m_bAppliesToKV(8) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(8) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 25
-                                            m_bAppliesToKV(9) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(9) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 26
-                                            m_bAppliesToKV(10) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(10) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 27
-                                            m_bAppliesToKV(11) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(11) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 28
-                                            m_bAppliesToKV(12) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(12) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 29
-                                            m_bAppliesToKV(13) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(13) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 30
-                                            m_bAppliesToKV(14) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(14) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 31
-                                            m_bAppliesToKV(15) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(15) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 32
-                                            m_bAppliesToKV(16) = cUtilities.TrueFalse(szDataArray(lCount))
+                                            m_bAppliesToKV(16) = cUtilities.StringToBool(szDataArray(lCount))
                                         Case 33
                                             m_lFlags1 = CLng(szDataArray(lCount))
                                         ' Dates arrive as six separate fields, day first and

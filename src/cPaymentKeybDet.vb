@@ -53,7 +53,7 @@ Public Class cPaymentKeybDet
 
             ' Feed lines are split on the ETX control character, not a comma, so text fields may
             ' contain commas and spaces.
-            arrParams = szLine.Split(vbEtx)
+            arrParams = szLine.Split(ASCII.ETX)
 
             szKey = String.Empty
             szField = String.Empty

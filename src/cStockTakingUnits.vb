@@ -86,7 +86,7 @@ Public Class cStockTakingUnits
     ''' [sep ]unit", so (2.5, "KG", "x") gives "2.5 x KG". sSeperator must not be Nothing because
     ''' its Length is read.
     ''' </summary>
-    Public Function FormatUnit(ByVal dSize As Double, ByVal szUnit As String, ByVal sSeperator As String) As String
+    Public Function FormatUnit(ByVal dSize As Double, ByVal szUnit As String, Optional ByVal sSeperator As String = "") As String
         Dim szRet As String = ""
 
         If (dSize = 0) Then

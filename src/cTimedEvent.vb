@@ -94,7 +94,7 @@ Public Class cTimedEvent
             If (szLine.Length > 0) Then
                 ' Till lines separate fields with ETX. A line whose field count differs from
                 ' arrFields is dropped without any error.
-                arrValues = szLine.Split(vbETX)
+                arrValues = szLine.Split(ASCII.ETX)
                 szField = String.Empty
                 If (arrValues.Length = arrFields.Count) Then
                     ' ID = -1 selects an empty set, so each decoded line normally goes through

@@ -515,7 +515,7 @@ Public Class cTrackMasterRec
                     Case 47
                         m_iOrderKPStatus = cUtilities.StringToInt(szItm)
                     Case 49
-                        m_dMediaTotal = cUtilities.DecimalFromString(szItm)
+                        m_dMediaTotal = cUtilities.StringToDecimal(szItm)
                 End Select
                 lCtr += 1
             Next
@@ -695,7 +695,7 @@ Public Class cTrackMasterRec
                               m_dtOrderPrintDateTime.Minute & ChrW(31) & _
                                m_dtOrderPrintDateTime.Second & ChrW(31) & _
                                m_iOrderKPStatus & ChrW(31) & _
-                              cUtilities.BoolToNumber(bOpenTracksRealTime) & ChrW(31) & _
+                              cRecordset.BoolToInt(bOpenTracksRealTime) & ChrW(31) & _
                               ChrW(31) & _
                                                m_dMediaTotal & ChrW(31) & _
                                                dtFirstBusDate.Day & ChrW(31) & _
@@ -1216,7 +1216,7 @@ Public Class cTrackMasterRec
                     ' Media total is at 53 in this layout and at 49 in TrackInfoReply.
                     ' RenvaDexReplyString puts it at 54.
                     Case 53
-                        m_dMediaTotal = cUtilities.DecimalFromString(szItm)
+                        m_dMediaTotal = cUtilities.StringToDecimal(szItm)
                     Case 54
                         m_szPassCode = cUtilities.StringtoString(szItm)
                     Case 55

@@ -470,10 +470,10 @@ Public Class cTrackSendData
                         ' Goes through the property. An empty field therefore reads back as an
                         ' empty string, never Nothing.
                         Case 37 : Me.ExternalTabID = cUtilities.StringtoString(szField)
-                        Case 38 : Me.m_dMediaTotal = cUtilities.DecimalFromString(szField)
+                        Case 38 : Me.m_dMediaTotal = cUtilities.StringToDecimal(szField)
                         ' This and the media total use different parsing helpers from the earlier
                         ' Boolean and number fields.
-                        Case 39 : Me.ReleaseTrackLock = cUtilities.BoolFromString(szField)
+                        Case 39 : Me.ReleaseTrackLock = cUtilities.StringToBool(szField)
                         Case 40 : Me.PassCode = cUtilities.StringtoString(szField)
                         Case Else
 

@@ -364,13 +364,13 @@ Partial Public Class cTransItem
                             Case 96
                                 Me.Reference = szItem
                             Case 97
-                                Me.ManualCardEntry = cUtilities.BoolFromString(szItem)
+                                Me.ManualCardEntry = cUtilities.StringToBool(szItem)
                             Case 98
-                                Me.RoomPostedValue = cUtilities.DoubleFromString(szItem)
+                                Me.RoomPostedValue = cUtilities.StringToDouble(szItem)
                             Case 99
-                                Me.ClerkCorrectedItem = cUtilities.LongFromString(szItem)
+                                Me.ClerkCorrectedItem = cUtilities.StringToLong(szItem)
                             Case 100
-                                Me.ParentLineKey = cUtilities.LongFromString(szItem)
+                                Me.ParentLineKey = cUtilities.StringToLong(szItem)
 
                             Case 101
                                 Me.BusDateCorrected = szItem
@@ -381,13 +381,13 @@ Partial Public Class cTransItem
                             Case 104
                                 Me.TransactionRef = szItem
                             Case 105
-                                Me.ItemFlag1 = cUtilities.LongFromString(szItem)
+                                Me.ItemFlag1 = cUtilities.StringToLong(szItem)
                             Case 106
-                                Me.CoversFactor = cUtilities.DoubleFromString(szItem)
+                                Me.CoversFactor = cUtilities.StringToDouble(szItem)
                             Case 107
                                 Me.TimeComped = szItem
                             Case 108
-                                Me.ClerkCompedItem = cUtilities.LongFromString(szItem)
+                                Me.ClerkCompedItem = cUtilities.StringToLong(szItem)
                             Case 109
                                 Me.CardNoHash = szItem
                             Case 110

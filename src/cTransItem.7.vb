@@ -667,22 +667,10 @@ Partial Public Class cTransItem
     End Property
 
     ''' <summary>
-    ''' Rounds through a string to at most 15 decimal places. This drops binary noise from repeated
-    ''' additions: 0.1 + 0.2 gives 0.30000000000000004, which comes back as 0.3. Formatting and
-    ''' parsing both use the current culture. If parsing fails, the input is returned unchanged.
+    ''' Rounds away binary noise from repeated additions, as cUtilities.FormatDouble does.
     ''' </summary>
     Private Function FormatDouble(ByVal dVal As Double) As Double
-
-        Dim dRval As Double = 0.0
-
-        Dim szVal As String = dVal.ToString("#0.###############")
-        Try
-            dRval = CDbl(szVal)
-        Catch ex As Exception
-            dRval = dVal
-        End Try
-        Return dRval
-
+        Return cUtilities.FormatDouble(dVal)
     End Function
 
     ''' <summary>

@@ -341,7 +341,7 @@ Partial Public Class cTransaction
                 Dim dtAuthDate As Date = cUtilities.StringToDate(objPluConsolidatedRec.TransItem.AuthDate)
                 ' A parsed auth date from 1900 or earlier counts as unset, and AuthTime is then
                 ' ignored.
-                If dtAuthDate.Year > 1900 Then dtAuthDateTime = cUtilities.MakeDateFromTimeString(dtAuthDate, objPluConsolidatedRec.TransItem.AuthTime)
+                If dtAuthDate.Year > 1900 Then dtAuthDateTime = cUtilities.StringToTime(dtAuthDate, objPluConsolidatedRec.TransItem.AuthTime)
 
                 sbJson.Append(cUtilities.AddJSONField("authcode", objPluConsolidatedRec.TransItem.AuthCode, True, True) + szLF)
                 ' dtAuthDateTime starts as Nothing, which for a Date is 1 January of year 1. So

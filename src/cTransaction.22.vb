@@ -156,7 +156,7 @@ Partial Public Class cTransaction
                     ' When the rest of the sale is zero or negative, dValueToUse stays 0. The
                     ' donation is then reset to zero.
                     If dTotals > 0 Then
-                        dValueToUse = Math.Round(cUtilities.RoundNext100(dTotals) - dTotals, 2)
+                        dValueToUse = Math.Round(cUtilities.RoundUp(dTotals, 0) - dTotals, 2)
                     End If
 
                 End If

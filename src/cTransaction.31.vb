@@ -108,7 +108,7 @@ Partial Public Class cTransaction
         If objAdjustment.IsFixedValueAdjustment AndAlso objAdjustment.m_bRewardValueIsSubTotalIfGreaterThanSubTotal Then
             ' The cap is the sum of one unit of each marked item. For 2 × 5.00 and 1 × 3.00 that
             ' is 5.00 + 3.00 = 8.00, so a reward of 10.00 is limited to 8.00.
-            Dim decSubAdjust = Convert.ToDecimal(FormatDouble(decAlphaSubTotalLimit))
+            Dim decSubAdjust = Convert.ToDecimal(cUtilities.FormatDouble(decAlphaSubTotalLimit))
             If Me.RefundFlags.IsRefund Then
                 decSubAdjust = decSubAdjust * -1D
             End If
@@ -300,19 +300,19 @@ Partial Public Class cTransaction
 
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardPercentageDisc
                     '+++ Calculate %
-                    decAdjustValue = FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
+                    decAdjustValue = cUtilities.FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
                     decAdjustValue = decAdjustValue * -1D
                     '
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardPercentDiscCheapestItem
                     If objAdded.m_bCheapestItem Then
                         '+++ Calculate %
-                        decAdjustValue = FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
+                        decAdjustValue = cUtilities.FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
                         decAdjustValue = decAdjustValue * -1D
                     End If
 
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardOpenPercDisc
                     '+++ Calculate %
-                    decAdjustValue = FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
+                    decAdjustValue = cUtilities.FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
                     decAdjustValue = decAdjustValue * -1D
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardAmountDiscount
                     If bApply = True Then
@@ -343,7 +343,7 @@ Partial Public Class cTransaction
 
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardPercentSurcharge
                     '+++ Calculate %
-                    decAdjustValue = FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
+                    decAdjustValue = cUtilities.FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardOpenAmountSurcharge
                     If bApply = True Then
                         decAdjustValue = dChargeLimitValue
@@ -362,7 +362,7 @@ Partial Public Class cTransaction
                     End If
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardOpenPercentSurcharge
                     '+++ Calculate %
-                    decAdjustValue = FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
+                    decAdjustValue = cUtilities.FormatDouble(decSubTotalForValue * dChargeLimitValue / 100D)
                 Case cAdjustmentWatchesItem.enumRewardMethod.eNumRewardNONE
                     decAdjustValue = 0D
             End Select

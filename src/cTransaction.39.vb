@@ -242,7 +242,7 @@ Partial Public Class cTransaction
             Dim objSalesData As New cReportTotals
             Dim objJournalFile As New cJournalFile
             cLog.Log(szAppPath, eLogFile, "In WritePendingSales SalesByTransaction: " & bSalesByTransaction & _
-                     " Final: " & bFinal & " BusDate: " & cUtilities.MakeDateString(dtBusDate) & _
+                     " Final: " & bFinal & " BusDate: " & cUtilities.FormatDate(dtBusDate) & _
                      " SendTransactions: " & bSendTransactions & " SendSalesToTerminal: " & iSendSalesToTerminal)
 
             If bSalesByTransaction Then

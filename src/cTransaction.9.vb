@@ -610,7 +610,7 @@ Partial Public Class cTransaction
                         szOrderDetails += " - "
                     End If
 
-                    szOrderDetails += MakeShortTime(Me.WebOrderCollectionTimeFrom)
+                    szOrderDetails += cUtilities.FormatTimeString(Me.WebOrderCollectionTimeFrom, False)
                 End If
 
                 If szOrderDetails.Length > 0 Then

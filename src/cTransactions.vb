@@ -36,10 +36,10 @@ Partial Public Class cTransaction
         az = "HDR" & ChrW(31) & Me.TransactionGUID & ChrW(31) & "0" & ChrW(31) & lCurrentTransNo & ChrW(31) & iTotalLines & ChrW(31) & ResStatus & ChrW(31) & ResType & ChrW(31) & _
                 ResCheckID & ChrW(31) & ResBookingRef & ChrW(31) & TrackType & ChrW(31) & Offset & ChrW(31) & _
              Covers(False) & ChrW(31) & BillNo.ToString & ChrW(31) & RefundFlags.RefundType & ChrW(31) & RefundFlags.m_lSelectedReason & ChrW(31) & _
-             RefundFlags.m_lClerkManagerOverride & ChrW(31) & WastageFlags.m_lSelectedReason & ChrW(31) & cUtilities.BoolToNumber(RecalledTransaction) & ChrW(31) & iTransPos & ChrW(31) & cUtilities.BoolToNumber(bMultiTransaction) & ChrW(31) & _
+             RefundFlags.m_lClerkManagerOverride & ChrW(31) & WastageFlags.m_lSelectedReason & ChrW(31) & cRecordset.BoolToInt(RecalledTransaction) & ChrW(31) & iTransPos & ChrW(31) & cRecordset.BoolToInt(bMultiTransaction) & ChrW(31) & _
              dPluTotal & ChrW(31) & dDiscTotal & ChrW(31) & _
              dTaxTotal & ChrW(31) & dMediaTotal & ChrW(31) & CustomerFeedBackID & ChrW(31) & szLocation & ChrW(31) & objThisEcr.EcrNo & ChrW(31) & Me.TransactionSaleType & ChrW(31) & _
-             lPagerNo.ToString() & ChrW(31) & TrackNumber & ChrW(31) & TrackDescription & ChrW(31) & eTransSaleMode & ChrW(31) & cUtilities.BoolToNumber(bSalesByTransaction) & ChrW(31) & cUtilities.BoolToNumber(bFinal) & ChrW(31) & _
+             lPagerNo.ToString() & ChrW(31) & TrackNumber & ChrW(31) & TrackDescription & ChrW(31) & eTransSaleMode & ChrW(31) & cRecordset.BoolToInt(bSalesByTransaction) & ChrW(31) & cRecordset.BoolToInt(bFinal) & ChrW(31) & _
              szReceiptRef & ChrW(31) & WastageFlags.m_lSelectedReason & ChrW(31) & OriginalTransID & ChrW(31) & IntegratorId & ChrW(31) & OrderType & ChrW(31) & WebOrderType & ChrW(31) & WebOrderName & ChrW(31) & _
              objTrans.FiscalQrCodeDataString & ChrW(31) & objTrans.FiscalPrintMessage
 
@@ -390,12 +390,12 @@ Partial Public Class cTransaction
         sbXML.Append("  <EcrNo>" & objThisEcr.EcrNo & "</EcrNo>" & szLF)
         sbXML.Append("  <BillNo>" & BillNo & "</BillNo>" & szLF)
         sbXML.Append("  <Covers>" & Covers(True) & "</Covers>" & szLF)
-        sbXML.Append("  <Refund>" & cUtilities.BoolToNumber(RefundFlags.IsRefund) & "</Refund>" & szLF)
+        sbXML.Append("  <Refund>" & cRecordset.BoolToInt(RefundFlags.IsRefund) & "</Refund>" & szLF)
         sbXML.Append("  <TransactionType>" & TransactionSaleType() & "</TransactionType>" & szLF)
         sbXML.Append("  <TrackName>" & TrackName & "</TrackName>" & szLF)
         sbXML.Append("  <TrackType>" & TrackType & "</TrackType>" & szLF)
         sbXML.Append("  <TrackOffset>" & Offset & "</TrackOffset>" & szLF)
-        sbXML.Append("  <Training>" & cUtilities.BoolToNumber(TrainingTrack) & "</Training>" & szLF)
+        sbXML.Append("  <Training>" & cRecordset.BoolToInt(TrainingTrack) & "</Training>" & szLF)
 
         sbXML.Append("  <Total>" & SaleTotal(True, True) & "</Total>" & szLF)
 

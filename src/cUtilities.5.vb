@@ -576,7 +576,7 @@ Partial Public Class cUtilities
     End Sub
 
     Public Shared Function DeleteFilesFromFolder(ByVal szFolder As String, ByVal szMask As String, _
-                ByVal iGreaterThanDays As Integer) As Long
+                Optional ByVal iGreaterThanDays As Integer = 0) As Long
 
         Dim lFileCount As Long = 0
 

@@ -175,7 +175,7 @@ Partial Public Class cUtilities
         Return dtNew
     End Function
 
-    Public Shared Function FormatDateString(ByVal dtDate As Date, bShortYear As Boolean, szSep As String) As String
+    Public Shared Function FormatDateString(ByVal dtDate As Date, Optional bShortYear As Boolean = False, Optional szSep As String = "/") As String
         ' The current culture's pattern decides only the field order. The separator always comes
         ' from szSep.
         Dim szDate As String = System.Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern
@@ -395,47 +395,65 @@ Partial Public Class cUtilities
         Return System.Text.Encoding.UTF8.GetString(arrbytes)
     End Function
 
+    ''' <summary>
+    ''' The text encoding for eFormat. An encoding the machine does not have gives the system
+    ''' default ANSI encoding.
+    ''' </summary>
+    Private Shared Function EncodingFor(ByVal eFormat As EncodingFormat) As Encoding
+        Dim enc As Encoding = Nothing
+        Select Case eFormat
+            Case EncodingFormat.e858
+                Try
+                    ' Code page 858 may not be registered on every machine. Failure leaves enc
+                    ' Nothing, and the system default ANSI encoding is used instead.
+                    enc = Encoding.GetEncoding(858)
+                Catch ex As Exception
+                    enc = Nothing
+                End Try
+
+            Case EncodingFormat.eAscII
+                Try
+                    enc = Encoding.ASCII
+                Catch ex As Exception
+                    enc = Nothing
+                End Try
+
+            Case EncodingFormat.eUTF8
+                Try
+                    enc = Encoding.UTF8
+                Catch ex As Exception
+                    enc = Nothing
+                End Try
+
+            Case EncodingFormat.eISO_8859_1
+                Try
+                    enc = Encoding.GetEncoding("ISO-8859-1")
+                Catch ex As Exception
+                    enc = Nothing
+                End Try
+        End Select
+        If enc Is Nothing Then
+            enc = Encoding.Default
+        End If
+
+        Return enc
+    End Function
+
     Public Shared Function ConvertByteArrayToString(ByVal b As Byte(), eFormat As EncodingFormat) As String
         If b IsNot Nothing Then
-            Dim enc As Encoding = Nothing
-            Select Case eFormat
-                Case EncodingFormat.e858
-                    Try
-                        ' Code page 858 may not be registered on every machine. Failure leaves enc
-                        ' Nothing, and the system default ANSI encoding is used instead.
-                        enc = Encoding.GetEncoding(858)
-                    Catch ex As Exception
-                        enc = Nothing
-                    End Try
-
-                Case EncodingFormat.eAscII
-                    Try
-                        enc = Encoding.ASCII
-                    Catch ex As Exception
-                        enc = Nothing
-                    End Try
-
-                Case EncodingFormat.eUTF8
-                    Try
-                        enc = Encoding.UTF8
-                    Catch ex As Exception
-                        enc = Nothing
-                    End Try
-
-                Case EncodingFormat.eISO_8859_1
-                    Try
-                        enc = Encoding.GetEncoding("ISO-8859-1")
-                    Catch ex As Exception
-                        enc = Nothing
-                    End Try
-            End Select
-            If enc Is Nothing Then
-                enc = Encoding.Default
-            End If
-
+            Dim enc As Encoding = EncodingFor(eFormat)
             Return enc.GetString(b, 0, b.Length)
         End If
         Return String.Empty
+    End Function
+
+    ''' <summary>
+    ''' The bytes of szData in eFormat, the reverse of ConvertByteArrayToString. Nothing gives an
+    ''' empty array.
+    ''' </summary>
+    Public Shared Function ConvertStringToByteArray(ByVal szData As String, ByVal eFormat As EncodingFormat) As Byte()
+        If szData Is Nothing Then szData = String.Empty
+        Return EncodingFor(eFormat).GetBytes(szData)
     End Function
 
     Public Shared Function FormatVal(ByVal szCurrencySymbol As String, ByVal dValue As Double) As String
@@ -676,7 +694,7 @@ Partial Public Class cUtilities
         End If
     End Sub
 
-    Public Shared Function AddJSONField(ByVal szField As String, ByVal szVal As String, ByVal bString As Boolean, bAddComma As Boolean) As String
+    Public Shared Function AddJSONField(ByVal szField As String, ByVal szVal As String, Optional ByVal bString As Boolean = False, Optional bAddComma As Boolean = True) As String
         Dim sz As String = String.Empty
         If bString Then
             If szVal Is Nothing Then szVal = String.Empty

@@ -520,7 +520,7 @@ Partial Public Class cUtilities
     Private Shared Sub FixBrowserVersion_Internal(ByVal szAppPath As String, ByVal root As String, ByVal appName As String, ByVal ieVer As Integer)
         Try
             ' Both writes share one Try, so if the first fails the second is skipped.
-            If (cUtilities.Is64BitOperatingSystem) Then
+            If (cLicenceInfo.Is64BitOperatingSystem) Then
                 ' Registry.SetValue stores the Integer as REG_DWORD, and the string values below
                 ' as REG_SZ.
                 Microsoft.Win32.Registry.SetValue(root & "\Software\Wow6432Node\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION", appName, ieVer)
@@ -535,7 +535,7 @@ Partial Public Class cUtilities
 
     Private Shared Sub FixScriptDebugging_Internal(ByVal szAppPath As String, ByVal root As String, ByVal szSetting As String, ByVal szVal As String)
         Try
-            If (cUtilities.Is64BitOperatingSystem) Then
+            If (cLicenceInfo.Is64BitOperatingSystem) Then
                 Microsoft.Win32.Registry.SetValue(root & "\Software\Wow6432Node\Microsoft\Internet Explorer\Main", szSetting, szVal)
                 Microsoft.Win32.Registry.SetValue(root & "\Software\Microsoft\Internet Explorer\Main", szSetting, szVal)
             Else
@@ -621,7 +621,7 @@ Partial Public Class cUtilities
     Public Shared Function TurnOffOnLCD(ByVal bOff As Boolean) As cTurnOffOnLCDResult
         Dim objRet As cTurnOffOnLCDResult = New cTurnOffOnLCDResult()
         Try
-            objRet.m_lHandle = FindWindow(vbNullString, vbNullString)
+            objRet.m_lHandle = NativeMethods.FindWindow(vbNullString, vbNullString)
         Catch ex As Exception
             objRet.m_szError = ex.Message
             objRet.m_lHandle = IntPtr.Zero
@@ -629,7 +629,7 @@ Partial Public Class cUtilities
         If (bOff) Then
             If (objRet.m_lHandle <> IntPtr.Zero) Then
                 Try
-                    objRet.m_iNum = SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, 2)
+                    objRet.m_iNum = NativeMethods.SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, 2)
                 Catch ex As Exception
                     objRet.m_szError = ex.Message
                 End Try
@@ -637,7 +637,7 @@ Partial Public Class cUtilities
         Else
             If (objRet.m_lHandle <> IntPtr.Zero) Then
                 Try
-                    objRet.m_iNum = SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, -1)
+                    objRet.m_iNum = NativeMethods.SendMessage(CType(objRet.m_lHandle, IntPtr).ToInt32, WM_SYSCOMMAND, SC_MONITORPOWER, -1)
                 Catch ex As Exception
                     objRet.m_szError = ex.Message
                 End Try

@@ -230,7 +230,7 @@ Partial Public Class cUtilities
         Dim hFile As MemoryStream
         ' The digest covers the bytes StringToByteArray produces. It matches another MD5 of the
         ' same text only if that one used the same encoding.
-        Dim b() As Byte = cUtilities.StringToByteArray(szData)
+        Dim b() As Byte = cUtilities.ConvertStringToByteArray(szData, EncodingFormat.eUTF8)
 
         hFile = New MemoryStream(b, False)
         If Not hFile Is Nothing Then

@@ -10,7 +10,7 @@ Public Class cZonalMagReader
         Dim bRet As Boolean = False
         Dim szDllFile As String = m_szAppPath & "i71dll.dll"
         If cUtilities.FileExists(szDllFile) Then
-            If cUtilities.Is64BitOperatingSystem() Then
+            If cLicenceInfo.Is64BitOperatingSystem() Then
                 szError = "Not Valid For 64Bit Operating System"
             Else
                 Dim arrFlags(3) As Byte
