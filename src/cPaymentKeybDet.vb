@@ -53,7 +53,7 @@ Public Class cPaymentKeybDet
 
             ' Feed lines are split on the ETX control character, not a comma, so text fields may
             ' contain commas and spaces.
-            arrParams = szLine.Split(vbEtx)
+            arrParams = szLine.Split(ASCII.ETX)
 
             szKey = String.Empty
             szField = String.Empty
@@ -477,7 +477,7 @@ Public Class cPaymentKeybDet
 
     End Function
 
-    Public Function Find(ByVal iKeybNo As Integer, ByVal iPageNo As Integer, ByVal iCol As Integer, ByVal iRow As Integer, ByVal bReadOnly As Boolean) As Boolean
+    Public Overloads Function Find(ByVal iKeybNo As Integer, ByVal iPageNo As Integer, ByVal iCol As Integer, ByVal iRow As Integer, ByVal bReadOnly As Boolean) As Boolean
         Dim strSQL As String
 
         'First set up the SQL statement

@@ -520,7 +520,7 @@ Partial Public Class cUtilities
     Private Shared Sub FixBrowserVersion_Internal(ByVal szAppPath As String, ByVal root As String, ByVal appName As String, ByVal ieVer As Integer)
         Try
             ' Both writes share one Try, so if the first fails the second is skipped.
-            If (cUtilities.Is64BitOperatingSystem) Then
+            If (cLicenceInfo.Is64BitOperatingSystem) Then
                 ' Registry.SetValue stores the Integer as REG_DWORD, and the string values below
                 ' as REG_SZ.
                 Microsoft.Win32.Registry.SetValue(root & "\Software\Wow6432Node\Microsoft\Internet Explorer\Main\FeatureControl\FEATURE_BROWSER_EMULATION", appName, ieVer)
@@ -535,7 +535,7 @@ Partial Public Class cUtilities
 
     Private Shared Sub FixScriptDebugging_Internal(ByVal szAppPath As String, ByVal root As String, ByVal szSetting As String, ByVal szVal As String)
         Try
-            If (cUtilities.Is64BitOperatingSystem) Then
+            If (cLicenceInfo.Is64BitOperatingSystem) Then
                 Microsoft.Win32.Registry.SetValue(root & "\Software\Wow6432Node\Microsoft\Internet Explorer\Main", szSetting, szVal)
                 Microsoft.Win32.Registry.SetValue(root & "\Software\Microsoft\Internet Explorer\Main", szSetting, szVal)
             Else
