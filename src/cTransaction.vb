@@ -11,7 +11,7 @@ Imports System.Text
 Partial Public Class cTransaction
 
 #Region "Class Private Variables"
-    <NonSerialized()> Private m_collTransactions As cCollection
+    Private m_collTransactions As New cCollection
 
     Private m_eTrackType As eTrackType
     Private m_eTrackStatus As eTrackStatus
