@@ -161,11 +161,13 @@ Partial Public Class cTransaction
     ''' Adds the line for one tax rate's totals. Add-on tax is owed on top, so such a line joins
     ''' the subtotal; tax included in the prices is shown for information only. The line shows on
     ''' the journal when the rate says so, or always when the journal shows the subtotal then tax.
+    ''' A rate with no tax on this sale adds nothing and gives Nothing.
     ''' </summary>
     Private Function AddTaxItem(ByVal objJournal As CustomJournal, ByVal szCurrSymbol As String, ByVal objTaxRatesRec As cTaxRatesRec, _
                                 ByVal objClerk As cClerkRec, ByVal objThisEcr As cECRRec, ByRef objRearForm As frmRearScreen, _
                                 ByVal objRearDisplay As cRearDisplay, ByVal objSalesBroadcast As cSalesBroadcast, _
                                 ByVal objCCTV As cCCTVDevice, ByVal eJournalDisplay As cOptionsRec.eJournalDisplay) As cTransItem
+        If objTaxRatesRec.TotalTax = 0 Then Return Nothing
         Dim objItem As New cTransItem
         objItem.SetEcrDetails(objThisEcr)
         objItem.LineType = cTransItem.eLineTypes.eTaxValueLine
