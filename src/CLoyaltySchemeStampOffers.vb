@@ -207,23 +207,23 @@ Public Class cLoyaltySchemeStampOffers
             Dim key As String = String.Empty
             If objItem Is Nothing = False Then
                 If objItem.LineType = cTransItem.eLineTypes.ePLU Then
-                    key = enumAppliesMethod.ePLUOffset & ":" & objItem.Offset
+                    key = cLoyaltyStampCardQualifyItemsRec.eNumItemType.ePLU & ":" & objItem.Offset
                     If m_arrItems.ContainsKey(key) = True Then
                         'Item's plu specifically quailifies
                         iCount += objItem.Quantity
                         Return iCount
                     Else
-                        key = enumAppliesMethod.eSalesGroupOffset & ":" & objItem.SalesGroup
+                        key = cLoyaltyStampCardQualifyItemsRec.eNumItemType.eSalesGrp & ":" & objItem.SalesGroup
                         If m_arrItems.ContainsKey(key) = True Then
                             iCount += objItem.Quantity
                             Return iCount
                         Else
-                            key = enumAppliesMethod.eMajorGroupOffset & ":" & objItem.MajorGroup
+                            key = cLoyaltyStampCardQualifyItemsRec.eNumItemType.eMajorGrp & ":" & objItem.MajorGroup
                             If m_arrItems.ContainsKey(key) = True Then
                                 iCount += objItem.Quantity
                                 Return iCount
                             Else
-                                key = enumAppliesMethod.ePrimaryGroupOffset & ":" & objItem.PrimaryGroup
+                                key = cLoyaltyStampCardQualifyItemsRec.eNumItemType.ePrimaryGrp & ":" & objItem.PrimaryGroup
                                 If m_arrItems.ContainsKey(key) = True Then
                                     iCount += objItem.Quantity
                                     Return iCount

@@ -454,7 +454,7 @@ Public Class cPLUAllergens
                                     oPluDietReq = m_arrRecs.Item(oCustDietRecs.m_lOffset)
                                 End If
 
-                                If oCustDietRecs.m_eRule <> cCustomerInfo.cDietRequirementsRec.eDietRule.eNone Then
+                                If oCustDietRecs.m_eRule <> cCustomerInfo.cDietRequirementsRec.eDietRule.eUnknown Then
                                     Select Case oCustDietRecs.m_eRule
                                         Case cCustomerInfo.cDietRequirementsRec.eDietRule.eWant
                                             ' For eWant, any row at the offset counts as

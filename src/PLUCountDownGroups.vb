@@ -125,7 +125,7 @@ Public Class cPluCountDownGroups
     End Sub
 
     ''' <summary>
-    ''' With eSingle this lists every PLU, otherwise every group. A row appears only when its ID
+    ''' With ePlu this lists every PLU, otherwise every group. A row appears only when its ID
     ''' is above zero, its Description is not empty and a stock countdown record exists for it.
     ''' </summary>
     Public Sub InitListViewForStockCountDown(ByVal objView As CustomControl.RoundedListview, ByVal eType As cPluStockRec.eNumCountDownType, ByVal bShowAll As Boolean)
@@ -150,7 +150,7 @@ Public Class cPluCountDownGroups
         objView.MultiToggleMode = True
 
         Select Case eType
-            Case cPluStockRec.eNumCountDownType.eSingle
+            Case cPluStockRec.eNumCountDownType.ePlu
                 ' PLUS must have a Description column, because rows without one are read
                 ' through StringValue("Description") below.
                 szSQL = "Select * From PLUS order by PluNo"

@@ -298,7 +298,7 @@ Public Class cMainMenuKeybDet
         Me.RenvaDexTableName = "KeyboardDet"
         If m_CollProgramInfo Is Nothing Then
             m_CollProgramInfo = New cCollection
-            AddProg(cProgramItems.enumProgramOptions.eMainMenuKeyboard, "Main Menu Keyboard", "frmMainMenuKeyboardSetup", 0, False, True, False, True, True, True, True, False, String.Empty, False, "KeyboardType=" & cKeyboardDet.eKeyboardType.eMainMenuTillMenuKeyboard)
+            AddProg(cProgramItems.enumProgramOptions.eMainMenuKeyboard, "Main Menu Keyboard", "frmMainMenuKeyboardSetup", 0, False, True, False, True, True, True, True, False, String.Empty, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eMainMenuKeyboard)
         End If
 
 

@@ -63,7 +63,7 @@ Public Class cAdjustmentWatches
     ' An adjustment that is not cached returns False.
     Dim objCacheRec As cAdjustmentWatchCacheRec = FindCache(lAdjustmentNo)
     If Not objCacheRec Is Nothing Then
-      Return objCacheRec.AdjstWatcheGroup(iAdjustmentGroupNo)
+      Return objCacheRec.UsesGroup(iAdjustmentGroupNo)
 		End If
 		Return False
 	End Function

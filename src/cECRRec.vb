@@ -293,6 +293,7 @@ Imports CustomControl
         Unknown = 0
         Net20 = 1
         NetCore8 = 2
+        eGradual = 3
     End Enum
 
 

@@ -212,7 +212,7 @@ Public Class cExternalAppConfiguration
         If Not m_arrEnabledKPs Is Nothing Then
           ' Overwrites slots 1 to 16 on the ECR record, so every flag is replaced, not merged.
           For lPos = 1 To UBound(m_arrEnabledKPs)
-            objEcr.Function_Key(lPos) = m_arrEnabledKPs(lPos)
+            objEcr.EnabledKPs(lPos) = m_arrEnabledKPs(lPos)
           Next
         End If
 

@@ -22,6 +22,8 @@ Public Class cFieldInfo
         Float
         Int
         BIGINT
+        DatabaseDefault
+        ForeignKeyField
     End Enum
 
     Private m_FieldName As String

@@ -52,11 +52,11 @@ Public Class cKeyboardHead
             Case cProgramItems.enumProgramOptions.eProgramKeyboard
                 Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.eProgramKeyboard)
             Case cProgramItems.enumProgramOptions.eReportsKeyboard
-                Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.eReportKeyboard)
+                Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.eReportsKeyboard)
             Case cProgramItems.enumProgramOptions.eQuickServiceKeyboard
-                Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.eQuickService)
+                Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.eQuickServiceKeyboard)
             Case cProgramItems.enumProgramOptions.ePaymentKeyboard
-                Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.ePaymentsKeyboard)
+                Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.ePaymentKeyboard)
             Case cProgramItems.enumProgramOptions.eMainMenuKeyboard
                 Me.ClearCache(cKeyboardHeadRec.eKeyBoardType.eMainMenuKeyboard)
             Case cProgramItems.enumProgramOptions.eHandHeldKeyboard
@@ -87,10 +87,10 @@ Public Class cKeyboardHead
             ' The "KeyboardType=n" clauses restrict each setup program to the rows of its own
             ' keyboard type. InitProgramView appends this clause to the user's filter.
             MyBase.AddProg(cProgramItems.enumProgramOptions.eMainKeyboard, "Main Keyboard", "frmMainKeyboardSetup", 0, True, True, True, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eMainKeyboard, True, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eMainKeyboard)
-            MyBase.AddProg(cProgramItems.enumProgramOptions.eQuickServiceKeyboard, "QuickService Keyboard", "frmQuickServiceKeyboardSetup", 0, True, True, True, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eQuickService, True, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eQuickService)
+            MyBase.AddProg(cProgramItems.enumProgramOptions.eQuickServiceKeyboard, "QuickService Keyboard", "frmQuickServiceKeyboardSetup", 0, True, True, True, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eQuickServiceKeyboard, True, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eQuickServiceKeyboard)
             MyBase.AddProg(cProgramItems.enumProgramOptions.eFunctionBar, "Function Bar", "frmFunctionBarSetup", 0, True, True, False, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eFunctionBar, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eFunctionBar)
-            MyBase.AddProg(cProgramItems.enumProgramOptions.eReportsKeyboard, "Reports Keyboard", "frmReportKeyboardSetup", 0, False, True, False, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eReportKeyboard, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eReportKeyboard)
-            MyBase.AddProg(cProgramItems.enumProgramOptions.ePaymentKeyboard, "Payments Keyboard", "frmPaymentsKeyboardSetup", 0, False, True, False, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.ePaymentsKeyboard, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.ePaymentsKeyboard)
+            MyBase.AddProg(cProgramItems.enumProgramOptions.eReportsKeyboard, "Reports Keyboard", "frmReportKeyboardSetup", 0, False, True, False, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eReportsKeyboard, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eReportsKeyboard)
+            MyBase.AddProg(cProgramItems.enumProgramOptions.ePaymentKeyboard, "Payments Keyboard", "frmPaymentsKeyboardSetup", 0, False, True, False, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.ePaymentKeyboard, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.ePaymentKeyboard)
             MyBase.AddProg(cProgramItems.enumProgramOptions.eProgramKeyboard, "Program Keyboard", "frmProgramKeyboardSetup", 0, False, True, False, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eProgramKeyboard, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eProgramKeyboard)
             MyBase.AddProg(cProgramItems.enumProgramOptions.eMainMenuKeyboard, "Main Menu Keyboard", "frmMainMenuKeyboardSetup", 0, True, True, True, True, False, True, True, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eMainMenuKeyboard, True, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eMainMenuKeyboard)
 

@@ -65,6 +65,7 @@ Public Class cMagCardConfig
         eGammaGiftCard = 47
         eEagleEyeStampCard = 48
         eEagleEyeRewardCard = 49
+        eMagStripe = 50
     End Enum
     '       Declare sub-classes
     Public Class cCheckManualEntry

@@ -73,7 +73,7 @@ Public Class cPlayLinkTimeSlots
         ' False.
         For i As Integer = 1 To 10
             If cGlobalOptions.GetOption.PlayLinkBandInUse(i) = True Then
-                arrColours.Add(cGlobalOptions.GetOption.Item(i))
+                arrColours.Add(cGlobalOptions.GetOption.PlayLinkBandColours(i))
             End If
         Next
 

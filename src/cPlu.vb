@@ -99,7 +99,7 @@ Public Class cPlu
                         If objPrices.EOF = False Then
                             objPricesRec.InitFromDatabase(objPrices)
                             ' Only the first price of the level 1 row is printed.
-                            sValue(2) = Format(objPricesRec.mPriceLevel(1), "#0.00")
+                            sValue(2) = Format(objPricesRec.Price(1), "#0.00")
                         End If
                     End If
                     objPrices.Close()
@@ -108,7 +108,7 @@ Public Class cPlu
                         Do While objPrices.EOF = False
                             objPricesRec.InitFromDatabase(objPrices)
                             ' Higher levels whose first price is 0 are left off the report.
-                            If objPricesRec.mPriceLevel(1) <> 0 Then
+                            If objPricesRec.Price(1) <> 0 Then
                                 sValue(0) = String.Empty
                                 ' The level name comes from the price level cache. A level missing
                                 ' from it prints as "Level: n".
@@ -119,7 +119,7 @@ Public Class cPlu
                                     sValue(1) = "Level: " & CStr(objPricesRec.m_iPriceLevel)
                                 End If
 
-                                sValue(2) = Format(objPricesRec.mPriceLevel(1), "#0.00")
+                                sValue(2) = Format(objPricesRec.Price(1), "#0.00")
                                 ' Only these sub-lines pass aligns, which right-aligns the level
                                 ' name and the price.
                                 objReportView.AddLine(sValue, aligns, String.Empty, -1, FontStyle.Regular, Color.Black, CustomControl.ReportViewLine.enumPrinterLineTypes.eNoUnderLine Or CustomControl.ReportViewLine.enumPrinterLineTypes.eNormal, False)
@@ -375,7 +375,7 @@ Public Class cPlu
                     For i As Integer = 1 To 9
                         ' "#0.00" gives two decimals and at least one integer digit: 12.5 becomes
                         ' "12.50" and 0 becomes "0.00".
-                        buffer = buffer & Format(objPluPriceLevelRec.mPriceLevel(i), "#0.00")
+                        buffer = buffer & Format(objPluPriceLevelRec.Price(i), "#0.00")
                         If i <> 9 Then buffer = buffer & chSEP
                     Next
 
@@ -1063,7 +1063,7 @@ Public Class cPlu
                             objPriceRec = objPrices.FindCache(lPluNo, iShowPriceLevel, True)
 
                             ' Shows the first price of the PLU's row at iShowPriceLevel.
-                            objItem(3, 1) = Format(objPriceRec.mPriceLevel(1), "#0.00")
+                            objItem(3, 1) = Format(objPriceRec.Price(1), "#0.00")
                         End If
 
                         objItem.ItemData = lPluNo

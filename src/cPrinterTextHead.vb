@@ -144,7 +144,7 @@ Public Class cPrinterTextHead
    ''' A Nothing text is saved as an empty line. Empty lines are dropped only when
    ''' bDontPrintBlankLines is set, and then nothing is written for that line number.
    ''' </summary>
-   Public Sub UpdateDet(ByVal iLineNo As Integer, ByVal szText As String, ByVal eType As eNumTextType, ByVal bDblHeight As Boolean, ByVal bDblWidth As Boolean, ByVal bBold As Boolean, ByVal eJustify As cPrinterTextDetail.ePrintAlign, ByVal bDontPrintBlankLines As Boolean)
+   Public Sub UpdateDet(ByVal iLineNo As Integer, ByVal szText As String, ByVal eType As eNumTextType, ByVal bDblHeight As Boolean, ByVal bDblWidth As Boolean, ByVal bBold As Boolean, ByVal eJustify As cOptionsRec.ePrintAlign, ByVal bDontPrintBlankLines As Boolean)
      Dim bAdd As Boolean = True
 
      If szText Is Nothing Then
@@ -185,17 +185,17 @@ Public Class cPrinterTextHead
      Dim objItem As New CustomControl.ComboBoxExItem()
 
      objItem(1) = "Left"
-     objItem.ItemData = cPrinterTextDetail.ePrintAlign.eLeft
+     objItem.ItemData = cOptionsRec.ePrintAlign.eLeft
      objCombo.Items.Add(objItem)
 
      objItem = New CustomControl.ComboBoxExItem()
      objItem(1) = "Right"
-     objItem.ItemData = cPrinterTextDetail.ePrintAlign.eRight
+     objItem.ItemData = cOptionsRec.ePrintAlign.eRight
      objCombo.Items.Add(objItem)
 
      objItem = New CustomControl.ComboBoxExItem()
      objItem(1) = "Center"
-     objItem.ItemData = cPrinterTextDetail.ePrintAlign.eCenter
+     objItem.ItemData = cOptionsRec.ePrintAlign.eCenter
      objCombo.Items.Add(objItem)
 
      objCombo.ResumeLayout()

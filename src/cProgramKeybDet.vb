@@ -232,7 +232,7 @@ Public Class cProgramKeybDet
             m_CollProgramInfo = New cCollection
             ' Registers the keyboard setup form. The last argument passes the manager keyboard
             ' type as its numeric value in "KeyboardType=n".
-            AddProg(cProgramItems.enumProgramOptions.eProgramKeyboard, "Program Keyboard", "frmProgramKeyboardSetup", 0, False, True, False, True, True, True, True, False, String.Empty, False, "KeyboardType=" & cKeyboardTypeRec.enumKeyTypeOptions.eManagerKeyboard)
+            AddProg(cProgramItems.enumProgramOptions.eProgramKeyboard, "Program Keyboard", "frmProgramKeyboardSetup", 0, False, True, False, True, True, True, True, False, String.Empty, False, "KeyboardType=" & cKeyboardHeadRec.eKeyBoardType.eProgramKeyboard)
         End If
         If m_FieldInfo Is Nothing Then
             m_FieldInfo = New cCollection

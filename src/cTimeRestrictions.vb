@@ -489,7 +489,7 @@ Public Class cTimeRestrictions
                         ' disabled behaves as if it had none.
                         If cRec.m_eRestrictionType = eType And cRec.m_Enabled And cRec.m_TypeOffset = lOffset Then
                             iRestrictions += 1
-                            If cRec.IsAllowed(dtTestDate) = True Then
+                            If cRec.TimeAndDateValid(dtTestDate) = True Then
                                 bAllowed = False
                                 ' A single passing rule is enough, so the remaining entries are
                                 ' not checked.
@@ -576,7 +576,7 @@ Public Class cTimeRestrictions
                     If Not cRec Is Nothing Then
                         If cRec.m_eRestrictionType = eType And cRec.m_Enabled And cRec.m_TypeOffset = lOffset Then
                             iRestrictions += 1
-                            If cRec.IsAllowed(Date.Now) = True Then
+                            If cRec.TimeAndDateValid(Date.Now) = True Then
                                 bAllowed = False
                                 Exit While
                             End If

@@ -1375,7 +1375,7 @@ Partial Public Class cTransItem
 
                     If objLink IsNot Nothing Then
 
-                        objLinkDetail = objLink.Item(lSeatingArea)
+                        objLinkDetail = objLink.Link(lSeatingArea)
 
                         If objLinkDetail IsNot Nothing Then
                             Exit For

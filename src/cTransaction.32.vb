@@ -115,13 +115,13 @@ Partial Public Class cTransaction
         Else
             'Watch Level Sort
             If objAdjustment.m_bDiscountMostExpensiveItemsFirst Then
-                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.eNumRewardMethod.eDiscountOneItem Then
+                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.enumRewardMethod.eNumRewardPercentDiscCheapestItem Then
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceLowToHigh
                 Else
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceHighToLow
                 End If
             Else
-                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.eNumRewardMethod.eDiscountOneItem Then
+                If objWatch.m_RewardMethod = cAdjustmentWatchesItem.enumRewardMethod.eNumRewardPercentDiscCheapestItem Then
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceHighToLow
                 Else
                     objSort.SortOrder = cTransactionSorter.cTransSorterItem.eSortOrder.eSortPriceLowToHigh

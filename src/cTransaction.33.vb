@@ -464,7 +464,7 @@ Partial Public Class cTransaction
                                 Dim iTmpTot As Double
                                 iTmpTot = objAdjItemMarked.m_dSubTotal
                                 '
-                                If objAdjustment.m_eDiscountUsing = cAdjustmentsItem.eDiscountUsingType.eItemLevel Then
+                                If objAdjustment.m_eDiscountUsing = cAdjustmentsItem.eDiscountUsingType.eRequirementLevel Then
 
                                     ' Item-level mode discounts right after each watch is marked.
                                     ' Adjustment-level mode waits and discounts once per pass over
@@ -686,7 +686,7 @@ Partial Public Class cTransaction
                                 If Not (objTempAdjust Is Nothing) Then
                                     'FIND LAST CARD USER IDENTIFIED BY, ONLY DO OWN SCHEME ADJUSTMENTS FROM THAT CARD
                                     'DONT SEARCH, JUST DO REWARDS GIVEN ON FIRST SWIPE
-                                    If objTempLoyInfo.m_eNumApplyTypes = cTransactionItems.cLoyaltyInfo.enumNumApplyType.eRewards Then
+                                    If objTempLoyInfo.m_eNumApplyTypes = cTransactionItems.cLoyaltyInfo.eApplyTypes.eRewards Then
                                         'SEE IF ONLY ALLOWED IF VALIDATED
                                         Dim bValidated As Boolean
                                         bValidated = True

@@ -230,7 +230,7 @@ Partial Public Class cTransaction
         Dim objCache As Hashtable
         Dim objRecEnum As IDictionaryEnumerator
         Dim objRec As System.Collections.DictionaryEntry
-        Dim objEvaluate As cEvaluate
+        Dim objEvaluate As cAdjustMentGroupsRec.cIsItemInGroup
 
         If objItem Is Nothing = False Then
             If objItem.LineType = cTransItem.eLineTypes.ePLU Then

@@ -83,6 +83,7 @@ Public Class cTransactionItems
       eApplyAtSubTotal = 1
       ePromptAtSubTotal = 2
       eAutoApply = 3
+      eRewards = 4
     End Enum
     Public Enum eDateTypes
       eAlwaysAllowed = 0
