@@ -158,7 +158,7 @@ Public Class cAdjustmentWatches
                       End If
                       ' Any date or time part that is missing or fails to convert reaches MakeDate
                       ' as 0.
-                      Dim DDate As DateTime = MakeDate(lDay, lMonth, lYear, lHour, lMin, lSec)
+                      Dim DDate As DateTime = cUtilities.MakeDate(lDay, lMonth, lYear, lHour, lMin, lSec)
 											Fields(objFieldInfo.FieldName) = DDate
 										End If
 									Case cFieldInfo.enumdbFieldType.BitField
@@ -195,7 +195,7 @@ Public Class cAdjustmentWatches
       If Not m_Cache Is Nothing Then
         Dim objCacheRec As cAdjustmentWatchCacheRec
         Dim arrKey() As String = szKey.Split(New Char() {":"c})
-        Dim lAdjustMentNo As Long = StringToLong(arrKey(0))
+        Dim lAdjustMentNo As Long = cUtilities.StringToLong(arrKey(0))
         Dim iLineNo As Integer = -1
         If arrKey.Length >= 2 Then
           iLineNo = CInt(arrKey(1))

@@ -72,8 +72,8 @@ Public Class cCustomerInfo
                                 ReDim Preserve m_arrDietReq(nLen)
                                 Try
                                     m_arrDietReq(nLen) = New cDietRequirementsRec
-                                    m_arrDietReq(nLen).m_lOffset = StringToLong(arrSplit2(0))
-                                    m_arrDietReq(nLen).m_eRule = StringToInt(arrSplit2(1))
+                                    m_arrDietReq(nLen).m_lOffset = cUtilities.StringToLong(arrSplit2(0))
+                                    m_arrDietReq(nLen).m_eRule = cUtilities.StringToInt(arrSplit2(1))
                                 Catch ex As Exception
 
                                 End Try
@@ -296,7 +296,7 @@ Public Class cCustomerInfo
                                         ' DOB is only set when the year field is present and
                                         ' non-empty. The day and month read earlier stay 0 if
                                         ' their own fields were empty.
-                                        m_dtDOB = MakeDate(bDay, bMonth, bYear)
+                                        m_dtDOB = cUtilities.MakeDate(bDay, bMonth, bYear)
                                     Case 16
                                         m_szCompanyName = arrSplit(i)
                                     Case 17

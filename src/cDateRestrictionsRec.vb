@@ -58,7 +58,7 @@ Public Class cDateRestrictionsRec
     ''' </summary>
     Public Function DateValid(ByVal dtDate As Date) As Boolean
         If m_Enabled Then
-            Dim dtReq As Date = MakeDate(dtDate.Day, dtDate.Month, dtDate.Year)
+            Dim dtReq As Date = cUtilities.MakeDate(dtDate.Day, dtDate.Month, dtDate.Year)
             'item return true if in range
             If m_dtFromDate.Year > 1900 Then
                 If m_dtToDate.Year > 1900 Then

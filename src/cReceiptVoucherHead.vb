@@ -306,7 +306,7 @@ Public Class cReceiptVoucherHead
                         If oResult.m_lOffset > 0 Then
                             ' When this returns False, nothing else is checked. The result returns
                             ' with no error flag and no voucher code.
-                            If oTimeRestrictions.Voucher(cTimeRestrictionsRec.eNumRestrictionTypes.eReceiptVoucherIssue, lVoucherNo) Then
+                            If oTimeRestrictions.IsAllowed(cTimeRestrictionsRec.eNumRestrictionTypes.eReceiptVoucherIssue, lVoucherNo) Then
 
                                 ' Loyalty-only vouchers need a customer number of 1 or more.
                                 If oResult.m_eVoucherMethod = cReceiptVoucherHeadRec.eVoucherMethod.eLoyaltyCustomers AndAlso lCustomerNo < 1 Then

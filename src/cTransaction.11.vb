@@ -495,7 +495,7 @@ Partial Public Class cTransaction
             ' Highest priority comes first. Since each adjustment number is triggered at most
             ' once below, a linked adjustment is handled as part of the highest-priority group
             ' that reaches it.
-            collAdjustments = objAdjustments.GetAdjustmentsByPriorityOrder(cAdjustments.cAdjustmentSort.eSortOrder.eSortPriorityHighToLow)
+            collAdjustments = objAdjustments.SortedPriorityCache(cAdjustments.cAdjustmentSort.eSortOrder.eSortPriorityHighToLow)
 
             Dim lEcrLocation As Long = GetLastEcrLocationUsed(objEcr)
             If Not objEcr Is Nothing AndAlso objEcr.EcrLocation <> lEcrLocation Then
