@@ -9,6 +9,7 @@ Partial Public Class cRecordset
     ''' cannot write. Any earlier reader or data set of this instance is released first.
     ''' </summary>
     Private Function OpenReader() As Boolean
+        Dim bOpened As Boolean = False
         Close()
         m_Error.Description = String.Empty
         GetTableName()
@@ -21,61 +22,69 @@ Partial Public Class cRecordset
                 Case eDatabase.eSqlCompact
                     m_ObjCompactCommand = New SqlServerCe.SqlCeCommand(SelectString, m_ObjCompactConnection)
                     m_ObjCompactDataReader = m_ObjCompactCommand.ExecuteReader()
-                    If StartReader(m_ObjCompactDataReader) Then Return True
+                    If m_ObjCompactDataReader IsNot Nothing Then
+                        bOpened = DescribeReader(m_ObjCompactDataReader.FieldCount, AddressOf m_ObjCompactDataReader.GetName, AddressOf m_ObjCompactDataReader.GetFieldType)
+                    End If
                 Case eDatabase.eLocalDB, eDatabase.eSQLServerFull
                     ' ExecuteReader keeps its own failure in m_Error and leaves the reader Nothing.
                     ExecuteReader()
-                    If StartReader(m_ObjFullDataReader) Then Return True
+                    If m_ObjFullDataReader IsNot Nothing Then
+                        bOpened = DescribeReader(m_ObjFullDataReader.FieldCount, AddressOf m_ObjFullDataReader.GetName, AddressOf m_ObjFullDataReader.GetFieldType)
+                    End If
                 Case eDatabase.eAccess
                     m_ODBC_Cmd = New Odbc.OdbcCommand(SelectString, m_ODBC_Connection)
                     m_ODBC_Dr = m_ODBC_Cmd.ExecuteReader()
-                    If StartReader(m_ODBC_Dr) Then Return True
+                    If m_ODBC_Dr IsNot Nothing Then
+                        bOpened = DescribeReader(m_ODBC_Dr.FieldCount, AddressOf m_ODBC_Dr.GetName, AddressOf m_ODBC_Dr.GetFieldType)
+                    End If
             End Select
         Catch ex As Exception
             SetExecuteError(ex, SelectString, True)
+            bOpened = False
         End Try
 
-        Close()
-        Return False
-    End Function
-
-    ''' <summary>
-    ''' Describes the reader's columns in m_CollFields, the way Open does for a data set, and reads
-    ''' the first row. The ID of that row is taken from the first column (-99 when it is not a
-    ''' number, -1 when there is no row). Returns False for a reader that is Nothing.
-    ''' </summary>
-    Private Function StartReader(ByVal objReader As IDataReader) As Boolean
-        If objReader Is Nothing Then Return False
-
-        If m_CollFields Is Nothing Then
-            m_CollFields = New cCollection()
-        Else
-            m_CollFields.Clear()
+        If Not bOpened Then
+            Close()
+            Return False
         End If
-        m_FieldCount = 0
-        For I As Integer = 0 To objReader.FieldCount - 1
-            Dim InfoObj As New cActualFieldInfo
-            InfoObj.FieldName = objReader.GetName(I)
-            InfoObj.DataType = objReader.GetFieldType(I)
-            InfoObj.FieldType = InfoObj.DataType.FullName
-            m_CollFields.AddItem(InfoObj.FieldName, InfoObj)
-            m_FieldCount = m_FieldCount + 1
-        Next
 
-        mEOF = Not objReader.Read()
+        ' MoveNext reads the first row from whichever reader is set. The ID is that row's first
+        ' column, as Open takes it: -99 when it cannot be read as a number, -1 when there is no row.
+        m_lRecPos = -1
+        MoveNext()
         If mEOF Then
             m_ID = -1
-            m_lRecPos = -1
         Else
-            m_lRecPos = 0
             Try
-                m_ID = objReader.GetValue(0)
+                m_ID = Fields(CType(m_CollFields.Item(0), cActualFieldInfo).FieldName)
             Catch ex As Exception
                 m_ID = -99
             End Try
         End If
         m_bISOpen = True
         m_lOpenTableCount += 1
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Describes a reader's columns in m_CollFields, the way Open does for a data set, from the
+    ''' reader's column count, names and .NET types. Always True.
+    ''' </summary>
+    Private Function DescribeReader(ByVal iFieldCount As Integer, ByVal fnGetName As Func(Of Integer, String), ByVal fnGetFieldType As Func(Of Integer, Type)) As Boolean
+        If m_CollFields Is Nothing Then
+            m_CollFields = New cCollection()
+        Else
+            m_CollFields.Clear()
+        End If
+        m_FieldCount = 0
+        For I As Integer = 0 To iFieldCount - 1
+            Dim InfoObj As New cActualFieldInfo
+            InfoObj.FieldName = fnGetName(I)
+            InfoObj.DataType = fnGetFieldType(I)
+            InfoObj.FieldType = InfoObj.DataType.FullName
+            m_CollFields.AddItem(InfoObj.FieldName, InfoObj)
+            m_FieldCount = m_FieldCount + 1
+        Next
         Return True
     End Function
 
@@ -163,10 +172,13 @@ Partial Public Class cRecordset
     End Sub
 
     ''' <summary>
-    ''' Disposes a SQL Server Compact adapter and its commands; Nothing is ignored.
+    ''' Disposes a SQL Server Compact adapter and its select command; Nothing is ignored. The
+    ''' insert, update and delete commands come from its command builder, which disposes them.
     ''' </summary>
     Private Sub DisposeCompactDataAdaptor(ByVal da As SqlServerCe.SqlCeDataAdapter)
-        DisposeDataAdaptor(da)
+        If da Is Nothing Then Exit Sub
+        DisposeItem(da.SelectCommand)
+        DisposeItem(da)
     End Sub
 
     ''' <summary>
@@ -203,21 +215,49 @@ Partial Public Class cRecordset
     ''' and, with bLogError, written to the RecordSet log with the statement.
     ''' </summary>
     Public Function Execute(ByVal szSQL As String, Optional ByVal bLogError As Boolean = True) As Boolean
+        Return RunSQL(szSQL, False, bLogError, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' Runs szSQL on the engine's shared connection, opening it first, with ExecuteScalar when
+    ''' bScalar is set (its value comes back in objResult) and ExecuteNonQuery otherwise. Returns
+    ''' False when the connection will not open or the statement fails (see SetExecuteError).
+    ''' </summary>
+    Private Function RunSQL(ByVal szSQL As String, ByVal bScalar As Boolean, ByVal bLogError As Boolean, ByRef objResult As Object) As Boolean
+        Dim objCmd As IDbCommand = Nothing
+        Dim objCECmd As SqlServerCe.SqlCeCommand = Nothing
+        Dim bRetVal As Boolean = True
         m_Error.ErrorCode = 0
         m_Error.Description = String.Empty
+        objResult = Nothing
         If Not OpenConnection(Nothing) Then
             Return False
         End If
 
         Select Case m_eDatabase
             Case eDatabase.eSqlCompact
-                Return ExecuteCommand(New SqlServerCe.SqlCeCommand(szSQL, m_ObjCompactConnection), bLogError)
+                objCECmd = New SqlServerCe.SqlCeCommand(szSQL, m_ObjCompactConnection)
             Case eDatabase.eLocalDB, eDatabase.eSQLServerFull
-                Return ExecuteCommand(New SqlClient.SqlCommand(szSQL, m_ObjFullConnection), bLogError)
+                objCmd = New SqlClient.SqlCommand(szSQL, m_ObjFullConnection)
             Case eDatabase.eAccess
-                Return ExecuteCommand(New Odbc.OdbcCommand(szSQL, m_ODBC_Connection), bLogError)
+                objCmd = New Odbc.OdbcCommand(szSQL, m_ODBC_Connection)
+            Case Else
+                Return False
         End Select
-        Return False
+
+        Try
+            If objCECmd IsNot Nothing Then
+                If bScalar Then objResult = objCECmd.ExecuteScalar() Else objCECmd.ExecuteNonQuery()
+            Else
+                If bScalar Then objResult = objCmd.ExecuteScalar() Else objCmd.ExecuteNonQuery()
+            End If
+        Catch ex As Exception
+            SetExecuteError(ex, szSQL, bLogError)
+            bRetVal = False
+        End Try
+        DisposeCESQLCommand(objCECmd)
+        DisposeItem(objCmd)
+        Return bRetVal
     End Function
 
     ''' <summary>
@@ -230,20 +270,22 @@ Partial Public Class cRecordset
     Public Function ExecuteNoneDatabase(ByVal szSQL As String, Optional ByVal bLogError As Boolean = True, Optional ByVal iTimeout As Integer = 30) As Boolean
         Select Case m_eDatabase
             Case eDatabase.eLocalDB, eDatabase.eSQLServerFull
+                Dim objConnection As SqlClient.SqlConnection = Nothing
+                Dim objCmd As SqlClient.SqlCommand = Nothing
+                Dim bRetVal As Boolean = True
                 m_Error.ErrorCode = 0
                 m_Error.Description = String.Empty
-                Dim objConnection As SqlClient.SqlConnection = Nothing
                 Try
                     objConnection = New SqlClient.SqlConnection(ConnectionString(False))
                     objConnection.Open()
+                    objCmd = New SqlClient.SqlCommand(szSQL, objConnection)
+                    objCmd.CommandTimeout = iTimeout
+                    objCmd.ExecuteNonQuery()
                 Catch ex As Exception
                     SetExecuteError(ex, szSQL, bLogError)
-                    CloseSQLConnection(objConnection)
-                    Return False
+                    bRetVal = False
                 End Try
-                Dim objCmd As New SqlClient.SqlCommand(szSQL, objConnection)
-                objCmd.CommandTimeout = iTimeout
-                Dim bRetVal As Boolean = ExecuteCommand(objCmd, bLogError)
+                DisposeSQLCommand(objCmd)
                 CloseSQLConnection(objConnection)
                 Return bRetVal
         End Select
@@ -259,28 +301,13 @@ Partial Public Class cRecordset
     End Function
 
     ''' <summary>
-    ''' Runs the command and disposes it; a failure goes to SetExecuteError.
-    ''' </summary>
-    Private Function ExecuteCommand(ByVal objCmd As IDbCommand, ByVal bLogError As Boolean) As Boolean
-        Dim bRetVal As Boolean = True
-        Try
-            objCmd.ExecuteNonQuery()
-        Catch ex As Exception
-            SetExecuteError(ex, objCmd.CommandText, bLogError)
-            bRetVal = False
-        End Try
-        DisposeItem(objCmd)
-        Return bRetVal
-    End Function
-
-    ''' <summary>
     ''' Keeps a failed statement's error in m_Error: the provider's error code (SqlException gives
     ''' -2146232060, which CreateIndex and DropIndex look for), else 999999. With bLogError it is
     ''' logged through HandleException.
     ''' </summary>
     Private Sub SetExecuteError(ByVal ex As Exception, ByVal szSQL As String, ByVal bLogError As Boolean)
         m_Error.ErrorCode = 999999
-        If TypeOf ex Is Common.DbException Then m_Error.ErrorCode = CType(ex, Common.DbException).ErrorCode
+        If TypeOf ex Is Runtime.InteropServices.ExternalException Then m_Error.ErrorCode = CType(ex, Runtime.InteropServices.ExternalException).ErrorCode
         m_Error.Description = ex.Message
         If bLogError Then HandleException(ex, szSQL, False)
     End Sub
@@ -315,45 +342,14 @@ Partial Public Class cRecordset
     ''' 0 when no identity has been made and -1 when the connection or the query fails.
     ''' </summary>
     Public Function GetID() As Long
-        Dim objCmd As IDbCommand = Nothing
-        Dim objReader As IDataReader = Nothing
-        Dim lRetVal As Long = -1
-        If Not OpenConnection(Nothing) Then
-            Return lRetVal
+        Dim objValue As Object = Nothing
+        If Not RunSQL("SELECT @@IDENTITY", True, True, objValue) Then
+            Return -1
         End If
-
-        Select Case m_eDatabase
-            Case eDatabase.eSqlCompact
-                objCmd = New SqlServerCe.SqlCeCommand("SELECT @@IDENTITY", m_ObjCompactConnection)
-            Case eDatabase.eLocalDB, eDatabase.eSQLServerFull
-                objCmd = New SqlClient.SqlCommand("SELECT @@IDENTITY", m_ObjFullConnection)
-            Case eDatabase.eAccess
-                objCmd = New Odbc.OdbcCommand("SELECT @@IDENTITY", m_ODBC_Connection)
-        End Select
-        If objCmd Is Nothing Then Return lRetVal
-
-        Try
-            objReader = objCmd.ExecuteReader()
-            If objReader.Read() Then
-                If objReader.GetValue(0) Is DBNull.Value Then
-                    lRetVal = 0
-                Else
-                    lRetVal = CLng(objReader.GetValue(0))
-                End If
-            End If
-        Catch ex As Exception
-            cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Ex: " & ex.Message & " Table = " & TableName)
-            lRetVal = -1
-        End Try
-        If objReader IsNot Nothing Then
-            Try
-                objReader.Close()
-            Catch ex As Exception
-            End Try
+        If objValue Is Nothing OrElse objValue Is DBNull.Value Then
+            Return 0
         End If
-        DisposeItem(objReader)
-        DisposeItem(objCmd)
-        Return lRetVal
+        Return CLng(objValue)
     End Function
 
     ''' <summary>
