@@ -226,7 +226,6 @@ Partial Public Class cRecordset
     Private Function RunSQL(ByVal szSQL As String, ByVal bScalar As Boolean, ByVal bLogError As Boolean, ByRef objResult As Object) As Boolean
         Dim objCmd As IDbCommand = Nothing
         Dim objCECmd As SqlServerCe.SqlCeCommand = Nothing
-        Dim bRetVal As Boolean = True
         m_Error.ErrorCode = 0
         m_Error.Description = String.Empty
         objResult = Nothing
@@ -244,7 +243,15 @@ Partial Public Class cRecordset
             Case Else
                 Return False
         End Select
+        Return RunCommand(objCmd, objCECmd, bScalar, bLogError, objResult)
+    End Function
 
+    ''' <summary>
+    ''' Runs and then disposes objCECmd when it is set, else objCmd, as RunSQL describes.
+    ''' </summary>
+    Private Function RunCommand(ByVal objCmd As IDbCommand, ByVal objCECmd As SqlServerCe.SqlCeCommand, ByVal bScalar As Boolean, ByVal bLogError As Boolean, ByRef objResult As Object) As Boolean
+        Dim bRetVal As Boolean = True
+        Dim szSQL As String = If(objCECmd IsNot Nothing, objCECmd.CommandText, objCmd.CommandText)
         Try
             If objCECmd IsNot Nothing Then
                 If bScalar Then objResult = objCECmd.ExecuteScalar() Else objCECmd.ExecuteNonQuery()
@@ -271,21 +278,20 @@ Partial Public Class cRecordset
         Select Case m_eDatabase
             Case eDatabase.eLocalDB, eDatabase.eSQLServerFull
                 Dim objConnection As SqlClient.SqlConnection = Nothing
-                Dim objCmd As SqlClient.SqlCommand = Nothing
-                Dim bRetVal As Boolean = True
+                Dim bRetVal As Boolean = False
                 m_Error.ErrorCode = 0
                 m_Error.Description = String.Empty
                 Try
                     objConnection = New SqlClient.SqlConnection(ConnectionString(False))
                     objConnection.Open()
-                    objCmd = New SqlClient.SqlCommand(szSQL, objConnection)
-                    objCmd.CommandTimeout = iTimeout
-                    objCmd.ExecuteNonQuery()
                 Catch ex As Exception
                     SetExecuteError(ex, szSQL, bLogError)
-                    bRetVal = False
                 End Try
-                DisposeSQLCommand(objCmd)
+                If objConnection IsNot Nothing AndAlso objConnection.State = ConnectionState.Open Then
+                    Dim objCmd As New SqlClient.SqlCommand(szSQL, objConnection)
+                    objCmd.CommandTimeout = iTimeout
+                    bRetVal = RunCommand(objCmd, Nothing, False, bLogError, Nothing)
+                End If
                 CloseSQLConnection(objConnection)
                 Return bRetVal
         End Select
