@@ -291,7 +291,7 @@ Public Class cFunctionBarDet
     ''' a wildcard. On True the recordset stays open on the first match, and the caller must Close
     ''' it.
     ''' </summary>
-    Public Function Find(ByVal eBarType As eFunctionBarTypes, ByVal iPageNo As Integer, iCol As Integer, iRow As Integer, ByVal bReadOnly As Boolean) As Boolean
+    Public Overloads Function Find(ByVal eBarType As eFunctionBarTypes, ByVal iPageNo As Integer, iCol As Integer, iRow As Integer, ByVal bReadOnly As Boolean) As Boolean
         Dim szSql As String
         szSql = "Select * From " & TableName
         ' The enum value is concatenated as its number, so eMainKeyboard gives "KeyboardNo = 1".

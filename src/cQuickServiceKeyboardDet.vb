@@ -444,7 +444,7 @@ Public Class cQuickServiceKeyboardDet
     ''' <summary>
     ''' A page, row or column of zero or less is left out of the filter and matches any value.
     ''' </summary>
-    Public Function Find(ByVal iKeybNo As Integer, ByVal iPageNo As Integer, ByVal iCol As Integer, ByVal iRow As Integer, ByVal bReadonly As Boolean) As Boolean
+    Public Overloads Function Find(ByVal iKeybNo As Integer, ByVal iPageNo As Integer, ByVal iCol As Integer, ByVal iRow As Integer, ByVal bReadonly As Boolean) As Boolean
         Dim szSQL As String
         szSQL = "Select * From " & Me.TableName
         szSQL = szSQL & " Where KeyboardNo = " & iKeybNo

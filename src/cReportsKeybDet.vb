@@ -268,7 +268,7 @@ Public Class cReportsKeybDet
     ''' The keyboard number is always matched; a page, row or column of 0 or less adds no filter
     ''' and matches any value. Returns True only when at least one row is found.
     ''' </summary>
-    Public Function Find(ByVal iKeybNo As Integer, ByVal iPageNo As Integer, ByVal iCol As Integer, ByVal iRow As Integer, ByVal bReadonly As Boolean) As Boolean
+    Public Overloads Function Find(ByVal iKeybNo As Integer, ByVal iPageNo As Integer, ByVal iCol As Integer, ByVal iRow As Integer, ByVal bReadonly As Boolean) As Boolean
         Dim szSQL As String
         szSQL = "Select * From " & TableName
         szSQL &= " Where KeyboardNo = " & iKeybNo

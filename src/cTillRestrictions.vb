@@ -537,7 +537,7 @@ Public Class cTillRestrictions
 
     End Sub
 
-    Public Function Find(ByVal lOffset As Long, ByVal eType As cTillRestrictionsRec.eNumRestrictionTypes, ByVal iTerminalNo As Integer) As Boolean
+    Public Overloads Function Find(ByVal lOffset As Long, ByVal eType As cTillRestrictionsRec.eNumRestrictionTypes, ByVal iTerminalNo As Integer) As Boolean
 
         Dim szFilter As String
         szFilter = "RestrictionType=" & eType
