@@ -686,7 +686,7 @@ Partial Public Class cTransaction
                                 If Not (objTempAdjust Is Nothing) Then
                                     'FIND LAST CARD USER IDENTIFIED BY, ONLY DO OWN SCHEME ADJUSTMENTS FROM THAT CARD
                                     'DONT SEARCH, JUST DO REWARDS GIVEN ON FIRST SWIPE
-                                    If objTempLoyInfo.m_eNumApplyTypes = cTransactionItems.cLoyaltyInfo.eApplyTypes.eAutoApply Then
+                                    If objTempLoyInfo.m_eNumApplyTypes = cTransactionItems.cLoyaltyInfo.eApplyTypes.eRewards Then
                                         'SEE IF ONLY ALLOWED IF VALIDATED
                                         Dim bValidated As Boolean
                                         bValidated = True
