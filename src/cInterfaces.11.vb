@@ -96,11 +96,11 @@ Partial Public Class cInterfaces
             End Set
         End Property
         ''' <summary>
-        ''' Tests a single eNumFlags value against Flags1, the field 6 value, through mbytGetBit.
+        ''' Tests a single eNumFlags value against Flags1, the field 6 value, through BitSelected.
         ''' </summary>
         Public ReadOnly Property Flag1(ByVal eFlag As eNumFlags) As Boolean
             Get
-                Return mbytGetBit(Me.Flags1, eFlag)
+                Return BitSelected(Me.Flags1, eFlag)
             End Get
         End Property
 
@@ -388,11 +388,11 @@ Partial Public Class cInterfaces
 
         ''' <summary>
         ''' Tests a single eNumFlags value against Flags1, which is field 3 here, through
-        ''' mbytGetBit.
+        ''' BitSelected.
         ''' </summary>
         Public ReadOnly Property Flag1(ByVal eFlag As eNumFlags) As Boolean
             Get
-                Return mbytGetBit(Me.Flags1, eFlag)
+                Return BitSelected(Me.Flags1, eFlag)
             End Get
         End Property
 

@@ -702,8 +702,8 @@ Partial Public Class cInterfaces
 
         Public Sub AddFieldDef(ByVal iPos As Integer, ByVal eFieldType As cBaseInterfaceRec.eNumFieldType, _
             ByVal szLabel As String, ByVal iScreenWidth As Integer, ByVal iMaxChars As Integer, _
-            ByVal bPassword As Boolean, ByVal eControlType As cBaseInterfaceRec.eNumControlType, _
-            ByVal arrComboItems As ArrayList, ByVal szDefaultVal As String)
+            Optional ByVal bPassword As Boolean = False, Optional ByVal eControlType As cBaseInterfaceRec.eNumControlType = cBaseInterfaceRec.eNumControlType.eInputBox, _
+            Optional ByVal arrComboItems As ArrayList = Nothing, Optional ByVal szDefaultVal As String = "")
 
             Dim objFieldDef As New cFieldDef
 

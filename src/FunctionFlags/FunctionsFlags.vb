@@ -455,7 +455,7 @@ Public Class cWaitingList
     m_objCombo2.Items.Clear()
     m_objCombo2.AddCol(1, 500)
 
-    Dim objSA As New cSeatingAreas
+    Dim objSA As New EposDatabase.cSeatingAreas
     objSA.InitCombo(m_objCombo1, "Prompt For Area")
     Combo1Enabled("Area:")
 

@@ -31,7 +31,7 @@ Public Class cDRSPaidOut
     End Property
 
     Public Overrides Sub InitSetupScreen(objrec As cFunctionsRec)
-        Dim objData As New DataLayer.cMedia
+        Dim objData As New cMedia
         objData.InitCombo(m_objCombo1, "No Restriction")
         Combo1Enabled("Media Restriction:")
         DoubleValue1Enabled(2, "Value:")

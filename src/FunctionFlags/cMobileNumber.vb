@@ -26,7 +26,7 @@ Namespace FunctionFlags
             m_objCombo1.AddCol(1, 500)
 
 
-            Dim objSeats As New cSeatingAreas
+            Dim objSeats As New EposDatabase.cSeatingAreas
             ' "<NONE>" is passed as the extra entry alongside the seating areas.
             objSeats.InitCombo(m_objCombo1, "<NONE>")
             Combo1Enabled("Save To Waiting List:")

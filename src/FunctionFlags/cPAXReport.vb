@@ -25,8 +25,8 @@ Public Class cPAXReport
     m_objCombo1.AddCol(1, 700)
 
     ' Only the two PAX members are offered, so other stored values match no entry.
-    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Local Total Report", cOciusReport.eOciusReports.epaxLocalTotalReport))
-    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Local Detail Report", cOciusReport.eOciusReports.epaxLocalDetailReport))
+    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Local Total Report", cOciusReport.eOciusReports.eLocalTotalReport))
+    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Local Detail Report", cOciusReport.eOciusReports.eLocalDetailReport))
     Combo1Enabled("Report:")
     MyBase.InitSetupScreen(objrec)
   End Sub

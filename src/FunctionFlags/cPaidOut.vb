@@ -35,7 +35,7 @@ Public Class cPaidOut
     End Property
 
     Public Overrides Sub InitSetupScreen(objrec As cFunctionsRec)
-        Dim objData As New DataLayer.cMedia
+        Dim objData As New cMedia
         objData.InitCombo(m_objCombo1, "No Restriction")
         Combo1Enabled("Media Restriction:")
 

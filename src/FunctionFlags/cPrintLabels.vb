@@ -54,7 +54,7 @@ Namespace FunctionFlags
 
         Public Overrides Sub InitSetupScreen(ByVal objrec As cFunctionsRec)
             Dim objPrinters As New cPrinters
-            Dim objPriceLevels As New cPricelevels
+            Dim objPriceLevels As New EposDatabase.cPricelevels
 
             ' Both combos are filled before the base call so the saved printer and price level can
             ' be selected.

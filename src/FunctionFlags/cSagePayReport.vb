@@ -28,9 +28,9 @@ Public Class cSagePayReport
     ' cWorldPayReport.
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Z-Report", cOciusReport.eOciusReports.eZReport))
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("X-Report", cOciusReport.eOciusReports.eXReport))
-    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Stored Offline Txn", cOciusReport.eOciusReports.eStoredOfflineTXN))
+    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Stored Offline Txn", cOciusReport.eOciusReports.eStoredOffLineTransactions))
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("TMS Call", cOciusReport.eOciusReports.eTMSCall))
-    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Close Batch", cOciusReport.eOciusReports.eClose))
+    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Close Batch", cOciusReport.eOciusReports.eCloseBatch))
     Combo1Enabled("Report:")
     MyBase.InitSetupScreen(objrec)
   End Sub

@@ -45,7 +45,7 @@ Namespace FunctionFlags
             m_objCombo2.AddCol(1, 500)
 
 
-            Dim objSeats As New cSeatingAreas
+            Dim objSeats As New EposDatabase.cSeatingAreas
             ' "All Areas" is the extra entry alongside the real areas.
             objSeats.InitCombo(m_objCombo2, "All Areas")
             Combo2Enabled("Area:")

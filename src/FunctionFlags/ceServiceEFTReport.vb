@@ -29,7 +29,7 @@ Public Class ceServiceEFTReport
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Reconciliation", cOciusReport.eOciusReports.eReconciliation))
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("TMS Call", cOciusReport.eOciusReports.eTMSCall))
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Connection Test", cOciusReport.eOciusReports.eConnectionTest))
-    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Transaction Report", cOciusReport.eOciusReports.eTransactionReport))
+    CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Transaction Report", cOciusReport.eOciusReports.eTransReport))
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Transaction Analysis", cOciusReport.eOciusReports.eTransactionAnalysis))
     CType(m_objCombo1, ComboBox).Items.Add(New ComboBoxExItem("Transaction DCC Analysis", cOciusReport.eOciusReports.eTransactionDCCAnalysis))
     Combo1Enabled("Report:")
