@@ -586,7 +586,7 @@ Public Class cFunctions : Inherits cRecordSet
             AddFunction(New cFunctionKeyTypes(FunctionKey.PrintSpooler, "View Spooled Reports", True, False, False, False, True, False, False, False, False, False))
             AddFunction(New cFunctionKeyTypes(FunctionKey.TrackSpendLimit, "Track Spend Limit", True, True, False, False, False, False, False, True, False, False, New cTrackSpendLimit(Nothing)))
             AddFunction(New cFunctionKeyTypes(FunctionKey.CaptureCreditCardDetails, "Capture Credit Card", True, True, True, False, False, False, False, True, False, False, New cCaptureCreditCardDetails(Nothing)))
-            AddFunction(New cFunctionKeyTypes(FunctionKey.ReceiptHistory, "Receipt History", True, True, False, False, True, False, False, False, False, False, New cReceiptHistory(Nothing)))
+            AddFunction(New cFunctionKeyTypes(FunctionKey.ReceiptHistory, "Receipt History", True, True, False, False, True, False, False, False, False, False, New FunctionFlags.cReceiptHistory(Nothing)))
             AddFunction(New cFunctionKeyTypes(FunctionKey.GetRenvaDexTillUpdates, "Get Till Updates", True, True, False, False, True, False, True, False, True, False))
             AddFunction(New cFunctionKeyTypes(FunctionKey.KVRedirect, "KV Redirect", True, True, False, False, False, False, True, False, True, False, New cKVRedirect(Nothing)))
             AddFunction(New cFunctionKeyTypes(FunctionKey.KPRedirect, "KP Redirect", True, True, False, False, False, False, True, False, True, False, New cKPRedirect(Nothing)))
