@@ -18,9 +18,6 @@ Namespace System.Data.SqlServerCe
 
         Private ReadOnly m_colParameters As New SqlCeParameterCollection()
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ByVal szCommandText As String, Optional ByVal objConnection As SqlCeConnection = Nothing)
             CommandText = szCommandText
             Connection = objConnection

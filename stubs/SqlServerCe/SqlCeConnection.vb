@@ -106,11 +106,13 @@ Namespace System.Data.SqlServerCe
         End Function
 
         ''' <summary>
-        ''' A closed SQLite connection to szFile.
+        ''' A closed SQLite connection to szFile. Unless bCreate is set, opening it fails when
+        ''' szFile is missing, where SQLite would make an empty database.
         ''' </summary>
-        Friend Shared Function NewSqliteConnection(ByVal szFile As String) As SqliteConnection
+        Friend Shared Function NewSqliteConnection(ByVal szFile As String, Optional ByVal bCreate As Boolean = False) As SqliteConnection
             Dim objBuilder As New SqliteConnectionStringBuilder()
             objBuilder.DataSource = szFile
+            objBuilder.FailIfMissing = Not bCreate
             Return New SqliteConnection(objBuilder.ConnectionString)
         End Function
     End Class

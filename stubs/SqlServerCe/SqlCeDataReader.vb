@@ -3,9 +3,9 @@ Namespace System.Data.SqlServerCe
 
     ''' <summary>
     ''' Reads the rows a SqlCeCommand returns. Values come typed by the column's declared type:
-    ''' BIT as Boolean, DATETIME as DateTime, BIGINT as Int64, INT as Int32, FLOAT and REAL as Double,
-    ''' NUMERIC, DECIMAL and MONEY as Decimal, the character types as String, IMAGE and VARBINARY as
-    ''' Byte(). The typed getters convert what they find.
+    ''' BIT as Boolean, DATETIME as DateTime, BIGINT as Int64, INT as Int32, FLOAT as Double, REAL as
+    ''' Single, NUMERIC, DECIMAL and MONEY as Decimal, the character types as String, IMAGE and
+    ''' VARBINARY as Byte(). The typed getters convert what they find.
     ''' </summary>
     Public Class SqlCeDataReader
         Implements IDisposable
@@ -63,7 +63,7 @@ Namespace System.Data.SqlServerCe
         ''' <summary>
         ''' The column's position; the name is matched without regard to case.
         ''' </summary>
-        Public Function GetOrdinal(ByVal szName As String) As Integer
+        Friend Function GetOrdinal(ByVal szName As String) As Integer
             Return m_objReader.GetOrdinal(szName)
         End Function
 
@@ -101,10 +101,6 @@ Namespace System.Data.SqlServerCe
 
         Public Function GetDecimal(ByVal iIndex As Integer) As Decimal
             Return Convert.ToDecimal(GetValue(iIndex), CultureInfo.InvariantCulture)
-        End Function
-
-        Public Function GetDouble(ByVal iIndex As Integer) As Double
-            Return Convert.ToDouble(GetValue(iIndex), CultureInfo.InvariantCulture)
         End Function
 
         Public Function GetDateTime(ByVal iIndex As Integer) As DateTime

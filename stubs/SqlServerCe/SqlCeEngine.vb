@@ -62,7 +62,7 @@ Namespace System.Data.SqlServerCe
         ''' Makes szFile a new, empty SQLite database and returns the open connection to it.
         ''' </summary>
         Private Shared Function CreateFile(ByVal szFile As String) As SqliteConnection
-            Dim objConnection As SqliteConnection = SqlCeConnection.NewSqliteConnection(szFile)
+            Dim objConnection As SqliteConnection = SqlCeConnection.NewSqliteConnection(szFile, True)
             objConnection.Open()
             ' SQLite writes the file header only when something is written.
             SqlCeSql.Scalar(objConnection, "PRAGMA user_version = 1")
