@@ -26,6 +26,134 @@ Public Class cKeyboardWedge
         eProximityReader = 7
     End Enum
 
+    Public Class WedgeKeyPressEventArgs
+        Inherits EventArgs
+        Private m_ch As Char
+        Public ReadOnly Property GetChar() As Char
+            Get
+                Return m_ch
+            End Get
+        End Property
+        Public Sub New(ByVal ch As Char)
+            m_ch = ch
+        End Sub
+    End Class
+
+    Public Class UnHandledDataEventArgs
+        Inherits EventArgs
+        Private m_szData As String
+
+        ''' <summary>
+        ''' Never returns Nothing, so handlers can read Length without a null check.
+        ''' </summary>
+        Public ReadOnly Property UnhandledData() As String
+            Get
+                If m_szData Is Nothing Then
+                    Return String.Empty
+                Else
+                    Return m_szData
+                End If
+            End Get
+        End Property
+        Public Sub New(ByVal szData As String)
+            m_szData = String.Empty
+            m_szData = szData
+        End Sub
+    End Class
+
+    Public Class PacketRecievedEventArgs
+        Inherits EventArgs
+        Private m_eSwipeType As ReaderTypes
+        Private m_szTrack1Data As String = String.Empty
+        Private m_szTrack2Data As String = String.Empty
+        Private m_szTrack3Data As String = String.Empty
+
+        Public ReadOnly Property SwipeType() As ReaderTypes
+            Get
+                Return m_eSwipeType
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Only indexes 1 to 3 are tracks. Any other index reads as empty and ignores writes.
+        ''' </summary>
+        Default Public Property TrackData(ByVal iTrack As Integer) As String
+            Get
+                Dim szUse As String = String.Empty
+
+                Select Case iTrack
+                    Case 1 : szUse = m_szTrack1Data
+                    Case 2 : szUse = m_szTrack2Data
+                    Case 3 : szUse = m_szTrack3Data
+                End Select
+
+                ' The constructor can store Nothing, so reads map it to an empty string.
+                If szUse Is Nothing Then
+                    Return String.Empty
+                Else
+                    Return szUse
+                End If
+            End Get
+            Set(ByVal Value As String)
+                If Value Is Nothing Then Value = String.Empty
+                Select Case iTrack
+                    Case 1 : m_szTrack1Data = Value
+                    Case 2 : m_szTrack2Data = Value
+                    Case 3 : m_szTrack3Data = Value
+                End Select
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Takes the card number from track 1 when track 1 starts with "B", otherwise from
+        ''' track 2. Example: track 1 "B1234567890123456^SMITH/J" gives "1234567890123456", and
+        ''' track 2 "1234567890123456=2512" gives the same.
+        ''' </summary>
+        Public ReadOnly Property NoneTypeOffset() As String
+            Get
+                Dim szOffset As String = String.Empty
+
+                If Me.TrackData(1).Length > 1 Then
+                    Dim aTrackParts() As String = Me.TrackData(1).Split("^")
+                    If aTrackParts.Length > 0 Then
+                        For Each szPart As String In aTrackParts
+                            ' Parts of two characters or fewer are skipped. The "B" test is on
+                            ' the first character of the whole track, not of the part.
+                            If szPart.Length > 2 Then
+                                If Mid(m_szTrack1Data, 1, 1) = "B" Then
+                                    szOffset = Mid(szPart, 2)
+                                    ' The first part giving 16 or more characters wins. If
+                                    ' none does, the last qualifying part stands and track 2
+                                    ' is not consulted.
+                                    If szOffset.Length >= 16 Then Exit For
+                                End If
+                            End If
+                        Next
+                    End If
+                End If
+
+                If szOffset.Length = 0 Then
+                    If Me.TrackData(2).Length > 1 Then
+                        Dim aTrackParts() As String = Me.TrackData(2).Split("=")
+                        ' Only a track 2 with exactly one "=" yields an offset.
+                        If aTrackParts.Length = 2 Then
+                            szOffset = aTrackParts(0)
+                        End If
+                    End If
+                End If
+
+                Return szOffset
+            End Get
+        End Property
+
+        Public Sub New(ByVal eSwipeType As ReaderTypes, ByVal szTrack1Data As String, ByVal szTrack2Data As String, ByVal szTrack3Data As String)
+            m_eSwipeType = eSwipeType
+            m_szTrack1Data = szTrack1Data
+            m_szTrack2Data = szTrack2Data
+            m_szTrack3Data = szTrack3Data
+        End Sub
+    End Class
+
     Public Shared Function SwipeTypeDescription(ByVal eSwipeType As ReaderTypes) As String
         Select Case eSwipeType
             Case ReaderTypes.eUnknown
