@@ -523,7 +523,7 @@ Partial Public Class cTransaction
                 End If
 
                 'Check Applys To Track
-                If objAdjustment.m_eApplysToTrack <> cAdjustmentsItem.eApplysToTrackType.eNotSet Then
+                If objAdjustment.m_eApplysToTrack <> cTransaction.eTrackType.eNone Then
                     If Me.TrackType <> objAdjustment.m_eApplysToTrack Then
                         objReturn.ReturnCode = enumErrorStatus.eError
                         objReturn.MsgBoxTitle = objAdjustment(False) & " Error"

@@ -711,7 +711,7 @@ Partial Public Class cTransaction
                                 Dim bFound As Boolean
                                 ' Triggering runs from the highest priority down, so a
                                 ' higher-priority adjustment acts before lower ones are tried.
-                                arrSort = objAdjustments(cAdjustments.cAdjustmentSort.eSortOrder.eSortPriorityHighToLow)
+                                arrSort = objAdjustments.SortedPriorityCache(cAdjustments.cAdjustmentSort.eSortOrder.eSortPriorityHighToLow)
                                 If arrSort Is Nothing = False Then
                                     bFound = False
                                     Dim bOK As Boolean

@@ -382,9 +382,9 @@ Partial Public Class cTransaction
                 Me.m_CollSeats = New cCollection
             End If
 
-            ' Item must return a seat record for the current seat number; SeatName is read without
+            ' Seat returns a seat record for the current seat number; SeatName is read without
             ' a null check.
-            objSeatInfo = Me.Item(Me.CurrentSeatNo)
+            objSeatInfo = Me.Seat(Me.CurrentSeatNo)
 
             objNewItem = New cTransItem
             objNewItem.SetEcrDetails(objThisEcr)
@@ -616,7 +616,7 @@ Partial Public Class cTransaction
 
                 '   Seat View not in Current Seat View arrangement
                 If Me.CurrentSeatNo > 0 Then
-                    objSeatInfo = Me.Item(Me.CurrentSeatNo)
+                    objSeatInfo = Me.Seat(Me.CurrentSeatNo)
                     objNewItem = New cTransItem
                     objNewItem.SetEcrDetails(objThisEcr)
                     objNewItem.LineType = cTransItem.eLineTypes.eTextInfo
