@@ -361,6 +361,7 @@ Public Class cJournalFile
         ' line.
         If (cUtilities.DirectoryExists(szJournalFolder) = True) Then
 
+            cUtilities.CreateFolder(szRenvadexFolder)
             cLog.Log(szAppPath, eLogID, "Resetting Journal Using File: " & szRenvadexFolder & szDatestamp & ".txt")
 
             If (cUtilities.MoveFileEx(szJournalFolder & "Journal.txt", szRenvadexFolder & szDatestamp & ".txt") = True) Then

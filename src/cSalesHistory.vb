@@ -272,6 +272,7 @@ Public Class cSalesHistory
 
         'Delete all files over 100 days old
         cUtilities.DeleteFilesFromFolder(szAppPath & "SalesHistory", "*.txt", 100)
+        cUtilities.CreateFolder(szAppPath & "SalesHistory")
 
         bRes = False
         szDesc = String.Empty

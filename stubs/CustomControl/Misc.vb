@@ -2,10 +2,8 @@
 ' the pop-up keypad and the table plan records.
 Namespace CustomControl
 
-    ''' <summary>Fonts by name, size and style, made once and shared.</summary>
+    ''' <summary>Fonts by name, size and style.</summary>
     Public Class cFonts
-
-        Private Shared ReadOnly m_dictFonts As New Dictionary(Of String, Font)
 
         Public Shared ReadOnly Property DefaultFontName() As String
             Get
@@ -13,16 +11,9 @@ Namespace CustomControl
             End Get
         End Property
 
+        ''' <summary>A new font on each call: callers (cReportSummary) dispose the font they get.</summary>
         Public Shared Function GetFont(ByVal szFontName As String, ByVal fSize As Single, ByVal eStyle As FontStyle) As Font
-            Dim szKey As String = szFontName & "|" & fSize & "|" & CInt(eStyle)
-            SyncLock m_dictFonts
-                Dim objFont As Font = Nothing
-                If Not m_dictFonts.TryGetValue(szKey, objFont) Then
-                    objFont = New Font(If(String.IsNullOrEmpty(szFontName), DefaultFontName, szFontName), If(fSize > 0, fSize, SystemFonts.DefaultFont.Size), eStyle)
-                    m_dictFonts.Add(szKey, objFont)
-                End If
-                Return objFont
-            End SyncLock
+            Return New Font(If(String.IsNullOrEmpty(szFontName), DefaultFontName, szFontName), If(fSize > 0, fSize, SystemFonts.DefaultFont.Size), eStyle)
         End Function
 
     End Class

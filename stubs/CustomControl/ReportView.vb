@@ -181,7 +181,8 @@ Namespace CustomControl
         ''' <summary>Adds a line whose texts take the alignments in arrAlign, column by column.</summary>
         Public Sub AddLine(ByVal arrText As String(), ByVal arrAlign As System.Drawing.StringAlignment(), ByVal szFontName As String, ByVal iFontSize As Integer, ByVal eStyle As FontStyle, ByVal objColour As Color, ByVal eLineType As ReportViewLine.enumPrinterLineTypes, ByVal bIsJournalData As Boolean)
             Dim objLine As New ReportViewLine
-            objLine.m_arrText = arrText
+            ' Callers reuse one text array from line to line, so each line keeps its own copy.
+            objLine.m_arrText = If(arrText Is Nothing, Nothing, CType(arrText.Clone(), String()))
             objLine.m_arrAlign = arrAlign
             objLine.m_szFontName = If(String.IsNullOrEmpty(szFontName), Font.Name, szFontName)
             objLine.m_iFontSize = If(iFontSize > 0, iFontSize, CInt(Font.Size))
