@@ -6,13 +6,12 @@ Partial Public Class cReportSummary
 
 #Region "Variables"
 
+    Private m_CollTypes As New cCollection
+
     ''' <summary>
     ''' NonSerialized fields are not restored by serialisation, so a deserialised instance can hold
     ''' Nothing here. ProduceReport recreates the footer list when it is Nothing.
     ''' </summary>
-    <NonSerialized()>
-    Private m_CollTypes As New cCollection
-
     <NonSerialized()>
     Private m_arrCounters As New ArrayList()
     <NonSerialized()>

@@ -28,6 +28,12 @@ Public Class ReportTests
         Next
         Assert.Equal(dGroup + 8.0, ReportData.Value(cReportTotals.eNumReports.SalesGroups, ReportData.SALES_GROUP, 0, 1), 6)
         Assert.Equal(dMedia + 8.0, ReportData.Value(cReportTotals.eNumReports.ConsolidatedMedia, ReportData.MEDIA_NO, 0, 1), 6)
+
+        ' Written on a thread, the totals are there once the writers have finished.
+        ReportData.RingSale(szPath, 5009, {PLU_CAKE}, bOnThread:=True)
+        cReportTotals.WaitForUnlock(Nothing)
+        Assert.Equal(0L, cReportTotals.ProcessCount())
+        Assert.Equal(dGroup + 11.0, ReportData.Value(cReportTotals.eNumReports.SalesGroups, ReportData.SALES_GROUP, 0, 1), 6)
     End Sub
 
     <Fact>
@@ -57,6 +63,17 @@ Public Class ReportTests
         Assert.Equal(2, arrLines.FindAll(Function(s) s = "Total:|2|8.00").Count)
         Assert.Contains("X:" & CStr(lX + 1).PadLeft(6, "0"c), arrLines)
         Assert.Contains("Report Clerk", arrLines)
+        ' A report fetched from another till comes as a file and renders the same.
+        Dim szFile As String = szPath & "report.bin"
+        Using objStream As New FileStream(szFile, FileMode.Create)
+            Assert.False(cUtilities.Serialize(objSummary, objStream).m_bError)
+        End Using
+        Dim szError As String = Nothing
+        Dim objCopy As cReportSummary = cReportSummary.DeSerialize(szFile, szError)
+        Assert.Equal("", szError)
+        Dim arrCopy As List(Of String) = ReportData.Produce(objCopy, objHead)
+        Assert.Equal(arrLines.Count, arrCopy.Count)
+        Assert.Equal(arrLines.GetRange(0, arrLines.Count - 1), arrCopy.GetRange(0, arrCopy.Count - 1))
         Assert.True(New cBatchReportCounters().UpdateCounters(BATCH_NO, objHead.m_lLevelNo, False))
         Assert.Equal(lX + 1, ReportData.Counter(BATCH_NO, 2, False))
 
@@ -183,6 +200,11 @@ Public Class ReportTests
         Assert.Equal(3.0, objSales.m_dTotalValue, 6)
         objSales = objHistory.GetSales(szPath, Today, cReportTotals.eNumReports.SalesGroups, ReportData.SALES_GROUP, -1, -1)
         Assert.Equal(5.5, objSales.m_dTotalValue, 6)
+
+        ' ClearSales drops the day's history files.
+        cSalesHistory.ClearSales(Today, szPath, cLog.eLogType.eEposErrors)
+        Assert.Empty(ReportData.Files(szPath & "SalesHistory", Today.ToString("yyyyMMdd") & "*.txt"))
+        Assert.Equal(0.0, objHistory.GetSales(szPath, Today, cReportTotals.eNumReports.SalesGroups, ReportData.SALES_GROUP, -1, -1).m_dTotalValue)
 
         ' Level 4 is cleared; the other levels keep their totals.
         Assert.Equal(0.0, ReportData.Value(cReportTotals.eNumReports.PluBylevel, PLU_CAKE, 1, 4))
@@ -425,7 +447,7 @@ Public Module ReportData
     ''' </summary>
     Public Function RingSale(ByVal szPath As String, ByVal lTransNo As Long, ByVal arrPlus() As Long, _
                              Optional ByVal bSend As Boolean = False, Optional ByVal eTrack As cTransaction.eTrackType = cTransaction.eTrackType.eNone, _
-                             Optional ByVal lTrackOffset As Long = 0) As cTransaction
+                             Optional ByVal lTrackOffset As Long = 0, Optional ByVal bOnThread As Boolean = False) As cTransaction
         Dim objEcr As cECRRec = Ecr()
         Dim objClerk As cClerkRec = Clerk()
         Assert.NotNull(objClerk)
@@ -445,7 +467,7 @@ Public Module ReportData
         Assert.NotNull(objTrans.AddMedia(Nothing, "£", objMedia, dTotal, objClerk, objEcr, objRear, Nothing, Nothing, 0, "", 0, Nothing, Date.MinValue, "", 0, "", "", "", 0, 0, 0, 0, "", 1, False, 0, 0, cTransItem.eAddSource.ePosLink, "", "", 0, "", 0, 0, 0, "", "", 0, "", "", "", Date.MinValue, "", "", "", 0, ""))
         objTrans.EndTransaction(Nothing, "£", objClerk, objEcr, objRear, Today, Nothing, Nothing, Nothing, False, szPath, False, False, lTransNo, bSend, 0, False, False, False, 0, cTransItem.eAddSource.ePosLink)
         Dim objError As New cPosError
-        Dim objResult As cTransaction.cWritePendingSalesResult = objTrans.WritePendingSales(szPath, objEcr, Today, bSend, False, 0, lTransNo, objClerk, False, True, objError, "", 0, False, cLog.eLogType.eCompleteTransaction)
+        Dim objResult As cTransaction.cWritePendingSalesResult = objTrans.WritePendingSales(szPath, objEcr, Today, bSend, False, 0, lTransNo, objClerk, False, True, objError, "", 0, bOnThread, cLog.eLogType.eCompleteTransaction)
         Assert.False(objResult.m_bSalesError)
         Assert.False(objResult.m_bJournalError)
         Assert.False(objError.HasError, objError.ErrorMessage)
