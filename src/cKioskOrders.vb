@@ -587,8 +587,8 @@ Public Class cKioskOrders
             End If
         End Sub
         ''' <summary>
-        ''' Returns True only when item and sub-item prices plus tips and service charges, minus the
-        ''' summed discount item amounts and tender amounts, come to exactly zero. The sums are
+        ''' Returns True only when item and sub-item prices plus tips, service charges and the
+        ''' discount item amounts (held negative), minus tender amounts, come to exactly zero. The sums are
         ''' Decimal with no tolerance, so a one-cent difference gives False.
         ''' </summary>
         Public Function OrderPayMatch() As Boolean
@@ -626,7 +626,7 @@ Public Class cKioskOrders
                 Next
             End If
 
-            Dim dDiff As Decimal = dOrderTotal + dDiscountTotal + dTipsItemTotal + dServiceCharge - dItemDiscountTotal - dTenderItemTotal
+            Dim dDiff As Decimal = dOrderTotal + dDiscountTotal + dTipsItemTotal + dServiceCharge + dItemDiscountTotal - dTenderItemTotal
             If dDiff <> 0 Then
                 Return False
             Else

@@ -210,7 +210,7 @@ Public Class cLoyaltyStampCardHeaderRec
                                     'Add These to the Stamp Item Count...
                                     Dim iNumStamps As Integer = objResults.m_iStampsGained + iOpeningStampCount
                                     objResults.m_iCurrentStampPos = iOpeningStampCount
-                                    For iStamp As Long = 1 To iNumStamps
+                                    For iStamp As Long = iOpeningStampCount + 1 To iNumStamps
                                         objResults.m_iCurrentStampPos += 1    'Fow a pos
                                         ' Every reward attached to a stamp position is added each
                                         ' time the loop reaches that position.
