@@ -290,6 +290,8 @@ Partial Public Class cInterfaces
 
             objField = GetFieldDef(iPos)
             If (Not objField Is Nothing) Then
+                ' Kept as the field's label, so the ReposControls that follows shows it too.
+                objField.m_szLabel = szText
                 If (Not objField.m_objControl Is Nothing) Then
                     If (Not objField.m_objControl.m_lblLabel Is Nothing) Then
                         objField.m_objControl.m_lblLabel.Text = szText
