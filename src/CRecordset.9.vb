@@ -707,7 +707,7 @@ Partial Public Class cRecordset
 
         End If
 
-        Dim rec() As String = colIndexes.Item(I)
+        Dim rec() As String = Nothing
 
         Dim szFields As String = String.Empty
         If colIndexes Is Nothing Then
@@ -719,7 +719,7 @@ Partial Public Class cRecordset
 
         For I = 0 To colIndexes.Count() - 1
 
-            rec = colIndexes.Item(I)
+            rec = CType(CType(colIndexes.Item(I), cIndexRec).m_arrFields, String())
 
             szFields = String.Empty
 
