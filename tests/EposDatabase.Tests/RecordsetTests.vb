@@ -204,6 +204,20 @@ Public Class RecordsetTests
             objWasted.Close()
         Next
 
+        ' The result set reads the FieldInfo columns in their order, from before the first row.
+        Assert.True(objWasted.OpenResultSet(szRange, "Quantity"))
+        Assert.True(objWasted.OpenResultSetRead())
+        Assert.Equal(New DateTime(2024, 3, 5, 9, 30, 15), objWasted.OpenResultSetItemDate(1))
+        Assert.Equal(9001L, objWasted.OpenResultSetItemLong(2))
+        Assert.Equal(1.25D, objWasted.OpenResultSetItemDecimal(3))
+        Assert.Equal(2, objWasted.OpenResultSetItemInt(4))
+        Assert.True(objWasted.OpenResultSetItemBool(5))
+        Assert.True(objWasted.OpenResultSetRead())
+        Assert.True(objWasted.OpenResultSetRead())
+        Assert.Equal(9003L, objWasted.OpenResultSetItemLong(2))
+        Assert.False(objWasted.OpenResultSetRead())
+        objWasted.Close()
+
         Assert.Equal(3L, objWasted.GetRecordCount(szRange))
         Assert.Equal(2L, objWasted.Count("PluNo", "PluNo=9001"))
         Assert.Equal(9003L, objWasted.MaxNo("PluNo", szRange))
