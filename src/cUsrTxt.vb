@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The texts the till shows to its users, in the language chosen with the Change Language key
-''' (cChangeLanguage keeps the choice as a cUsrTxt.eCountrys; the program sets Country from it).
+''' (cChangeLanguage, made from the key's record, sets Country from the record's drop-down value).
 ''' Callers ask for a text by its key, which is the English wording, and "#1", "#2" ... in a text
 ''' are replaced by the values passed after the key: Txt("#1 Days Left", 5) gives "5 Days Left".
 ''' A key with no entry is shown as it is.

@@ -27,6 +27,7 @@ Public Class cChangeLanguage
         If (Not Me.m_objRec Is Nothing) Then
             ' Keeps the field's default of 0 when no record is passed.
             Me.m_eCountry = Me.m_objRec.m_lDropDownVal1
+            cUsrTxt.Country = Me.m_eCountry
         End If
     End Sub
 
