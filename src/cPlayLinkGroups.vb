@@ -267,11 +267,11 @@ Public Class cPlayLinkGroups
         szSQL = "SELECT Offset,Description FROM " & TableName & szFilterSQL & " ORDER BY " & szOrderField
         If Open(szSQL, True) = True Then
             Do While Me.EOF = False
-                If (Fields(szOrderField).Value > 0) Then
+                If (Fields(szOrderField) > 0) Then
                     objLV = New CustomControl.RoundedListview.RoundedListViewItem
-                    objLV.SubItems(1, 1) = Fields(szOrderField).Value
-                    objLV.SubItems(2, 1) = Fields("Description").Value
-                    objLV.ItemData = Fields(szOrderField).Value
+                    objLV.SubItems(1, 1) = Fields(szOrderField)
+                    objLV.SubItems(2, 1) = Fields("Description")
+                    objLV.ItemData = Fields(szOrderField)
                     objView.AddItem(objLV)
                 End If
                 MoveNext()
@@ -357,7 +357,7 @@ Public Class cPlayLinkGroups
                 If IntValue("Offset") > 0 Then
                     objItem = New CustomControl.ComboBoxExItem
                     objItem.SubItems(1) = IntValue("Offset")
-                    objItem.SubItems(2) = Fields("Description").Value
+                    objItem.SubItems(2) = Fields("Description")
                     objItem.ItemData = IntValue("Offset")
                     objCombo.Items.Add(objItem)
                 End If

@@ -10,7 +10,8 @@ Namespace CustomControl
 
         Private m_arrLines As New List(Of List(Of Object))
 
-        Public ItemData As Object
+        ''' <summary>A property, so that callers may write ItemData() = value.</summary>
+        Public Property ItemData As Object
         Public ItemData2 As Object
         ''' <summary>Column whose text ToString shows; 0 shows every column.</summary>
         Public ToStringCol As Integer = 0
