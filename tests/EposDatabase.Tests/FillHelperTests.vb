@@ -8,12 +8,16 @@ Imports CustomControl
 Public Class FillHelperTests
 
     ''' <summary>Major group 3001 (flags 1 and 3) with sales groups 3001 and 3002, and 3003 in group 3002.</summary>
+    Private Shared m_bGroupsStored As Boolean = False
+
     Private Shared Sub StoreGroups()
         Dim szPath As String = TestDatabase.AppPath
-        TestRows.Store(New cMajorGroups, "MajorGroupNo=3001", "MajorGroupNo", 3001, "Description", "Ui2 Drinks", "Flags1", 5)
-        TestRows.Store(New cSalesGroups, "SalesGroupNo=3001", "SalesGroupNo", 3001, "Description", "Ui2 Beer", "MajorGroupNo", 3001)
-        TestRows.Store(New cSalesGroups, "SalesGroupNo=3002", "SalesGroupNo", 3002, "Description", "Ui2 Wine", "MajorGroupNo", 3001)
-        TestRows.Store(New cSalesGroups, "SalesGroupNo=3003", "SalesGroupNo", 3003, "Description", "Ui2 Food", "MajorGroupNo", 3002)
+        If m_bGroupsStored Then Return
+        m_bGroupsStored = True
+        StoreRows.InsertRow(New cMajorGroups, "MajorGroupNo", 3001, "Description", "Ui2 Drinks", "Flags1", 5)
+        StoreRows.InsertRow(New cSalesGroups, "SalesGroupNo", 3001, "Description", "Ui2 Beer", "MajorGroupNo", 3001)
+        StoreRows.InsertRow(New cSalesGroups, "SalesGroupNo", 3002, "Description", "Ui2 Wine", "MajorGroupNo", 3001)
+        StoreRows.InsertRow(New cSalesGroups, "SalesGroupNo", 3003, "Description", "Ui2 Food", "MajorGroupNo", 3002)
     End Sub
 
     ''' <summary>Column 1 and 2 texts and the item data of each row, as "1|2|data".</summary>
@@ -61,7 +65,7 @@ Public Class FillHelperTests
         Call New cSalesGroups().InitListView(objList)
         Assert.Contains("3003|Ui2 Food|3003", Rows(objList.Items))
 
-        TestRows.Store(New cPrompGroupsHead, "PromptGroupNo=3001", "PromptGroupNo", 3001, "Description", "Ui2 Sauces")
+        StoreRows.InsertRow(New cPrompGroupsHead, "PromptGroupNo", 3001, "Description", "Ui2 Sauces")
         Dim objPromptCombo As New ComboBoxEx
         Call New cPrompGroupsHead().FillCombo(objPromptCombo)
         Assert.Contains("3001|Ui2 Sauces|3001", Rows(objPromptCombo.Items))
@@ -76,8 +80,8 @@ Public Class FillHelperTests
     <Fact>
     Public Sub TaxGroupComboAndPlayLinkGroupViewFillFromTheStoredRows()
         Dim szPath As String = TestDatabase.AppPath
-        TestRows.Store(New cTaxGroupsHeader, "TaxGroupNo=3001", "TaxGroupNo", 3001, "Description", "Ui2 Takeaway")
-        TestRows.Store(New cPlayLinkGroups, "Offset=3001", "Offset", 3001, "Description", "Ui2 Toddlers")
+        StoreRows.InsertRow(New cTaxGroupsHeader, "TaxGroupNo", 3001, "Description", "Ui2 Takeaway")
+        StoreRows.InsertRow(New cPlayLinkGroups, "Offset", 3001, "Description", "Ui2 Toddlers")
         Dim objCombo As New ComboBoxEx
         Call New cTaxGroupsHeader().InitCombo(objCombo, "")
         Assert.Contains("3001|Ui2 Takeaway|3001", Rows(objCombo.Items))
@@ -160,26 +164,3 @@ Public Class FillHelperTests
     End Sub
 
 End Class
-
-''' <summary>Stores test rows through a table class, as the back office's setup forms do.</summary>
-Public Module TestRows
-
-    ''' <summary>
-    ''' Edits the row that szWhere finds, or adds one, and sets the fields given as name, value
-    ''' pairs.
-    ''' </summary>
-    Public Sub Store(ByVal objTable As cRecordset, ByVal szWhere As String, ByVal ParamArray arrFieldValues() As Object)
-        Assert.True(objTable.Open("Select * From " & objTable.TableName & " Where " & szWhere, False))
-        If objTable.EOF Then
-            objTable.AddNew()
-        Else
-            objTable.Edit()
-        End If
-        For i As Integer = 0 To arrFieldValues.Length - 1 Step 2
-            objTable.Fields(CStr(arrFieldValues(i))) = arrFieldValues(i + 1)
-        Next
-        Assert.True(objTable.Update())
-        objTable.Close()
-    End Sub
-
-End Module

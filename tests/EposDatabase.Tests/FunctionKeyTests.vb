@@ -50,10 +50,10 @@ Public Class FunctionKeyTests
 
     ''' <summary>Stores function key lFunctionNo and returns its cached record.</summary>
     Private Shared Function StoreKey(ByVal lFunctionNo As Long, ByVal eType As cFunctions.FunctionKey, ByVal lFlag1 As Long, ByVal lDropDown1 As Long,
-                                     Optional ByVal dDouble1 As Double = 0, Optional ByVal szString1 As String = "") As cFunctionsRec
+                                     Optional ByVal dDouble1 As Double = 0) As cFunctionsRec
         Dim szPath As String = TestDatabase.AppPath
-        TestRows.Store(New cFunctions, "FunctionNo=" & lFunctionNo, "FunctionNo", lFunctionNo, "Description", "Ui2 " & eType.ToString(), "FunctionType", eType,
-                       "Flag1", lFlag1, "DropDownValue1", lDropDown1, "DoubleValue1", dDouble1, "StringValue1", szString1)
+        StoreRows.InsertRow(New cFunctions, "FunctionNo", lFunctionNo, "Description", "Ui2 " & eType.ToString(), "FunctionType", eType,
+                       "Flag1", lFlag1, "DropDownValue1", lDropDown1, "DoubleValue1", dDouble1)
         Return New cFunctions().FindCache(lFunctionNo)
     End Function
 
@@ -88,8 +88,8 @@ Public Class FunctionKeyTests
     <Fact>
     Public Sub PaidOutPrintReceiptAndRefundScreensFillTheirCombosFromTheTables()
         Dim szPath As String = TestDatabase.AppPath
-        TestRows.Store(New cMedia, "MediaNo=3001", "MediaNo", 3001, "Description", "Ui2 Petty Cash")
-        TestRows.Store(New cPrinters, "PrinterNo=3001", "PrinterNo", 3001, "Description", "Ui2 Bar Printer")
+        StoreRows.InsertRow(New cMedia, "MediaNo", 3001, "Description", "Ui2 Petty Cash")
+        StoreRows.InsertRow(New cPrinters, "PrinterNo", 3001, "Description", "Ui2 Bar Printer")
 
         Dim objPaidOutRec As cFunctionsRec = StoreKey(3002, cFunctions.FunctionKey.PaidOut, 3, 3001, 25.5)
         Using objScreen As New SetupScreen
