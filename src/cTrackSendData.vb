@@ -471,8 +471,6 @@ Public Class cTrackSendData
                         ' empty string, never Nothing.
                         Case 37 : Me.ExternalTabID = cUtilities.StringtoString(szField)
                         Case 38 : Me.m_dMediaTotal = cUtilities.StringToDecimal(szField)
-                        ' This and the media total use different parsing helpers from the earlier
-                        ' Boolean and number fields.
                         Case 39 : Me.ReleaseTrackLock = cUtilities.StringToBool(szField)
                         Case 40 : Me.PassCode = cUtilities.StringtoString(szField)
                         Case Else

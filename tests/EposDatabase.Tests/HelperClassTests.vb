@@ -32,7 +32,7 @@ Public Class HelperClassTests
         Dim objKey As New FunctionFlags.cChangeLanguage(objRec)
         Assert.Equal(cUsrTxt.eCountrys.eEnglish, cUsrTxt.Country)
         Assert.Equal("5 Days Left", cUsrTxt.Txt("#1 Days Left", 5))
-        Assert.Equal("Order No 12 of 3", cUsrTxt.Txt("Order No #1 of #2", 12, 3))
+        Assert.Equal("Table 12", cTransaction.TrackTypeDescription(cTransaction.eTrackType.eTable, 12))
         Assert.Equal("Unauthorized", cUsrTxt.UnauthorizedString("usd"))
         Assert.Equal("Unauthorised", cUsrTxt.UnauthorizedString("GBP"))
     End Sub
