@@ -280,6 +280,18 @@ Public Class ReportTests
         Assert.Equal(10.0, objRec.RepValue, 6)
     End Sub
 
+    <Fact>
+    Public Sub FixedReportListsTheDisabledPlus()
+        Dim szPath As String = ReportData.Setup()
+        Dim objView As New CustomControl.ReportView
+        Assert.True(New cReportSummary().ProduceFixedReport(ReportData.Clerk(), ReportData.Ecr(), cFunctions.FunctionKey.PluDisabledReport, objView, False))
+        Dim arrLines As List(Of String) = ReportData.Texts(objView)
+        Assert.Equal("Plu Disabled Report", arrLines(0))
+        Assert.Contains("4003|Report Old|", arrLines)
+        Assert.DoesNotContain("4001|Report Tea|", arrLines)
+        Assert.Contains("Report Clerk", arrLines)
+    End Sub
+
 End Class
 
 ''' <summary>
@@ -305,55 +317,24 @@ Public Module ReportData
         If Not m_bDone Then
             ' The host's folder for the markers the sales writers leave while they run.
             Directory.CreateDirectory(szPath & "ProcessMarkers")
-            PutRow(New cClerk, "ClerkID", CLERK_ID, "Description", "Report Clerk")
-            PutRow(New cMajorGroups, "MajorGroupNo", MAJOR_GROUP, "Description", "Report Major")
-            PutRow(New cSalesGroups, "SalesGroupNo", SALES_GROUP, "Description", "Report Group", "MajorGroupNo", MAJOR_GROUP)
-            PutRow(New cMedia, "MediaNo", MEDIA_NO, "Description", "Report Cash", "MediaType", CInt(cMediaRec.eNumMediaTypes.CASH))
-            PutRow(New cPlu, "PluNo", 4001L, "Description", "Report Tea", "SalesGroupNo", SALES_GROUP)
-            PutRow(New cPlu, "PluNo", 4002L, "Description", "Report Cake", "SalesGroupNo", SALES_GROUP)
-            PutRow(New cBatchReportsHead, "ReportNo", 4001L, "Description", "Report Test", "LevelNo", 2)
-            PutDetail(4001L, 1, cReportTotals.eNumReports.PluBylevel)
-            PutDetail(4001L, 2, cReportTotals.eNumReports.ConsolidatedMedia)
-            PutDetail(4001L, 3, cReportTotals.eNumReports.ClerkByMedia)
-            PutDetail(4001L, 4, cReportTotals.eNumReports.PluByGroup)
-            PutRow(New cCustomCashDec, "CustomCashNo", 4001L, "Description", "Report Five", "MediaNo", MEDIA_NO, "Factor", 5.0)
+            StoreRows.InsertRow(New cClerk, "ClerkID", CLERK_ID, "Description", "Report Clerk")
+            StoreRows.InsertRow(New cMajorGroups, "MajorGroupNo", MAJOR_GROUP, "Description", "Report Major")
+            StoreRows.InsertRow(New cSalesGroups, "SalesGroupNo", SALES_GROUP, "Description", "Report Group", "MajorGroupNo", MAJOR_GROUP)
+            StoreRows.InsertRow(New cMedia, "MediaNo", MEDIA_NO, "Description", "Report Cash", "MediaType", CInt(cMediaRec.eNumMediaTypes.CASH))
+            StoreRows.InsertRow(New cPlu, "PluNo", 4001L, "Description", "Report Tea", "SalesGroupNo", SALES_GROUP)
+            StoreRows.InsertRow(New cPlu, "PluNo", 4002L, "Description", "Report Cake", "SalesGroupNo", SALES_GROUP)
+            StoreRows.InsertRow(New cPlu, "PluNo", 4003L, "Description", "Report Old", "SalesGroupNo", SALES_GROUP, "PluDisabled", True)
+            StoreRows.InsertRow(New cBatchReportsHead, "ReportNo", 4001L, "Description", "Report Test", "LevelNo", 2)
+            ' The batch report's lines, in order.
+            Dim arrLines() As cReportTotals.eNumReports = {cReportTotals.eNumReports.PluBylevel, cReportTotals.eNumReports.ConsolidatedMedia, cReportTotals.eNumReports.ClerkByMedia, cReportTotals.eNumReports.PluByGroup}
+            For i As Integer = 0 To arrLines.Length - 1
+                StoreRows.InsertRow(New cBatchReportsDet, "ReportNo", 4001L, "ReportSeq", i + 1, "ReportType", CInt(arrLines(i)), "ReportOffset", -1, "ReportSubOffset", -1, "ReportSubOffset2", -1, "ShowTotal", True)
+            Next
+            StoreRows.InsertRow(New cCustomCashDec, "CustomCashNo", 4001L, "Description", "Report Five", "MediaNo", MEDIA_NO, "Factor", 5.0)
             m_bDone = True
         End If
         Return szPath
     End Function
-
-    ''' <summary>
-    ''' Adds or edits the row whose key field holds lKey, then sets the named fields.
-    ''' </summary>
-    Private Sub PutRow(ByVal objTable As cRecordset, ByVal szKeyField As String, ByVal lKey As Long, ByVal ParamArray arrFields() As Object)
-        Assert.True(objTable.Open("Select * From " & objTable.TableName & " Where " & szKeyField & "=" & lKey, False))
-        If objTable.EOF Then
-            objTable.AddNew()
-            objTable.Fields(szKeyField) = lKey
-        Else
-            objTable.Edit()
-        End If
-        For i As Integer = 0 To arrFields.Length - 1 Step 2
-            objTable.Fields(CStr(arrFields(i))) = arrFields(i + 1)
-        Next
-        Assert.True(objTable.Update())
-        objTable.Close()
-    End Sub
-
-    Private Sub PutDetail(ByVal lReportNo As Long, ByVal lSeq As Long, ByVal eReport As cReportTotals.eNumReports)
-        Dim objDet As New cBatchReportsDet
-        Assert.True(objDet.Open("Select * From BatchReportsDet Where ReportNo=" & lReportNo & " AND ReportSeq=" & lSeq, False))
-        If objDet.EOF Then objDet.AddNew() Else objDet.Edit()
-        objDet.Fields("ReportNo") = lReportNo
-        objDet.Fields("ReportSeq") = lSeq
-        objDet.Fields("ReportType") = CInt(eReport)
-        objDet.Fields("ReportOffset") = -1
-        objDet.Fields("ReportSubOffset") = -1
-        objDet.Fields("ReportSubOffset2") = -1
-        objDet.Fields("ShowTotal") = True
-        Assert.True(objDet.Update())
-        objDet.Close()
-    End Sub
 
     Public Function BatchHead(ByVal lReportNo As Long) As cBatchReportsHeadRec
         Dim objHead As New cBatchReportsHead
