@@ -37,6 +37,31 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub CorrectedLinesComeOffTheTotalsAndTrainingLinesStayOut()
+        Dim szPath As String = ReportData.Setup()
+        Dim objTrans As cTransaction = ReportData.RingSale(szPath, 5010, {PLU_TEA})
+        Dim arrBefore() As Double = ReportData.Levels(cReportTotals.eNumReports.PluBylevel, PLU_TEA, 1)
+        Dim objTea As cTransItem = Nothing
+        For Each objItem As cTransItem In objTrans.TransItems.Items
+            If objItem.LineType = cTransItem.eLineTypes.ePLU Then objTea = objItem
+        Next
+
+        ' The tea corrected after the sale, then the same tea rung in training mode.
+        Dim objCorrected As cTransItem = objTea.CreateCopy()
+        objCorrected.CorrectedStatus = cTransItem.eCorrectionType.eClerkCorrected
+        Dim objTraining As cTransItem = objTea.CreateCopy()
+        objTraining.LineSalesMode = cTransItem.eLineSalesMode.eTraining
+        Dim objTotals As New cReportTotals
+        objTotals.AddItem(objCorrected, Today, ReportData.ECR_NO, False)
+        objTotals.AddItem(objTraining, Today, ReportData.ECR_NO, False)
+        Assert.True(objTotals.ProcessItems(szPath, Today, False, objTrans, ReportData.Ecr(), False, 0, 5010, False, True, New cPosError, 0, False))
+
+        Dim arrAfter() As Double = ReportData.Levels(cReportTotals.eNumReports.PluBylevel, PLU_TEA, 1)
+        Assert.Equal(arrBefore(0) - 1, arrAfter(0))
+        Assert.Equal(arrBefore(4) - 2.5, arrAfter(4), 6)
+    End Sub
+
+    <Fact>
     Public Sub XReportShowsTheSalesAndZClearsItsLevel()
         Dim szPath As String = ReportData.Setup()
         Dim objTotals As cReportTotals = ReportData.ClearLevel(szPath, 2)
