@@ -86,8 +86,10 @@ Public Class ReportTests
         Assert.Contains("  Report Tea|2|5.00", arrLines)
         Assert.Contains("Total:|3|8.00", arrLines)
         Assert.Equal(2, arrLines.FindAll(Function(s) s = "Total:|2|8.00").Count)
+        ' The footer: the X count, then the clerk who took the report.
         Assert.Contains("X:" & CStr(lX + 1).PadLeft(6, "0"c), arrLines)
         Assert.Contains("Report Clerk", arrLines)
+
         ' A report fetched from another till comes as a file and renders the same.
         Dim szFile As String = szPath & "report.bin"
         Using objStream As New FileStream(szFile, FileMode.Create)
