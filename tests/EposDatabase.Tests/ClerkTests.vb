@@ -3,36 +3,16 @@
 ''' </summary>
 Public Class ClerkTests
 
-    ''' <summary>
-    ''' Adds a security level and a clerk on it the way the back office does, through the table
-    ''' classes.
-    ''' </summary>
     Friend Shared Sub AddClerk(ByVal lClerkID As Long, ByVal szName As String, ByVal lSignOnCode As Long, ByVal lLevel As Long)
-        Dim objClerk As New cClerk
-        Assert.True(objClerk.Open("Select * From Clerks Where ClerkID=" & lClerkID, False))
-        objClerk.AddNew()
-        objClerk.Fields("ClerkID") = lClerkID
-        objClerk.Fields("Description") = szName
-        objClerk.Fields("SignOnCode") = lSignOnCode
-        objClerk.Fields("SecurityLevel") = lLevel
-        objClerk.Fields("TAJobCodes") = "0307"
-        objClerk.Fields("JobRate01") = 9.5
-        Assert.True(objClerk.Update())
-        objClerk.Close()
+        AddRow(New cClerk, "ClerkID", lClerkID, "Description", szName, "SignOnCode", lSignOnCode, "SecurityLevel", lLevel, "TAJobCodes", "0307", "JobRate01", 9.5)
     End Sub
 
     <Fact>
     Public Sub ClerkIsSavedAndFoundWithItsSecurityLevel()
         Dim szPath As String = TestDatabase.AppPath
-        Dim objSec As New cClerkSecurity
-        Assert.True(objSec.Open("Select * From ClerkSecurity Where SecurityLevel=70", False))
-        objSec.AddNew()
-        objSec.Fields("SecurityLevel") = 70
-        objSec.Fields("Description") = "Supervisor"
-        objSec.Fields("Flags1") = cRecordset.ConvertFlagToDecimal(True, False, False, False, False, True)
-        objSec.Fields("Flags4") = cRecordset.ConvertFlagToDecimal(False, False, False, False, False, False, False, False, False, False, False, False, False, True)
-        Assert.True(objSec.Update())
-        objSec.Close()
+        AddRow(New cClerkSecurity, "SecurityLevel", 70, "Description", "Supervisor",
+               "Flags1", cRecordset.ConvertFlagToDecimal(True, False, False, False, False, True),
+               "Flags4", cRecordset.ConvertFlagToDecimal(False, False, False, False, False, False, False, False, False, False, False, False, False, True))
         AddClerk(7001, "Ann", 7123, 70)
 
         Dim objRec As cClerkRec = New cClerk().FindCache(7001)

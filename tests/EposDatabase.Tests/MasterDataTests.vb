@@ -1,0 +1,104 @@
+''' <summary>
+''' Issue 6 and J16 to J19, J22 to J26: the master data tables and their own jobs, through the
+''' table classes as the host calls them. Keys 7000-7999.
+''' </summary>
+Public Class MasterDataTests
+
+    <Fact>
+    Public Sub AdjustmentGroupHoldsItemsByItsDetailLines()
+        Dim szPath As String = TestDatabase.AppPath
+        AddRow(New cSalesGroups, "SalesGroupNo", 71, "Description", "Wine", "MajorGroupNo", 72)
+        AddRow(New cAdjustMentGroups, "AdjustMentNo", 7100, "Description", "Wine deal", "ModifierNo", 2)
+        AddRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7100, "LineNum", 1, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkSalesGrp, "LinkOffset", 71, "IsExclusion", False, "ModifierNo", 0)
+        AddRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7100, "LineNum", 2, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU, "LinkOffset", 7102, "IsExclusion", True, "ModifierNo", 0)
+
+        Dim objPlu As New cPluRec
+        objPlu.m_lPluNo = 7101
+        objPlu.m_iSalesGroup = 71
+        Dim szDesc As String = Nothing
+        Dim objDet As New cAdjustMentGroupsDetail
+        Assert.True(objDet.BelongsToBasket(7100, objPlu, 0, szDesc, False, szPath))
+        Assert.Equal("Wine deal", szDesc)
+        ' The group takes only its own modifier.
+        Assert.False(objDet.BelongsToBasket(7100, objPlu, 3, szDesc, False, szPath))
+        objPlu.m_lPluNo = 7102
+        Assert.False(objDet.BelongsToBasket(7100, objPlu, 0, szDesc, False, szPath))
+        Assert.True(New cAdjustMentGroups().FindCache(7100).BelongsToBasket(7101, 71, 72, 2, False, 1).m_bOK)
+
+        Assert.True(objDet.DeleteLine(7100, cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU, 7102))
+        Assert.True(objDet.BelongsToBasket(7100, objPlu, 0, szDesc, False, szPath))
+        ' A fresh load from the table (the compact engine reads the columns by position) agrees.
+        objDet.Cache()
+        Assert.True(objDet.BelongsToBasket(7100, objPlu, 0, szDesc, False, szPath))
+        Assert.Null(objDet.FindCache(7199))
+    End Sub
+
+    <Fact>
+    Public Sub BarcodesAreFoundByCodeAndPrefixAndPricedFromTheCode()
+        Dim szPath As String = TestDatabase.AppPath
+        AddRow(New cBarcodes, "PluNo", 7201, "Barcode", "7201000000011")
+        AddRow(New cBarcodes, "PluNo", 7201, "Barcode", "7201000000028")
+        Dim objBarcodes As New cBarcodes
+        Assert.Equal(7201L, objBarcodes.FindCache("7201000000011").m_lPluNo)
+        Assert.Equal(2, objBarcodes.FindBarCodes("720100000").Count)
+        Assert.Null(objBarcodes.FindCache("7201000000099"))
+
+        ' Deleting a barcode deletes every barcode row of its PLU.
+        objBarcodes.DeleteBarCode(objBarcodes.FindCache("7201000000011"))
+        Assert.Null(objBarcodes.FindCache("7201000000011"))
+        Assert.False(objBarcodes.Find("PluNo=7201", True))
+        objBarcodes.Close()
+
+        ' The check digit is dropped before the price digits are read from position 8.
+        Dim objPrice As cBarcodes.cPriceFromBarCodeResult = cBarcodes.PriceFromBarCode(szPath, 8, "2012340012504", 7201, cOptionsRec.eEmbeddedBarCodeType.ePrice)
+        Assert.Equal(12.5D, objPrice.m_dPrice)
+        Assert.Equal(1.25D, cBarcodes.PriceFromBarCode(szPath, 8, "2012340012504", 7201, cOptionsRec.eEmbeddedBarCodeType.eWeight).m_dPrice)
+        Assert.Equal(0D, cBarcodes.PriceFromBarCode(szPath, 0, "2012340012504", 7201, cOptionsRec.eEmbeddedBarCodeType.ePrice).m_dPrice)
+    End Sub
+
+    <Fact>
+    Public Sub LoyaltyCardRangeFindsTheSchemeOfACard()
+        Dim szPath As String = TestDatabase.AppPath
+        AddRow(New cLoyaltyScheme, "SchemeNo", 7301, "Description", "Gold")
+        AddRow(New cLoyaltySchemeCardRange, "SchemeNo", 7301, "CardFrom", 73000000, "CardTo", 73009999)
+        AddRow(New cLoyaltySchemeCardRange, "SchemeNo", 7399, "CardFrom", 73010000, "CardTo", 73019999)
+        Dim objRanges As New cLoyaltySchemeCardRange
+        Dim objRange As cLoyaltySchemeCardRangeRec = objRanges.GetSchemeFromCard("73009999")
+        Assert.Equal(7301L, objRange.m_lSchemeNo)
+        Assert.True(objRange.InRange(73000000))
+        Assert.False(objRange.InRange(73010000))
+        ' Scheme 7399 does not exist, so its range finds nothing and the clean-up drops it.
+        Assert.Null(objRanges.GetSchemeFromCard("73010000"))
+        Assert.Null(objRanges.GetSchemeFromCard("card"))
+        objRanges.CleanUpRecords(szPath)
+        Assert.False(objRanges.Find("SchemeNo=7399", True))
+        objRanges.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PrinterTextLinesAreSavedPerTypeAndLine()
+        Dim szPath As String = TestDatabase.AppPath
+        Dim objHead As New cPrinterTextHead
+        objHead.UpdateDet(1, "Thank you", cPrinterTextHead.eNumTextType.eEFTBillFooter, True, False, True, cOptionsRec.ePrintAlign.eCenter, False)
+        objHead.UpdateDet(1, "Thanks", cPrinterTextHead.eNumTextType.eEFTBillFooter, False, True, False, cOptionsRec.ePrintAlign.eRight, False)
+        objHead.UpdateDet(2, "", cPrinterTextHead.eNumTextType.eEFTBillFooter, False, False, False, cOptionsRec.ePrintAlign.eLeft, True)
+        objHead.UpdateDet(3, Nothing, cPrinterTextHead.eNumTextType.eEFTBillFooter, False, False, False, cOptionsRec.ePrintAlign.eLeft, False)
+
+        Dim objDet As New cPrinterTextDetail
+        Assert.True(objDet.Open("Select * From PrinterTextDetail Where TextType=" & CInt(cPrinterTextHead.eNumTextType.eEFTBillFooter) & " Order By LineNum", True))
+        Dim objLine As New cPrinterTextDetail.cPrinterTextDetailRec
+        objLine.InitFromDatabase(objDet)
+        Assert.Equal("Thanks", objLine.m_szText)
+        Assert.Equal(cOptionsRec.ePrintAlign.eRight, objLine.m_eJustification)
+        Assert.True(objLine.m_bDBLWidth)
+        Assert.False(objLine.m_bDBLHeight)
+        objDet.MoveNext()
+        objLine.InitFromDatabase(objDet)
+        Assert.Equal(3, objLine.m_iLineNum)
+        Assert.Equal("", objLine.m_szText)
+        objDet.MoveNext()
+        Assert.True(objDet.EOF)
+        objDet.Close()
+    End Sub
+
+End Class
