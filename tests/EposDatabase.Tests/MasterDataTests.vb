@@ -101,4 +101,69 @@ Public Class MasterDataTests
         objDet.Close()
     End Sub
 
+    <Fact>
+    Public Sub PluIsSavedWithItsPricesAndLoadedAgain()
+        Dim szPath As String = TestDatabase.AppPath
+        AddRow(New cPlu, "PluNo", 7401, "Description", "Latte", "SalesGroupNo", 71, "Flag1", cRecordset.ConvertFlagToDecimal(True, False, True),
+               "TaxCode", 2, "AltKPDescription", "LAT", "MinOpenValue", 1.5, "IsMealDeal", True, "ShelfLife", 3)
+        ' A fresh load: the compact engine reads the PLU columns by position.
+        Dim objPlus As New cPlu
+        objPlus.Cache()
+        Dim objPlu As cPluRec = objPlus.FindCache(7401)
+        Assert.Equal("Latte", objPlu.Description)
+        Assert.Equal(71, objPlu.m_iSalesGroup)
+        Assert.Equal(2, objPlu.TaxCode)
+        Assert.Equal(1.5, objPlu.MinOpenValue)
+        Assert.True(objPlu.IsMealDeal)
+        Assert.Equal(3, objPlu.ShelfLife)
+        Assert.Equal("LAT", objPlu.KPDescription)
+
+        Dim objPrice As cPluPricesRec = New cPluPrices().FindCache(7401, 1, True)
+        objPrice(1) = 2.75
+        objPrice.CondimentPrice(2) = 0.5
+        Assert.True(objPrice.Changed)
+        Assert.False(objPrice.WriteChanges(True).m_bError)
+        Call New cPluPrices().ClearCache()
+        objPrice = New cPluPrices().FindCache(7401, 1, False)
+        Assert.Equal(2.75, objPrice(1))
+        Assert.Equal(0.5, objPrice.CondimentPrice(2))
+        Assert.False(objPrice.Changed)
+        Assert.Null(New cPluPrices().FindCache(7401, 2, False))
+
+        ' A price level whose prices are all zero is dropped by the clean-up.
+        objPrice(1) = 0
+        objPrice.CondimentPrice(2) = 0
+        Assert.False(objPrice.WriteChanges(True).m_bError)
+        Dim objPrices As New cPluPrices
+        objPrices.CleanUpRecords(szPath)
+        objPrices.ClearCache()
+        Assert.Null(objPrices.FindCache(7401, 1, False))
+    End Sub
+
+    <Fact>
+    Public Sub PluOptionsInfoAndVariantsAreFoundByPlu()
+        Dim szPath As String = TestDatabase.AppPath
+        AddRow(New cPluOptions, "PluNo", 7402, "GroupGUID", "g-7402", "ButtonNo", 4)
+        AddRow(New cPluInfo, "PluNo", 7402, "PluNotes", "Contains nuts", "PluImage", "latte.png")
+        AddRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7401)
+        AddRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7403)
+        Dim objOptions As New cPluOptions
+        objOptions.Cache()
+        Assert.Equal("g-7402", objOptions.FindCache(7402).m_szGroupGUID)
+        Assert.Equal(4L, objOptions.FindCache(7402).m_lButtonNo)
+        Dim objInfo As New cPluInfo
+        objInfo.Cache()
+        Assert.Equal("Contains nuts", objInfo.FindCache(7402).m_szPluNotes)
+        Assert.Null(objInfo.FindCache(7403))
+
+        Dim objVariants As New cPLUVariants
+        objVariants.Cache()
+        Assert.Equal(New ArrayList({7401L, 7403L}), objVariants.GetPLUVariants(7402).GetPLUS())
+        objVariants.RemoveCacheRec("7402:7403")
+        Assert.Equal(New ArrayList({7401L}), objVariants.GetPLUVariants(7402).GetPLUS())
+        Dim objVariant As New cPLUVariants.cPLUVariantsRec
+        objVariant.m_lVariantPlu = 7499
+        Assert.Equal("Unknown Plu 7499", objVariant.GetDescription())
+    End Sub
+
 End Class
