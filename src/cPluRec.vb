@@ -538,7 +538,7 @@ Public Class cPluRec
                     objSalesGroupRec = objSalesGroup.FindCache(m_iSalesGroup)
 
                     If (objSalesGroupRec IsNot Nothing) Then
-                        objMajorGroupRec = objMajorGroups.FindCache(objSalesGroupRec.m_iSalesGroup)
+                        objMajorGroupRec = objMajorGroups.FindCache(objSalesGroupRec.m_iMajorGroup)
 
                         If (objMajorGroupRec IsNot Nothing) Then
                             Return objMajorGroupRec.PrinterControlFlags
@@ -560,7 +560,7 @@ Public Class cPluRec
                     objSalesGroupRec = objSalesGroup.FindCache(m_iSalesGroup)
 
                     If (objSalesGroupRec IsNot Nothing) Then
-                        objMajorGroupRec = objMajorGroups.FindCache(objSalesGroupRec.m_iSalesGroup)
+                        objMajorGroupRec = objMajorGroups.FindCache(objSalesGroupRec.m_iMajorGroup)
 
                         If (objMajorGroupRec IsNot Nothing) Then
                             objPrimaryGroupsRec = objPrimaryGroups.FindCache(objMajorGroupRec.m_lPrimaryGroup)
