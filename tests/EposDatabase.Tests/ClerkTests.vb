@@ -35,6 +35,8 @@ Public Class ClerkTests
         Assert.Equal("Anna", New cClerk().FindCache(7001).Description)
         Assert.Equal(7001L, New cClerk().ClerkHasPin(0, 7123))
         Assert.Equal(-1L, New cClerk().ClerkHasPin(7001, 7123))
+        ' The start-up test counts the seeded levels.
+        Assert.True(New cClerkSecurity().DeleteALL("SecurityLevel=70"))
     End Sub
 
     <Fact>
