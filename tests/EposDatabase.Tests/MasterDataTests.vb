@@ -166,4 +166,48 @@ Public Class MasterDataTests
         Assert.Equal("Unknown Plu 7499", objVariant.GetDescription())
     End Sub
 
+    <Fact>
+    Public Sub TaxIsTakenOutOrAddedAndRoundedByTheRateRule()
+        Dim szPath As String = TestDatabase.AppPath
+        Dim objLine As New cTaxGroupsDetail.cTaxGroupsDetailRec
+        Assert.Equal(20.0, objLine.CalcVat(120, 20, False), 9)
+        Assert.Equal(20.0, objLine.CalcVat(100, 20, True), 9)
+        Assert.Equal(0.0, objLine.CalcVat(100, 0, True))
+        Assert.Equal(2.35, cTaxGroupsDetail.cTaxGroupsDetailRec.Round54(2.345))
+        Assert.Equal(1.23, cTaxGroupsDetail.cTaxGroupsDetailRec.Round54(1.2349))
+        Assert.Equal(-2.35, cTaxGroupsDetail.cTaxGroupsDetailRec.Round54(-2.345))
+        Assert.Equal(1.24, cTaxGroupsDetail.cTaxGroupsDetailRec.RoundTaxValue(1.231, cTaxRatesRec.eRoundMethod.eRoundedUp))
+        Assert.Equal(1.23, cTaxGroupsDetail.cTaxGroupsDetailRec.RoundTaxValue(1.239, cTaxRatesRec.eRoundMethod.eDiscarded))
+
+        AddRow(New cTaxRates, "TaxNo", 7901, "Description", "Hot food", "TaxRate", 17.25, "RoundMethod", cTaxRatesRec.eRoundMethod.e54Method, "ShiftTaxRate1", 5)
+        objLine.m_lTaxNo = 7901
+        Dim objTax As cTaxGroupsDetail.cTaxGroupsDetailRec.cCalcTaxResult = objLine.CalcTax(10, True, 0)
+        Assert.Equal(17.25, objTax.m_dTaxRateUsed)
+        Assert.Equal(1.47, objTax.m_dResult)
+        Assert.Equal(1.471215, objLine.CalcTax(10, False, 0).m_dResult)
+        Assert.Equal(0.48, objLine.CalcTax(10, True, 1).m_dResult)
+        objLine.m_lTaxNo = 7999
+        Assert.Equal(0.0, objLine.CalcTax(10, True, 0).m_dResult)
+
+        ' A rate change moves every tax on the old rate.
+        Dim objRates As New cTaxRates
+        Assert.True(objRates.UpdateVat(17.25, 18.25))
+        Assert.Equal(18.25, objRates.FindCache(7901).TaxRate)
+    End Sub
+
+    <Fact>
+    Public Sub TaxGroupAddsEachTierOnTheBaseAndTheTaxOfEarlierTiers()
+        Dim szPath As String = TestDatabase.AppPath
+        AddRow(New cTaxRates, "TaxNo", 7902, "Description", "Service", "TaxRate", 10)
+        AddRow(New cTaxRates, "TaxNo", 7903, "Description", "City", "TaxRate", 5)
+        AddRow(New cTaxGroupsDetail, "TaxGroupNo", 79, "TaxOrder", 1, "LineNum", 1, "TaxNo", 7902, "AddOn", True)
+        AddRow(New cTaxGroupsDetail, "TaxGroupNo", 79, "TaxOrder", 2, "LineNum", 1, "TaxNo", 7903, "AddOn", True)
+        AddRow(New cTaxGroupsHeader, "TaxGroupNo", 79, "Description", "Room service")
+        Dim objGroup As cTaxGroupsHeader.cTaxGroupsHeaderRec = New cTaxGroupsHeader().FindCache(79)
+        Dim colTaxes As cCollection = objGroup.CalcTax(100, False, 0)
+        Assert.Equal(10D, CType(colTaxes.Item("7902"), cTaxRatesRec).m_dTotalAddOnTax)
+        Assert.Equal(5.5D, CType(colTaxes.Item("7903"), cTaxRatesRec).m_dTotalAddOnTax)
+        Assert.Equal(110D, CType(colTaxes.Item("7903"), cTaxRatesRec).m_dAddOnTaxableSubtotal)
+    End Sub
+
 End Class
