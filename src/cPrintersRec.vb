@@ -289,7 +289,7 @@ Public Class cPrintersRec
                 dbWrite.Fields("BackupPrinterNo") = m_iBackupPrinterNo
                 ' Positions must line up with the ConvertDecimalToFlag call in InitFromDatabase.
                 dbWrite.Fields("PrinterFlags1") = cRecordset.ConvertFlagToDecimal(False, m_bAutoBackupRedirect, m_bDontSendGraphicLogo, False,
-                                                                                  m_bGetPrinterStatus, m_bDisableKPRedirect, m_bGroupedCondimentsOnLabel, m_bPrintBarCodeOnLabel, False, False, False, False, False, False, False, False)
+                                                                                  m_bGetPrinterStatus, m_bDisableKPRedirect, m_bGroupedCondimentsOnLabel, m_bPrintBarCodeOnLabel, m_bCutAfterEachItem, False, False, False, False, False, False, False)
                 dbWrite.Fields("USBPortNo") = m_iUSBPortNo
                 dbWrite.Fields("FeedLines") = m_iFeedLines
                 dbWrite.Fields("CodePageOption") = m_eCodePage
