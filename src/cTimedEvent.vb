@@ -344,12 +344,12 @@ tidyup:
 
                     objLocationsRestrictedRec = Nothing
                     ' A location of 0 or less skips the restriction lookup, so every cached event
-                    ' is returned.
+                    ' of the type is returned.
                     If iEcrLocation > 0 Then
                         objLocationsRestrictedRec = objLocationsRestricted.FindCache( _
                             iEcrLocation, cLocationsRestrict.eRestrictType.eNumTimedEvents, objSrc.m_EventNo)
                     End If
-                    If (objLocationsRestrictedRec Is Nothing) Then
+                    If (objLocationsRestrictedRec Is Nothing) AndAlso objSrc.m_EventType = eEventType Then
                         If (iCount = 0) Then
                             ' The array grows by one slot per match. With no matches the result is
                             ' Nothing, not an empty array.
