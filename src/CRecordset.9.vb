@@ -1413,7 +1413,7 @@ Partial Public Class cRecordset
 
         SelectString = "Select * from " & TableName
 
-        If szWhereClause.Length > 0 Then
+        If Len(szWhereClause) > 0 Then
 
             SelectString &= " WHERE " & szWhereClause
 

@@ -438,7 +438,7 @@ Public Class cIRCFile
             Dim objLookup As New cIRCFile
             If objLookup.Open("Select * From IRC Where EcrNo = " & iTerminalNo, True) Then
                 If Not objLookup.EOF Then
-                    UpdateCache()
+                    objLookup.UpdateCache()
                 End If
             End If
             objLookup.Close()
