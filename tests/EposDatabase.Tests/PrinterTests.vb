@@ -65,11 +65,9 @@ Public Class PrinterTests
     <Fact>
     Public Sub ReceiptDesignRowsCollectTheirFieldsByColumn()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cReceiptDesignHead, "TemplateNo", 79, "Description", "Narrow", "Zone1Row", 1, "Zone2Row", 4, "Zone3Row", 0, "Zone4Row", 0, "Zone5Row", 0,
-               "Zone1Height", 3, "Zone2Height", 2, "Zone3Height", 0, "Zone4Height", 0, "Zone5Height", 0, "TotalCols", 32, "TotalRows", 6)
+        AddRow(New cReceiptDesignHead, "TemplateNo", 79, "Description", "Narrow", "Zone1Row", 1, "Zone2Row", 4, "Zone1Height", 3, "TotalCols", 32)
         For Each arrField() As Object In {New Object() {1, 1, "Date", 1}, New Object() {1, 20, "Time", 2}, New Object() {1, 1, "Again", 1}}
-            AddRow(New cReceiptDesignDet, "TemplateNo", 79, "ObjectRow", arrField(0), "ObjectCol", arrField(1), "ObjectText", arrField(2), "Zone", arrField(3),
-                   "LineType", 0, "FieldType", 0, "DoubleHeight", 0, "DoubleWidth", 1, "FontStyle", 1, "ObjectWidth", 10, "Justification", 2, "Orintation", 0)
+            AddRow(New cReceiptDesignDet, "TemplateNo", 79, "ObjectRow", arrField(0), "ObjectCol", arrField(1), "ObjectText", arrField(2), "Zone", arrField(3), "DoubleWidth", 1)
         Next
         Dim objHeads As New cReceiptDesignHead
         Assert.True(objHeads.Find(79))

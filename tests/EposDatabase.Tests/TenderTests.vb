@@ -4,17 +4,11 @@
 ''' </summary>
 Public Class TenderTests
 
-    Private Shared Sub AddMedia(ByVal lMediaNo As Long, ByVal szDesc As String, ByVal eType As cMediaRec.eNumMediaTypes, ByVal bOtherCurrency As Boolean)
-        AddRow(New cMedia, "MediaNo", lMediaNo, "Description", szDesc, "MediaType", eType, "OtherCurrency", bOtherCurrency,
-               "AutoReceiptPrint", False, "PrintExtraWithSigStrip", False, "ChangeMediaNo", 0, "PrintOnBills", False,
-               "DontShowInCashDec", False, "NoChangeGiven", False, "AllowZeroBalanceSale", False, "DrawerLiftValue", 0, "EnforceCashDec", False)
-    End Sub
-
     <Fact>
     Public Sub ForeignTenderTakesItsRateAndCardSchemesSwapToTheirTender()
         Dim szPath As String = TestDatabase.AppPath
-        AddMedia(7201, "Euro", cMediaRec.eNumMediaTypes.DIDIXGIFTCARD, True)
-        AddMedia(7202, "Amex", cMediaRec.eNumMediaTypes.EFT, False)
+        AddRow(New cMedia, "MediaNo", 7201, "Description", "Euro", "MediaType", cMediaRec.eNumMediaTypes.DIDIXGIFTCARD, "OtherCurrency", True)
+        AddRow(New cMedia, "MediaNo", 7202, "Description", "Amex", "MediaType", cMediaRec.eNumMediaTypes.EFT)
         Dim objMedias As New cMedia
         objMedias.Cache()
         Assert.Equal("Euro", objMedias.FindMediaType(cMediaRec.eNumMediaTypes.DIDIXGIFTCARD).Description)
