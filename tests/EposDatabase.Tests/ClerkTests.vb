@@ -4,13 +4,13 @@
 Public Class ClerkTests
 
     Friend Shared Sub AddClerk(ByVal lClerkID As Long, ByVal szName As String, ByVal lSignOnCode As Long, ByVal lLevel As Long)
-        AddRow(New cClerk, "ClerkID", lClerkID, "Description", szName, "SignOnCode", lSignOnCode, "SecurityLevel", lLevel, "TAJobCodes", "0307", "JobRate01", 9.5)
+        InsertRow(New cClerk, "ClerkID", lClerkID, "Description", szName, "SignOnCode", lSignOnCode, "SecurityLevel", lLevel, "TAJobCodes", "0307", "JobRate01", 9.5)
     End Sub
 
     <Fact>
     Public Sub ClerkIsSavedAndFoundWithItsSecurityLevel()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cClerkSecurity, "SecurityLevel", 70, "Description", "Supervisor",
+        InsertRow(New cClerkSecurity, "SecurityLevel", 70, "Description", "Supervisor",
                "Flags1", cRecordset.ConvertFlagToDecimal(True, False, False, False, False, True),
                "Flags4", cRecordset.ConvertFlagToDecimal(False, False, False, False, False, False, False, False, False, False, False, False, False, True))
         AddClerk(7001, "Ann", 7123, 70)

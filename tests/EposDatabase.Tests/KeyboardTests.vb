@@ -9,11 +9,11 @@ Public Class KeyboardTests
         Dim objPaidOut As cFunctionsRec = New cFunctions().FindFunctionByType(cFunctions.FunctionKey.PaidOut)
         Assert.Equal("Paid Out", objPaidOut.m_szDescription)
         Assert.True(New cFunctions().MustBeSignedOn(objPaidOut.m_lFunctionNo))
-        AddRow(New cPlu, "PluNo", 7950, "Description", "Tea", "Modifier1Prefix", "Pot of")
+        InsertRow(New cPlu, "PluNo", 7950, "Description", "Tea", "Modifier1Prefix", "Pot of")
         Call New cPlu().Cache()
-        AddRow(New cKeyboardDet, "KeyboardNo", 7900, "PageNo", 1, "KeyRow", 2, "KeyCol", 3, "KeyText", "T",
+        InsertRow(New cKeyboardDet, "KeyboardNo", 7900, "PageNo", 1, "KeyRow", 2, "KeyCol", 3, "KeyText", "T",
                "KeyType", CustomControl.KeyboardControl.cButton.enumKeyTypes.ePlu, "KeyOffset", 7950, "UseItemDescription", True, "KeyColour", 255)
-        AddRow(New cKeyboardDet, "KeyboardNo", 7900, "PageNo", 1, "KeyRow", 2, "KeyCol", 4, "KeyText", "PO",
+        InsertRow(New cKeyboardDet, "KeyboardNo", 7900, "PageNo", 1, "KeyRow", 2, "KeyCol", 4, "KeyText", "PO",
                "KeyType", CustomControl.KeyboardControl.cButton.enumKeyTypes.eFunctionKey, "KeyOffset", objPaidOut.m_lFunctionNo, "UseItemDescription", False)
 
         ' A fresh load: the compact engine reads the key columns by position.

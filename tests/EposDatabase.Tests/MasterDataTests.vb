@@ -7,10 +7,10 @@ Public Class MasterDataTests
     <Fact>
     Public Sub AdjustmentGroupHoldsItemsByItsDetailLines()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cSalesGroups, "SalesGroupNo", 71, "Description", "Wine", "MajorGroupNo", 72)
-        AddRow(New cAdjustMentGroups, "AdjustMentNo", 7100, "Description", "Wine deal", "ModifierNo", 2)
-        AddRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7100, "LineNum", 1, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkSalesGrp, "LinkOffset", 71, "IsExclusion", False, "ModifierNo", 0)
-        AddRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7100, "LineNum", 2, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU, "LinkOffset", 7102, "IsExclusion", True, "ModifierNo", 0)
+        InsertRow(New cSalesGroups, "SalesGroupNo", 71, "Description", "Wine", "MajorGroupNo", 72)
+        InsertRow(New cAdjustMentGroups, "AdjustMentNo", 7100, "Description", "Wine deal", "ModifierNo", 2)
+        InsertRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7100, "LineNum", 1, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkSalesGrp, "LinkOffset", 71, "IsExclusion", False, "ModifierNo", 0)
+        InsertRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7100, "LineNum", 2, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU, "LinkOffset", 7102, "IsExclusion", True, "ModifierNo", 0)
 
         Dim objPlu As New cPluRec
         objPlu.m_lPluNo = 7101
@@ -36,8 +36,8 @@ Public Class MasterDataTests
     <Fact>
     Public Sub BarcodesAreFoundByCodeAndPrefixAndPricedFromTheCode()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cBarcodes, "PluNo", 7201, "Barcode", "7201000000011")
-        AddRow(New cBarcodes, "PluNo", 7201, "Barcode", "7201000000028")
+        InsertRow(New cBarcodes, "PluNo", 7201, "Barcode", "7201000000011")
+        InsertRow(New cBarcodes, "PluNo", 7201, "Barcode", "7201000000028")
         Dim objBarcodes As New cBarcodes
         Assert.Equal(7201L, objBarcodes.FindCache("7201000000011").m_lPluNo)
         Assert.Equal(2, objBarcodes.FindBarCodes("720100000").Count)
@@ -59,9 +59,9 @@ Public Class MasterDataTests
     <Fact>
     Public Sub LoyaltyCardRangeFindsTheSchemeOfACard()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cLoyaltyScheme, "SchemeNo", 7301, "Description", "Gold")
-        AddRow(New cLoyaltySchemeCardRange, "SchemeNo", 7301, "CardFrom", 73000000, "CardTo", 73009999)
-        AddRow(New cLoyaltySchemeCardRange, "SchemeNo", 7399, "CardFrom", 73010000, "CardTo", 73019999)
+        InsertRow(New cLoyaltyScheme, "SchemeNo", 7301, "Description", "Gold")
+        InsertRow(New cLoyaltySchemeCardRange, "SchemeNo", 7301, "CardFrom", 73000000, "CardTo", 73009999)
+        InsertRow(New cLoyaltySchemeCardRange, "SchemeNo", 7399, "CardFrom", 73010000, "CardTo", 73019999)
         Dim objRanges As New cLoyaltySchemeCardRange
         Dim objRange As cLoyaltySchemeCardRangeRec = objRanges.GetSchemeFromCard("73009999")
         Assert.Equal(7301L, objRange.m_lSchemeNo)
@@ -104,7 +104,7 @@ Public Class MasterDataTests
     <Fact>
     Public Sub PluIsSavedWithItsPricesAndLoadedAgain()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cPlu, "PluNo", 7401, "Description", "Latte", "SalesGroupNo", 71, "Flag1", cRecordset.ConvertFlagToDecimal(True, False, True),
+        InsertRow(New cPlu, "PluNo", 7401, "Description", "Latte", "SalesGroupNo", 71, "Flag1", cRecordset.ConvertFlagToDecimal(True, False, True),
                "TaxCode", 2, "AltKPDescription", "LAT", "MinOpenValue", 1.5, "IsMealDeal", True, "ShelfLife", 3)
         ' A fresh load: the compact engine reads the PLU columns by position.
         Dim objPlus As New cPlu
@@ -143,10 +143,10 @@ Public Class MasterDataTests
     <Fact>
     Public Sub PluOptionsInfoAndVariantsAreFoundByPlu()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cPluOptions, "PluNo", 7402, "GroupGUID", "g-7402", "ButtonNo", 4)
-        AddRow(New cPluInfo, "PluNo", 7402, "PluNotes", "Contains nuts", "PluImage", "latte.png")
-        AddRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7401)
-        AddRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7403)
+        InsertRow(New cPluOptions, "PluNo", 7402, "GroupGUID", "g-7402", "ButtonNo", 4)
+        InsertRow(New cPluInfo, "PluNo", 7402, "PluNotes", "Contains nuts", "PluImage", "latte.png")
+        InsertRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7401)
+        InsertRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7403)
         Dim objOptions As New cPluOptions
         objOptions.Cache()
         Assert.Equal("g-7402", objOptions.FindCache(7402).m_szGroupGUID)
@@ -179,7 +179,7 @@ Public Class MasterDataTests
         Assert.Equal(1.24, cTaxGroupsDetail.cTaxGroupsDetailRec.RoundTaxValue(1.231, cTaxRatesRec.eRoundMethod.eRoundedUp))
         Assert.Equal(1.23, cTaxGroupsDetail.cTaxGroupsDetailRec.RoundTaxValue(1.239, cTaxRatesRec.eRoundMethod.eDiscarded))
 
-        AddRow(New cTaxRates, "TaxNo", 7901, "Description", "Hot food", "TaxRate", 17.25, "RoundMethod", cTaxRatesRec.eRoundMethod.e54Method, "ShiftTaxRate1", 5)
+        InsertRow(New cTaxRates, "TaxNo", 7901, "Description", "Hot food", "TaxRate", 17.25, "RoundMethod", cTaxRatesRec.eRoundMethod.e54Method, "ShiftTaxRate1", 5)
         objLine.m_lTaxNo = 7901
         Dim objTax As cTaxGroupsDetail.cTaxGroupsDetailRec.cCalcTaxResult = objLine.CalcTax(10, True, 0)
         Assert.Equal(17.25, objTax.m_dTaxRateUsed)
@@ -198,11 +198,11 @@ Public Class MasterDataTests
     <Fact>
     Public Sub TaxGroupAddsEachTierOnTheBaseAndTheTaxOfEarlierTiers()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cTaxRates, "TaxNo", 7902, "Description", "Service", "TaxRate", 10)
-        AddRow(New cTaxRates, "TaxNo", 7903, "Description", "City", "TaxRate", 5)
-        AddRow(New cTaxGroupsDetail, "TaxGroupNo", 79, "TaxOrder", 1, "LineNum", 1, "TaxNo", 7902, "AddOn", True)
-        AddRow(New cTaxGroupsDetail, "TaxGroupNo", 79, "TaxOrder", 2, "LineNum", 1, "TaxNo", 7903, "AddOn", True)
-        AddRow(New cTaxGroupsHeader, "TaxGroupNo", 79, "Description", "Room service")
+        InsertRow(New cTaxRates, "TaxNo", 7902, "Description", "Service", "TaxRate", 10)
+        InsertRow(New cTaxRates, "TaxNo", 7903, "Description", "City", "TaxRate", 5)
+        InsertRow(New cTaxGroupsDetail, "TaxGroupNo", 79, "TaxOrder", 1, "LineNum", 1, "TaxNo", 7902, "AddOn", True)
+        InsertRow(New cTaxGroupsDetail, "TaxGroupNo", 79, "TaxOrder", 2, "LineNum", 1, "TaxNo", 7903, "AddOn", True)
+        InsertRow(New cTaxGroupsHeader, "TaxGroupNo", 79, "Description", "Room service")
         Dim objGroup As cTaxGroupsHeader.cTaxGroupsHeaderRec = New cTaxGroupsHeader().FindCache(79)
         Dim colTaxes As cCollection = objGroup.CalcTax(100, False, 0)
         Assert.Equal(10D, CType(colTaxes.Item("7902"), cTaxRatesRec).m_dTotalAddOnTax)

@@ -8,9 +8,9 @@ Public Class PrinterTests
     Public Sub KitchenPrinterSlotsMapToPrintersAndFollowARedirectFile()
         Dim szPath As String = TestDatabase.AppPath
         ' Bit 9 of PrinterFlags1 is "cut after each item", which the back office sets.
-        AddRow(New cPrinters, "PrinterNo", 7901, "Description", "Grill", "IPAddress", "127.0.0.1",
+        InsertRow(New cPrinters, "PrinterNo", 7901, "Description", "Grill", "IPAddress", "127.0.0.1",
                "PrinterFlags1", cRecordset.ConvertFlagToDecimal(False, True, False, False, False, False, False, False, True))
-        AddRow(New cPrinters, "PrinterNo", 7902, "Description", "Bar")
+        InsertRow(New cPrinters, "PrinterNo", 7902, "Description", "Bar")
         Dim objPrinters As New cPrinters
         objPrinters.Cache()
         Dim objGrill As cPrintersRec = objPrinters.FindCache(7901)
@@ -48,8 +48,8 @@ Public Class PrinterTests
     <Fact>
     Public Sub PrintGroupsRouteToKitchenPrintersAndSortByPrintOrder()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cPrintGroup, "PrintGroupNo", 7980, "Description", "Mains", "KPFlag", cRecordset.ConvertFlagToDecimal(False, True), "PrintOrder", 2)
-        AddRow(New cPrintGroup, "PrintGroupNo", 7990, "Description", "Starters", "JournalText", "STARTERS", "PrintOrder", 1)
+        InsertRow(New cPrintGroup, "PrintGroupNo", 7980, "Description", "Mains", "KPFlag", cRecordset.ConvertFlagToDecimal(False, True), "PrintOrder", 2)
+        InsertRow(New cPrintGroup, "PrintGroupNo", 7990, "Description", "Starters", "JournalText", "STARTERS", "PrintOrder", 1)
         Dim objGroups As New cPrintGroup
         objGroups.Cache()
         Dim objMains As cPrintGroupRec = objGroups.FindCache(7980)
@@ -65,9 +65,9 @@ Public Class PrinterTests
     <Fact>
     Public Sub ReceiptDesignRowsCollectTheirFieldsByColumn()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cReceiptDesignHead, "TemplateNo", 79, "Description", "Narrow", "Zone1Row", 1, "Zone2Row", 4, "Zone1Height", 3, "TotalCols", 32)
+        InsertRow(New cReceiptDesignHead, "TemplateNo", 79, "Description", "Narrow", "Zone1Row", 1, "Zone2Row", 4, "Zone1Height", 3, "TotalCols", 32)
         For Each arrField() As Object In {New Object() {1, 1, "Date", 1}, New Object() {1, 20, "Time", 2}, New Object() {1, 1, "Again", 1}}
-            AddRow(New cReceiptDesignDet, "TemplateNo", 79, "ObjectRow", arrField(0), "ObjectCol", arrField(1), "ObjectText", arrField(2), "Zone", arrField(3), "DoubleWidth", 1)
+            InsertRow(New cReceiptDesignDet, "TemplateNo", 79, "ObjectRow", arrField(0), "ObjectCol", arrField(1), "ObjectText", arrField(2), "Zone", arrField(3), "DoubleWidth", 1)
         Next
         Dim objHeads As New cReceiptDesignHead
         Assert.True(objHeads.Find(79))

@@ -6,13 +6,13 @@ Public Class ProductGroupTests
     <Fact>
     Public Sub PluPrinterFlagsFollowItsSalesMajorAndPrimaryGroups()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cPrimaryGroups, "PrimaryGroupNo", 75, "Description", "Drinks", "PrinterFlags", 4)
-        AddRow(New cMajorGroups, "MajorGroupNo", 76, "Description", "Hot drinks", "PrimaryGroupNo", 75, "PrinterFlags", 2)
-        AddRow(New cSalesGroups, "SalesGroupNo", 77, "Description", "Coffee", "MajorGroupNo", 76, "PrinterFlags", 1)
+        InsertRow(New cPrimaryGroups, "PrimaryGroupNo", 75, "Description", "Drinks", "PrinterFlags", 4)
+        InsertRow(New cMajorGroups, "MajorGroupNo", 76, "Description", "Hot drinks", "PrimaryGroupNo", 75, "PrinterFlags", 2)
+        InsertRow(New cSalesGroups, "SalesGroupNo", 77, "Description", "Coffee", "MajorGroupNo", 76, "PrinterFlags", 1)
         Call New cPrimaryGroups().Cache()
         Call New cMajorGroups().Cache()
         Call New cSalesGroups().Cache()
-        AddRow(New cPlu, "PluNo", 7501, "Description", "Mocha", "SalesGroupNo", 77, "PrinterFlags", 8,
+        InsertRow(New cPlu, "PluNo", 7501, "Description", "Mocha", "SalesGroupNo", 77, "PrinterFlags", 8,
                "UsePrinterControlFlags", cPluRec.eUsePrinterControlFlags.eUSEMAJORGROUP)
         Dim objPlu As cPluRec = New cPlu().FindCache(7501)
         Assert.Equal(2L, objPlu.PrinterControlFlags.Flag)
@@ -54,10 +54,10 @@ Public Class ProductGroupTests
     <Fact>
     Public Sub PluAllergensAnswerACustomersDietRequirements()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cDietaryRequirements, "Offset", 7511, "Description", "Milk free", "InUse", True)
-        AddRow(New cDietaryRequirements, "Offset", 7512, "Description", "Nut free", "InUse", True)
-        AddRow(New cPLUAllergens, "PLU", 7510, "Offset", 7511, "ContainsAllergens", "Yes", "IsAllergenPresent", "May contain")
-        AddRow(New cPLUAllergens, "PLU", 7510, "Offset", 7513, "ContainsAllergens", "No", "IsAllergenPresent", "Yes")
+        InsertRow(New cDietaryRequirements, "Offset", 7511, "Description", "Milk free", "InUse", True)
+        InsertRow(New cDietaryRequirements, "Offset", 7512, "Description", "Nut free", "InUse", True)
+        InsertRow(New cPLUAllergens, "PLU", 7510, "Offset", 7511, "ContainsAllergens", "Yes", "IsAllergenPresent", "May contain")
+        InsertRow(New cPLUAllergens, "PLU", 7510, "Offset", 7513, "ContainsAllergens", "No", "IsAllergenPresent", "Yes")
         Call New cDietaryRequirements().Cache()
         Dim objAllergens As New cPLUAllergens
         objAllergens.Cache()
@@ -73,12 +73,12 @@ Public Class ProductGroupTests
     <Fact>
     Public Sub CondimentOptionsOfferAPluItsStoredChoiceAndSaveANewOne()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cCondimentOptionsSections, "Offset", 7600, "SectionNo", 1, "Description", "Milk")
+        InsertRow(New cCondimentOptionsSections, "Offset", 7600, "SectionNo", 1, "Description", "Milk")
         For Each arrButton() As Object In {New Object() {1, "Whole", 11}, New Object() {2, "Skimmed", 12}, New Object() {3, "", 0}}
-            AddRow(New cCondimentOptionsDetail, "Offset", 7600, "SectionNo", 1, "RowNo", 1, "ButtonNo", arrButton(0),
+            InsertRow(New cCondimentOptionsDetail, "Offset", 7600, "SectionNo", 1, "RowNo", 1, "ButtonNo", arrButton(0),
                    "KeyText", arrButton(1), "KeyOffset", arrButton(2), "GroupGUID", "g-7600")
         Next
-        AddRow(New cPluOptions, "PluNo", 7601, "GroupGUID", "g-7600", "ButtonNo", 2)
+        InsertRow(New cPluOptions, "PluNo", 7601, "GroupGUID", "g-7600", "ButtonNo", 2)
         Dim objDetails As New cCondimentOptionsDetail
         objDetails.Cache()
         Assert.Equal("Skimmed", objDetails.FindCache(7600, 1, 1, 2).KeyText)
@@ -126,8 +126,8 @@ Public Class ProductGroupTests
     <Fact>
     Public Sub PromptGroupsAndCountdownGroupsAreFoundByNumber()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cPrompGroupsHead, "PromptGroupNo", 7700, "Description", "Size", "DialogPrompt", "Which size?", "Flags1", cRecordset.ConvertFlagToDecimal(False, True))
-        AddRow(New cPrompGroupsDetail, "PromptGroupNo", 7700, "LineNum", 1, "ButtonText", "Large", "ButtonType", cPrompGroupsDetail.ePromptType.eReplaceWithPlu, "ButtonOffset", 7701)
+        InsertRow(New cPrompGroupsHead, "PromptGroupNo", 7700, "Description", "Size", "DialogPrompt", "Which size?", "Flags1", cRecordset.ConvertFlagToDecimal(False, True))
+        InsertRow(New cPrompGroupsDetail, "PromptGroupNo", 7700, "LineNum", 1, "ButtonText", "Large", "ButtonType", cPrompGroupsDetail.ePromptType.eReplaceWithPlu, "ButtonOffset", 7701)
         Dim objHeads As New cPrompGroupsHead
         objHeads.Cache()
         Dim objGroup As cPrompGroupsHead.cPrompGroupsHeadRec = objHeads.FindCache(7700)
@@ -143,9 +143,9 @@ Public Class ProductGroupTests
         Assert.Equal(7701L, objLine.m_lOffset)
         Assert.Equal("Replace Plu", objLine.PromptTypeDesc)
 
-        AddRow(New cPluCountDownGroups, "Offset", 7710, "Description", "Desserts")
-        AddRow(New cPLUCountDownGroupsDet, "Offset", 7710, "PluNo", 7711)
-        AddRow(New cPLUCountDownGroupsDet, "Offset", 7710, "PluNo", 7712)
+        InsertRow(New cPluCountDownGroups, "Offset", 7710, "Description", "Desserts")
+        InsertRow(New cPLUCountDownGroupsDet, "Offset", 7710, "PluNo", 7711)
+        InsertRow(New cPLUCountDownGroupsDet, "Offset", 7710, "PluNo", 7712)
         Call New cPluCountDownGroups().Cache()
         Dim objMembers As New cPLUCountDownGroupsDet
         objMembers.Cache()
@@ -158,14 +158,14 @@ Public Class ProductGroupTests
     <Fact>
     Public Sub UpSellRulesSuggestTheShowItemsOfTheRulesASaleTriggers()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cSalesGroups, "SalesGroupNo", 78, "Description", "Sauces")
-        AddRow(New cPlu, "PluNo", 7801, "Description", "Chips", "SalesGroupNo", 78)
-        AddRow(New cPlu, "PluNo", 7802, "Description", "Ketchup", "SalesGroupNo", 78)
-        AddRow(New cPlu, "PluNo", 7803, "Description", "Drink", "SalesGroupNo", 79)
-        AddRow(New cUpSellRulesHead, "RuleNo", 7800, "Description", "With chips", "ChangeRule", False, "MaxItemsToShow", 4)
-        AddRow(New cUpSellRulesDet, "RuleNo", 7800, "RuleCat", cUpSellRulesDetRec.eRuleCat.eApplyiesTo, "RuleType", cUpSellRulesDetRec.eRuleType.ePLU, "RuleOffset", 7801)
-        AddRow(New cUpSellRulesDet, "RuleNo", 7800, "RuleCat", cUpSellRulesDetRec.eRuleCat.eShowItems, "RuleType", cUpSellRulesDetRec.eRuleType.eSalesGroup, "RuleOffset", 78)
-        AddRow(New cUpSellRulesDet, "RuleNo", 7800, "RuleCat", cUpSellRulesDetRec.eRuleCat.eShowItems, "RuleType", cUpSellRulesDetRec.eRuleType.ePLU, "RuleOffset", 7803)
+        InsertRow(New cSalesGroups, "SalesGroupNo", 78, "Description", "Sauces")
+        InsertRow(New cPlu, "PluNo", 7801, "Description", "Chips", "SalesGroupNo", 78)
+        InsertRow(New cPlu, "PluNo", 7802, "Description", "Ketchup", "SalesGroupNo", 78)
+        InsertRow(New cPlu, "PluNo", 7803, "Description", "Drink", "SalesGroupNo", 79)
+        InsertRow(New cUpSellRulesHead, "RuleNo", 7800, "Description", "With chips", "ChangeRule", False, "MaxItemsToShow", 4)
+        InsertRow(New cUpSellRulesDet, "RuleNo", 7800, "RuleCat", cUpSellRulesDetRec.eRuleCat.eApplyiesTo, "RuleType", cUpSellRulesDetRec.eRuleType.ePLU, "RuleOffset", 7801)
+        InsertRow(New cUpSellRulesDet, "RuleNo", 7800, "RuleCat", cUpSellRulesDetRec.eRuleCat.eShowItems, "RuleType", cUpSellRulesDetRec.eRuleType.eSalesGroup, "RuleOffset", 78)
+        InsertRow(New cUpSellRulesDet, "RuleNo", 7800, "RuleCat", cUpSellRulesDetRec.eRuleCat.eShowItems, "RuleType", cUpSellRulesDetRec.eRuleType.ePLU, "RuleOffset", 7803)
         Call New cPlu().Cache()
         Call New cUpSellRulesHead().Cache()
         Call New cUpSellRulesDet().Cache()

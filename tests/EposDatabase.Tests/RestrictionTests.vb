@@ -8,10 +8,10 @@ Public Class RestrictionTests
     Public Sub TimeAndDateRestrictionsAllowOnlyInsideTheirWindows()
         Dim szPath As String = TestDatabase.AppPath
         Dim eMacros As cTimeRestrictionsRec.eNumRestrictionTypes = cTimeRestrictionsRec.eNumRestrictionTypes.eMacros
-        AddRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7900, "LineNum", 1, "Mon", True, "Enabled", True, "StartTime", "17:00", "EndTime", "2300")
+        InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7900, "LineNum", 1, "Mon", True, "Enabled", True, "StartTime", "17:00", "EndTime", "2300")
         ' Friday night runs past midnight into Saturday.
-        AddRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7900, "LineNum", 2, "Fri", True, "Enabled", True, "StartTime", "22:00", "EndTime", "02:00")
-        AddRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7901, "LineNum", 1, "Tue", True, "Enabled", False, "StartTime", "09:00", "EndTime", "10:00")
+        InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7900, "LineNum", 2, "Fri", True, "Enabled", True, "StartTime", "22:00", "EndTime", "02:00")
+        InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7901, "LineNum", 1, "Tue", True, "Enabled", False, "StartTime", "09:00", "EndTime", "10:00")
         Dim objTimes As New cTimeRestrictions
         objTimes.Cache()
         Assert.True(objTimes.IsAllowed(eMacros, 7900, New DateTime(2024, 3, 4, 18, 0, 0)))
@@ -24,7 +24,7 @@ Public Class RestrictionTests
         Assert.Equal(2, objTimes.GetRestrictions(eMacros, 7900).Count)
 
         Dim eRear As cDateRestrictionsRec.eNumRestrictionTypes = cDateRestrictionsRec.eNumRestrictionTypes.eRearImages
-        AddRow(New cDateRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "LineNum", 1, "Enabled", True,
+        InsertRow(New cDateRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "LineNum", 1, "Enabled", True,
                "DateFrom", New DateTime(2024, 12, 1), "DateTo", New DateTime(2024, 12, 26))
         Dim objDates As New cDateRestrictions
         objDates.Cache()
@@ -39,8 +39,8 @@ Public Class RestrictionTests
     Public Sub TillSeatingAreaAndPriceLevelRestrictionsNameWhereAnItemMayGo()
         Dim szPath As String = TestDatabase.AppPath
         Dim eRear As cTillRestrictionsRec.eNumRestrictionTypes = cTillRestrictionsRec.eNumRestrictionTypes.eRearImages
-        AddRow(New cTillRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "TerminalNo", 2)
-        AddRow(New cTillRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "TerminalNo", 5)
+        InsertRow(New cTillRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "TerminalNo", 2)
+        InsertRow(New cTillRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "TerminalNo", 5)
         Dim objTills As New cTillRestrictions
         objTills.Cache()
         Assert.True(objTills.IsAllowed(eRear, 7900, 5))
@@ -56,9 +56,9 @@ Public Class RestrictionTests
         Assert.Equal("Not Allowed In Seating Area Seating Area 1", objResult.m_szError)
         Assert.True(objAreas.IsAllowed(cSeatingAreaRestrictionsRec.eNumRestrictionTypes.eMedias, 7900, 2).m_bOK)
 
-        AddRow(New cAdjustMentGroups, "AdjustMentNo", 7950, "Description", "No happy hour")
-        AddRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7950, "LineNum", 1, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU, "LinkOffset", 0, "IsExclusion", False, "ModifierNo", 0)
-        AddRow(New cPriceLevelRestrictions, "RestrictionType", cPriceLevelRestrictionsRec.eNumRestrictionTypes.eAdjustmentGroups, "TypeOffset", 7950, "PriceLevel", 3)
+        InsertRow(New cAdjustMentGroups, "AdjustMentNo", 7950, "Description", "No happy hour")
+        InsertRow(New cAdjustMentGroupsDetail, "AdjustMentNo", 7950, "LineNum", 1, "LinkType", cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU, "LinkOffset", 0, "IsExclusion", False, "ModifierNo", 0)
+        InsertRow(New cPriceLevelRestrictions, "RestrictionType", cPriceLevelRestrictionsRec.eNumRestrictionTypes.eAdjustmentGroups, "TypeOffset", 7950, "PriceLevel", 3)
         Call New cPriceLevelRestrictions().Cache()
         Dim objGroup As cAdjustMentGroupsRec = New cAdjustMentGroups().FindCache(7950)
         Assert.True(objGroup.BelongsToBasket(7951, 0, 0, 0, False, 1).m_bOK)
@@ -80,7 +80,7 @@ Public Class RestrictionTests
         objEvent.m_EventNo = 7902
         objEvent.m_EventType = cTimedEventRec.eEventTypes.SuppressEFTCharitableDonation
         Assert.True(objEvents.Save(objEvent))
-        AddRow(New cLocationsRestrict, "LocationNo", 79, "RestrictType", cLocationsRestrict.eRestrictType.eNumTimedEvents, "Offset", 7900)
+        InsertRow(New cLocationsRestrict, "LocationNo", 79, "RestrictType", cLocationsRestrict.eRestrictType.eNumTimedEvents, "Offset", 7900)
         Call New cLocationsRestrict().Cache()
         objEvents.Cache()
 

@@ -7,7 +7,7 @@ Public Class SeatingTests
     <Fact>
     Public Sub SeatingAreasAndTablePlansAreFoundByNumberAndTableReference()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cSeatingAreas, "AreaNo", 79, "Description", "Terrace", "PriceLevelNo", 2, "Flags1", cRecordset.ConvertFlagToDecimal(False, True, True))
+        InsertRow(New cSeatingAreas, "AreaNo", 79, "Description", "Terrace", "PriceLevelNo", 2, "Flags1", cRecordset.ConvertFlagToDecimal(False, True, True))
         Dim objAreas As New cSeatingAreas
         objAreas.Cache()
         Assert.Equal("Seating Area 1", objAreas.FindCache(1).Description)
@@ -16,12 +16,12 @@ Public Class SeatingTests
         Assert.True(objTerrace.PromptForName)
         Assert.True(objTerrace.PromptForPhone)
         Assert.False(objTerrace.PromptForLoyaltyCard)
-        AddRow(New cSeatingAreaDefaultKeyboards, "AreaNo", 79, "LineNum", 2, "KeyboardNo", 7900)
+        InsertRow(New cSeatingAreaDefaultKeyboards, "AreaNo", 79, "LineNum", 2, "KeyboardNo", 7900)
         Assert.Equal(7900L, New cSeatingAreaDefaultKeyboards().FindCache(79, 2).m_lKeyboardNo)
 
-        AddRow(New cTablePlanHead, "LevelNo", 79, "Description", "Upstairs", "ScreenWidth", 1024, "ScreenHeight", 768, "IgnoreTableReservations", True)
-        AddRow(New cTablePlanDet, "LevelNo", 79, "TableNo", 7901, "ResTableRef", "T-A", "TableType", 0, "SeatsAccross", 4)
-        AddRow(New cTablePlanDet, "LevelNo", 79, "TableNo", 7902, "Description", "Window")
+        InsertRow(New cTablePlanHead, "LevelNo", 79, "Description", "Upstairs", "ScreenWidth", 1024, "ScreenHeight", 768, "IgnoreTableReservations", True)
+        InsertRow(New cTablePlanDet, "LevelNo", 79, "TableNo", 7901, "ResTableRef", "T-A", "TableType", 0, "SeatsAccross", 4)
+        InsertRow(New cTablePlanDet, "LevelNo", 79, "TableNo", 7902, "Description", "Window")
         Dim objHeads As New cTablePlanHead
         objHeads.Cache()
         Assert.Equal("Upstairs", objHeads.FindCache(79).Description)
@@ -67,8 +67,8 @@ Public Class SeatingTests
     <Fact>
     Public Sub ReservationsAreFoundByTableAndBookingsPurgedByDate()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cReservation, "TableNo", 7901, "CustomerName", "Smith", "Status", cReservationRec.eStatus.eHolding, "Covers", 6)
-        AddRow(New cReservation, "TableNo", 7902, "CustomerName", "Brown", "Status", cReservationRec.eStatus.eNone, "Covers", 2)
+        InsertRow(New cReservation, "TableNo", 7901, "CustomerName", "Smith", "Status", cReservationRec.eStatus.eHolding, "Covers", 6)
+        InsertRow(New cReservation, "TableNo", 7902, "CustomerName", "Brown", "Status", cReservationRec.eStatus.eNone, "Covers", 2)
         Dim objReservations As New cReservation
         Assert.True(objReservations.FindReservation(7901, cReservationRec.eStatus.eHolding, True))
         Dim objHolding As New cReservationRec
@@ -84,8 +84,8 @@ Public Class SeatingTests
         Assert.Equal(7901L, objReservations.LongValue("TableNo"))
         objReservations.Close()
 
-        AddRow(New cTableBookings, "BookingRef", "b-7901", "Tables", "7901", "ArivalDateTime", New DateTime(2020, 5, 1, 20, 0, 0), "Covers", 2)
-        AddRow(New cTableBookings, "BookingRef", "b-7902", "Tables", "7902", "ArivalDateTime", New DateTime(2099, 5, 1, 20, 0, 0), "Covers", 2)
+        InsertRow(New cTableBookings, "BookingRef", "b-7901", "Tables", "7901", "ArivalDateTime", New DateTime(2020, 5, 1, 20, 0, 0), "Covers", 2)
+        InsertRow(New cTableBookings, "BookingRef", "b-7902", "Tables", "7902", "ArivalDateTime", New DateTime(2099, 5, 1, 20, 0, 0), "Covers", 2)
         Dim objBookings As New cTableBookings
         objBookings.Purge(New DateTime(2021, 1, 1))
         Assert.False(objBookings.Find("BookingRef='b-7901'", True))

@@ -7,8 +7,8 @@ Public Class TenderTests
     <Fact>
     Public Sub ForeignTenderTakesItsRateAndCardSchemesSwapToTheirTender()
         Dim szPath As String = TestDatabase.AppPath
-        AddRow(New cMedia, "MediaNo", 7201, "Description", "Euro", "MediaType", cMediaRec.eNumMediaTypes.DIDIXGIFTCARD, "OtherCurrency", True)
-        AddRow(New cMedia, "MediaNo", 7202, "Description", "Amex", "MediaType", cMediaRec.eNumMediaTypes.EFT)
+        InsertRow(New cMedia, "MediaNo", 7201, "Description", "Euro", "MediaType", cMediaRec.eNumMediaTypes.DIDIXGIFTCARD, "OtherCurrency", True)
+        InsertRow(New cMedia, "MediaNo", 7202, "Description", "Amex", "MediaType", cMediaRec.eNumMediaTypes.EFT)
         Dim objMedias As New cMedia
         objMedias.Cache()
         Assert.Equal("Euro", objMedias.FindMediaType(cMediaRec.eNumMediaTypes.DIDIXGIFTCARD).Description)
@@ -27,7 +27,7 @@ Public Class TenderTests
         Assert.Equal(-8.0, objEuro.TenderAmountExact(10, dRounding, True), 9)
         Assert.Equal(9.0, objEuro.TenderAmountNext100(10.2D, False), 9)
 
-        AddRow(New cEFTCardMappings, "MappingNo", 7203, "MediaString", "AMEX", "MediaNo", 7202, "Flags1", cRecordset.ConvertFlagToDecimal(True))
+        InsertRow(New cEFTCardMappings, "MappingNo", 7203, "MediaString", "AMEX", "MediaNo", 7202, "Flags1", cRecordset.ConvertFlagToDecimal(True))
         Dim objMappings As New cEFTCardMappings
         objMappings.Cache()
         Assert.Equal(7202L, objMappings.CheckSwapMedia(szPath, "Amex Corporate", cLog.eLogType.eBillManager).m_lSwapMedia)

@@ -17,7 +17,7 @@ Public Class TerminalTests
         Assert.True(objIrc.FindOnlineEcrs(79, True))
         objIrc.Close()
         ' A terminal another till wrote is not in this till's cache until looked up.
-        AddRow(New cIRCFile With {.IgnoreUpdateCache = True}, "EcrNo", 78, "Description", "Till 78")
+        InsertRow(New cIRCFile With {.IgnoreUpdateCache = True}, "EcrNo", 78, "Description", "Till 78")
         Assert.Null(objIrc.FindCache(78))
         Assert.Equal("Till 78", objIrc.FindCache2(78).Description)
         Assert.True(objIrc.RemoveTerminal(78))
