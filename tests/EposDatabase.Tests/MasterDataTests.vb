@@ -1,6 +1,6 @@
 ''' <summary>
-''' Issue 6 and J16 to J19, J22 to J26: the master data tables and their own jobs, through the
-''' table classes as the host calls them. Keys 7000-7999.
+''' Issue 6, J16 and J18: the data classes written for the build (adjustment groups, barcodes, card
+''' ranges, printer text), a PLU with its prices and parts, and tax. Keys 7000-7999.
 ''' </summary>
 Public Class MasterDataTests
 
