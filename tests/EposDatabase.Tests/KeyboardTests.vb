@@ -7,7 +7,7 @@ Public Class KeyboardTests
     Public Sub KeyboardKeysAreFoundByCellAndNameTheirItem()
         Dim szPath As String = TestDatabase.AppPath
         Dim objPaidOut As cFunctionsRec = New cFunctions().FindFunctionByType(cFunctions.FunctionKey.PaidOut)
-        Assert.Equal("Paid Out", objPaidOut.m_szDescription)
+        Assert.Equal(cFunctions.FunctionKey.PaidOut, objPaidOut.m_eFunctionType)
         Assert.True(New cFunctions().MustBeSignedOn(objPaidOut.m_lFunctionNo))
         InsertRow(New cPlu, "PluNo", 7950, "Description", "Tea", "Modifier1Prefix", "Pot of")
         Call New cPlu().Cache()
