@@ -447,7 +447,7 @@ Public Class cPLUCountDownGroupsDet
 
                                                 End Try
                                             End If
-                                            dtSale = cUtilities.MakeDate(lYear, lMonth, lDay, lHour, lMin, lSec)
+                                            dtSale = cUtilities.MakeDate(lDay, lMonth, lYear, lHour, lMin, lSec)
                                             Me.Fields(objFieldInfo.FieldName) = dtSale
                                         End If
                                     Case cFieldInfo.enumdbFieldType.BitField

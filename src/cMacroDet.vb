@@ -130,7 +130,7 @@ Public Class cMacroDet
 
                                                 End Try
                                             End If
-                                            Dim dteValue As Date = cUtilities.MakeDate(iYear, iMon, iDay, iHours, iMins, iSeconds)
+                                            Dim dteValue As Date = cUtilities.MakeDate(iDay, iMon, iYear, iHours, iMins, iSeconds)
                                             Fields(objField.FieldName, Nothing) = dteValue
                                         End If
                                     Case cFieldInfo.enumdbFieldType.BitField

@@ -157,7 +157,7 @@ Public Class cReportsKeybDet
                                                         End Try
                                                     End If
                                                     Dim dt As Date
-                                                    dt = cUtilities.MakeDate(iYear, iMonth, iDay, iHour, iMinute, iSecond)
+                                                    dt = cUtilities.MakeDate(iDay, iMonth, iYear, iHour, iMinute, iSecond)
                                                     Fields(objField.FieldName) = dt
                                                 End If
                                             Case cFieldInfo.enumdbFieldType.BitField

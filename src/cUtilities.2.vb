@@ -61,10 +61,8 @@ Partial Public Class cUtilities
 			Next
 		Next
 
-		' This is always 2. Ceiling(8 * 0.6) is 5, 5 / 2 is 2.5, Ceiling gives 3, and 5 - 3 is 2.
-		' So two bytes are dropped from the end whatever the input length. An empty input leaves
-		' no bytes, and RemoveRange then throws ArgumentOutOfRangeException.
-		Dim count As Integer = 5 - System.Math.Ceiling(System.Math.Ceiling(8 * 0.6) / 2)
+		' The padding bytes of a short last group are dropped: n characters carry n * 5 \ 8 bytes.
+		Dim count As Integer = outBytes.Count - Data.Length * 5 \ 8
 		outBytes.RemoveRange(outBytes.Count - count, count)
 
 		Return outBytes.ToArray()
@@ -958,7 +956,7 @@ Partial Public Class cUtilities
 #End Region
 
 #Region "Url Encode "
-    Private Shared unreservedChars As String
+    Private Shared unreservedChars As String = "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ0123456789-_.~"
 
     ''' <summary>
     ''' Characters not in unreservedChars become "%" followed by their UTF-16 code in at least two

@@ -986,7 +986,7 @@ Partial Public Class cUtilities
                 ' places.
                 dRes = dValueExVat * (dRate / 100)      'Only calculate tax if currently Tax is applicable
             Else
-                dRes = dValueExVat
+                dRes = 0
             End If
         End If
         Return Math.Round(dRes, 6)

@@ -50,7 +50,6 @@ Partial Public Class cUtilities
                 objTDate.m_iBusHour = iBusDateHour
                 objTDate.m_dtEnd = dtStart
                 objTDate.m_dtStart = objTDate.m_dtEnd.AddDays(-1)
-                objTDate.m_dtEnd = objTDate.m_dtEnd.AddSeconds(-1)
                 If (objTDate.InRange(dtDateTime)) Then
                     Return (objTDate.DateOnly)
                 End If

@@ -352,6 +352,7 @@ Public Class cZIPUtilitiy
                     objMyZipEntry = objMyZipInputStream.GetNextEntry
                 Catch ex As Exception
                     objRet.m_szError = "Failed To Get MyZipEntry: " & ex.Message
+                    objRet.m_bError = True
                 End Try
                 If objRet.m_bError = False Then
                     While Not (objMyZipEntry Is Nothing)
