@@ -137,7 +137,7 @@ Public Class cBatchReportsDet
                                                 End Try
                                             End If
 
-                                            dat = cUtilities.MakeDate(lYear, lMonth, lDay, lHour, lMin, lSec)
+                                            dat = cUtilities.MakeDate(lDay, lMonth, lYear, lHour, lMin, lSec)
                                             Me.Fields(fld.FieldName) = dat
                                         Case cFieldInfo.enumdbFieldType.BitField
                                             ' Only the exact text "1" is True. "True", "Y", "0"
