@@ -416,6 +416,9 @@ Public Class cLog
           Catch ex As Exception
           End Try
         End SyncLock
+        If Not String.IsNullOrEmpty(m_szLogToIP) Then
+          Call New cLogToIP(szMessage, m_szLogToIP).Start()
+        End If
 
       End If
     End If

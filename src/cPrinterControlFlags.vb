@@ -112,7 +112,7 @@ Public Class cPrinterControlFlags
     End Property
 
     Public Sub InitFlags(ByVal objRecSet As cRecordset, ByVal szField As String)
-        m_lFlag = objRecSet.Fields(szField).Value
+        m_lFlag = objRecSet.LongValue(szField)
 
         ' The argument order decides which bit feeds which option. Bold comes before
         ' bold-when-condiment, and UnderDescription comes before Consolidate, unlike the field
