@@ -1,16 +1,28 @@
+Imports System.Net
+Imports System.Net.Sockets
+
 ''' <summary>
-''' Card swipes, keyboard wedges, scanners and serial readers: D11 to D15, D20 to D24.
+''' Card swipes, keyboard wedges, scanners and serial readers: D11 to D15, D20, and the decoders of
+''' the driver readers D21 to D23.
 ''' </summary>
 Public Class InputDeviceTests
 
     ''' <summary>
+    ''' Calls a decoder the class keeps to itself (its bytes would come from a port or a driver).
+    ''' </summary>
+    Private Shared Function CallHidden(ByVal objTarget As Object, ByVal szMethod As String, ByVal ParamArray arrArgs As Object()) As Object
+        Return objTarget.GetType().GetMethod(szMethod, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(objTarget, arrArgs)
+    End Function
+
+
+    ''' <summary>
     ''' Saves one card rule through the table as the rule editor does (rule numbers 9101 up).
     ''' </summary>
-    Private Shared Sub AddRule(ByVal lRuleNo As Long, ByVal eType As cMagCardConfig.eNumCardTypes, ByVal szContains As String, ByVal iStart As Integer, ByVal iEnd As Integer, ByVal iOffsetStart As Integer, ByVal iOffsetEnd As Integer)
+    Private Shared Sub AddRule(ByVal lRuleNo As Long, ByVal eType As cMagCardConfig.eNumCardTypes, ByVal szContains As String, ByVal iStart As Integer, ByVal iEnd As Integer, ByVal iOffsetStart As Integer, ByVal iOffsetEnd As Integer, Optional ByVal lRangeFrom As Long = 0, Optional ByVal lRangeTo As Long = 0)
         Dim objTable As New cMagCardConfig
         Assert.True(objTable.Open("Select * From MagCardConfig Where RuleNo=" & lRuleNo, False))
         If objTable.EOF Then objTable.AddNew() Else objTable.Edit()
-        For Each szField As String In New String() {"TrackNo", "TrackForOffset", "ReaderType", "TrackForOffset2", "OffsetStartCheck2", "OffsetEndCheck2", "OffsetRangeFrom", "OffsetRangeTo", "TrackForVLAN", "VLANStartCheck", "VLANEndCheck", "FixedLengthOf", "NFCEncoding"}
+        For Each szField As String In New String() {"TrackNo", "TrackForOffset", "ReaderType", "TrackForOffset2", "OffsetStartCheck2", "OffsetEndCheck2", "TrackForVLAN", "VLANStartCheck", "VLANEndCheck", "FixedLengthOf", "NFCEncoding"}
             objTable.Fields(szField) = 0
         Next
         objTable.Fields("RuleNo") = lRuleNo
@@ -22,6 +34,8 @@ Public Class InputDeviceTests
         objTable.Fields("OffsetStartCheck") = iOffsetStart
         objTable.Fields("OffsetEndCheck") = iOffsetEnd
         objTable.Fields("RuleDisabled") = False
+        objTable.Fields("OffsetRangeFrom") = lRangeFrom
+        objTable.Fields("OffsetRangeTo") = lRangeTo
         Assert.True(objTable.Update())
         objTable.Close()
     End Sub
@@ -31,6 +45,7 @@ Public Class InputDeviceTests
         Dim szPath As String = TestDatabase.AppPath
         AddRule(9101, cMagCardConfig.eNumCardTypes.eClerkLogon, "777", 1, 3, 4, 8)
         AddRule(9102, cMagCardConfig.eNumCardTypes.eOpenTab, "TAB", 1, 3, 4, 6)
+        AddRule(9103, cMagCardConfig.eNumCardTypes.eSellPlu, "", 0, 0, 0, 0, 1000, 1999)
         Dim objConfig As New cMagCardConfig
         objConfig.Cache()
         Dim objEcr As New cECRRec
@@ -46,6 +61,15 @@ Public Class InputDeviceTests
         Assert.Equal("042", objManual.m_arrValidRules(0).m_szOffset)
         Assert.True(objConfig.CheckManualEntry("XYZ042", cMagCardConfig.eNumCardTypes.eOpenTab, objEcr).m_bError)
         Assert.Equal(1, cMagCardConfig.ActiveRuleCount(cMagCardConfig.eNumCardTypes.eOpenTab))
+
+        ' A rule without a contains string takes any card whose offset is in its range.
+        szT2 = "1500"
+        Assert.Equal(9103L, objConfig.GetCardType(szPath, cKeyboardWedge.ReaderTypes.eScanner, szT1, szT2, szT3, objEcr, cMagCardConfig.eNumCardTypes.eNone).m_lRuleNo)
+        szT2 = "2500"
+        Assert.Equal(cMagCardConfig.eNumCardTypes.eNone, objConfig.GetCardType(szPath, cKeyboardWedge.ReaderTypes.eScanner, szT1, szT2, szT3, objEcr, cMagCardConfig.eNumCardTypes.eNone).m_eCardType)
+        Assert.Equal("2500", objConfig.OffsetString)
+        Assert.Equal(9103L, objConfig.GetRuleFromNumberRange(cMagCardConfig.eNumCardTypes.eSellPlu, "1999").m_lRuleNo)
+        Assert.Null(objConfig.GetRuleFromNumberRange(cMagCardConfig.eNumCardTypes.eSellPlu, "2000"))
     End Sub
 
     <Fact>
@@ -79,12 +103,13 @@ Public Class InputDeviceTests
     End Sub
 
     <Fact>
-    Public Sub OpenRoutesHoneywellScansAndWedgeSwipesToTheOpenInstance()
+    Public Sub OpenRoutesScannerReadsAndWedgeSwipesToTheOpenInstance()
         Dim szPath As String = TestDatabase.AppPath
-        For Each objDevice As Object() In {New Object() {cExternalDevicesRec.eDeviceType.eScanner1, cExternalDevicesRec.eCommsMode.eHoneywellDriver}, New Object() {cExternalDevicesRec.eDeviceType.eMSR, cExternalDevicesRec.eCommsMode.eKeyboard}}
+        For Each objDevice As Object() In {New Object() {cExternalDevicesRec.eDeviceType.eScanner1, cExternalDevicesRec.eCommsMode.eHoneywellDriver}, New Object() {cExternalDevicesRec.eDeviceType.eMSR, cExternalDevicesRec.eCommsMode.eKeyboard}, New Object() {cExternalDevicesRec.eDeviceType.eScanner2, cExternalDevicesRec.eCommsMode.eOPOS}}
             Dim objRec As New cExternalDevicesRec
             objRec.m_eDeviceType = objDevice(0)
             objRec.m_eCommsMode = objDevice(1)
+            objRec.OPOSPort = "Dev2Scanner"
             Assert.True(objRec.UpdateDatabase())
         Next
         Dim objOpen As cKeyboardInput.cOpenPortsResult = cKeyboardInput.Open(szPath)
@@ -97,15 +122,203 @@ Public Class InputDeviceTests
         Try
             Dim objScanner As HoneywellDriver.cHoneywellDriver = GetType(cKeyboardInput).GetProperty("m_objHoneyWellScanner1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
             Assert.True(objScanner.SimulateScan("5012345678900"))
-            objInstance.ProcessStream(";4444333322221111=2512?" & vbCr, True, False)
+            objInstance.ProcessStream(";77712345=2512?" & vbCr, True, False)
+            Assert.True(CType(Global.Opos.OposDevice.Find("Dev2Scanner"), Global.Opos.OposScanner).SimulateScan("96385074"))
+            Dim dtEnd As DateTime = Now.AddSeconds(5)
+            While arrPackets.Count < 3 AndAlso Now < dtEnd
+                Threading.Thread.Sleep(20)
+            End While
         Finally
             cKeyboardInput.Close(True)
         End Try
-        Assert.Equal(2, arrPackets.Count)
+        Assert.Equal(3, arrPackets.Count)
+        Assert.Equal("96385074", arrPackets(2)(1))
         Assert.Equal(cKeyboardWedge.ReaderTypes.eScanner, arrPackets(0).SwipeType)
         Assert.Equal("5012345678900", arrPackets(0)(1))
         Assert.Equal(cKeyboardWedge.ReaderTypes.eMagCard, arrPackets(1).SwipeType)
-        Assert.Equal("4444333322221111", arrPackets(1).NoneTypeOffset)
+        Assert.Equal("77712345", arrPackets(1).NoneTypeOffset)
+
+        ' The swipe is a clerk card: its rule cuts the clerk's swipe code from it.
+        AddRule(9101, cMagCardConfig.eNumCardTypes.eClerkLogon, "777", 1, 3, 4, 8)
+        Dim objClerks As New cClerk
+        Assert.True(objClerks.Open("Select * From Clerks Where ClerkID=9101", False))
+        If objClerks.EOF Then objClerks.AddNew() Else objClerks.Edit()
+        objClerks.Fields("ClerkID") = 9101
+        objClerks.Fields("Description") = "Dev2 Clerk"
+        objClerks.Fields("SwipeCardCode") = "12345"
+        Assert.True(objClerks.Update())
+        objClerks.Close()
+        Dim objClerk As cKeyboardInput.cGetClerkResult = objInstance.GetClerk(arrPackets(1).SwipeType, arrPackets(1)(1), arrPackets(1)(2), arrPackets(1)(3), New cECRRec)
+        Assert.Equal("9101", objClerk.m_szReturnString)
+        Assert.Equal("Card 4444 Not Found", objInstance.GetClerk(cKeyboardWedge.ReaderTypes.eMagCard, "", "4444", "", New cECRRec).m_szError)
+    End Sub
+
+    <Fact>
+    Public Sub SerialPacketIsCutBetweenItsMarkers()
+        Dim objPacket As New cSerialPortEx.cGetPacketResult
+        objPacket.StartMarker = 2
+        objPacket.EndMarker = 3
+        objPacket.Encoder = cUtilities.EncodingFormat.eAscII
+        objPacket.AddData(New Byte() {0, 2, Asc("W"), 4, Asc("1")}, 5)
+        Assert.False(objPacket.PacketComplete)
+        objPacket.AddData(New Byte() {Asc("2"), 3, 13}, 3)
+        Assert.True(objPacket.PacketComplete)
+        Assert.Equal("W" & ChrW(4) & "12", objPacket.Data)
+        Assert.Equal("12", objPacket(2))
+        Assert.Equal(12.0, objPacket.ReplyDouble(2))
+        Assert.Equal("", objPacket(3))
+
+        ' A port that is not open reads nothing.
+        Dim objPort As New cSerialPortEx("InputDeviceTests", IO.Path.GetTempPath())
+        Assert.Equal(cSerialPortEx.eErrorCode.eDisconnected, objPort.GetPacket(1, 2, 3, cUtilities.EncodingFormat.eAscII).m_eErrorCode)
+    End Sub
+
+    <Fact>
+    Public Sub SerialProximityReaderDecodesCardFrames()
+        Dim objReader As New cSerialProximityReader(IO.Path.GetTempPath(), False)
+        Dim arrJ2 As New List(Of Byte) From {1, &H73, &H30, &H31, &H41, &H30, 2, &H4D, &H30, &H30}
+        arrJ2.AddRange(Text.Encoding.ASCII.GetBytes("1A2B"))
+        arrJ2.Add(3)
+        arrJ2.Add(CByte(cUtilities.CalcBCC(arrJ2.ToArray()) Or &H20))
+        Dim objCard As New cProximityReaders.cGetCardDataResult
+        objCard.m_arrBytes = arrJ2.ToArray()
+        CallHidden(objReader, "DecodeData", objCard)
+        Assert.False(objCard.m_bError)
+        Assert.Equal("6699", objCard.AllTrackData)
+
+        arrJ2(arrJ2.Count - 1) = arrJ2(arrJ2.Count - 1) Xor CByte(1)
+        objCard = New cProximityReaders.cGetCardDataResult
+        objCard.m_arrBytes = arrJ2.ToArray()
+        CallHidden(objReader, "DecodeData", objCard)
+        Assert.Equal("Invalid Checksum", objCard.m_szError)
+
+        objCard = New cProximityReaders.cGetCardDataResult
+        objCard.m_arrBytes = New Byte() {2, &H25, &H30, &H30, &H41, &H42, &H3F, 3, &H55}
+        CallHidden(objReader, "DecodeData", objCard)
+        Assert.Equal("171", objCard.AllTrackData)
+
+        Assert.Equal("Port Not Open", objReader.GetCardData(False).m_szError)
+        Dim objRec As New cExternalDevicesRec
+        objRec.m_eCommsMode = cExternalDevicesRec.eCommsMode.eSerial
+        objRec.m_iComPort = 250
+        objRec.m_iBaudRate = 9600
+        Assert.True(objReader.ConnectToReader(objRec).m_bError)
+        objReader.CloseReader()
+    End Sub
+
+    <Fact>
+    Public Sub VerifonePedReadsACardOverItsLoopbackPorts()
+        Dim objSale As New TcpListener(IPAddress.Loopback, 25000)
+        Dim objProgress As New TcpListener(IPAddress.Loopback, 25001)
+        objSale.Start()
+        objProgress.Start()
+        Dim objPed As New cMagSwipeVerifonePort
+        Dim szCard As String = Nothing
+        Dim arrMessages As New List(Of String)
+        Dim objDone As New Threading.ManualResetEvent(False)
+        AddHandler objPed.OnProgressMessageRecieved, Sub(s, e)
+                                                         SyncLock arrMessages
+                                                             arrMessages.Add(e.MessageString)
+                                                         End SyncLock
+                                                     End Sub
+        AddHandler objPed.OnCardDataRecieved, Sub(s, e)
+                                                  szCard = e.CardString
+                                                  objDone.Set()
+                                              End Sub
+        Try
+            objPed.OpenPort("Swipe", "Card", "", IO.Path.GetTempPath())
+            Using objProgressClient As TcpClient = objProgress.AcceptTcpClient(), objSaleClient As TcpClient = objSale.AcceptTcpClient()
+                Dim objSaleStream As NetworkStream = objSaleClient.GetStream()
+                objSaleStream.ReadTimeout = 5000
+                Dim arrCommand(99) As Byte
+                Dim iRead As Integer = objSaleStream.Read(arrCommand, 0, arrCommand.Length)
+                Assert.Equal("GDET,0,0,0" & vbCrLf, Text.Encoding.ASCII.GetString(arrCommand, 0, iRead))
+                objSaleStream.Write(New Byte() {6}, 0, 1)
+                Dim arrProgress As Byte() = Text.Encoding.ASCII.GetBytes("GDET,A,1,INSERT CARD" & vbLf)
+                objProgressClient.GetStream().Write(arrProgress, 0, arrProgress.Length)
+                Threading.Thread.Sleep(300)
+                Dim arrReply As Byte() = Text.Encoding.ASCII.GetBytes("0,4444333322221111,0,1" & vbCrLf)
+                objSaleStream.Write(arrReply, 0, arrReply.Length)
+                Assert.True(objDone.WaitOne(10000))
+            End Using
+        Finally
+            objSale.Stop()
+            objProgress.Stop()
+        End Try
+        Assert.Equal("4444333322221111", szCard)
+        Assert.Equal(New String() {"INSERT CARD"}, arrMessages.ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub VerifoneClosePortCancelsTheWaitOnThePed()
+        Dim objSale As New TcpListener(IPAddress.Loopback, 25000)
+        Dim objProgress As New TcpListener(IPAddress.Loopback, 25001)
+        objSale.Start()
+        objProgress.Start()
+        Dim objPed As New cMagSwipeVerifonePort
+        Dim bCard As Boolean = False
+        AddHandler objPed.OnCardDataRecieved, Sub(s, e) bCard = True
+        Try
+            objPed.OpenPort("Swipe", "Card", "", IO.Path.GetTempPath())
+            Using objProgressClient As TcpClient = objProgress.AcceptTcpClient(), objSaleClient As TcpClient = objSale.AcceptTcpClient()
+                Dim objReader As New IO.StreamReader(objSaleClient.GetStream())
+                objSaleClient.ReceiveTimeout = 5000
+                Assert.Equal("GDET,0,0,0", objReader.ReadLine())
+                objSaleClient.GetStream().WriteByte(6)
+                Threading.Thread.Sleep(400)
+                objPed.ClosePort()
+                Assert.Equal("CONTTXN,54,,", objReader.ReadLine())
+            End Using
+        Finally
+            objSale.Stop()
+            objProgress.Stop()
+        End Try
+        Assert.False(bCard)
+    End Sub
+
+    <Fact>
+    Public Sub DriverCardDecodersReadTheirTracks()
+        ' Sharp UP-X500: status, length and data bytes a track, data offset by &H20 and &H30.
+        Dim arrSharp(117) As Byte
+        arrSharp(2) = 4
+        For i As Integer = 0 To 3
+            arrSharp(3 + i) = CByte(Asc("B123"(i)) - &H20)
+        Next
+        arrSharp(79) = CByte(cSharpX500MagReader.cTrackResult.cTrackData.eTrackStatus.eNoTrack)
+        Dim objSharp As New cSharpX500MagReader.cTrackResult
+        Assert.True(objSharp.Decode(arrSharp))
+        Assert.Equal("B123", objSharp.m_arrTrackData(0).m_szData)
+        Assert.Equal(cSharpX500MagReader.cTrackResult.cTrackData.eTrackStatus.eNoTrack, objSharp.m_arrTrackData(1).m_eStatus)
+
+        ' Micros workstation: track 2 status at byte 81, its 4-bit data from byte 82; 255 skips a track.
+        Dim arrMicros(228) As Byte
+        arrMicros(2) = 255
+        arrMicros(121) = 255
+        For i As Integer = 0 To 4
+            arrMicros(82 + i) = CByte({4, 4, 9, 1, 15}(i))
+        Next
+        Dim arrSectors As String() = New cMicrosComms().DecodeCardData(arrMicros)
+        Assert.Equal("255", arrSectors(0))
+        Assert.Equal("0", arrSectors(3))
+        Assert.StartsWith("4491?", arrSectors(4))
+        Assert.Equal("5", arrSectors(5))
+
+        ' Zonal i700: the raw bits of track 2, five a character with odd parity, then the LRC.
+        Dim objBits As New Text.StringBuilder
+        Dim iLrc As Integer = 0
+        For Each iValue As Integer In {11, 4, 4, 9, 1, 15, -1}
+            If iValue < 0 Then iValue = iLrc Else iLrc = iLrc Xor iValue
+            Dim iOnes As Integer = 0
+            For iBit As Integer = 0 To 3
+                objBits.Append((iValue >> iBit) And 1)
+                iOnes += (iValue >> iBit) And 1
+            Next
+            objBits.Append(If(iOnes Mod 2 = 0, "1", "0"))
+        Next
+        Dim objDecoder As New cZonalMagReader.MsrDataDecoder
+        Assert.Equal("4491", CallHidden(objDecoder, "DecodeTrack2", Text.Encoding.ASCII.GetBytes("000" & objBits.ToString)))
+        objBits(7) = If(objBits(7) = "1"c, "0"c, "1"c)
+        Assert.Equal("", CallHidden(objDecoder, "DecodeTrack2", Text.Encoding.ASCII.GetBytes(objBits.ToString)))
     End Sub
 
 End Class
