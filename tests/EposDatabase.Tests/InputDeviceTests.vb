@@ -206,73 +206,63 @@ Public Class InputDeviceTests
         objReader.CloseReader()
     End Sub
 
-    <Fact>
-    Public Sub VerifonePedReadsACardOverItsLoopbackPorts()
+    ''' <summary>
+    ''' Plays the PED's sale service on its two loopback ports: takes both connections, checks the
+    ''' listen command, acknowledges it, then hands over to the test's part of the talk.
+    ''' </summary>
+    Private Shared Sub TalkToPed(ByVal objPed As cMagSwipeVerifonePort, ByVal fnTalk As Action(Of IO.StreamReader, NetworkStream, NetworkStream))
         Dim objSale As New TcpListener(IPAddress.Loopback, 25000)
         Dim objProgress As New TcpListener(IPAddress.Loopback, 25001)
         objSale.Start()
         objProgress.Start()
-        Dim objPed As New cMagSwipeVerifonePort
-        Dim szCard As String = Nothing
-        Dim arrMessages As New List(Of String)
-        Dim objDone As New Threading.ManualResetEvent(False)
-        AddHandler objPed.OnProgressMessageRecieved, Sub(s, e)
-                                                         SyncLock arrMessages
-                                                             arrMessages.Add(e.MessageString)
-                                                         End SyncLock
-                                                     End Sub
-        AddHandler objPed.OnCardDataRecieved, Sub(s, e)
-                                                  szCard = e.CardString
-                                                  objDone.Set()
-                                              End Sub
         Try
             objPed.OpenPort("Swipe", "Card", "", IO.Path.GetTempPath())
             Using objProgressClient As TcpClient = objProgress.AcceptTcpClient(), objSaleClient As TcpClient = objSale.AcceptTcpClient()
-                Dim objSaleStream As NetworkStream = objSaleClient.GetStream()
-                objSaleStream.ReadTimeout = 5000
-                Dim arrCommand(99) As Byte
-                Dim iRead As Integer = objSaleStream.Read(arrCommand, 0, arrCommand.Length)
-                Assert.Equal("GDET,0,0,0" & vbCrLf, Text.Encoding.ASCII.GetString(arrCommand, 0, iRead))
-                objSaleStream.Write(New Byte() {6}, 0, 1)
-                Dim arrProgress As Byte() = Text.Encoding.ASCII.GetBytes("GDET,A,1,INSERT CARD" & vbLf)
-                objProgressClient.GetStream().Write(arrProgress, 0, arrProgress.Length)
-                Threading.Thread.Sleep(300)
-                Dim arrReply As Byte() = Text.Encoding.ASCII.GetBytes("0,4444333322221111,0,1" & vbCrLf)
-                objSaleStream.Write(arrReply, 0, arrReply.Length)
-                Assert.True(objDone.WaitOne(10000))
+                objSaleClient.ReceiveTimeout = 5000
+                Dim objReader As New IO.StreamReader(objSaleClient.GetStream())
+                Assert.Equal("GDET,0,0,0", objReader.ReadLine())
+                objSaleClient.GetStream().WriteByte(6)
+                fnTalk(objReader, objSaleClient.GetStream(), objProgressClient.GetStream())
             End Using
         Finally
             objSale.Stop()
             objProgress.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub VerifonePedReadsACardOverItsLoopbackPorts()
+        Dim objPed As New cMagSwipeVerifonePort
+        Dim szCard As String = Nothing
+        Dim arrMessages As New List(Of String)
+        Dim objDone As New Threading.ManualResetEvent(False)
+        AddHandler objPed.OnProgressMessageRecieved, Sub(s, e) arrMessages.Add(e.MessageString)
+        AddHandler objPed.OnCardDataRecieved, Sub(s, e)
+                                                  szCard = e.CardString
+                                                  objDone.Set()
+                                              End Sub
+        TalkToPed(objPed, Sub(objReader, objSale, objProgress)
+                              Dim arrProgress As Byte() = Text.Encoding.ASCII.GetBytes("GDET,A,1,INSERT CARD" & vbLf)
+                              objProgress.Write(arrProgress, 0, arrProgress.Length)
+                              Threading.Thread.Sleep(300)
+                              Dim arrReply As Byte() = Text.Encoding.ASCII.GetBytes("0,4444333322221111,0,1" & vbCrLf)
+                              objSale.Write(arrReply, 0, arrReply.Length)
+                              Assert.True(objDone.WaitOne(10000))
+                          End Sub)
         Assert.Equal("4444333322221111", szCard)
         Assert.Equal(New String() {"INSERT CARD"}, arrMessages.ToArray())
     End Sub
 
     <Fact>
     Public Sub VerifoneClosePortCancelsTheWaitOnThePed()
-        Dim objSale As New TcpListener(IPAddress.Loopback, 25000)
-        Dim objProgress As New TcpListener(IPAddress.Loopback, 25001)
-        objSale.Start()
-        objProgress.Start()
         Dim objPed As New cMagSwipeVerifonePort
         Dim bCard As Boolean = False
         AddHandler objPed.OnCardDataRecieved, Sub(s, e) bCard = True
-        Try
-            objPed.OpenPort("Swipe", "Card", "", IO.Path.GetTempPath())
-            Using objProgressClient As TcpClient = objProgress.AcceptTcpClient(), objSaleClient As TcpClient = objSale.AcceptTcpClient()
-                Dim objReader As New IO.StreamReader(objSaleClient.GetStream())
-                objSaleClient.ReceiveTimeout = 5000
-                Assert.Equal("GDET,0,0,0", objReader.ReadLine())
-                objSaleClient.GetStream().WriteByte(6)
-                Threading.Thread.Sleep(400)
-                objPed.ClosePort()
-                Assert.Equal("CONTTXN,54,,", objReader.ReadLine())
-            End Using
-        Finally
-            objSale.Stop()
-            objProgress.Stop()
-        End Try
+        TalkToPed(objPed, Sub(objReader, objSale, objProgress)
+                              Threading.Thread.Sleep(400)
+                              objPed.ClosePort()
+                              Assert.Equal("CONTTXN,54,,", objReader.ReadLine())
+                          End Sub)
         Assert.False(bCard)
     End Sub
 
