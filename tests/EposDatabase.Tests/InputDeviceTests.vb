@@ -77,7 +77,7 @@ Public Class InputDeviceTests
         Dim objWedge As New cKeyboardWedge
         Dim arrPackets As New List(Of cKeyboardInput.PacketRecievedEventArgs)
         AddHandler objWedge.OnPacketRecieved, Sub(s, e) arrPackets.Add(e)
-        objWedge.Open("wedge", TestDatabase.AppPath)
+        objWedge.Open("wedge", IO.Path.GetTempPath())
         objWedge.MSRCommsMode = cExternalDevicesRec.eCommsMode.eKeyboard
         objWedge.Scanner1CommsMode = cExternalDevicesRec.eCommsMode.eKeyboard
         objWedge.ProcessStream("%B1234^NAME^2512?;1234=2512?" & vbCrLf, True, False)
@@ -100,6 +100,21 @@ Public Class InputDeviceTests
         objWedge.Close(False)
         Assert.Equal(3, arrPackets.Count)
         Assert.Equal("99887766=2512", arrPackets(2)(2))
+
+        ' Dallas keys raise only with the Dallas reader on the keyboard; other keys are keys or
+        ' unhandled data.
+        Dim arrOther As New List(Of String)
+        AddHandler objWedge.OnKeyPress, Sub(s, e) arrOther.Add("key " & e.GetChar)
+        AddHandler objWedge.OnUnHandledData, Sub(s, e) arrOther.Add("data " & e.UnhandledData)
+        objWedge.ProcessStream("a""0123456789?" & vbCr, True, False)
+        Assert.Equal(3, arrPackets.Count)
+        objWedge.DallasCommsMode = cExternalDevicesRec.eCommsMode.eKeyboard
+        objWedge.ProcessStream("a""0123456789?" & vbCr, True, False)
+        Assert.Equal(cKeyboardWedge.ReaderTypes.eDallasKeyOn, arrPackets(3).SwipeType)
+        Assert.Equal("0123456789", arrPackets(3)(1))
+        objWedge.ProcessStream("7", True, False)
+        objWedge.ProcessStream("12#", True, False)
+        Assert.Equal(New String() {"key 7", "data 12#"}, arrOther.ToArray())
     End Sub
 
     <Fact>
