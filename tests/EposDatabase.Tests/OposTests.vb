@@ -125,7 +125,7 @@ Public Class OposTests
             Assert.Equal(0, objCombo.Items.Count)
             Assert.Equal(New String() {"Opos.POSPrinter"}, cOpos.GetCCODescriptions(cOpos.cOposDevice.eOposDeviceType.ePOSPrinter).ToArray())
         Finally
-            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("Software\WOW6432Node\OLEforRetail")
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(szKey)
         End Try
     End Sub
 
