@@ -1,0 +1,93 @@
+''' <summary>
+''' The store data the sale tests ring up, kept in their own number range (5000-5999): a 20%
+''' VAT rate (tax 51) in tax group 51 linked to sales group 5001, PLUs 5001 (4.50), 5002
+''' (1.25) and 5003 (2.00) with its adjustments, clerk 5001 and terminal 51. AddPlu rings a PLU the way a host's key press does.
+''' </summary>
+Public Module SaleBuilder
+
+    Public Const PLU_BURGER As Long = 5001
+    Public Const PLU_COLA As Long = 5002
+    Public Const PLU_FRIES As Long = 5003
+    Public Const ADJ_FRIES As Integer = 5001
+    Public Const ADJ_STAFF As Integer = 5002
+    Public Const SALES_GROUP As Integer = 5001
+    Public Const TAX_NO As Integer = 51
+    Public Const CLERK_ID As Long = 5001
+
+    Private m_bReady As Boolean = False
+
+    ''' <summary>The app path, with the sale data added on first use.</summary>
+    Public Function Setup() As String
+        Dim szPath As String = TestDatabase.AppPath
+        If Not m_bReady Then
+            AddRow(New cTaxRates, "TaxNo=" & TAX_NO, "TaxNo", TAX_NO, "Description", "VAT 20", "TaxRate", 20)
+            AddRow(New cTaxGroupsDetail, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", TAX_NO, "AddOn", False)
+            AddRow(New cTaxGroupsHeader, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "Description", "Standard VAT")
+            AddRow(New cTaxGroupLinks, "LinkTypeOffset=" & SALES_GROUP, "LinkType", CInt(cTaxGroupLinks.eLinkType.eSalesGroup), "LinkTypeOffset", SALES_GROUP, "SeatingArea", 0, "TaxGroup", TAX_NO)
+            AddRow(New cSalesGroups, "SalesGroupNo=" & SALES_GROUP, "SalesGroupNo", SALES_GROUP, "Description", "Sale Tests", "MajorGroupNo", 1)
+            AddPlu(PLU_BURGER, "Burger", 4.5)
+            AddPlu(PLU_COLA, "Cola", 1.25)
+            AddPlu(PLU_FRIES, "Fries", 2)
+            ' Basket 5001 holds the fries; adjustment 5001 takes 0.50 off each order of fries by
+            ' itself, adjustment 5002 is a discount the clerk keys.
+            AddRow(New cAdjustMentGroups, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "Description", "Fries")
+            AddRow(New cAdjustMentGroupsDetail, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "LineNum", 1, "LinkType", CInt(cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU), "LinkOffset", PLU_FRIES)
+            AddRow(New cAdjustmentWatches, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "LineNum", 1, "AdjustMentGroupNo", ADJ_FRIES, "Description", "Fries", _
+                   "RequireMentMethod", CInt(cAdjustmentWatchesItem.eNumReqMethod.eReqMethodOrderXItems), "RequireMentValue", 1, _
+                   "RewardMethod", CInt(cAdjustmentWatchesItem.enumRewardMethod.eNumRewardAmountDiscount), "RewardValue", 0.5)
+            AddRow(New cAdjustments, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "Description", "Fries Deal", "AutoApplyMethod", CInt(cAdjustmentsItem.eAutoApplyMethod.eAutoApply))
+            AddRow(New cAdjustments, "AdjustMentNo=" & ADJ_STAFF, "AdjustMentNo", ADJ_STAFF, "Description", "Staff Discount")
+            AddRow(New cClerk, "ClerkID=" & CLERK_ID, "ClerkID", CLERK_ID, "Description", "Sale Clerk", "SignOnCode", CLERK_ID, "SecurityLevel", 1)
+            m_bReady = True
+        End If
+        Return szPath
+    End Function
+
+    Private Sub AddPlu(ByVal lPluNo As Long, ByVal szDesc As String, ByVal dPrice As Double)
+        AddRow(New cPlu, "PluNo=" & lPluNo, "PluNo", lPluNo, "Description", szDesc, "SalesGroupNo", SALES_GROUP, "TaxCode", TAX_NO)
+        AddRow(New cPluPrices, "PluNo=" & lPluNo, "PluNo", lPluNo, "PriceLevel", 1, "Mod01", dPrice)
+    End Sub
+
+    ''' <summary>Adds one row of name/value pairs unless szWhere already finds one.</summary>
+    Private Sub AddRow(ByVal objTable As cRecordset, ByVal szWhere As String, ParamArray arrPairs() As Object)
+        If Not objTable.Find(szWhere, False) OrElse objTable.EOF Then
+            objTable.AddNew()
+            For i As Integer = 0 To arrPairs.Length - 1 Step 2
+                objTable.Fields(CStr(arrPairs(i))) = arrPairs(i + 1)
+            Next
+            Assert.True(objTable.Update(), objTable.TableName)
+        End If
+        objTable.Close()
+    End Sub
+
+    Public Function Clerk() As cClerkRec
+        Return New cClerk().FindCache(CLERK_ID)
+    End Function
+
+    Public Function Ecr() As cECRRec
+        Dim objEcr As New cECRRec
+        objEcr.EcrNo = 51
+        objEcr.Description = "Sale Till"
+        Return objEcr
+    End Function
+
+    ''' <summary>A clerk's sale on terminal 51, as the host opens one.</summary>
+    Public Function NewSale() As cTransaction
+        Return New cTransaction(cTransaction.eTrackType.eClerk, CLERK_ID, CLERK_ID, 51, False, 1, False, 0)
+    End Function
+
+    ''' <summary>Rings iQty of a PLU at its level 1 price, as a PLU key does.</summary>
+    Public Function RingPlu(ByVal objTrans As cTransaction, ByVal objJournal As CustomControl.CustomJournal, _
+                            ByVal lPluNo As Long, ByVal iQty As Integer) As cTransItem
+        Dim objPlu As cPluRec = New cPlu().FindCache(lPluNo)
+        Dim dPrice As Double = New cPluPrices().FindCache(lPluNo, 1, False).Price(1)
+        Dim objRear As CustomControl.frmRearScreen = Nothing
+        Dim objStatus As CustomControl.StatusBarControl = Nothing
+        Return objTrans.AddPlu(TestDatabase.AppPath, objJournal, "£", iQty, dPrice, objPlu, dPrice * iQty, Clerk(), Ecr(), _
+            String.Empty, Nothing, String.Empty, False, True, objRear, 1, Nothing, Nothing, 0, False, 0, 0, False, False, _
+            String.Empty, 0, 0, 1, Nothing, String.Empty, False, objStatus, String.Empty, False, 1, 0, False, Date.MinValue, _
+            String.Empty, String.Empty, 0, False, String.Empty, False, 1, cTransItem.eAddSource.ePosLink, 0, True, String.Empty, 0, _
+            False, Date.MinValue, False, String.Empty, 1, 0, 0D)
+    End Function
+
+End Module
