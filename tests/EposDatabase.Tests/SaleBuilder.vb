@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The store data the sale tests ring up, kept in their own number range (5000-5999): a 20%
 ''' VAT rate (tax 51) in tax group 51 linked to sales group 5001, PLUs 5001 (4.50), 5002
-''' (1.25) and 5003 (2.00) with its adjustments, clerk 5001 and terminal 51. AddPlu rings a PLU the way a host's key press does.
+''' (1.25) and 5003 (2.00) with its adjustments, clerk 5001, cash media 51 and terminal 51. AddPlu rings a PLU the way a host's key press does.
 ''' </summary>
 Public Module SaleBuilder
 
@@ -10,6 +10,7 @@ Public Module SaleBuilder
     Public Const PLU_FRIES As Long = 5003
     Public Const ADJ_FRIES As Integer = 5001
     Public Const ADJ_STAFF As Integer = 5002
+    Public Const MEDIA_CASH As Integer = 51
     Public Const SALES_GROUP As Integer = 5001
     Public Const TAX_NO As Integer = 51
     Public Const CLERK_ID As Long = 5001
@@ -20,6 +21,8 @@ Public Module SaleBuilder
     Public Function Setup() As String
         Dim szPath As String = TestDatabase.AppPath
         If Not m_bReady Then
+            ' The host makes the folder for the sales writers' process markers at start-up.
+            IO.Directory.CreateDirectory(szPath & "ProcessMarkers")
             AddRow(New cTaxRates, "TaxNo=" & TAX_NO, "TaxNo", TAX_NO, "Description", "VAT 20", "TaxRate", 20)
             AddRow(New cTaxGroupsDetail, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", TAX_NO, "AddOn", False)
             AddRow(New cTaxGroupsHeader, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "Description", "Standard VAT")
@@ -37,6 +40,7 @@ Public Module SaleBuilder
                    "RewardMethod", CInt(cAdjustmentWatchesItem.enumRewardMethod.eNumRewardAmountDiscount), "RewardValue", 0.5)
             AddRow(New cAdjustments, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "Description", "Fries Deal", "AutoApplyMethod", CInt(cAdjustmentsItem.eAutoApplyMethod.eAutoApply))
             AddRow(New cAdjustments, "AdjustMentNo=" & ADJ_STAFF, "AdjustMentNo", ADJ_STAFF, "Description", "Staff Discount")
+            AddRow(New cMedia, "MediaNo=" & MEDIA_CASH, "MediaNo", MEDIA_CASH, "Description", "Sale Cash", "MediaType", CInt(cMediaRec.eNumMediaTypes.CASH), "ChangeMediaNo", MEDIA_CASH)
             AddRow(New cClerk, "ClerkID=" & CLERK_ID, "ClerkID", CLERK_ID, "Description", "Sale Clerk", "SignOnCode", CLERK_ID, "SecurityLevel", 1)
             m_bReady = True
         End If
@@ -68,6 +72,7 @@ Public Module SaleBuilder
         Dim objEcr As New cECRRec
         objEcr.EcrNo = 51
         objEcr.Description = "Sale Till"
+        objEcr.BusinessDate = Date.Today
         Return objEcr
     End Function
 
@@ -88,6 +93,50 @@ Public Module SaleBuilder
             String.Empty, 0, 0, 1, Nothing, String.Empty, False, objStatus, String.Empty, False, 1, 0, False, Date.MinValue, _
             String.Empty, String.Empty, 0, False, String.Empty, False, 1, cTransItem.eAddSource.ePosLink, 0, True, String.Empty, 0, _
             False, Date.MinValue, False, String.Empty, 1, 0, 0D)
+    End Function
+
+    ''' <summary>Tenders dValue of the cash media, as the cash key does.</summary>
+    Public Function PayCash(ByVal objTrans As cTransaction, ByVal objJournal As CustomControl.CustomJournal, ByVal dValue As Double) As cTransItem
+        Dim objCash As cMediaRec = New cMedia().FindCache(MEDIA_CASH)
+        Dim objRear As CustomControl.frmRearScreen = Nothing
+        Return objTrans.AddMedia(objJournal, "£", objCash, dValue, Clerk(), Ecr(), objRear, Nothing, Nothing, 0, String.Empty, 0, Nothing, _
+            Date.MinValue, String.Empty, 0, String.Empty, String.Empty, String.Empty, 0, 0, 0, 0, String.Empty, 1, False, 1, 0, _
+            cTransItem.eAddSource.ePosLink, String.Empty, String.Empty, 0, String.Empty, 0, 0, cKeyboardWedge.ReaderTypes.eUnknown, _
+            String.Empty, String.Empty, FunctionFlags.cRedeemWebVoucher.enumVoucherSystem.eNone, String.Empty, String.Empty, String.Empty, _
+            Date.MinValue, String.Empty, String.Empty, String.Empty, 0, String.Empty)
+    End Function
+
+    ''' <summary>
+    ''' Ends the sale and writes it, as the host's total key does: taxes onto the bill, the final
+    ''' line and send file (EndTransaction), then the report totals and journal (WritePendingSales).
+    ''' Returns the transaction number.
+    ''' </summary>
+    Public Function EndSale(ByVal objTrans As cTransaction, ByVal objJournal As CustomControl.CustomJournal) As Long
+        Dim szPath As String = TestDatabase.AppPath
+        Dim objRear As CustomControl.frmRearScreen = Nothing
+        Dim objClerk As cClerkRec = Clerk()
+        objTrans.CalcTaxes(objJournal, False, 0, cOptionsRec.eTaxCalcSystem.eUseLastTerminalSeatArea, False, True, 0, False, _
+                           Ecr(), "£", objClerk, objRear, Nothing, Nothing, Nothing, "GB")
+        Dim lTransNo As Long = objTrans.GenerateTransactionNo()
+        Dim objEnd As cTransaction.cEndTransactionResult = objTrans.EndTransaction(objJournal, "£", objClerk, Ecr(), objRear, Date.Today, Nothing, Nothing, Nothing, _
+            False, szPath, False, False, lTransNo, True, 0, False, False, False, 0, cTransItem.eAddSource.ePosLink)
+        Assert.False(objEnd.m_bError, objEnd.m_szError)
+        Dim objError As New cPosError
+        Dim objWrite As cTransaction.cWritePendingSalesResult = objTrans.WritePendingSales(szPath, Ecr(), Date.Today, True, False, 0, lTransNo, objClerk, _
+            False, True, objError, String.Empty, 0, False, cLog.eLogType.eCompleteTransaction)
+        Assert.False(objWrite.m_bSalesError OrElse objWrite.m_bJournalError, objError.ErrorMessage)
+        Return lTransNo
+    End Function
+
+    ''' <summary>Level 1 quantity and value of one ReportTotals row of terminal 51 (zeros when none).</summary>
+    Public Function ReportRow(ByVal eReport As cReportTotals.eNumReports, ByVal lOffset As Long, ByVal lSubOffset As Long) As Double()
+        Dim objTotals As New cReportTotals
+        Dim arrRet() As Double = {0, 0}
+        If objTotals.Find("ReportType=" & CInt(eReport) & " AND ReportOffset=" & lOffset & " AND SubReportOffset=" & lSubOffset & " AND TerminalNo=51", True) AndAlso Not objTotals.EOF Then
+            arrRet = {objTotals.DoubleValue("RepQuantityL1"), objTotals.DoubleValue("RepValueL1")}
+        End If
+        objTotals.Close()
+        Return arrRet
     End Function
 
 End Module

@@ -55,4 +55,40 @@ Public Class SaleTests
         Assert.Equal(5D, objTotals.m_dSaleTotal)
     End Sub
 
+    ''' <summary>
+    ''' J35: cash over the total gives change; ending and writing the sale adds it to the PLU and
+    ''' media rows of ReportTotals, appends its lines to Journal/Journal.txt and writes the send file.
+    ''' </summary>
+    <Fact>
+    Public Sub TenderedSaleIsStoredInReportTotalsJournalAndSendFile()
+        Dim szPath As String = SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objSale As cTransaction = SaleBuilder.NewSale()
+        Dim dPluBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1)
+        Dim dCashBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.ConsolidatedMedia, SaleBuilder.MEDIA_CASH, 0)
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 2)
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_COLA, 1)
+        SaleBuilder.PayCash(objSale, objJournal, 20)
+        Dim objRear As frmRearScreen = Nothing
+        objSale.AddChangeLine(objJournal, "£", New cMedia().FindCache(SaleBuilder.MEDIA_CASH), SaleBuilder.Clerk(), SaleBuilder.Ecr(), 9.75, objRear, _
+                              Nothing, Nothing, Nothing, 20D, 10.25D, String.Empty)
+        Dim objTotals As cGetTotalsResult = objSale.GetTotals(False)
+        Assert.Equal(20D, objTotals.m_dTotalTakings)
+        Assert.Equal(9.75D, objTotals.m_dChange)
+
+        SaleBuilder.EndSale(objSale, objJournal)
+
+        Dim dPluAfter() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1)
+        Assert.Equal({2.0, 9.0}, {dPluAfter(0) - dPluBefore(0), Math.Round(dPluAfter(1) - dPluBefore(1), 2)})
+        Dim dCashAfter() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.ConsolidatedMedia, SaleBuilder.MEDIA_CASH, 0)
+        Assert.Equal(10.25, Math.Round(dCashAfter(1) - dCashBefore(1), 2))
+
+        Dim szSep As String = ChrW(31) & objSale.TransactionGUID & ChrW(31)
+        Dim arrLines() As String = IO.File.ReadAllLines(szPath & "Journal/Journal.txt").Where(Function(szLine) szLine.Contains(szSep)).ToArray()
+        Assert.Contains(arrLines, Function(szLine) szLine.Contains("Burger") AndAlso szLine.Contains("£9.00"))
+        Assert.Contains(arrLines, Function(szLine) szLine.Contains("Sale Cash") AndAlso szLine.Contains("£20.00"))
+        Assert.Contains(IO.Directory.GetFiles(szPath & "TransactionsToSend"), _
+                        Function(szFile) IO.File.ReadAllText(szFile).Contains("HDR" & szSep))
+    End Sub
+
 End Class
