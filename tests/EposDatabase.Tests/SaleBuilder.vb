@@ -139,4 +139,16 @@ Public Module SaleBuilder
         Return arrRet
     End Function
 
+    ''' <summary>The lines of Journal/Journal.txt written for this sale.</summary>
+    Public Function JournalLines(ByVal objTrans As cTransaction) As String()
+        Dim szKey As String = ChrW(31) & objTrans.TransactionGUID & ChrW(31)
+        Return IO.File.ReadAllLines(TestDatabase.AppPath & "Journal/Journal.txt").Where(Function(szLine) szLine.Contains(szKey)).ToArray()
+    End Function
+
+    ''' <summary>How far a ReportRow moved since dBefore: quantity and value (to the penny).</summary>
+    Public Function RowChange(ByVal dBefore() As Double, ByVal eReport As cReportTotals.eNumReports, ByVal lOffset As Long, ByVal lSubOffset As Long) As Double()
+        Dim dAfter() As Double = ReportRow(eReport, lOffset, lSubOffset)
+        Return {dAfter(0) - dBefore(0), Math.Round(dAfter(1) - dBefore(1), 2)}
+    End Function
+
 End Module

@@ -78,17 +78,103 @@ Public Class SaleTests
 
         SaleBuilder.EndSale(objSale, objJournal)
 
-        Dim dPluAfter() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1)
-        Assert.Equal({2.0, 9.0}, {dPluAfter(0) - dPluBefore(0), Math.Round(dPluAfter(1) - dPluBefore(1), 2)})
-        Dim dCashAfter() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.ConsolidatedMedia, SaleBuilder.MEDIA_CASH, 0)
-        Assert.Equal(10.25, Math.Round(dCashAfter(1) - dCashBefore(1), 2))
+        Assert.Equal({2.0, 9.0}, SaleBuilder.RowChange(dPluBefore, cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1))
+        Assert.Equal(10.25, SaleBuilder.RowChange(dCashBefore, cReportTotals.eNumReports.ConsolidatedMedia, SaleBuilder.MEDIA_CASH, 0)(1))
 
-        Dim szSep As String = ChrW(31) & objSale.TransactionGUID & ChrW(31)
-        Dim arrLines() As String = IO.File.ReadAllLines(szPath & "Journal/Journal.txt").Where(Function(szLine) szLine.Contains(szSep)).ToArray()
+        Dim arrLines() As String = SaleBuilder.JournalLines(objSale)
         Assert.Contains(arrLines, Function(szLine) szLine.Contains("Burger") AndAlso szLine.Contains("£9.00"))
         Assert.Contains(arrLines, Function(szLine) szLine.Contains("Sale Cash") AndAlso szLine.Contains("£20.00"))
         Assert.Contains(IO.Directory.GetFiles(szPath & "TransactionsToSend"), _
-                        Function(szFile) IO.File.ReadAllText(szFile).Contains("HDR" & szSep))
+                        Function(szFile) IO.File.ReadAllText(szFile).Contains("HDR" & ChrW(31) & objSale.TransactionGUID & ChrW(31)))
+    End Sub
+
+    ''' <summary>
+    ''' J36: an error-corrected line leaves the total, a void corrects the rest; the written sale
+    ''' adds nothing to the PLU rows and counts the correction and the void.
+    ''' </summary>
+    <Fact>
+    Public Sub CorrectedAndVoidedLinesLeaveTheTotals()
+        Dim szPath As String = SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objSale As cTransaction = SaleBuilder.NewSale()
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 1)
+        Dim objCola As cTransItem = SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_COLA, 1)
+        Dim objRear As frmRearScreen = Nothing
+        objSale.ErrorCorrect(szPath, cLog.eLogType.eCompleteTransaction, objJournal, "£", objCola, SaleBuilder.Clerk(), SaleBuilder.Ecr(), Nothing, _
+                             cTransItem.eCorrectionType.eClerkCorrected, objRear, Nothing, Nothing, False, 0, False, False, 0, True, False)
+        Assert.True(objCola.ErrorCorrected)
+        Assert.Equal(4.5D, objSale.GetTotals(False).m_dSaleTotal)
+
+        objSale.VOIDTransaction(szPath, cLog.eLogType.eCompleteTransaction, objJournal, "£", SaleBuilder.Clerk(), SaleBuilder.Ecr(), objRear, Nothing, Nothing, Nothing, 0, 0)
+        Assert.Equal(0D, objSale.GetTotals(False).m_dSaleTotal)
+
+        Dim dPluBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1)
+        Dim dCorrectBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.FunctionCounts, 1, 0)
+        Dim dVoidBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.FunctionCounts, 12, 0)
+        SaleBuilder.EndSale(objSale, objJournal)
+
+        Assert.Equal(dPluBefore, SaleBuilder.ReportRow(cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1))
+        Assert.Equal({-1.0, -1.25}, SaleBuilder.RowChange(dCorrectBefore, cReportTotals.eNumReports.FunctionCounts, 1, 0))
+        Assert.Equal({1.0, -4.5}, SaleBuilder.RowChange(dVoidBefore, cReportTotals.eNumReports.FunctionCounts, 12, 0))
+        Assert.Contains(SaleBuilder.JournalLines(objSale), Function(szLine) szLine.Contains("VOIDED TRANSACTION"))
+    End Sub
+
+    ''' <summary>
+    ''' J36: a back-to-stock refund rings the PLU negative, is paid out in cash and takes the
+    ''' quantity and value off the PLU row.
+    ''' </summary>
+    <Fact>
+    Public Sub RefundTakesThePluOffTheReportTotals()
+        Dim szPath As String = SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objSale As cTransaction = SaleBuilder.NewSale()
+        objSale.RefundFlags.SetRefundType(cTransItem.eRefundType.eRefundBackToStock)
+        Dim objItem As cTransItem = SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 1)
+        Assert.Equal({-1.0, -4.5}, {CDbl(objItem.Quantity), objItem.TotalValue})
+        SaleBuilder.PayCash(objSale, objJournal, -4.5)
+        Assert.Equal(-4.5D, objSale.GetTotals(False).m_dSaleTotal)
+
+        Dim dPluBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1)
+        Dim dRefundBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.RefundReasonsByPlu, 0, SaleBuilder.PLU_BURGER)
+        SaleBuilder.EndSale(objSale, objJournal)
+        Assert.Equal({-1.0, -4.5}, SaleBuilder.RowChange(dPluBefore, cReportTotals.eNumReports.PluBylevel, SaleBuilder.PLU_BURGER, 1))
+        Assert.Equal({-1.0, -4.5}, SaleBuilder.RowChange(dRefundBefore, cReportTotals.eNumReports.RefundReasonsByPlu, 0, SaleBuilder.PLU_BURGER))
+    End Sub
+
+    ''' <summary>
+    ''' J37: a paid-in of 5.00 and a paid-out of 3.00, each settled in cash, and a no-sale are
+    ''' written as their own transactions and counted in ReportTotals.
+    ''' </summary>
+    <Fact>
+    Public Sub PaidInPaidOutAndNoSaleAreCounted()
+        Dim szPath As String = SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objRear As frmRearScreen = Nothing
+
+        Dim objBefore As New Hashtable
+        For Each lOffset As Long In {18, 16, 3}
+            objBefore(lOffset) = SaleBuilder.ReportRow(cReportTotals.eNumReports.FunctionCounts, lOffset, 0)
+        Next
+
+        Dim objPaidIn As cTransaction = SaleBuilder.NewSale()
+        Assert.Equal(5.0, objPaidIn.AddPaidIn(objJournal, "£", 5, 0, "Float", SaleBuilder.Clerk(), SaleBuilder.Ecr(), objRear, Nothing, Nothing, Nothing, String.Empty, 0).TotalValue)
+        SaleBuilder.PayCash(objPaidIn, objJournal, 5)
+        SaleBuilder.EndSale(objPaidIn, objJournal)
+
+        Dim objPaidOut As cTransaction = SaleBuilder.NewSale()
+        Assert.Equal(-3.0, objPaidOut.AddPaidOut(objJournal, "£", 3, 0, "Milk", SaleBuilder.Clerk(), SaleBuilder.Ecr(), objRear, Nothing, Nothing, Nothing, String.Empty, 0, 0).TotalValue)
+        SaleBuilder.PayCash(objPaidOut, objJournal, -3)
+        SaleBuilder.EndSale(objPaidOut, objJournal)
+
+        Dim objNoSale As cTransaction = SaleBuilder.NewSale()
+        objNoSale.AddNoSale(objJournal, "£", SaleBuilder.Clerk(), SaleBuilder.Ecr(), objRear, Nothing, Nothing, Nothing, 1, 0, 0)
+        SaleBuilder.EndSale(objNoSale, objJournal)
+
+        ' FunctionCounts rows: 18 paid-ins, 16 paid-outs, 3 no-sales.
+        For Each arrExpect() As Double In {New Double() {18, 1, 5}, New Double() {16, 1, -3}, New Double() {3, 1, 0}}
+            Assert.Equal({arrExpect(1), arrExpect(2)}, SaleBuilder.RowChange(CType(objBefore(CLng(arrExpect(0))), Double()), cReportTotals.eNumReports.FunctionCounts, CLng(arrExpect(0)), 0))
+        Next
+        Assert.Contains(SaleBuilder.JournalLines(objNoSale), Function(szLine) szLine.Contains("NO SALE"))
     End Sub
 
 End Class
