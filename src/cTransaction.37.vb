@@ -869,14 +869,13 @@ Partial Public Class cTransaction
                     dReducePer = dReducePlu
                 End If
 
+                ' The source line keeps the first share and is reduced by each share split off.
                 If i = 1 Then
                     objShareItemResult.AddMainPLU(objSourcePLUItem)
                 Else
                     objShareItemResult.AddPLU(objSourcePLUItem, dReducePer, i)
+                    ReduceItemValue(objSourcePLUItem, dReducePer)
                 End If
-
-                ' The source line is reduced for every share, including the first.
-                ReduceItemValue(objSourcePLUItem, dReducePer)
 
                 dReducePlu = CDec(dReducePlu - dReducePer)
                 ' The remainder is kept at 2 decimal places after each step.
@@ -884,8 +883,6 @@ Partial Public Class cTransaction
 
 
             Next
-
-            objShareItemResult.AddMainPLU(objSourcePLUItem)
 
             Dim s As cTransItem.eLineTypes
             s = objSourcePLUItem.LineType

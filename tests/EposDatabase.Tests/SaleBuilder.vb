@@ -21,8 +21,10 @@ Public Module SaleBuilder
     Public Function Setup() As String
         Dim szPath As String = TestDatabase.AppPath
         If Not m_bReady Then
-            ' The host makes the folder for the sales writers' process markers at start-up.
+            ' The host makes the folders for the sales writers' process markers and the stored
+            ' tracks at start-up.
             IO.Directory.CreateDirectory(szPath & "ProcessMarkers")
+            IO.Directory.CreateDirectory(szPath & "TrackMaster")
             AddRow(New cTaxRates, "TaxNo=" & TAX_NO, "TaxNo", TAX_NO, "Description", "VAT 20", "TaxRate", 20)
             AddRow(New cTaxGroupsDetail, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", TAX_NO, "AddOn", False)
             AddRow(New cTaxGroupsHeader, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "Description", "Standard VAT")

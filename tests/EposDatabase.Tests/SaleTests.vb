@@ -177,4 +177,56 @@ Public Class SaleTests
         Assert.Contains(SaleBuilder.JournalLines(objNoSale), Function(szLine) szLine.Contains("NO SALE"))
     End Sub
 
+    ''' <summary>
+    ''' J38: table 5001 is stored to its track file and listed in TrackingMaster; found there
+    ''' again, its file gives back the same sale.
+    ''' </summary>
+    <Fact>
+    Public Sub StoredTableIsRecalledFromItsTrackFile()
+        Dim szPath As String = SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objTable As New cTransaction(cTransaction.eTrackType.eTable, 5001, SaleBuilder.CLERK_ID, 51, False, 1, False, 0)
+        SaleBuilder.RingPlu(objTable, objJournal, SaleBuilder.PLU_BURGER, 1)
+        SaleBuilder.RingPlu(objTable, objJournal, SaleBuilder.PLU_COLA, 2)
+        Dim szErr As String = String.Empty
+        Dim szFile As String = objTable.TrackFileName(szPath)
+        Assert.True(objTable.Serialize(szFile, szErr) > 0, szErr)
+        Dim objTracks As New cTrackingMaster
+        Assert.True(objTracks.AddBackupTrack(szFile))
+
+        Assert.True(objTracks.FindTrack(False, 1, cTransaction.eTrackType.eTable, 5001, -1, True, False, False, False, True).m_bFound)
+        Assert.Equal(7D, objTracks.DecimalValue("SubTotal"))
+        Dim objRecalled As cTransaction = cTransaction.Deserialize(szPath & "TrackMaster\" & objTracks.StringValue("TrackFileName") & ".Bin", False, szErr)
+        objTracks.Close()
+        Assert.NotNull(objRecalled)
+        Assert.Equal(objTable.TransactionGUID, objRecalled.TransactionGUID)
+        Assert.Equal(7D, objRecalled.GetTotals(False).m_dSaleTotal)
+        Assert.Equal(3L, objRecalled.GetTotals(False).m_lPluCount)
+    End Sub
+
+    ''' <summary>
+    ''' J39: lines rung on seats 1 and 2 make two bills with their own values; the shared burger
+    ''' split three ways keeps one share on its line and gives two to new lines, the total unchanged.
+    ''' </summary>
+    <Fact>
+    Public Sub SeatsSplitTheBillAndASharedItemIsDividedUp()
+        SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objTable As New cTransaction(cTransaction.eTrackType.eTable, 5002, SaleBuilder.CLERK_ID, 51, False, 1, False, 0)
+        objTable.CurrentSeatNo = 1
+        SaleBuilder.RingPlu(objTable, objJournal, SaleBuilder.PLU_BURGER, 1)
+        objTable.CurrentSeatNo = 2
+        SaleBuilder.RingPlu(objTable, objJournal, SaleBuilder.PLU_COLA, 2)
+        objTable.CurrentSeatNo = 0
+        Dim objShared As cTransItem = SaleBuilder.RingPlu(objTable, objJournal, SaleBuilder.PLU_BURGER, 1)
+        Assert.Equal(2, objTable.BillsFromSeats())
+        Assert.Equal({4.5D, 2.5D}, {objTable.SeatItemValue(1), objTable.SeatItemValue(2)})
+        Assert.Equal(2.5, objTable.RECalcSubtotalForSeat(objJournal, 2, cTransaction.eJournalAddTypes.eAll))
+
+        Dim objShares As cTransaction.cShareItemResult = objTable.ShareItem(TestDatabase.AppPath, SaleBuilder.Clerk(), objShared, 3, SaleBuilder.Ecr())
+        Assert.Equal(1.5, objShared.TotalValue)
+        Assert.Equal({1.5, 1.5}, objShares.m_arrSharedItems.Values.Cast(Of cTransaction.cShareItemResult.cShareItem)() _
+                     .Where(Function(objShare) Not objShare.m_bSource).Select(Function(objShare) objShare.m_objNewPLU.TotalValue))
+    End Sub
+
 End Class
