@@ -229,4 +229,37 @@ Public Class SaleTests
                      .Where(Function(objShare) Not objShare.m_bSource).Select(Function(objShare) objShare.m_objNewPLU.TotalValue))
     End Sub
 
+    ''' <summary>
+    ''' J40: the paid sale as order JSON (its lines through the two-argument AddJSONField), as
+    ''' journal data lines and as transaction XML.
+    ''' </summary>
+    <Fact>
+    Public Sub SaleIsExportedAsOrderJsonJournalDataAndXml()
+        Dim szPath As String = SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objSale As cTransaction = SaleBuilder.NewSale()
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 2)
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_COLA, 1)
+        SaleBuilder.PayCash(objSale, objJournal, 10.25)
+
+        Dim szJson As String = objSale.CreateOrderJSON(String.Empty, String.Empty, objSale.TransactionPos, String.Empty, String.Empty, vbLf, Nothing, True, False, Nothing, 3, _
+            cTransaction.eTrackType.eNone, 0, String.Empty, cKioskOrders.cKioskOrdersRec.eStatusCode.eOrderPaid, String.Empty, String.Empty, Nothing)
+        Dim objOrder As Newtonsoft.Json.Linq.JObject = Newtonsoft.Json.Linq.JObject.Parse(szJson)
+        Assert.Equal(10.25, CDbl(objOrder("saletotal")))
+        Assert.Equal(10.25, CDbl(objOrder("amountpaid")))
+        Assert.Equal(objSale.TransactionGUID, CStr(objOrder("ibsid")))
+        Dim objLines As IEnumerable(Of Newtonsoft.Json.Linq.JToken) = CType(objOrder("transactionitems"), Newtonsoft.Json.Linq.JArray)
+        Dim objBurger As Newtonsoft.Json.Linq.JToken = objLines.First(Function(objLine) CLng(objLine("offset")) = SaleBuilder.PLU_BURGER)
+        Assert.Equal(2, CInt(objBurger("quantity")))
+
+        Dim szData As String = objSale.CreateJournalData(szPath, SaleBuilder.Ecr(), objSale.TransactionPos, vbLf)
+        Assert.Contains(szData.Split(ChrW(10)), Function(szLine) szLine.Contains(ChrW(31) & "Burger" & ChrW(31)))
+
+        Dim szXml As String = String.Concat(objSale.CreateTransactionXML(szPath, "CO", "0001", SaleBuilder.Ecr(), 7, objSale.TransactionPos, vbLf).ToArray())
+        Dim objXml As XElement = XElement.Parse(szXml)
+        Assert.Equal("10.25", objXml.Element("Total").Value)
+        Assert.Equal("7", objXml.Element("TransNo").Value)
+        Assert.Equal({"9.00", "1.25", "10.25"}, objXml.Elements("Item").Select(Function(objItem) objItem.Element("TotalValue").Value))
+    End Sub
+
 End Class
