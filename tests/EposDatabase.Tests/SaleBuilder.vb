@@ -1,7 +1,9 @@
 ''' <summary>
 ''' The store data the sale tests ring up, kept in their own number range (5000-5999): a 20%
-''' VAT rate (tax 51) in tax group 51 linked to sales group 5001, PLUs 5001 (4.50), 5002
-''' (1.25) and 5003 (2.00) with its adjustments, clerk 5001, cash media 51 and terminal 51. AddPlu rings a PLU the way a host's key press does.
+''' VAT rate (tax 51, included in prices) in tax group 51 for sales group 5001 and a 10% sales
+''' tax (52, added on top) for sales group 5002; PLUs 5001 Burger 4.50, 5002 Cola 1.25, 5003
+''' Fries 2.00 (with its adjustments) and 5004 Book 10.00; clerk 5001, cash media 51 and
+''' terminal 51. RingPlu, PayCash and EndSale make the host's calls.
 ''' </summary>
 Public Module SaleBuilder
 
@@ -12,6 +14,9 @@ Public Module SaleBuilder
     Public Const ADJ_STAFF As Integer = 5002
     Public Const MEDIA_CASH As Integer = 51
     Public Const SALES_GROUP As Integer = 5001
+    Public Const PLU_BOOK As Long = 5004
+    Public Const ADDON_SALES_GROUP As Integer = 5002
+    Public Const ADDON_TAX_NO As Integer = 52
     Public Const TAX_NO As Integer = 51
     Public Const CLERK_ID As Long = 5001
 
@@ -30,9 +35,16 @@ Public Module SaleBuilder
             AddRow(New cTaxGroupsHeader, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "Description", "Standard VAT")
             AddRow(New cTaxGroupLinks, "LinkTypeOffset=" & SALES_GROUP, "LinkType", CInt(cTaxGroupLinks.eLinkType.eSalesGroup), "LinkTypeOffset", SALES_GROUP, "SeatingArea", 0, "TaxGroup", TAX_NO)
             AddRow(New cSalesGroups, "SalesGroupNo=" & SALES_GROUP, "SalesGroupNo", SALES_GROUP, "Description", "Sale Tests", "MajorGroupNo", 1)
+            ' Sales group 5002 pays 10% tax on top (tax 52 in group 52, add-on), shown on the journal.
+            AddRow(New cTaxRates, "TaxNo=" & ADDON_TAX_NO, "TaxNo", ADDON_TAX_NO, "Description", "Sales Tax 10", "TaxRate", 10, "Flags1", 1)
+            AddRow(New cTaxGroupsDetail, "TaxGroupNo=" & ADDON_TAX_NO, "TaxGroupNo", ADDON_TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", ADDON_TAX_NO, "AddOn", True)
+            AddRow(New cTaxGroupsHeader, "TaxGroupNo=" & ADDON_TAX_NO, "TaxGroupNo", ADDON_TAX_NO, "Description", "Sales Tax")
+            AddRow(New cTaxGroupLinks, "LinkTypeOffset=" & ADDON_SALES_GROUP, "LinkType", CInt(cTaxGroupLinks.eLinkType.eSalesGroup), "LinkTypeOffset", ADDON_SALES_GROUP, "SeatingArea", 0, "TaxGroup", ADDON_TAX_NO)
+            AddRow(New cSalesGroups, "SalesGroupNo=" & ADDON_SALES_GROUP, "SalesGroupNo", ADDON_SALES_GROUP, "Description", "Sale Tests Taxed", "MajorGroupNo", 1)
             AddPlu(PLU_BURGER, "Burger", 4.5)
             AddPlu(PLU_COLA, "Cola", 1.25)
             AddPlu(PLU_FRIES, "Fries", 2)
+            AddPlu(PLU_BOOK, "Book", 10, ADDON_SALES_GROUP)
             ' Basket 5001 holds the fries; adjustment 5001 takes 0.50 off each order of fries by
             ' itself, adjustment 5002 is a discount the clerk keys.
             AddRow(New cAdjustMentGroups, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "Description", "Fries")
@@ -49,8 +61,8 @@ Public Module SaleBuilder
         Return szPath
     End Function
 
-    Private Sub AddPlu(ByVal lPluNo As Long, ByVal szDesc As String, ByVal dPrice As Double)
-        AddRow(New cPlu, "PluNo=" & lPluNo, "PluNo", lPluNo, "Description", szDesc, "SalesGroupNo", SALES_GROUP, "TaxCode", TAX_NO)
+    Private Sub AddPlu(ByVal lPluNo As Long, ByVal szDesc As String, ByVal dPrice As Double, Optional ByVal iSalesGroup As Integer = SALES_GROUP)
+        AddRow(New cPlu, "PluNo=" & lPluNo, "PluNo", lPluNo, "Description", szDesc, "SalesGroupNo", iSalesGroup, "TaxCode", TAX_NO)
         AddRow(New cPluPrices, "PluNo=" & lPluNo, "PluNo", lPluNo, "PriceLevel", 1, "Mod01", dPrice)
     End Sub
 

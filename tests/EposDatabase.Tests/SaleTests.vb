@@ -30,7 +30,7 @@ Public Class SaleTests
 
     ''' <summary>
     ''' J34: fries trigger adjustment 5001 by themselves (0.50 off); the clerk's 1.00 discount is
-    ''' spread over the lines; both come off the sale total.
+    ''' spread over the lines; both come off the sale total and reach their ReportTotals rows.
     ''' </summary>
     <Fact>
     Public Sub AdjustmentsTriggeredAndKeyedComeOffTheTotal()
@@ -53,6 +53,13 @@ Public Class SaleTests
         Assert.Equal(-1.5D, objTotals.m_dAdjustmentTotal)
         Assert.Equal(5D, objTotals.m_dTotalToPay)
         Assert.Equal(5D, objTotals.m_dSaleTotal)
+
+        Dim dAutoBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_FRIES, 0)
+        Dim dStaffBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_STAFF, 0)
+        SaleBuilder.PayCash(objSale, objJournal, 5)
+        SaleBuilder.EndSale(objSale, objJournal)
+        Assert.Equal({1.0, -0.5}, SaleBuilder.RowChange(dAutoBefore, cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_FRIES, 0))
+        Assert.Equal({1.0, -1.0}, SaleBuilder.RowChange(dStaffBefore, cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_STAFF, 0))
     End Sub
 
     ''' <summary>
@@ -260,6 +267,26 @@ Public Class SaleTests
         Assert.Equal("10.25", objXml.Element("Total").Value)
         Assert.Equal("7", objXml.Element("TransNo").Value)
         Assert.Equal({"9.00", "1.25", "10.25"}, objXml.Elements("Item").Select(Function(objItem) objItem.Element("TotalValue").Value))
+    End Sub
+
+    ''' <summary>
+    ''' J33: tax added on top (sales tax 52 on the book) joins the total to pay; tax included in
+    ''' the price (VAT 51 on the burger) is shown but leaves the total alone.
+    ''' </summary>
+    <Fact>
+    Public Sub AddOnTaxJoinsTheTotalAndIncludedTaxDoesNot()
+        SaleBuilder.Setup()
+        Dim objJournal As New CustomJournal
+        Dim objSale As cTransaction = SaleBuilder.NewSale()
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 1)
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BOOK, 1)
+        objSale.CalcTaxes(objJournal, False, 0, cOptionsRec.eTaxCalcSystem.eUseLastTerminalSeatArea, False, True, 0, False, _
+                          SaleBuilder.Ecr(), "£", SaleBuilder.Clerk(), Nothing, Nothing, Nothing, Nothing, "GB")
+
+        Dim objTotals As cGetTotalsResult = objSale.GetTotals(False)
+        Assert.Equal({1D, 0.75D}, {objTotals.m_dTotalAddOnTax, objTotals.m_dTotalNonAddOnTax})
+        Assert.Equal(15.5D, objTotals.m_dTotalToPay)
+        Assert.Contains(objJournal.Items, Function(objLine) objLine.Description = "Sales Tax 10" AndAlso objLine.Items(0).Value = 1.0)
     End Sub
 
 End Class
