@@ -30,52 +30,40 @@ Public Module SaleBuilder
             ' tracks at start-up.
             IO.Directory.CreateDirectory(szPath & "ProcessMarkers")
             IO.Directory.CreateDirectory(szPath & "TrackMaster")
-            AddRow(New cTaxRates, "TaxNo=" & TAX_NO, "TaxNo", TAX_NO, "Description", "VAT 20", "TaxRate", 20)
-            AddRow(New cTaxGroupsDetail, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", TAX_NO, "AddOn", False)
-            AddRow(New cTaxGroupsHeader, "TaxGroupNo=" & TAX_NO, "TaxGroupNo", TAX_NO, "Description", "Standard VAT")
-            AddRow(New cTaxGroupLinks, "LinkTypeOffset=" & SALES_GROUP, "LinkType", CInt(cTaxGroupLinks.eLinkType.eSalesGroup), "LinkTypeOffset", SALES_GROUP, "SeatingArea", 0, "TaxGroup", TAX_NO)
-            AddRow(New cSalesGroups, "SalesGroupNo=" & SALES_GROUP, "SalesGroupNo", SALES_GROUP, "Description", "Sale Tests", "MajorGroupNo", 1)
+            StoreRows.InsertRow(New cTaxRates, "TaxNo", TAX_NO, "Description", "VAT 20", "TaxRate", 20)
+            StoreRows.InsertRow(New cTaxGroupsDetail, "TaxGroupNo", TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", TAX_NO, "AddOn", False)
+            StoreRows.InsertRow(New cTaxGroupsHeader, "TaxGroupNo", TAX_NO, "Description", "Standard VAT")
+            StoreRows.InsertRow(New cTaxGroupLinks, "LinkType", CInt(cTaxGroupLinks.eLinkType.eSalesGroup), "LinkTypeOffset", SALES_GROUP, "SeatingArea", 0, "TaxGroup", TAX_NO)
+            StoreRows.InsertRow(New cSalesGroups, "SalesGroupNo", SALES_GROUP, "Description", "Sale Tests", "MajorGroupNo", 1)
             ' Sales group 5002 pays 10% tax on top (tax 52 in group 52, add-on), shown on the journal.
-            AddRow(New cTaxRates, "TaxNo=" & ADDON_TAX_NO, "TaxNo", ADDON_TAX_NO, "Description", "Sales Tax 10", "TaxRate", 10, "Flags1", 1)
-            AddRow(New cTaxGroupsDetail, "TaxGroupNo=" & ADDON_TAX_NO, "TaxGroupNo", ADDON_TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", ADDON_TAX_NO, "AddOn", True)
-            AddRow(New cTaxGroupsHeader, "TaxGroupNo=" & ADDON_TAX_NO, "TaxGroupNo", ADDON_TAX_NO, "Description", "Sales Tax")
-            AddRow(New cTaxGroupLinks, "LinkTypeOffset=" & ADDON_SALES_GROUP, "LinkType", CInt(cTaxGroupLinks.eLinkType.eSalesGroup), "LinkTypeOffset", ADDON_SALES_GROUP, "SeatingArea", 0, "TaxGroup", ADDON_TAX_NO)
-            AddRow(New cSalesGroups, "SalesGroupNo=" & ADDON_SALES_GROUP, "SalesGroupNo", ADDON_SALES_GROUP, "Description", "Sale Tests Taxed", "MajorGroupNo", 1)
+            StoreRows.InsertRow(New cTaxRates, "TaxNo", ADDON_TAX_NO, "Description", "Sales Tax 10", "TaxRate", 10, "Flags1", 1)
+            StoreRows.InsertRow(New cTaxGroupsDetail, "TaxGroupNo", ADDON_TAX_NO, "TaxOrder", 1, "LineNum", 1, "TaxNo", ADDON_TAX_NO, "AddOn", True)
+            StoreRows.InsertRow(New cTaxGroupsHeader, "TaxGroupNo", ADDON_TAX_NO, "Description", "Sales Tax")
+            StoreRows.InsertRow(New cTaxGroupLinks, "LinkType", CInt(cTaxGroupLinks.eLinkType.eSalesGroup), "LinkTypeOffset", ADDON_SALES_GROUP, "SeatingArea", 0, "TaxGroup", ADDON_TAX_NO)
+            StoreRows.InsertRow(New cSalesGroups, "SalesGroupNo", ADDON_SALES_GROUP, "Description", "Sale Tests Taxed", "MajorGroupNo", 1)
             AddPlu(PLU_BURGER, "Burger", 4.5)
             AddPlu(PLU_COLA, "Cola", 1.25)
             AddPlu(PLU_FRIES, "Fries", 2)
             AddPlu(PLU_BOOK, "Book", 10, ADDON_SALES_GROUP)
             ' Basket 5001 holds the fries; adjustment 5001 takes 0.50 off each order of fries by
             ' itself, adjustment 5002 is a discount the clerk keys.
-            AddRow(New cAdjustMentGroups, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "Description", "Fries")
-            AddRow(New cAdjustMentGroupsDetail, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "LineNum", 1, "LinkType", CInt(cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU), "LinkOffset", PLU_FRIES)
-            AddRow(New cAdjustmentWatches, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "LineNum", 1, "AdjustMentGroupNo", ADJ_FRIES, "Description", "Fries", _
+            StoreRows.InsertRow(New cAdjustMentGroups, "AdjustMentNo", ADJ_FRIES, "Description", "Fries")
+            StoreRows.InsertRow(New cAdjustMentGroupsDetail, "AdjustMentNo", ADJ_FRIES, "LineNum", 1, "LinkType", CInt(cAdjustMentGroupsDetailRec.enumLinkType.eLinkPLU), "LinkOffset", PLU_FRIES)
+            StoreRows.InsertRow(New cAdjustmentWatches, "AdjustMentNo", ADJ_FRIES, "LineNum", 1, "AdjustMentGroupNo", ADJ_FRIES, "Description", "Fries", _
                    "RequireMentMethod", CInt(cAdjustmentWatchesItem.eNumReqMethod.eReqMethodOrderXItems), "RequireMentValue", 1, _
                    "RewardMethod", CInt(cAdjustmentWatchesItem.enumRewardMethod.eNumRewardAmountDiscount), "RewardValue", 0.5)
-            AddRow(New cAdjustments, "AdjustMentNo=" & ADJ_FRIES, "AdjustMentNo", ADJ_FRIES, "Description", "Fries Deal", "AutoApplyMethod", CInt(cAdjustmentsItem.eAutoApplyMethod.eAutoApply))
-            AddRow(New cAdjustments, "AdjustMentNo=" & ADJ_STAFF, "AdjustMentNo", ADJ_STAFF, "Description", "Staff Discount")
-            AddRow(New cMedia, "MediaNo=" & MEDIA_CASH, "MediaNo", MEDIA_CASH, "Description", "Sale Cash", "MediaType", CInt(cMediaRec.eNumMediaTypes.CASH), "ChangeMediaNo", MEDIA_CASH)
-            AddRow(New cClerk, "ClerkID=" & CLERK_ID, "ClerkID", CLERK_ID, "Description", "Sale Clerk", "SignOnCode", CLERK_ID, "SecurityLevel", 1)
+            StoreRows.InsertRow(New cAdjustments, "AdjustMentNo", ADJ_FRIES, "Description", "Fries Deal", "AutoApplyMethod", CInt(cAdjustmentsItem.eAutoApplyMethod.eAutoApply))
+            StoreRows.InsertRow(New cAdjustments, "AdjustMentNo", ADJ_STAFF, "Description", "Staff Discount")
+            StoreRows.InsertRow(New cMedia, "MediaNo", MEDIA_CASH, "Description", "Sale Cash", "MediaType", CInt(cMediaRec.eNumMediaTypes.CASH), "ChangeMediaNo", MEDIA_CASH)
+            StoreRows.InsertRow(New cClerk, "ClerkID", CLERK_ID, "Description", "Sale Clerk", "SignOnCode", CLERK_ID, "SecurityLevel", 1)
             m_bReady = True
         End If
         Return szPath
     End Function
 
     Private Sub AddPlu(ByVal lPluNo As Long, ByVal szDesc As String, ByVal dPrice As Double, Optional ByVal iSalesGroup As Integer = SALES_GROUP)
-        AddRow(New cPlu, "PluNo=" & lPluNo, "PluNo", lPluNo, "Description", szDesc, "SalesGroupNo", iSalesGroup, "TaxCode", TAX_NO)
-        AddRow(New cPluPrices, "PluNo=" & lPluNo, "PluNo", lPluNo, "PriceLevel", 1, "Mod01", dPrice)
-    End Sub
-
-    ''' <summary>Adds one row of name/value pairs unless szWhere already finds one.</summary>
-    Private Sub AddRow(ByVal objTable As cRecordset, ByVal szWhere As String, ParamArray arrPairs() As Object)
-        If Not objTable.Find(szWhere, False) OrElse objTable.EOF Then
-            objTable.AddNew()
-            For i As Integer = 0 To arrPairs.Length - 1 Step 2
-                objTable.Fields(CStr(arrPairs(i))) = arrPairs(i + 1)
-            Next
-            Assert.True(objTable.Update(), objTable.TableName)
-        End If
-        objTable.Close()
+        StoreRows.InsertRow(New cPlu, "PluNo", lPluNo, "Description", szDesc, "SalesGroupNo", iSalesGroup, "TaxCode", TAX_NO)
+        StoreRows.InsertRow(New cPluPrices, "PluNo", lPluNo, "PriceLevel", 1, "Mod01", dPrice)
     End Sub
 
     Public Function Clerk() As cClerkRec
