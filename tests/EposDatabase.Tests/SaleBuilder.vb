@@ -83,13 +83,15 @@ Public Module SaleBuilder
         Return New cTransaction(cTransaction.eTrackType.eClerk, CLERK_ID, CLERK_ID, 51, False, 1, False, 0)
     End Function
 
-    ''' <summary>Rings iQty of a PLU at its level 1 price, as a PLU key does.</summary>
+    ''' <summary>
+    ''' Rings iQty of a PLU at its level 1 price, as a PLU key does; the customer screen and status
+    ''' bar are shown when given.
+    ''' </summary>
     Public Function RingPlu(ByVal objTrans As cTransaction, ByVal objJournal As CustomControl.CustomJournal, _
-                            ByVal lPluNo As Long, ByVal iQty As Integer) As cTransItem
+                            ByVal lPluNo As Long, ByVal iQty As Integer, Optional ByVal objRear As CustomControl.frmRearScreen = Nothing, _
+                            Optional ByVal objStatus As CustomControl.StatusBarControl = Nothing) As cTransItem
         Dim objPlu As cPluRec = New cPlu().FindCache(lPluNo)
         Dim dPrice As Double = New cPluPrices().FindCache(lPluNo, 1, False).Price(1)
-        Dim objRear As CustomControl.frmRearScreen = Nothing
-        Dim objStatus As CustomControl.StatusBarControl = Nothing
         Return objTrans.AddPlu(TestDatabase.AppPath, objJournal, "£", iQty, dPrice, objPlu, dPrice * iQty, Clerk(), Ecr(), _
             String.Empty, Nothing, String.Empty, False, True, objRear, 1, Nothing, Nothing, 0, False, 0, 0, False, False, _
             String.Empty, 0, 0, 1, Nothing, String.Empty, False, objStatus, String.Empty, False, 1, 0, False, Date.MinValue, _

@@ -6,14 +6,18 @@ Imports CustomControl
 ''' </summary>
 Public Class SaleTests
 
-    ''' <summary>J33: two PLUs rung up give the totals, the VAT of tax group 51 and two journal lines.</summary>
+    ''' <summary>
+    ''' J33: two PLUs rung up give the totals, the VAT of tax group 51, two journal lines and, on
+    ''' the customer screen, the last line over the running total.
+    ''' </summary>
     <Fact>
     Public Sub RingUpASaleTotalsItsLinesAndTaxes()
-        Dim szPath As String = SaleBuilder.Setup()
+        SaleBuilder.Setup()
         Dim objJournal As New CustomJournal
+        Dim objRear As New frmRearScreen
         Dim objSale As cTransaction = SaleBuilder.NewSale()
-        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 2)
-        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_COLA, 1)
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 2, objRear, New StatusBarControl)
+        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_COLA, 1, objRear, New StatusBarControl)
 
         Dim objTotals As cGetTotalsResult = objSale.GetTotals(False)
         Assert.Equal(10.25D, objTotals.m_dSaleTotal)
@@ -21,6 +25,8 @@ Public Class SaleTests
         Assert.Equal(2, objJournal.Items.Count)
         Assert.Equal("Burger", objJournal.Items(0).Description)
         Assert.Equal(9.0, objJournal.Items(0).Items(0).Value)
+        Assert.Equal({"Cola", "TOTAL:"}, {objRear.Line1.m_szText, objRear.Line2.m_szText})
+        Assert.Equal({10.25, 10.25}, {objRear.Line2.m_dValue, objRear.Journal.SubTotal})
 
         objSale.CalcTaxes(objJournal, False, 0, cOptionsRec.eTaxCalcSystem.eUseLastTerminalSeatArea, False, True, 0, False, _
                           SaleBuilder.Ecr(), "£", SaleBuilder.Clerk(), Nothing, Nothing, Nothing, Nothing, "GB")
