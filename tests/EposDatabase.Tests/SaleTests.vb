@@ -263,6 +263,7 @@ Public Class SaleTests
         Assert.Equal(objSale.TransactionGUID, CStr(objOrder("ibsid")))
         Dim objLines As IEnumerable(Of Newtonsoft.Json.Linq.JToken) = CType(objOrder("transactionitems"), Newtonsoft.Json.Linq.JArray)
         Dim objBurger As Newtonsoft.Json.Linq.JToken = objLines.First(Function(objLine) CLng(objLine("offset")) = SaleBuilder.PLU_BURGER)
+        Assert.Equal(Newtonsoft.Json.Linq.JTokenType.Integer, objBurger("quantity").Type)
         Assert.Equal(2, CInt(objBurger("quantity")))
 
         Dim szData As String = objSale.CreateJournalData(szPath, SaleBuilder.Ecr(), objSale.TransactionPos, vbLf)
