@@ -313,7 +313,7 @@ Public Class cKeyboardDet
             If m_Cache.ContainsKey(lKeyboardNo) = True Then
                 Dim objCache As cKeyboardDetCache = m_Cache.Item(lKeyboardNo)
                 If objCache Is Nothing = False Then
-                    objCache.RemoveDet(lPageNo, lCol, lRow)
+                    objCache.RemoveDet(lPageNo, lRow, lCol)
                 End If
             End If
         End If

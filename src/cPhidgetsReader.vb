@@ -81,9 +81,7 @@ Public Class cPhidgetsReader
     End Try
 
     If objConnectResult.m_bError = False Then
-      ' MonitorConnection runs on the calling thread, so this function returns only after the
-      ' loop ends.
-      MonitorConnection()
+      StartMonitor()
     Else
       ' A failed open drops the handle, so the next attempt starts with a fresh one.
       CloseReader()

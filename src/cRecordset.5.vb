@@ -709,10 +709,9 @@ Partial Public Class cRecordset
         Dim szLineSeparator As String = Chr(31)
 
         If objFs Is Nothing Then Return False
-        ' A non-empty szSep replaces both separators. By default column names are joined with ","
-        ' and line fields with Chr(31).
+        ' Column names in the query are joined with ","; a non-empty szSep replaces the Chr(31)
+        ' between line fields.
         If szSep.Length > 0 Then
-            szSeparator = szSep
             szLineSeparator = szSep
         End If
         For i = 0 To col.Count - 1
@@ -754,6 +753,7 @@ Partial Public Class cRecordset
                 End If
                 sbLine.Append(szLineSeparator)
                 sbLine.Append(szFieldNames)
+                cUtilities.WriteLine(objFs, sbLine.ToString)
             End If
             Do While Not Me.EOF
                 szFieldValue = String.Empty

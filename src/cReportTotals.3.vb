@@ -681,7 +681,7 @@ Partial Public Class cReportTotals
 
         ' Delete Any IntervalDrinks_*.rpt
         Call cUtilities.DeleteFilesFromFolder(szAppPath, "InterValDrinks_*.rpt", 0)
-        ClearAllSales = Not bOk
+        ClearAllSales = bOk
     End Function
 
     ''' <summary>

@@ -25,7 +25,7 @@ Public Class KeyboardTests
         Assert.Equal("PO", objKeys.FindCache(7900, 1, 4, 2).KeyText)
         Assert.Null(objKeys.FindCache(7900, 1, 2, 3))
         Assert.True(objKeys.FindCache(7900).HasKeys(False))
-        objKeys.RemoveCacheRec("7900,1,2,3")
+        objKeys.RemoveCacheRec("7900,1,3,2")
         Assert.Null(objKeys.FindCache(7900, 1, 3, 2))
     End Sub
 

@@ -413,6 +413,16 @@ Public Class RecordsetTests
         Assert.Equal(21, colRows.Count)
         Assert.Equal("MajorGroup" & szSep & "9001" & szSep & "Group 9001" & szSep, colRows(0).Substring(0, 27))
         Assert.StartsWith("MajorGroup" & szSep & "9021" & szSep, colRows(20))
+
+        ' Remote comms: the header line first, and the given separator between each line's fields.
+        Dim szComms As String = szPath & "groups9001.txt"
+        Using objFs As New StreamWriter(szComms)
+            objGroups.CreateRemoteCommsGetProgram(objFs, objProg, "", Nothing, "|")
+        End Using
+        Dim arrComms() As String = File.ReadAllLines(szComms)
+        Assert.Equal(22, arrComms.Length)
+        Assert.Equal("0|MajorGroupNo|Description|RoomChargeCode|Flags1|PrimaryGroupNo|PrinterFlags", arrComms(0))
+        Assert.Equal("0|9001|Group 9001|0|0|1|0", arrComms(1))
         objGroups.DeleteALL(szRange)
     End Sub
 

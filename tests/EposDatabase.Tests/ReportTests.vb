@@ -133,6 +133,10 @@ Public Class ReportTests
         Assert.Equal(dLevel1 + 5.0, ReportData.Value(cReportTotals.eNumReports.PluBylevel, PLU_TEA, 1, 1), 6)
         objSummary = objTotals.BuildReport(szPath, ReportData.ECR_NO, ReportData.Requests(BATCH_NO, False, objHead.m_lLevelNo), Today, False)
         Assert.DoesNotContain("Report Tea|2|5.00", ReportData.Produce(objSummary, objHead))
+
+        ' Clearing all sales empties the totals and reports success.
+        Assert.True(objTotals.ClearAllSales(szPath))
+        Assert.Equal(0L, objTotals.GetRecordCount())
     End Sub
 
     <Fact>
