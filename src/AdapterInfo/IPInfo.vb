@@ -506,6 +506,7 @@ Namespace AdapterInfo
                                 objIpInfoStructure.SubNetMask = objInfoRec.SubNet
                                 objIpInfoStructure.MACAddress = objInfoRec.MacAddress
                                 objIpInfoStructure.InterFaceName = objInfoRec.InterFaceName
+                                objIpInfoStructure.Status = objInfoRec.Status
                                 cLog.Log(szAppPath, eLog, "In GetThisIPInfo Got Existing IP: " & objIpInfoStructure.IPAddress)
                                 GoTo GOTIPDONE
                             End If
@@ -525,6 +526,7 @@ GOTIPDONE:
                                     objIpInfoStructure.SubNetMask = objInfoRec.SubNet
                                     objIpInfoStructure.MACAddress = objInfoRec.MacAddress
                                     objIpInfoStructure.InterFaceName = objInfoRec.InterFaceName
+                                    objIpInfoStructure.Status = objInfoRec.Status
                                     cLog.Log(szAppPath, eLog, "In GetThisIPInfo Got Mask IP: " & objIpInfoStructure.IPAddress)
                                     GoTo GOTMASKIP
                                 End If
@@ -797,11 +799,11 @@ GOTMASKIP:
                                                             Try
                                                                 objGateWayCollection = objIpInterface.GatewayAddresses
                                                                 If objGateWayCollection IsNot Nothing Then
-                                                                    ' The last gateway in the collection wins, and every
+                                                                    ' The last IPv4 gateway in the collection wins, and every
                                                                     ' address on this adapter gets that same gateway.
                                                                     For Each objGateWay As System.Net.NetworkInformation.GatewayIPAddressInformation In objGateWayCollection
                                                                         If objGateWay IsNot Nothing Then
-                                                                            If objGateWay.Address IsNot Nothing Then
+                                                                            If objGateWay.Address IsNot Nothing AndAlso objGateWay.Address.AddressFamily = System.Net.Sockets.AddressFamily.InterNetwork Then
                                                                                 szGateWayAddress = objGateWay.Address.ToString
                                                                             End If
                                                                         End If
