@@ -170,6 +170,7 @@ Public Class cLoyaltySchemeCardRange
                 Dim objItem As New CustomControl.ListBoxEx.ListBoxExItem()
                 objItem(1, 1) = Me.Fields("CardFrom")
                 objItem(2, 1) = Me.Fields("CardTo")
+                objView.Items.Add(objItem)
 
                 Me.MoveNext()
             Loop
