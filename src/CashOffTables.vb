@@ -519,6 +519,7 @@ Public Class cCashOffTables
             bOk = False
         Else
             lrec = arrClerks.Length - 1
+            If lrec < 0 Then bOk = False
             ' validate numbers
             For i = 0 To lrec
                 ' Val gives 0 for text that is not numeric, and the assignment to Long rounds any
@@ -559,11 +560,12 @@ Public Class cCashOffTables
         Try
             ' Header line tagged 0, written before any record lines. A failed header write is
             ' ignored and the records are still written.
+            Dim dtNow As Date = Date.Now
             szLine = "0" & ChrW(31) & _
                            cThisEcr.EcrNo & ChrW(31) & _
                            cThisEcr.Description & ChrW(31) & _
-                           cUtilities.FormatDateString(Date.Now, False, "/") & ChrW(31) & _
-                           Date.Now.ToShortTimeString
+                           cUtilities.FormatDateString(dtNow, False, "/") & ChrW(31) & _
+                           dtNow.ToShortTimeString
             objFs.WriteLine(szLine)
 
         Catch ex As Exception
@@ -632,12 +634,12 @@ Public Class cCashOffTables
 
                 Try
                     objFs.WriteLine(szBoBatchLine.ToString)
+                    lBoRecs = lBoRecs + 1
                 Catch ex As Exception
 
                 End Try
 
-                ' Counts every row read, including rows whose write failed and was ignored.
-                lBoRecs = lBoRecs + 1
+                ' Counts only the rows whose line was written.
                 Me.MoveNext()
             Loop
         End If
