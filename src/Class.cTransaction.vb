@@ -306,8 +306,8 @@ Partial Public Class cTransaction
 
             End Select
 
-            iQty = iQty * -1
-            iStockQty = iStockQty * -1
+            iQty = -1
+            iStockQty = -1
          End If
 
          objNewTransItem.Quantity = iQty
@@ -920,9 +920,8 @@ Partial Public Class cTransaction
    ''' Counts the digits after the decimal point: 12.5 gives 1, 3 gives 0, and 0.125 gives 3.
    ''' </summary>
    Private Function DecimalPlaces(ByVal dVal As Double) As Integer
-      ' The format drops trailing zeros, so 2.50 counts as 1. The text uses the current culture's
-      ' decimal separator, and only '.' is split on.
-      Dim arrParts() As String = dVal.ToString("#0.#######################################").Split("."c)
+      ' The format drops trailing zeros, so 2.50 counts as 1.
+      Dim arrParts() As String = dVal.ToString("#0.#######################################", System.Globalization.CultureInfo.InvariantCulture).Split("."c)
 
       If (arrParts.Length = 2) AndAlso (arrParts(1) IsNot Nothing) Then
          Return arrParts(1).Length
