@@ -21,6 +21,7 @@ Public Class cCashDec
 
         Me.m_objFlagsControl.ClearFlagDescriptions()
         Me.m_objFlagsControl.FlagText(cCashDec.Flags.NotAllowedIfOpenTracks) = "Not Allowed If Open Tracks"
+        Me.m_objFlagsControl.FlagText(cCashDec.Flags.PrintExtraReceiptWithSignature) = "Print Extra Receipt With Signature"
         Me.Flags1Enabled(True)
 
         MyBase.InitSetupScreen(objrec)
