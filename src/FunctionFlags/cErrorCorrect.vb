@@ -29,6 +29,7 @@ Public Class cErrorCorrect
         m_objFlagsControl.ClearFlagDescriptions()
         m_objFlagsControl.FlagText(Flags.PromptForReason) = "Prompt For Reason"
         m_objFlagsControl.FlagText(Flags.PrintExtraReceiptWithSignature) = "Print Extra Receipt With Signature"
+        m_objFlagsControl.FlagText(Flags.PrintErrorCorrectsAfterStore) = "Print Error Corrects After Store"
         Flags1Enabled(True)
         MyBase.InitSetupScreen(objrec)
     End Sub
