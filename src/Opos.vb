@@ -1009,10 +1009,12 @@ Public Class cOpos
         Public Sub Close()
 
             'Free Up Device
-            If m_iOposOpenResult = OPOS_SUCCESS AndAlso _
-               m_arrOpenDevices.ContainsKey(PortName.ToLower) = True Then
-                m_arrOpenDevices.Remove(PortName.ToLower)
-            End If
+            SyncLock m_objLock
+                If m_iOposOpenResult = OPOS_SUCCESS AndAlso _
+                   m_arrOpenDevices.ContainsKey(PortName.ToLower) = True Then
+                    m_arrOpenDevices.Remove(PortName.ToLower)
+                End If
+            End SyncLock
 
 
             Select Case Me.m_eDevice
