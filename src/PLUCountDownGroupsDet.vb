@@ -257,8 +257,8 @@ Public Class cPLUCountDownGroupsDet
                 If lPluNo > CLng(0) Then
                     bInitPlu = True
                     If bFilterByPluSearchFlag Then
-                        objPluRec.InitFromDatabase(Me)
-                        If objPluRec.m_bDontShowInPluSearch = True Then
+                        objPlu = oPluList.FindCache(lPluNo)
+                        If Not objPlu Is Nothing AndAlso objPlu.m_bDontShowInPluSearch = True Then
                             bInitPlu = False
                         End If
                     End If
