@@ -181,24 +181,24 @@ Public Class cReceiptDesignDet
                                             Dim lYear As Integer
 
                                             ' Each date and time part is converted on its own, and
-                                            ' a part that fails to convert stays 0. A date or time
-                                            ' with the wrong number of parts leaves all three of
-                                            ' its values at 0 before MakeDate is called.
+                                            ' a part that fails to convert skips the field. A date
+                                            ' or time with the wrong number of parts leaves all
+                                            ' three of its values at 0 before MakeDate is called.
                                             If arrDate.Length = 3 Then
                                                 Try
                                                     lDay = arrDate(0)
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     lMonth = arrDate(1)
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     lYear = arrDate(2)
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                             End If
 
@@ -206,17 +206,17 @@ Public Class cReceiptDesignDet
                                                 Try
                                                     lHour = arrTime(0)
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     lMinutes = arrTime(1)
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     lSeconds = arrTime(2)
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                             End If
 
@@ -304,7 +304,7 @@ Public Class cReceiptDesignHeadRec
 	Public m_lRows As Integer
 	
 	''' <summary>
-	''' Copies one ReceiptDesignHead row. Only zones 1 to 5 are read here.
+	''' Copies one ReceiptDesignHead row. Zones 1 to 6 are read here.
 	''' </summary>
 	Public Sub InitFromDatabase(ByVal dbRec As cRecordset)
 		m_lTemplateNo = dbRec.Fields("TemplateNo")
@@ -314,12 +314,14 @@ Public Class cReceiptDesignHeadRec
 		m_arrZoneRows(2) = dbRec.Fields("Zone3Row")
 		m_arrZoneRows(3) = dbRec.Fields("Zone4Row")
         m_arrZoneRows(4) = dbRec.Fields("Zone5Row")
+        m_arrZoneRows(5) = dbRec.Fields("Zone6Row")
 		
 		m_arrZoneHeights(0) = dbRec.Fields("Zone1Height")
 		m_arrZoneHeights(1) = dbRec.Fields("Zone2Height")
 		m_arrZoneHeights(2) = dbRec.Fields("Zone3Height")
 		m_arrZoneHeights(3) = dbRec.Fields("Zone4Height")
         m_arrZoneHeights(4) = dbRec.Fields("Zone5Height")
+        m_arrZoneHeights(5) = dbRec.Fields("Zone6Height")
 		m_lCols = dbRec.Fields("TotalCols")
 		m_lRows = dbRec.Fields("TotalRows")
 	End Sub
