@@ -7,7 +7,7 @@ Namespace SimpleApduSender
     Unset = 0
     T0 = 1
     T1 = 2
-    Raw = 4
+    Raw = &H10000
     T15 = 8
     [Any] = (T1 Or T0)
   End Enum
@@ -49,7 +49,7 @@ Namespace SimpleApduSender
     ''' <summary>
     ''' These two are plain Win32 error codes, unlike the SCARD range below.
     ''' </summary>
-    ERROR_BROKEN_PIPE                        = &H109
+    ERROR_BROKEN_PIPE                        = 109
     ERROR_BAD_COMMAND                        = &H16
     ''' <summary>
     ''' Literals above &amp;H7FFFFFFF are stored as negative Integers, so &amp;H80100029 is
