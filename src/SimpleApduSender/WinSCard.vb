@@ -64,7 +64,7 @@ Namespace SimpleApduSender
             ByVal hCard As IntPtr,
             ByRef state As IntPtr,
             ByRef protocol As IntPtr,
-            ByRef ATR As Byte(),
+            ByVal ATR As Byte(),
             ByRef ATRLen As Integer) As Integer
         End Function
 
@@ -91,7 +91,7 @@ Namespace SimpleApduSender
             ByVal controlCode As Integer,
             ByVal sendBuffer As Byte(),
             ByVal sendSize As Integer,
-            ByRef recvBuffer As Byte(),
+            ByVal recvBuffer As Byte(),
             ByVal recvSize As Integer,
             ByRef returnedSize As Integer) As Integer
         End Function
