@@ -99,14 +99,18 @@ Public Class cACR120UReader
     End Sub
 
     ''' <summary>
-    ''' At most one thread is started while _MonitorThread holds a reference.
+    ''' At most one thread is started while _MonitorThread holds a running thread.
     ''' </summary>
     Private Sub StartMonitor()
         ' // Starts the monitor thread
-        If _MonitorThread Is Nothing Then
+        If _MonitorThread IsNot Nothing AndAlso Not _MonitorRunning Then
+            _MonitorThread.Join()
+        End If
+        If _MonitorThread Is Nothing OrElse Not _MonitorThread.IsAlive Then
             ' A new Thread is a foreground thread by default, so it keeps the process running
             ' until the loop stops.
             _MonitorThread = New Threading.Thread(AddressOf MonitorConnection)
+            _MonitorRunning = True
             _MonitorThread.Start()
         End If
 
@@ -226,7 +230,7 @@ Public Class cACR120UReader
             ' shorter than 12 digits leaves the remaining bytes 0.
             For Each c In sTmpKey
                 tmp = tmp + c
-                If tmp.Length = 2 Then
+                If tmp.Length = 2 AndAlso buffer < bKey.Length Then
                     Try
                         bKey(buffer) = cUtilities.hextoByte("&H" & tmp)
                     Catch ex As Exception
@@ -346,7 +350,7 @@ Public Class cACR120UReader
                         End Try
                     End If
                     If Not szMsg.m_bError Then
-                        For i = 0 To bSize - 1
+                        For i = 0 To bDevFirmware.Length - 1
                             If i < bDevFirmware.Length Then
                                 ' Zero and 255 bytes are left out of the firmware string.
                                 If Not bDevFirmware(i) = 0 And Not bDevFirmware(i) = 255 Then
@@ -378,9 +382,8 @@ Public Class cACR120UReader
                 ' The fields are read on every pass, so the loop uses the current handle, sector,
                 ' block and key.
                 Dim objData As cProximityReaders.cGetCardDataResult = GetCardData(m_iHandle, m_iSector, CByte(m_iBlockNo), m_eKey, m_bKey, m_bBeepOnRead)
-                ' Failed reads leave szLastSerialnNo as it was; only a successful read with
-                ' different data, even empty data, moves it on, and only non-empty data raises the
-                ' event.
+                ' A failed read clears szLastSerialnNo; a successful read with different data,
+                ' even empty data, moves it on, and only non-empty data raises the event.
                 If Not objData.m_bError Then
                     If Not szLastSerialnNo = objData.AllTrackData Then
                         If objData.AllTrackData.Length > 0 Then  '// check if we have a valid card
@@ -390,6 +393,8 @@ Public Class cACR120UReader
                         End If
                         szLastSerialnNo = objData.AllTrackData
                     End If
+                Else
+                    szLastSerialnNo = ""
                 End If
             Loop
         Catch ex As Exception
