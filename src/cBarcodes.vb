@@ -79,42 +79,45 @@ Public Class cBarcodes
                                     Dim iDays As Integer
                                     Dim iMonths As Integer
                                     Dim iYears As Integer
-                                    ' Parts that are missing or fail CInt stay 0 and are passed to
-                                    ' MakeDate as 0.
+                                    ' Parts that are missing stay 0 and are passed to MakeDate as 0.
+                                    ' A part that fails CInt skips the field and leaves it unset.
                                     If arrDate.Length = 3 Then
                                         Try
                                             iDays = CInt(arrDate(0))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
                                         Try
                                             iMonths = CInt(arrDate(1))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
 
                                         Try
                                             iYears = CInt(arrDate(2))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
                                     End If
                                     If arrTime.Length = 3 Then
                                         Try
                                             iHours = CInt(arrTime(0))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
 
                                         Try
                                             iMins = CInt(arrTime(1))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
 
                                         Try
                                             iSecs = CInt(arrTime(2))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
 
                                     End If
@@ -181,9 +184,9 @@ Public Class cBarcodes
     End Sub
 
     Public Sub DeleteBarCode(ByVal objRec As cBarcodeRec)
-        ' The Where clause matches PluNo, so every barcode row of that PLU is deleted. Only
-        ' objRec's barcode is dropped from the cache.
-        If Execute("Delete From " & TableName & " Where PluNo=" & objRec.m_lPluNo, True) Then
+        ' The Where clause matches PluNo and the barcode, so only objRec's barcode row is deleted.
+        ' Only objRec's barcode is dropped from the cache.
+        If Execute("Delete From " & TableName & " Where PluNo=" & objRec.m_lPluNo & " And Barcode='" & Replace(objRec.m_szBarCode, "'", "''") & "'", True) Then
             RemoveCacheRecWithOffset(objRec.m_lPluNo, objRec.m_szBarCode)
         End If
     End Sub
@@ -234,6 +237,7 @@ Public Class cBarcodes
                 If StringValue("BarCode").Length > 0 Then
                     Dim objItem As New CustomControl.ListBoxEx.ListBoxExItem
                     objItem(1, 1) = StringValue("BarCode")
+                    CType(objView, System.Windows.Forms.ListBox).Items.Add(objItem)
                 End If
                 MoveNext()
             Loop
