@@ -8,7 +8,7 @@ Public Class cBatchReportCountersRec
     Public m_arrCounterRecs() As cCounterRec
     Public Default ReadOnly Property getRec(ByVal iLevel As Integer) As cCounterRec
         Get
-            If iLevel > 0 AndAlso iLevel <= m_arrCounterRecs.Length Then
+            If iLevel > 0 AndAlso iLevel < m_arrCounterRecs.Length Then
                 Return m_arrCounterRecs(iLevel)
             Else
                 Return Nothing
