@@ -98,25 +98,29 @@ Public Class cBatchReportsDet
                                             strDateValueParts = strDateValue.Split("/"c)
                                             strTimeParts = strTimeValue.Split(":"c)
 
-                                            ' A part that fails to parse, or a date or time
-                                            ' without exactly three parts, keeps its previous
-                                            ' value. That is 0, or the value from an earlier
-                                            ' date-time field on the same line, because these
-                                            ' locals are shared by all fields in the call.
+                                            ' A part that fails to parse skips the field and
+                                            ' leaves it unset. A date or time without exactly
+                                            ' three parts keeps its previous value. That is 0,
+                                            ' or the value from an earlier date-time field on
+                                            ' the same line, because these locals are shared
+                                            ' by all fields in the call.
                                             If strDateValueParts.Length = 3 Then
                                                 Try
                                                     lYear = CInt(strDateValueParts(0))
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
 
                                                 Try
                                                     lMonth = CInt(strDateValueParts(1))
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
 
                                                 Try
                                                     lDay = CInt(strDateValueParts(2))
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                             End If
 
@@ -124,16 +128,19 @@ Public Class cBatchReportsDet
                                                 Try
                                                     lHour = CInt(strTimeParts(0))
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
 
                                                 Try
                                                     lMin = CInt(strTimeParts(1))
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
 
                                                 Try
                                                     lSec = CInt(strTimeParts(2))
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                             End If
 
