@@ -78,6 +78,8 @@ Public Class cCCTVDevice
         If objSocket Is Nothing Then
             Try
                 objSocket = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Tcp)
+                objSocket.SendTimeout = 2000
+                objSocket.ReceiveTimeout = 2000
             Catch ex As Exception
                 objSocket = Nothing
             End Try
@@ -185,7 +187,7 @@ Public Class cCCTVDevice
     End Function
 
     ''' <summary>
-    ''' In TCP mode a socket that is Nothing neither sends nor triggers a reconnect. In serial mode
+    ''' In TCP mode a socket that is Nothing does not send but triggers a reconnect. In serial mode
     ''' only the port object's existence is checked, and text file mode always counts as connected.
     ''' </summary>
     Public Sub Process(ByVal objItem As cTransItem, ByVal objTrans As cTransaction)
@@ -203,6 +205,8 @@ Public Class cCCTVDevice
                         If bConnected = False Then
                             bNeedsReConnect = True
                         End If
+                    Else
+                        bNeedsReConnect = True
                     End If
                 Case cExternalDevicesRec.eCommsMode.eTextFile
                     bConnected = True
@@ -420,7 +424,8 @@ Public Class cCCTVDevice
                                 ' The application path must end with a separator because it is
                                 ' joined directly. For example, month 3 and day 5 give a name
                                 ' ending "0305_CCTV.txt", so a new file starts each day.
-                                Dim szFileName As String = m_szAppPath & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & DateTime.Now.Day.ToString.PadLeft(2, "0"c) & "_CCTV.txt"
+                                Dim dtNow As Date = Date.Now
+                                Dim szFileName As String = m_szAppPath & dtNow.Year & dtNow.Month.ToString.PadLeft(2, "0"c) & dtNow.Day.ToString.PadLeft(2, "0"c) & "_CCTV.txt"
                                 ' Opened for append, so each item adds to that day's file.
                                 Dim objStream As IO.StreamWriter = cUtilities.OpenStreamWriter(szFileName, True, False)
                                 If objStream Is Nothing = False Then
