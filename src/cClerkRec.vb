@@ -15,8 +15,8 @@ Public Class cClerkRec
     Private m_SecurityLevelHandHeld As Long
     Private m_bTrainingClerk As Boolean
     ''' <summary>
-    ''' Slots 0 to 10. Codes are filled from slot 0 upward, and HasJobCodeWithRate pairs each code
-    ''' with the rate in the same slot.
+    ''' Slots 0 to 10. Codes are filled from slot 0 upward, and HasJobCodeWithRate pairs the code in
+    ''' slot n with the rate in slot n + 1.
     ''' </summary>
     Public m_arrJobCodes(10) As Integer
     Private m_eCashDrawer As cBaseFunctionFlags.ClerkDrawerFlags
@@ -149,9 +149,9 @@ Public Class cClerkRec
     Public ReadOnly Property HasJobCodeWithRate() As Boolean
         Get
             Dim lCount As Integer
-            For lCount = 0 To m_arrJobRates.Length - 1
-                ' True only when the code and the rate in the same slot are both above zero.
-                If m_arrJobRates(lCount) > 0 And m_arrJobCodes(lCount) > 0 Then
+            For lCount = 0 To m_arrJobRates.Length - 2
+                ' True only when a code and its rate (one slot higher) are both above zero.
+                If m_arrJobRates(lCount + 1) > 0 And m_arrJobCodes(lCount) > 0 Then
                     Return True
                 End If
             Next
