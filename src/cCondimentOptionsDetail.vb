@@ -360,7 +360,7 @@ Public Class cCondimentOptionsDetail
                m_KeyOffset = dbRec.LongValue("KeyOffset")
                m_KeysRight = CInt(dbRec.LongValue("KeysRight"))
                m_FontFamily = dbRec.StringValue("FontFamily")
-               m_FontSize = CSng(dbRec.IntValue("FontSize"))
+               m_FontSize = CSng(dbRec.DoubleValue("FontSize"))
                m_bFontBold = dbRec.BoolValue("FontBold")
                m_TextColour = dbRec.LongValue("TextColour")
                m_iFactor = dbRec.IntValue("Factor")
