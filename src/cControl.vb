@@ -118,6 +118,7 @@ Public Class cControl : Inherits cRecordset
     Public Sub New()
         MyBase.New()
         Me.TableName = "Control"
+        SyncLock m_objLock
         If m_FieldInfo Is Nothing Then
             m_FieldInfo = New cCollection
             Call AddField("ID", cFieldInfo.enumdbFieldType.KeyField, 0, 6, False, String.Empty)
@@ -178,6 +179,7 @@ Public Class cControl : Inherits cRecordset
             m_CollControlMaxValues.Add(ControlTypes.eRetailForceDocId, New cControlLimits(ControlTypes.eRetailForceDocId, 9999999, True, 1))
             '------------------------------------------------------------------------------------------------------------------------------------------------
         End If
+        End SyncLock
     End Sub
 
     Public Overrides Sub UpdateCache()
