@@ -76,13 +76,16 @@ Public Class cDateRestrictionsRec
                         Return False
                     End If
                 End If
-            Else
+            ElseIf m_dtToDate.Year > 1900 Then
                 'end date only set
                 If dtReq <= m_dtToDate Then
                     Return True
                 Else
                     Return False
                 End If
+            Else
+                'neither from nor to set
+                Return True
             End If
         Else
             Return True
