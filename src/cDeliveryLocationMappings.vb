@@ -384,6 +384,9 @@ Public Class cDeliveryLocationMappings
             ' handed out see the new values.
             If (m_Cache.ContainsKey(iOffset)) Then
                 rec = DirectCast(m_Cache.Item(iOffset), cDeliveryLocationMappingsRec)
+                If (m_Cache_ToCode.ContainsKey(rec.Code) AndAlso m_Cache_ToCode.Item(rec.Code) Is rec) Then
+                    m_Cache_ToCode.Remove(rec.Code)
+                End If
             Else
                 rec = New cDeliveryLocationMappingsRec()
                 m_Cache.Add(iOffset, rec)
