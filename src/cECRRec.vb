@@ -973,10 +973,11 @@ Imports CustomControl
                     szFileName &= BusinessDate.Year.ToString
                     szFileName &= BusinessDate.Month.ToString.PadLeft(2, "0"c)
                     szFileName &= BusinessDate.Day.ToString.PadLeft(2, "0"c)
-                    szFileName &= Date.Now.Hour.ToString.PadLeft(2, "0"c)
-                    szFileName &= Date.Now.Minute.ToString.PadLeft(2, "0"c)
-                    szFileName &= Date.Now.Second.ToString.PadLeft(2, "0"c)
-                    szFileName &= Date.Now.Millisecond.ToString.PadLeft(4, "0"c)
+                    Dim dtNow As Date = Date.Now
+                    szFileName &= dtNow.Hour.ToString.PadLeft(2, "0"c)
+                    szFileName &= dtNow.Minute.ToString.PadLeft(2, "0"c)
+                    szFileName &= dtNow.Second.ToString.PadLeft(2, "0"c)
+                    szFileName &= dtNow.Millisecond.ToString.PadLeft(4, "0"c)
 
                     If IO.File.Exists(szPath & szFileName & "." & szExt) = False Then Exit For
                     szFileName = String.Empty
@@ -1230,14 +1231,16 @@ Imports CustomControl
             ' A year of 1900 or earlier, including an unset DateTime in year 1, is replaced with
             ' today and stored. The first read therefore fixes the business date to that day.
             If m_dtBusinessDate.Year <= 1900 Then
-                m_dtBusinessDate = cUtilities.MakeDate(Date.Now.Day, Date.Now.Month, Date.Now.Year)
+                Dim dtNow As Date = Date.Now
+                m_dtBusinessDate = cUtilities.MakeDate(dtNow.Day, dtNow.Month, dtNow.Year)
             End If
             Return m_dtBusinessDate
         End Get
         Set(ByVal Value As DateTime)
             m_dtBusinessDate = Value
             If m_dtBusinessDate.Year <= 1900 Then
-                m_dtBusinessDate = cUtilities.MakeDate(Date.Now.Day, Date.Now.Month, Date.Now.Year)
+                Dim dtNow As Date = Date.Now
+                m_dtBusinessDate = cUtilities.MakeDate(dtNow.Day, dtNow.Month, dtNow.Year)
             End If
         End Set
     End Property
@@ -1511,6 +1514,7 @@ Imports CustomControl
             m_szReceiptHeaderText(2) = objEcr.ReceiptHeaderText(2)
             m_szReceiptHeaderText(3) = objEcr.ReceiptHeaderText(3)
             m_szReceiptHeaderText(4) = objEcr.ReceiptHeaderText(4)
+            m_szReceiptHeaderText(5) = objEcr.ReceiptHeaderText(5)
             m_bOverrideGlobalFlagsReceipt = objEcr.OverrideGlobalFlagsReceipt
             m_iMasterConnectAutoRetrys = objEcr.MasterConnectRetrys
             m_iMasterConnectTimeoutSeconds = objEcr.MasterConnectTimeoutSeconds
