@@ -357,7 +357,7 @@ Public Class cEFTTransactionsHead
             ' at 25.00/28.00 is left alone. Reset lines contribute 0 to LeftToPay.
             If bRet = True Then
                 Dim dbRecDet As New cEFTTransactionsDet
-                dbRecDet.Execute("UPDATE EFTTransactionsDet SET InitialValue=" & dValue & ", TransactionValue=" & dValue & " WHERE InitialValue = TransactionValue AND ProcessedOnPOS=0 AND HeaderID=" & m_lID & " AND ResponseCode='N'", True)
+                dbRecDet.Execute("UPDATE EFTTransactionsDet SET InitialValue=" & dValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", TransactionValue=" & dValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE InitialValue = TransactionValue AND ProcessedOnPOS=0 AND HeaderID=" & m_lID & " AND ResponseCode='N'", True)
             End If
 
             Return bRet
