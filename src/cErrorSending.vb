@@ -108,10 +108,11 @@ Public Class cErrorSending
             szPostData &= "SUBJECT:" & szSubject & Chr(4)
             szPostData &= "BODY:" & szBody & Chr(4)
             szPostData &= "VERSION:" & szVersion & Chr(4)
+            Dim dtNow As DateTime = System.DateTime.Now
             ' Day and month are padded to two digits, so day 5 of month 3 gives "05/03/" and then
             ' the year.
-            szPostData &= "DATE:" & System.DateTime.Now.Day.ToString.PadLeft(2, "0") & "/" & System.DateTime.Now.Month.ToString.PadLeft(2, "0") & "/" & System.DateTime.Now.Year.ToString & Chr(4)
-            szPostData &= "TIME:" & System.DateTime.Now.Hour.ToString.PadLeft(2, "0") & ":" & System.DateTime.Now.Minute.ToString.PadLeft(2, "0") & ":" & System.DateTime.Now.Second.ToString.PadLeft(2, "0") & Chr(4)
+            szPostData &= "DATE:" & dtNow.Day.ToString.PadLeft(2, "0") & "/" & dtNow.Month.ToString.PadLeft(2, "0") & "/" & dtNow.Year.ToString & Chr(4)
+            szPostData &= "TIME:" & dtNow.Hour.ToString.PadLeft(2, "0") & ":" & dtNow.Minute.ToString.PadLeft(2, "0") & ":" & dtNow.Second.ToString.PadLeft(2, "0") & Chr(4)
             szPostData &= "TO:" & szToAddress & Chr(4)
 
             'Pick up the attachment if it exists...
@@ -135,7 +136,7 @@ Public Class cErrorSending
                     Try
                         ' If zipping fails or throws, szAttachment still names the original file,
                         ' and that file is sent uncompressed.
-                        If (objZipUtil.CreateZIP(szZip, String.Empty, arrZip) = True) Then
+                        If (File.Exists(szZip) = False AndAlso objZipUtil.CreateZIP(szZip, String.Empty, arrZip) = True) Then
                             szAttachment = szZip
                             ' Only a zip made here is flagged, so the caller's own file is never
                             ' deleted.
@@ -152,7 +153,7 @@ Public Class cErrorSending
                     'Read the file data...
                     Dim objFs As FileStream = Nothing
                     Try
-                        objFs = New FileStream(szAttachment, FileMode.Open)
+                        objFs = New FileStream(szAttachment, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Catch ex As System.Exception
                         objFs = Nothing
                     End Try
