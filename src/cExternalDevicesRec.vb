@@ -167,20 +167,39 @@ Public Class cExternalDevicesRec
     Public Sub InitSerialPort(ByRef objSerialPort As cSerialPortEx)
         If objSerialPort IsNot Nothing Then
             If m_eCommsMode = eCommsMode.eSerial Then
-                ' Any exception from a setter is caught and ignored. Properties after the one that
-                ' failed keep their previous values, so the order of these assignments decides
-                ' what gets applied.
+                ' Each setter is tried on its own. A value that a setter rejects, such as stop bits
+                ' None, leaves that property as it was, and the settings after it are still applied.
                 Try
                     objSerialPort.PortName = COMPortName
+                Catch ex As Exception
+                End Try
+                Try
                     objSerialPort.BaudRate = m_iBaudRate
+                Catch ex As Exception
+                End Try
+                Try
                     objSerialPort.Parity = m_eParity
+                Catch ex As Exception
+                End Try
+                Try
                     objSerialPort.StopBits = m_eStopBits
+                Catch ex As Exception
+                End Try
+                Try
                     objSerialPort.RtsEnable = m_bRTSEnable
+                Catch ex As Exception
+                End Try
+                Try
                     objSerialPort.DtrEnable = m_bDTREnable
+                Catch ex As Exception
+                End Try
+                Try
                     objSerialPort.Handshake = m_eHandshake
+                Catch ex As Exception
+                End Try
+                Try
                     objSerialPort.DataBits = m_iDataBits
                 Catch ex As Exception
-
                 End Try
             End If
         End If
