@@ -154,6 +154,7 @@ Public Class cFileStream
 
 
     Try
+      m_bReadOperationPending = True
       m_objFileStream.BeginRead(array, offset, numbytes, AddressOf ReadCompleted, stateobject)
       bOK = True
     Catch ex As Exception
@@ -161,8 +162,8 @@ Public Class cFileStream
       bOK = False
     End Try
 
-    If (bOK) Then
-      m_bReadOperationPending = True
+    If (Not bOK) Then
+      m_bReadOperationPending = False
     End If
 
 
