@@ -382,14 +382,16 @@ Public Class cFontFamily
 			' If the writer cannot be opened, only the fixed list is used for this process.
 			If Not fs Is Nothing Then
                 Dim ff As FontFamily
+                Dim bWriteFailed As Boolean = False
 
                 For Each ff In System.Drawing.FontFamily.Families
                     If ff.IsStyleAvailable(FontStyle.Regular) Then
-                        ' A failed write is ignored so the remaining fonts are still written and
-                        ' added.
+                        ' A failed write does not stop the loop, so the remaining fonts are still
+                        ' added. The incomplete file is removed once the writer is closed.
                         Try
 							fs.WriteLine(ff.Name)
 						Catch ex As Exception
+							bWriteFailed = True
 						End Try
 
 						' Runs even if the write above failed, so the list can hold fonts that the
@@ -399,6 +401,14 @@ Public Class cFontFamily
                 Next
 
                 cUtilities.CloseStreamWriter(fs)
+
+                ' An incomplete file is not kept, so a later run builds it again.
+                If bWriteFailed Then
+                    Try
+                        File.Delete(szAppPath + "Fonts.txt")
+                    Catch ex As Exception
+                    End Try
+                End If
 			End If
 		Else
             ' If the reader cannot be opened, only the fixed list is used.
