@@ -97,11 +97,11 @@ Public Class cFunctionBarDet
         End If
     End Function
     ''' <summary>
-    ''' The query has no KeyboardNo filter, so the list shows the distinct pages of every bar type
-    ''' in the table.
+    ''' The query filters on KeyboardNo, so the list shows the distinct pages of the given bar type
+    ''' only.
     ''' </summary>
     Public Sub InitPageList(ByRef objView As CustomControl.RoundedListview, eType As eFunctionBarTypes, ByVal szAppPath As String)
-        Dim szSql As String = "Select Distinct PageNo From " & Me.TableName
+        Dim szSql As String = "Select Distinct PageNo From " & Me.TableName & " Where KeyboardNo = " & CInt(eType)
 
         If Me.Open(szSql, False) Then
             Do While Me.EOF <> True
@@ -205,17 +205,17 @@ Public Class cFunctionBarDet
                                                     Try
                                                         iDateDay = CInt(dateparts(0))
                                                     Catch ex As Exception
-
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iDateMonth = CInt(dateparts(1))
                                                     Catch ex As Exception
-
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iDateYear = CInt(dateparts(2))
                                                     Catch ex As Exception
-
+                                                        Continue For
                                                     End Try
 
                                                 End If
@@ -224,17 +224,17 @@ Public Class cFunctionBarDet
                                                     Try
                                                         iTimeHour = CInt(timeparts(0))
                                                     Catch ex As Exception
-
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iTimeMin = CInt(timeparts(1))
                                                     Catch ex As Exception
-
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iTimeSec = CInt(timeparts(2))
                                                     Catch ex As Exception
-
+                                                        Continue For
                                                     End Try
                                                 End If
                                                 Dim dteValue As Date = cUtilities.MakeDate(iDateDay, iDateMonth, iDateYear, iTimeHour, iTimeMin, iTimeSec)
