@@ -606,7 +606,6 @@ Public Class cGlobalOptions
         Ditem(1) = "Sales Group"
         Ditem.ItemData = cOptionsRec.eReceiptPrintSystem.eSalesGroup
         comReceiptPrintFormatCombo.Items.Add(Ditem)
-        comReceiptPrintFormatCombo.EndUpdate()
 
 
         Ditem = New CustomControl.ComboBoxExItem
