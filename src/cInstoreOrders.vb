@@ -750,8 +750,7 @@ Public Class cInstoreOrders
 
             If objInstoreOrders.Open("Select * From " & objInstoreOrders.TableName & " Where OrderId='" & Replace(OrderId, "'", "''") & "'", False) Then
                 If objInstoreOrders.EOF = False Then
-                    UpdateRecordSet(objInstoreOrders)
-                    bRet = True
+                    bRet = UpdateRecordSet(objInstoreOrders)
                 End If
             End If
             objInstoreOrders.Close()
