@@ -312,7 +312,7 @@ Partial Public Class cInterfaces
                     ' empty and the result "".
                     If uri IsNot Nothing AndAlso uri.Host IsNot Nothing AndAlso uri.Host.Length > 0 Then
                         baseUrl = uri.Scheme & "://" & uri.Host
-                        If uri.Port <> 80 AndAlso uri.Port <> 443 AndAlso uri.IsDefaultPort = False Then
+                        If uri.IsDefaultPort = False Then
                             baseUrl += ":" & uri.Port
                         End If
                         cUtilities.AppendEnd(baseUrl, "/"c)
@@ -334,10 +334,10 @@ Partial Public Class cInterfaces
             If baseUrl.Length > 0 Then
                 If Not String.IsNullOrEmpty(protocol) Then
                     If Not protocol.StartsWith("http", StringComparison.InvariantCultureIgnoreCase) Then
-                        ' "https" must be replaced before "http". In the other order, protocol
-                        ' "ws" would turn "https" into "wss" instead of "ws".
-                        baseUrl = baseUrl.ToLower.Replace("https", protocol)
-                        baseUrl = baseUrl.ToLower.Replace("http", protocol)
+                        ' Only an "http" or "https" scheme is replaced by protocol. The rest of the
+                        ' address is kept exactly as it is.
+                        Dim schemeEnd As Integer = baseUrl.IndexOf("://", StringComparison.Ordinal)
+                        If schemeEnd > 0 AndAlso baseUrl.StartsWith("http", StringComparison.InvariantCultureIgnoreCase) Then baseUrl = protocol & baseUrl.Substring(schemeEnd)
                     End If
                 End If
                 cUtilities.AppendEnd(baseUrl, "/"c)
@@ -580,7 +580,7 @@ Partial Public Class cInterfaces
                     ' back as an unnamed enumVoucherSystem value.
                     Return CType(m_objRec.LongField(5), enumVoucherSystem)
                 Else
-                    Return 0
+                    Return enumVoucherSystem.eNone
                 End If
             End Get
             Set(value As enumVoucherSystem)
