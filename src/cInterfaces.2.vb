@@ -882,15 +882,18 @@ Partial Public Class cInterfaces
 
                 Try
 
-                    ' Any entry still present for this type is replaced by the new empty
-                    ' instance.
+                    ' An instance cached for this type by another caller in the meantime is
+                    ' shared; otherwise a new empty instance replaces any empty entry.
                     If m_Cache.ContainsKey(eType) Then
-                        m_Cache.Remove(eType)
+                        objData = CType(m_Cache.Item(eType), cInterface)
                     End If
 
-                    objData = New cInterface
-                    objData.m_eType = eType
-                    m_Cache.Add(eType, objData)
+                    If objData Is Nothing Then
+                        m_Cache.Remove(eType)
+                        objData = New cInterface
+                        objData.m_eType = eType
+                        m_Cache.Add(eType, objData)
+                    End If
                 Catch ex As Exception
 
                 End Try
