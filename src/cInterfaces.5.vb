@@ -873,7 +873,7 @@ Partial Public Class cInterfaces
 
     End Class
     ''' <summary>
-    ''' Live store feed settings: URL in field 1 and timeout in field 2.
+    ''' Live store feed settings: URL in field 1, timeout in field 2 and location in field 3.
     ''' </summary>
     Public Class cLiveStoreInterface
         Inherits cBaseInterfaceRec
@@ -935,6 +935,7 @@ Partial Public Class cInterfaces
 
             AddFieldDef(1, eNumFieldType.eText, "URL", 500, 254, False, eNumControlType.eInputBox, Nothing, String.Empty)
             AddFieldDef(2, eNumFieldType.eLong, "Timeout", 80, 10, False, eNumControlType.eInputBox, Nothing, String.Empty)
+            AddFieldDef(3, eNumFieldType.eText, "Location", 500, 254, False, eNumControlType.eInputBox, Nothing, String.Empty)
             WantTestButton = True
         End Sub
 
