@@ -94,14 +94,23 @@ Public Class cJSONDecoderEx
         Dim szVal As String = Me.GetString(szField)
         Dim dtReturn As Date
         If (szVal.Length > 0) Then
-            ' Milliseconds since 1 Jan 1970, then an optional "+hhmm" offset added as hours and
-            ' minutes.
-            If (szVal.Substring(0, 7) = "\/Date(") Then
+            ' Milliseconds since 1 Jan 1970, then an optional "+hhmm" or "-hhmm" offset added as
+            ' hours and minutes.
+            If (szVal.StartsWith("\/Date(", StringComparison.Ordinal)) Then
                 ' Date is in format \/Date(1285120800000+0100)\/
                 Dim szNewVal As String = szVal
                 szNewVal = szNewVal.Replace("\/Date(", String.Empty)
                 szNewVal = szNewVal.Replace(")\/", String.Empty)
                 Dim iPos As Integer = szNewVal.IndexOf("+")
+                Dim iSign As Integer = 1
+                If (iPos = -1) Then
+                    iPos = szNewVal.LastIndexOf("-")
+                    If (iPos > 0) Then
+                        iSign = -1
+                    Else
+                        iPos = -1
+                    End If
+                End If
                 Dim iHourOffset As Integer
                 Dim iMinsOffset As Integer
                 dtReturn = New Date(1970, 1, 1)
@@ -111,15 +120,15 @@ Public Class cJSONDecoderEx
                     ' minutes. \/Date(1285120800000+0100)\/ gives 1285120800000 ms after 1970,
                     ' plus one hour.
                     Dim szOffSetRaw As String = Mid(szNewVal, iPos + 2).PadLeft(4, "0"c)
-                    iHourOffset = CInt(Mid(szOffSetRaw, 1, 2))
-                    iMinsOffset = CInt(Mid(szOffSetRaw, 3, 2))
+                    iHourOffset = iSign * CInt(Mid(szOffSetRaw, 1, 2))
+                    iMinsOffset = iSign * CInt(Mid(szOffSetRaw, 3, 2))
                     dtReturn = dtReturn.AddMilliseconds(ittZeitpunct)
                 Else
                     dtReturn = dtReturn.AddMilliseconds(CLng(szNewVal))
                 End If
 
 
-                ' Without a "+", both offsets are still 0.
+                ' Without an offset, both offsets are still 0.
                 dtReturn = dtReturn.AddHours(iHourOffset)
                 dtReturn = dtReturn.AddMinutes(iMinsOffset)
             Else
@@ -362,10 +371,10 @@ Public Class cJSONDecoderEx
                 For iPos As Integer = 0 To m_arrObjectFields.Length - 1
                     If (m_arrObjectFields(iPos).ToLower = szVal.ToLower()) Then
                         m_arrObjectFields(iPos) = m_arrObjectFields(iPos) & "." & CStr(tCount.m_iCount - 1)
-                        szVal = szVal & "." & CStr(tCount.m_iCount)
                         Exit For
                     End If
                 Next
+                If (tCount.m_iCount > 1) Then szVal = szVal & "." & CStr(tCount.m_iCount)
             End If
 
 
@@ -700,6 +709,7 @@ Public Class cJSONDecoderEx
         m_arrValues.Clear()
 
         Dim szPreviousC As Char
+        Dim szPrevNonSpace As Char
         Dim iFieldLength As Integer = 0
         Dim iFieldStart As Integer
         Dim iFieldEnd As Integer
@@ -714,9 +724,9 @@ Public Class cJSONDecoderEx
 
         ' Firstly pass just to find al the fields specified.
         For Each szC As Char In m_szJSONString
-            ' A "]" closes an array of objects, so the last segment is cut from the dotted parent
-            ' path. "order.items" becomes "order", and a path without a dot becomes empty.
-            If (CStr(szC) = "]") Then
+            ' A "]" after "}" closes an array of objects, so the last segment is cut from the dotted
+            ' parent path. "order.items" becomes "order", and a path without a dot becomes empty.
+            If (CStr(szC) = "]" AndAlso szPrevNonSpace = "}"c) Then
                 ' This has jumped back to the start of the parent field..
                 ' So find the previous "."
                 Dim iDotPos As Integer = -1
@@ -833,6 +843,7 @@ Public Class cJSONDecoderEx
                 End If
             End If
             szPreviousC = szC
+            If (Not Char.IsWhiteSpace(szC)) Then szPrevNonSpace = szC
             iFieldLength += 1
 
         Next
@@ -868,8 +879,12 @@ Public Class cJSONDecoderEx
                     iSearchPos = iFieldStart + 1
                     iFieldID += 1
 
-                    Dim cFirstC As Char = CChar(m_szJSONString(iFieldStart + szSearchTerm.Length))
                     iStartValPos = iFieldStart + szSearchTerm.Length
+                    ' Spaces after the colon are skipped.
+                    Do While iStartValPos < m_szJSONString.Length - 1 AndAlso Char.IsWhiteSpace(m_szJSONString(iStartValPos))
+                        iStartValPos += 1
+                    Loop
+                    Dim cFirstC As Char = CChar(m_szJSONString(iStartValPos))
                     ' The value start skips an opening quote or bracket. iLen starts at 0 for a
                     ' quoted value, so the closing quote is dropped, and at 1 otherwise. For
                     ' {"n":"ab"} the value starts at index 6, the loop stops at the brace with
