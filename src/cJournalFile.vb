@@ -449,8 +449,9 @@ Public Class cJournalFile
                             ' in step.
                             If (bNewJournal = True) Then
                                 Try
+                                    Dim dtNow As Date = Date.Now
                                     fJournalOutput.WriteLine("0" & ChrW(31) & objThisEcr.EcrNo & ChrW(31) & objThisEcr.Description & ChrW(31) & _
-                                                             cUtilities.FormatDateString(Date.Now, False, "/") & ChrW(31) & Date.Now.ToShortTimeString())
+                                                             cUtilities.FormatDateString(dtNow, False, "/") & ChrW(31) & dtNow.ToShortTimeString())
                                 Catch ex As Exception
 
                                 End Try
@@ -718,8 +719,9 @@ Public Class cJournalFile
 
                     If (bNewJournal = True) Then
                         Try
+                            Dim dtNow As Date = Date.Now
                             fs.WriteLine("0" & ChrW(31) & m_iThisEcrNo & ChrW(31) & m_szThisTerminalDesc & _
-                                                ChrW(31) & cUtilities.FormatDateString(Date.Now, False, "/") & ChrW(31) & Date.Now.ToShortTimeString())
+                                                ChrW(31) & cUtilities.FormatDateString(dtNow, False, "/") & ChrW(31) & dtNow.ToShortTimeString())
                         Catch ex As Exception
                         End Try
                     End If
@@ -828,7 +830,8 @@ Public Class cJournalFile
             Try
 
                 Dim lBillNo As Long = 0
-                Dim lTransNo As Long = 0
+                Dim lTransNo As Long = lTransactionNo
+                Dim lTransPos As Long = 0
                 Dim bTraining As Boolean = False
                 Dim bWastage As Boolean = False
                 Dim bEngineer As Boolean = False
@@ -842,7 +845,7 @@ Public Class cJournalFile
                 If (objCurrentTrans Is Nothing = False) Then
                     szTransKey = objCurrentTrans.TransactionGUID
                     lBillNo = objCurrentTrans.BillNo
-                    lTransNo = objCurrentTrans.TransactionPos
+                    lTransPos = objCurrentTrans.TransactionPos
                     bTraining = objCurrentTrans.TrainingTrack
                     bWastage = objCurrentTrans.WastageFlags.IsWastage
                     bEngineer = objCurrentTrans.EngineerTrack
@@ -913,8 +916,9 @@ Public Class cJournalFile
 
                     If (bNewJournal = True) AndAlso (Not fs Is Nothing) Then
                         Try
+                            Dim dtNow As Date = Date.Now
                             fs.WriteLine("0" & ChrW(31) & iTerminalNo & ChrW(31) & szTeminalName & _
-                                                ChrW(31) & cUtilities.FormatDateString(Date.Now, False, "/") & ChrW(31) & Date.Now.ToShortTimeString())
+                                                ChrW(31) & cUtilities.FormatDateString(dtNow, False, "/") & ChrW(31) & dtNow.ToShortTimeString())
                         Catch ex As Exception
                         End Try
                     End If
@@ -934,8 +938,9 @@ Public Class cJournalFile
                     objItem.SetEcrDetails(objThisEcr)
 
                     ' The sold date is today's clock date as dd/MM/yyyy, not the business date.
-                    objItem.DateSold = Date.Now.Day.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Month.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Year
-                    objItem.TimeSold = Date.Now.ToShortTimeString()
+                    Dim dtNow As Date = Date.Now
+                    objItem.DateSold = dtNow.Day.ToString.PadLeft(2, "0"c) & "/" & dtNow.Month.ToString.PadLeft(2, "0"c) & "/" & dtNow.Year
+                    objItem.TimeSold = dtNow.ToShortTimeString()
 
                     objItem.EcrSoldItem = iTerminalNo
                     objItem.ClerkSoldItem = iClerkNo
@@ -947,7 +952,7 @@ Public Class cJournalFile
 
                     szTempLine = objItem.CreateJournalDataLine(szTransKey, lTransNo, lBillNo, cTransaction.eTrackType.eNone, _
                                             0, 0, bTraining, szThisIPAddress, 0, _
-                                            0, bWastage, bEngineer, iTransCustomerCount, False, iLineNo)
+                                            lTransPos, bWastage, bEngineer, iTransCustomerCount, False, iLineNo)
 
                     iLineNo += 1
 
@@ -1016,8 +1021,9 @@ Public Class cJournalFile
 
         objItem.SetEcrDetails(objThisEcr)
 
-        objItem.DateSold = Date.Now.Day.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Month.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Year
-        objItem.TimeSold = Date.Now.ToShortTimeString()
+        Dim dtNow As Date = Date.Now
+        objItem.DateSold = dtNow.Day.ToString.PadLeft(2, "0"c) & "/" & dtNow.Month.ToString.PadLeft(2, "0"c) & "/" & dtNow.Year
+        objItem.TimeSold = dtNow.ToShortTimeString()
 
         objItem.ClerkSoldItem = iClerkNo
         objItem.LineType = cTransItem.eLineTypes.eManualJournalEntry
@@ -1135,8 +1141,9 @@ Public Class cJournalFile
         Dim objItem As New cTransItem
         objItem.SetEcrDetails(objThisEcr)
 
-        objItem.DateSold = Date.Now.Day.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Month.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Year
-        objItem.TimeSold = Date.Now.ToShortTimeString()
+        Dim dtNow As Date = Date.Now
+        objItem.DateSold = dtNow.Day.ToString.PadLeft(2, "0"c) & "/" & dtNow.Month.ToString.PadLeft(2, "0"c) & "/" & dtNow.Year
+        objItem.TimeSold = dtNow.ToShortTimeString()
 
         objItem.ClerkSoldItem = iClerkNo
         objItem.LineType = cTransItem.eLineTypes.eManualJournalEntry
