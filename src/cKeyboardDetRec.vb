@@ -212,7 +212,7 @@ Public Class cKeyboardDetRec
                         End If
                         Dim szDesc As String
                         If szPrefix.Length > 0 Then szDesc = (szPrefix & " " & rec.Description) Else szDesc = rec.Description
-                        If szSuffix.Length > 0 Then Return (szSuffix & " " & szDesc) Else Return szDesc
+                        If szSuffix.Length > 0 Then Return (szDesc & " " & szSuffix) Else Return szDesc
                     End If
             End Select
             Return m_KeyText
@@ -235,7 +235,7 @@ Public Class cKeyboardDetRec
         m_KeysRight = dbRec.IntValue("KeysRight")
         m_KeysDown = dbRec.IntValue("KeysDown")
         m_FontFamily = dbRec.StringValue("FontFamily")
-        m_FontSize = dbRec.IntValue("FontSize")
+        m_FontSize = CSng(dbRec.DoubleValue("FontSize"))
         ' The FontBold column is cast straight to FontStyle, so its stored value is read as style
         ' flags.
         m_FontStyle = CType(dbRec.IntValue("FontBold"), FontStyle)
