@@ -1444,6 +1444,7 @@ Public Class cKeyboardInput
         m_objScanner1Data.m_objThread.Name = "Scanner1OPOSReadThread"
         m_objScanner1Data.m_objThread.Start()
       End If
+      Return True
     Else
       Return True
     End If
@@ -1475,6 +1476,7 @@ Public Class cKeyboardInput
         m_objScanner2Data.m_objThread.Name = "Scanner2OPOSReadThread"
         m_objScanner2Data.m_objThread.Start()
       End If
+      Return True
     Else
       Return True
     End If
@@ -1506,6 +1508,7 @@ Public Class cKeyboardInput
         m_objMSRData.m_objThread.Name = "MSROPOSReadThread"
         m_objMSRData.m_objThread.Start()
       End If
+      Return True
     Else
       Return True
     End If
