@@ -422,7 +422,7 @@ Public Class cKeyboardWedge
             Case ReaderTypes.eMagCard
                 If MSRCommsMode = cExternalDevicesRec.eCommsMode.eKeyboard Then bRaise = True
             Case ReaderTypes.eProximityReader
-                If MSRCommsMode = cExternalDevicesRec.eCommsMode.eKeyboard Then bRaise = True
+                If ProximityCommsMode = cExternalDevicesRec.eCommsMode.eKeyboard Then bRaise = True
         End Select
         If bFromSerial Then
             bRaise = True
@@ -514,6 +514,7 @@ Public Class cKeyboardWedge
         ' Always False here, so thread-detected reads go through the comms-mode checks in
         ' DoRaiseEvent.
         Dim bFromSerial As Boolean = False
+        Dim bFailed As Boolean = False
         cLog.Log(m_szAppPath, cLog.eLogType.eKeyboardInput, "** IN DETECT KEYPRESS THREAD ** " & m_szInstanceID)
         m_eKeyboardInputThreadState = eThreadState.eRunning
         ' Chr(3) is not in this list, so Toshiba packets are decoded only by the timeout path.
@@ -553,11 +554,14 @@ Public Class cKeyboardWedge
                 System.Threading.Thread.Sleep(100)
             Loop
         Catch ex As Exception
+            bFailed = (m_eKeyboardInputThreadState = eThreadState.eRunning)
             m_eKeyboardInputThreadState = eThreadState.eNotRunning
         Finally
             m_eKeyboardInputThreadState = eThreadState.eNotRunning
         End Try
         m_eKeyboardInputThreadState = eThreadState.eNotRunning
+        ' Lets the next key or string start a fresh thread.
+        If bFailed Then m_objDetectThread = Nothing
         cLog.Log(m_szAppPath, cLog.eLogType.eKeyboardInput, "** OUT DETECT KEYPRESS THREAD ** " & m_szInstanceID)
     End Sub
 
@@ -842,7 +846,13 @@ Public Class cKeyboardWedge
                                 Exit For
                             End If
                         Next
-                        If bFound Then Exit Select
+                        If bFound Then
+                            If bClearIfNotHandled Then
+                                DispatchUnhandledStream(szWholePacket, "ProcessStream1")
+                                Flush()
+                            End If
+                            Exit Select
+                        End If
 
                         ' Drops every "~" and "`" to leave the key data. m_szData is only
                         ' scratch space for this and the "'" case.
@@ -890,7 +900,13 @@ Public Class cKeyboardWedge
                                 Exit For
                             End If
                         Next
-                        If bFound Then Exit Select
+                        If bFound Then
+                            If bClearIfNotHandled Then
+                                DispatchUnhandledStream(szWholePacket, "ProcessStream1")
+                                Flush()
+                            End If
+                            Exit Select
+                        End If
 
                         m_szData = String.Empty
                         For i As Integer = 1 To szStreamUp.Length
@@ -910,6 +926,10 @@ Public Class cKeyboardWedge
                         Exit Sub
                     End If
 
+                    If bClearIfNotHandled Then
+                        DispatchUnhandledStream(szWholePacket, "ProcessStream1")
+                        Flush()
+                    End If
                     Exit Sub
 
                 ' An unknown terminator is reported only on the timeout path. The delimiter
