@@ -171,7 +171,11 @@ Public Class cLPT
         If NoError = False Then
             Try
                 ' The status byte lands in the one-byte buffer at lngVirtualMem.
-                NativeMethods.DeviceIoControl(m_CurrentHandle, CInt(lngBufferSize), IntPtr.Zero, 0, lngVirtualMem, lngMem, lngReturnedByte, CType(0, System.IntPtr))
+                If Not NativeMethods.DeviceIoControl(m_CurrentHandle, CInt(lngBufferSize), IntPtr.Zero, 0, lngVirtualMem, lngMem, lngReturnedByte, CType(0, System.IntPtr)) Then
+                    NoError = True
+                    Marshal.FreeHGlobal(lngVirtualMem)
+                    lngVirtualMem = IntPtr.Zero
+                End If
             Catch ex As Exception
                 NoError = True
             End Try
@@ -728,7 +732,7 @@ Public Class cLPT
             m_objFileStream = Nothing
         End If
 
-        If Not m_CurrentHandle = CType(-1, IntPtr) Then
+        If m_CurrentSafeHandle Is Nothing AndAlso Not m_CurrentHandle = CType(-1, IntPtr) Then
             Try
                 NativeMethods.CloseHandle(m_CurrentHandle)
             Catch ex As Exception
@@ -754,6 +758,7 @@ Public Class cLPT
 
             m_CurrentSafeHandle = Nothing
         End If
+        m_CurrentHandle = CType(-1, IntPtr)
     End Sub
 
 End Class
