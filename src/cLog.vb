@@ -468,6 +468,7 @@ Public Class cLog
   ' Purpose : Init the list of Log files.
   Public Shared Sub InitLogFiles()
     ' Filled only while the table is empty, so calling this again costs nothing.
+    SyncLock m_objLock
     If m_arrLogFiles.Count = 0 Then
       AddLogFile("ClockOnClockOff", eLogType.eClockOnClockOffLog)
       AddLogFile("EposErrors", eLogType.eEposErrors)
@@ -628,6 +629,7 @@ Public Class cLog
       AddLogFile("HeartBeat", eLogType.eHeartBeat)
 
     End If
+    End SyncLock
 
   End Sub
 
