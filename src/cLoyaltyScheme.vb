@@ -431,7 +431,7 @@ Public Class cLoyaltyScheme
                 ' point: 5.25 / 0.50 = 10.5, so 11 points; 5.50 / 0.50 = 11 has no fractional part
                 ' and stays 11. When RedValue is zero or less, lRedeemPoints stays 0, so no record
                 ' is written below.
-                szBreakdown = CStr(dCashTotalRedeemed / DoubleValue("RedValue"))
+                szBreakdown = (dCashTotalRedeemed / DoubleValue("RedValue")).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 szVals = szBreakdown.Split("."c)
                 If szVals.Length = 2 Then
                     If szVals(1) <> "0" Then
@@ -460,8 +460,7 @@ Public Class cLoyaltyScheme
                 Case cTransactionItems.cLoyaltyInfo.eNumSchemeType.eCashLessAdjusmentsAtZeroBalance
             End Select
             ' A USE record is written only when both cash and points are non-zero. If OpenFile
-            ' fails, nothing is written, but the result below still reports the redemption as used
-            ' without an error.
+            ' fails, nothing is written and an error is returned.
             If dCashTotalRedeemed <> 0 AndAlso lRedeemPoints <> 0 Then
                 objSalesOutFile = New cSalesFileWriter(cSalesFileWriter.eNumType.eLoyaltyDataToSend, szAppPath, dtBusDate, iTerminalNo, iSessionNo, "USE")
                 If objSalesOutFile.OpenFile Then
@@ -489,6 +488,11 @@ Public Class cLoyaltyScheme
                     szLine &= objLoyDetails.IgnoreDailyCreditValue & ChrW(31)
                     objSalesOutFile.WriteLine(szLine)
                     objSalesOutFile.CloseFile()
+                Else
+                    ReturnValue.bError = True
+                    ReturnValue.szError = "Unable To Record OffLine Redemption"
+                    Close()
+                    Return ReturnValue
                 End If
             End If
 
