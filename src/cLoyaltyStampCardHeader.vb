@@ -163,6 +163,7 @@ Public Class cLoyaltyStampCardHeader
     Public Sub ClearCache()
         If Not m_Cache Is Nothing Then
             m_Cache.Clear()
+            m_Cache = Nothing
         End If
     End Sub
 
