@@ -968,6 +968,8 @@ Public Class cMagCardConfig
                 ' A StartCheck below 1 means 1 and an EndCheck below 1 means the end of the track.
                 ' An EndCheck below StartCheck gives a two-character window, so a start of 5 and
                 ' an end of 2 read characters 5 and 6.
+                lStartCheck = objRule.m_lStartCheck
+                lEndCheck = objRule.m_lEndCheck
                 If lStartCheck < 1 Then lStartCheck = 1
                 If lEndCheck < 1 Then lEndCheck = szTrackData.Length
                 If lEndCheck < lStartCheck Then lEndCheck = lStartCheck + 1
