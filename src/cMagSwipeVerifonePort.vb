@@ -240,6 +240,7 @@ Public Class cMagSwipeVerifonePort
 
         'if OK, Activate The Threads
 
+        m_bClosePortActionTime = Nothing
         m_szTitle = szTitle
         m_szAppPath = szAppPath
         m_szBody = szBody
@@ -596,9 +597,9 @@ Public Class cMagSwipeVerifonePort
                                             'Only Fire On Change Of Messasge
                                             If Not m_szLastProgressMsg = objProgressResponse.Message Then
                                                 ' Year 1 is the default Date, meaning ClosePort has
-                                                ' never been called. Nothing here resets it, so once
-                                                ' ClosePort runs this instance raises no further
-                                                ' events.
+                                                ' not been called since OpenPort. Once ClosePort
+                                                ' runs, no further events are raised until OpenPort
+                                                ' is called again.
                                                 If m_bClosePortActionTime.Year = 1 Then
                                                     'No Active Close, Therefore Ok To Fire
                                                     RaiseEvent OnProgressMessageRecieved(Me, New ProgressMessageEventArgs(objProgressResponse.Message))
