@@ -309,7 +309,9 @@ Public Class cMajorGroups
           objData = CType(m_Cache(iRoomNo), cMajorGroupRec)
         Else
           objData = New cMajorGroupRec
+          objData.InitFromDatabase(Me)
           m_Cache.Add(iRoomNo, objData)
+          Return
         End If
         objData.InitFromDatabase(Me)
       Catch ex As Exception
