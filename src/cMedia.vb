@@ -944,7 +944,7 @@ Public Class cMedia
         objView.ClearItems()
         Dim szFilterString As String = MakeFilter(szFilterField, szFilter)
         Dim szOrderBy As String = "MediaNo"
-        If Me.Open("SELECT MediaNo,Description FROM " & Me.TableName & szFilterString & " Where MediaNo > 0 ORDER BY " & szOrderBy, True) Then
+        If Me.Open("SELECT MediaNo,Description FROM " & Me.TableName & szFilterString & If(szFilterString.Length > 0, " AND", " Where") & " MediaNo > 0 ORDER BY " & szOrderBy, True) Then
             While Not EOF
                 If Me.Fields(szOrderBy) > 0 Then
                     m_Item = New CustomControl.RoundedListview.RoundedListViewItem
