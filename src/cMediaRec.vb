@@ -678,7 +678,7 @@ Public Class cMediaRec
             If OtherCurrency = True Then
                 If (m_dExchRate > 0) Then
                     dMediaRate = 1 / m_dExchRate
-                    dTotal = CDec(dBaseValue * dMediaRate)
+                    dTotal = CDec(dTotal * dMediaRate)
                 Else
                     dTotal = 0
                 End If
@@ -740,7 +740,7 @@ Public Class cMediaRec
             If m_bOtherCurrency = True Then
                 If (m_dExchRate > 0) Then
                     dMediaRate = 1 / m_dExchRate
-                    dTotal = CDec(dBaseValue * dMediaRate)
+                    dTotal = CDec(dTotal * dMediaRate)
                 Else
                     dTotal = 0
                 End If
@@ -820,7 +820,7 @@ Public Class cMediaRec
             If m_bOtherCurrency = True Then
                 If (m_dExchRate > 0) Then
                     dMediaRate = 1 / m_dExchRate
-                    dTotal = CDec(dBaseValue * dMediaRate)
+                    dTotal = CDec(dTotal * dMediaRate)
                 Else
                     dTotal = 0
                 End If
@@ -875,7 +875,7 @@ Public Class cMediaRec
             If m_bOtherCurrency = True Then
                 If (m_dExchRate > 0) Then
                     dMediaRate = 1 / m_dExchRate
-                    dTotal = CDec(dBaseValue * dMediaRate)
+                    dTotal = CDec(dTotal * dMediaRate)
                 Else
                     dTotal = 0
                 End If
