@@ -122,7 +122,7 @@ Public Class cMicrosComms
         Try
             ' Share mode 3 allows other readers and writers. Disposition 3 opens the driver only
             ' if it exists and never creates it.
-            m_ptr = CreateFile("\\.\PCWSAPI.VXD", &HC0000000, 3, IntPtr.Zero, 3, 128, IntPtr.Zero)
+            m_ptr = CreateFile("\\.\PCWSAPI.VXD", &HC0000000, 3, IntPtr.Zero, 3, If(bOverLapped, 128 Or &H40000000, 128), IntPtr.Zero)
         Catch ex As Exception
             R.m_bError = True
             R.m_szError = ex.Message
@@ -143,7 +143,6 @@ Public Class cMicrosComms
             If bVersionOK Then
                 For i = 0 To bVersionRequest.Length - 1
                     szDriverVersion &= bVersionRequest(i).ToString & "."
-                    i += 1
                 Next
                 ' Drops the trailing dot. The buffer is fixed at 8 bytes, so the string is never
                 ' empty here.
@@ -188,6 +187,10 @@ Public Class cMicrosComms
         If m_ptr <> IntPtr.Zero Then
             CloseHandle(m_ptr)
             m_ptr = IntPtr.Zero
+        End If
+        If m_orx.hEvent <> IntPtr.Zero Then
+            CloseHandle(m_orx.hEvent)
+            m_orx.hEvent = IntPtr.Zero
         End If
     End Sub
 
@@ -286,7 +289,9 @@ Public Class cMicrosComms
         ' Reached with False after the deadline passes or the request is aborted, so the
         ' outstanding request is cancelled.
         If Not val Then
-            NativeMethods.CancelIO(hEventHandle)
+            NativeMethods.CancelIO(hPort)
+            ' Waits for the cancelled request to finish before its buffer is released.
+            GetOverlappedResult(hPort, lpOverlapped, lpNumberOfBytesTransferred, True)
         End If
         Return val
     End Function
@@ -346,6 +351,9 @@ Public Class cMicrosComms
 
             'Call overlapped DeviceIoControl
             Dim ControlCode As Integer = CTL_CODE(40000, &H832, 0, 0)
+            ' An overlapped read fills Buffer after DeviceIoControl returns, so it stays pinned
+            ' until the read has completed or been cancelled.
+            Dim hBuffer As GCHandle = GCHandle.Alloc(Buffer, GCHandleType.Pinned)
 
             Dim bRetOK As Boolean = False
             Try
@@ -377,6 +385,7 @@ Public Class cMicrosComms
                     bRetOK = True
                 End If
             End If
+            hBuffer.Free()
 
             If bRetOK Then
                 R.m_arrBytes = Buffer
