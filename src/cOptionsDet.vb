@@ -269,7 +269,7 @@ Public Class cOptionsDet
     ''' </summary>
     Public Function UpdateDetRec(ByVal eType As eRecordType, ByVal szVal As String) As Boolean
         Dim lInterref As Integer = 1
-        Dim bOK As Boolean = True
+        Dim bOK As Boolean = False
 
         If szVal Is Nothing Then szVal = String.Empty
 
