@@ -414,7 +414,7 @@ Public Class cOptionsRec
         objOptionsDet.UpdateDetRec(cOptionsDet.eRecordType.eWebOrderFlags1, WebOrderFlag1)
         ' Written through the getter, so an empty first line is stored as "Your Server Is".
         objOptionsDet.UpdateDetRec(cOptionsDet.eRecordType.eYourServerIsTextLine1, YourServerIsTextLine1)
-        objOptionsDet.UpdateDetRec(cOptionsDet.eRecordType.eYourServerIsTextLine2, YourServerIsTextLine2)
+        objOptionsDet.UpdateDetRec(cOptionsDet.eRecordType.eYourServerIsTextLine2, If(m_szYourServerIsTextLine2, String.Empty))
         objOptionsDet.UpdateDetRec(cOptionsDet.eRecordType.eBioMetricScore, BiometricScore)
         objOptionsDet.UpdateDetRec(cOptionsDet.eRecordType.eUnknownPrinterGroup, UnknownPrinterGroup)
         objOptionsDet.UpdateDetRec(cOptionsDet.eRecordType.eAtTableWebOrdersPrinterNo, AtTableWebOrdersPrinterNo)
