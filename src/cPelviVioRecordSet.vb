@@ -294,8 +294,10 @@ Public Class cPelviVioRecordSet
         End If
         bError = False
         If Not m_objDataAdaptor Is Nothing Then
+            m_objDataAdaptor.Dispose()
         End If
         If Not m_objCommandBuilder Is Nothing Then
+            m_objCommandBuilder.Dispose()
         End If
         If Not m_objDataSet Is Nothing Then
         End If
@@ -345,6 +347,7 @@ Public Class cPelviVioRecordSet
             m_objDataTable = m_objDataSet.Tables(0)
 
             If m_objDataTable.Rows.Count = 0 Then
+                m_objDataRow = Nothing
                 m_lID = -1
                 m_EOF = True
                 m_lRecPos = -1
@@ -567,10 +570,10 @@ Public Class cPelviVioRecordSet
                     szConnStr = szConnStr & "Driver={Microsoft Access Driver (*.mdb)};"
                     szConnStr = szConnStr & "Dbq=" & m_szDBLocation & ";"
                     If szDBUser.Length > 0 Then
-                        szConnStr = szConnStr & "Uid=" & szDBUser & ";"
+                        szConnStr = szConnStr & "Uid={" & szDBUser.Replace("}", "}}") & "};"
                     End If
                     If szDBPass.Length > 0 Then
-                        szConnStr = szConnStr & "Pwd=" & szDBPass & ";"
+                        szConnStr = szConnStr & "Pwd={" & szDBPass.Replace("}", "}}") & "};"
                     End If
                 Case enumDbTypes.eSQLServer
                     szConnStr = szConnStr & "Driver={SQL Native Client};"
@@ -581,10 +584,10 @@ Public Class cPelviVioRecordSet
                         szConnStr = szConnStr & ";"
                     End If
                     If szDBUser.Length > 0 Then
-                        szConnStr = szConnStr & "Uid=" & szDBUser & ";"
+                        szConnStr = szConnStr & "Uid={" & szDBUser.Replace("}", "}}") & "};"
                     End If
                     If szDBPass.Length > 0 Then
-                        szConnStr = szConnStr & "Pwd=" & szDBPass & ";"
+                        szConnStr = szConnStr & "Pwd={" & szDBPass.Replace("}", "}}") & "};"
                     End If
             End Select
         End If
