@@ -142,10 +142,10 @@ Public Class cPlayLinkBookingsHead
                     ' A booking whose arrival time matches no slot is left out of the counts.
                     If Not thisSlot Is Nothing Then
 
-                        lStep = Me.IntValue("Duration")
+                        Dim lBookingStep As Integer = Me.IntValue("Duration")
                         Dim aryCurrentSlots As ArrayList
 
-                        aryCurrentSlots = dbTimeSlots.GetSlots(thisSlot, lStep)
+                        aryCurrentSlots = dbTimeSlots.GetSlots(thisSlot, lBookingStep)
 
                         For Each masterSlot As cPlayLinkTimeSlots.cPlayLinkSlot In aryCurrentSlots
 
