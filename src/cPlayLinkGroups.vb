@@ -183,7 +183,7 @@ Public Class cPlayLinkGroups
         ' CleanUpRecords.
         If iKey > 0 Then
             If (m_Cache Is Nothing) Then
-                m_Cache = New Hashtable
+                Exit Sub
             End If
 
             If (Not m_Cache Is Nothing) Then
