@@ -339,8 +339,8 @@ Public Class cPlu
                 If i <> 9 Then buffer = buffer & chSEP
             Next
 
-            ' Write errors are swallowed, so a failed write leaves a short file and the caller
-            ' gets no error.
+            ' A failed heading write is swallowed. A failed row write closes the table and is
+            ' passed on to the caller.
             Try
                 objFs.WriteLine(buffer)
             Catch ex As Exception
@@ -382,6 +382,8 @@ Public Class cPlu
                     Try
                         objFs.WriteLine(buffer)
                     Catch ex As Exception
+                        Me.Close()
+                        Throw
                     End Try
                     Me.MoveNext()
                 Loop
