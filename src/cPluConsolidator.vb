@@ -1291,6 +1291,8 @@ Public Class cPluConsolidator
                         objConsolidatedRec = New cPluConsolidatedRec(objMainPlu, szKey)
                         objConsolidatedRec.Quantity = objMainPlu.Quantity
                         objConsolidatedRec.Value = objMainPlu.Value
+                        objConsolidatedRec.CompValue = objMainPlu.CompValue
+                        objConsolidatedRec.TotalValueExcludingComps = objMainPlu.TotalValueIgnoreComps
                         objConsolidatedRec.PluWeight = objMainPlu.PluWeight
 
                         For Each objLoopOther In objGroupedItems.m_arrItems
@@ -1309,6 +1311,7 @@ Public Class cPluConsolidator
                                 objConsolidatedRec.Quantity += objLoopOther.Quantity
                                 objConsolidatedRec.Value += objLoopOther.Value
                                 objConsolidatedRec.CompValue += objLoopOther.CompValue
+                                objConsolidatedRec.TotalValueExcludingComps += objLoopOther.TotalValueIgnoreComps
                                 If objConsolidatedRec.TransItem IsNot Nothing Then
                                     objConsolidatedRec.TransItem.Quantity += objLoopOther.Quantity
                                     objConsolidatedRec.TransItem.CompValue += objLoopOther.CompValue
