@@ -453,7 +453,7 @@ Public Class cPluStock
             End SyncLock
 
         Catch ex As Exception
-
+            MyBase.Close()
         End Try
 
         Return (objStockRec)
