@@ -570,16 +570,16 @@ Public Class cPoslinkRoomsPacket
 			' are never reset here, so one instance serves one posting.
 			Select Case szPostingCode
 				Case "1"
-					m_dCatTotal1 += CDbl(dSingleVal)
+					m_dCatTotal1 += CDbl(dSingleVal) * iQty
 
 				Case "2"
-					m_dCatTotal2 += CDbl(dSingleVal)
+					m_dCatTotal2 += CDbl(dSingleVal) * iQty
 
 				Case "3"
-					m_dCatTotal3 += CDbl(dSingleVal)
+					m_dCatTotal3 += CDbl(dSingleVal) * iQty
 
 				Case Else
-					m_dCatTotal1 += CDbl(dSingleVal)
+					m_dCatTotal1 += CDbl(dSingleVal) * iQty
 			End Select
 		End Sub
 
