@@ -414,7 +414,7 @@ Public Class cPresetItemsDetail
         db = objRec.m_ePresetType
 
         If (m_Cache Is Nothing) Then
-            m_Cache = New Hashtable()
+            Cache()
         End If
 
         If (m_Cache IsNot Nothing) Then
@@ -464,7 +464,7 @@ Public Class cPresetItemsDetail
     ''' </summary>
     Public Sub ReCache(ByVal ePresetType As cPresetItemsHead.eNumType)
         If (m_Cache Is Nothing) Then
-            m_Cache = New Hashtable()
+            Cache()
         Else
             ' The enum is passed as its numeric string with no colon, so all cached lines of this
             ' type are cleared first. Lines deleted in the table therefore vanish from the cache.
