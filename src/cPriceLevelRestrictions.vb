@@ -282,7 +282,7 @@ Public Class cPriceLevelRestrictions : Inherits cRecordset
         Dim de As DictionaryEntry
         Dim szKey As String
         Dim arrKeys As New ArrayList
-        Dim szKeyStart As String = eType & ":" & lOffset
+        Dim szKeyStart As String = eType & ":" & lOffset & ":"
         If Not m_Cache Is Nothing Then
             For Each de In m_Cache
                 szKey = de.Key
