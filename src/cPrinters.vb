@@ -426,7 +426,7 @@ Public Class cPrinters
             ' Only these Arabic entries and the PC1118 entry carry a nonzero PC code page ID. The
             ' Arabic entries are also the only ones with the reverse flag set.
             m_arrCodePages.Add(New cCodePageRec(eCodePageOption.Arabic_PC720, "Page 32 [PC720 (Arabic)]", False, 32, 720, True))
-            m_arrCodePages.Add(New cCodePageRec(eCodePageOption.BALTIC_775, "Page 33 [WPC775 (Baltic Rim)]", False, 33, 0, False))
+            m_arrCodePages.Add(New cCodePageRec(eCodePageOption.BALTIC_WPC775, "Page 33 [WPC775 (Baltic Rim)]", False, 33, 0, False))
             m_arrCodePages.Add(New cCodePageRec(eCodePageOption.CYRILLIC_PC855, "Page 34 [PC855 (Cyrillic)]", False, 34, 0, False))
             m_arrCodePages.Add(New cCodePageRec(eCodePageOption.ICELANDIC_PC861, "Page 35 [PC861 (Icelandic)]", False, 35, 0, False))
             m_arrCodePages.Add(New cCodePageRec(eCodePageOption.HEBREW_PC862, "Page 36 [PC862 (Hebrew)]", False, 36, 0, False))
