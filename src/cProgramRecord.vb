@@ -162,9 +162,11 @@ Public Class cMacroHead
                 MoveNext()
             End While
             Close()
+        Else
+            Return False
         End If
 
-        ' Returns True even when Open fails, so callers cannot tell an empty list from a
+        ' Returns False when Open fails, so callers can tell an empty list from a
         ' failed query.
         Return True
     End Function
