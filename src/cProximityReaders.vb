@@ -197,6 +197,9 @@ Public Class cProximityReaders
         Else
             ' CloseReader and Flush act only on the reader of this stored type, so the type must
             ' be set before the Select below.
+            If m_eReaderType <> objExternalDeviceRec.m_eCommsMode Then
+                CloseReader()
+            End If
             m_eReaderType = objExternalDeviceRec.m_eCommsMode
 
             Select Case m_eReaderType
