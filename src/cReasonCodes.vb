@@ -85,8 +85,8 @@ Public Class cReasonCodes
       ' Remove the data specified in the objProgInfo class...
       If Execute("Delete From " & TableName & " WHERE " & objProgInfo.szWhereClause, True) Then
          ' Rows deleted here are also dropped from the cache, so cached lookups stop returning
-         ' them. A program number with no case here, such as eKVTicketTypes, leaves its cached
-         ' rows in place, so a program added in New needs a matching case.
+         ' them. A program number with no case here leaves its cached rows in place, so a
+         ' program added in New needs a matching case.
          Select Case objProgInfo.ProgramNo
             Case cProgramItems.enumProgramOptions.eCompReasons : ClearCache(eReasonCodes.eComp)
             Case cProgramItems.enumProgramOptions.eTAJobCodes : ClearCache(eReasonCodes.eTAJobCodes)
@@ -105,6 +105,7 @@ Public Class cReasonCodes
             Case cProgramItems.enumProgramOptions.eSeatNames : ClearCache(eReasonCodes.eSeatNames)
             Case cProgramItems.enumProgramOptions.eTrackName : ClearCache(eReasonCodes.eTrackName)
             Case cProgramItems.enumProgramOptions.eTableCourseStatus : ClearCache(eReasonCodes.eTableCourseStatus)
+            Case cProgramItems.enumProgramOptions.eKVTicketTypes : ClearCache(eReasonCodes.eKVTicketTypes)
             Case cProgramItems.enumProgramOptions.ePluQtyAdjustments : ClearCache(eReasonCodes.ePluQtyAdjustments)
             Case cProgramItems.enumProgramOptions.eWastageReasons : ClearCache(eReasonCodes.eWastageReasons)
          End Select
