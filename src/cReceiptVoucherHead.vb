@@ -188,7 +188,7 @@ Public Class cReceiptVoucherHead
         oVRefCodes = Nothing
 
         ' The code is built only when NextNo and VRef are both above zero. If VRef is zero or less
-        ' with no error set, the result comes back with no error and an empty code.
+        ' with no error set, the result comes back with an error and an empty code.
         If Not (oResult.m_bError) AndAlso oResult.m_lNextNo > 0 AndAlso oResult.m_lVRefCode > 0 Then
             Dim szVRef As String = oResult.m_lVRefCode.ToString
             Dim szNext As String = oResult.m_lNextNo.ToString
@@ -211,6 +211,9 @@ Public Class cReceiptVoucherHead
             ' NextNo padded to at least three digits. Company code "ABC1020", VRef 57 and NextNo 8
             ' give "9291" & "2" & "57" & "008" = "9291257008".
             oResult.m_szVoucherCode = oResult.m_szPreFix & szVRef.Length & szVRef & szNext
+        ElseIf Not (oResult.m_bError) Then
+            oResult.m_bError = True
+            oResult.m_szError = "Invalid VRefCodes Entry"
         End If
 
         Return oResult
@@ -255,7 +258,7 @@ Public Class cReceiptVoucherHead
                                 ' IssuedCount is read here and later compared with
                                 ' MaxVouchersPerLocation. This method never increments it.
                                 oResult.m_lIssuedCount = oVRefCodes.LongValue("IssuedCount")
-                                If oResult.m_lRemain < 1 Then
+                                If oREC.m_lRedemptionTimesAllowed > 0 AndAlso oResult.m_lRemain < 1 Then
                                     oResult.m_bError = True
                                     oResult.m_szError = "Voucher Used Maximum Times"
                                 End If
@@ -305,7 +308,7 @@ Public Class cReceiptVoucherHead
 
                         If oResult.m_lOffset > 0 Then
                             ' When this returns False, nothing else is checked. The result returns
-                            ' with no error flag and no voucher code.
+                            ' with an error and no voucher code.
                             If oTimeRestrictions.IsAllowed(cTimeRestrictionsRec.eNumRestrictionTypes.eReceiptVoucherIssue, lVoucherNo) Then
 
                                 ' Loyalty-only vouchers need a customer number of 1 or more.
@@ -522,6 +525,9 @@ Public Class cReceiptVoucherHead
                                         End If
                                     End If
                                 End If
+                            Else
+                                oResult.m_szError = "Outside Allowed Issue Time"
+                                oResult.m_bError = True
                             End If
 
                         Else
