@@ -90,6 +90,7 @@ Partial Public Class cRecordset
 		If OpenConnection() = False Then
 			objRet.szLastErr = "Cannot Open Database Connection"
 			objRet.lErrors += 1
+			cUtilities.CloseFileStream(objFileStream)
 			Return objRet
 		End If
 
@@ -148,13 +149,19 @@ Partial Public Class cRecordset
 			End If
 
 			lBytesRead = objFileStream.Read(byteData, 0, 1)
-			If lBytesRead = 0 Then Exit Do
+			If lBytesRead = 0 Then
+				objRet.szLastErr = "Unexpected End Of File: " & szFile
+				objRet.lErrors += 1
+				Exit Do
+			End If
 
 			If byteData(0) <> 2 Then
 				Do
 					lBytesRead = objFileStream.Read(byteData, 0, 1)
 					If lBytesRead < 1 Then
-						Return objRet
+						objRet.szLastErr = "Unexpected End Of File: " & szFile
+						objRet.lErrors += 1
+						Exit Do
 					End If
 				Loop While (byteData(0) <> 2)
 			Else
