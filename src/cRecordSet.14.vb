@@ -61,14 +61,19 @@ Partial Public Class cRecordset
                     If engine IsNot Nothing Then
                         Try
                             engine.CreateDatabase()
+                            m_bDatabaseWasCreated = True
+                            objResult.m_bDatabaseCreated = True
+                            UpdateControlText(objLabel, "Database Created")
                         Catch ex As Exception
                             cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Ex: " & ex.Message() & " Table = " & Me.TableName)
+                            m_bDatabaseWasCreated = False
+                            m_Error.ErrorCode = 999999
+                            m_Error.Description = ex.Message
+                            objResult.m_bError = True
+                            objResult.m_szError = m_Error.Description
                         End Try
                         engine.Dispose()
                         engine = Nothing
-                        m_bDatabaseWasCreated = True
-                        objResult.m_bDatabaseCreated = True
-                        UpdateControlText(objLabel, "Database Created")
                     End If
 
                 Else
@@ -99,6 +104,10 @@ Partial Public Class cRecordset
                             engine.Repair(Nothing, RepairOption.DeleteCorruptedRows)
                         Catch ex As Exception
                             cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Ex: " & ex.Message() & " Table = " & Me.TableName)
+                            m_Error.ErrorCode = 999999
+                            m_Error.Description = ex.Message
+                            objResult.m_bError = True
+                            objResult.m_szError = m_Error.Description
                         End Try
                         engine.Dispose()
                         engine = Nothing
