@@ -402,6 +402,7 @@ Partial Public Class cRecordset
         Catch ex As Exception
             cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Ex: " & ex.Message & " Table = " & Me.TableName)
             m_ObjCompactCommand = Nothing
+            m_ObjCompactResultSet = Nothing
         End Try
 
         If Not (m_ObjCompactCommand Is Nothing) Then
