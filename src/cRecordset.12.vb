@@ -350,7 +350,7 @@ Partial Public Class cRecordset
                     End If
                 Else
                     Try
-                        m_dt.Rows.Add(m_drow)
+                        If m_drow.RowState = DataRowState.Detached Then m_dt.Rows.Add(m_drow)
                     Catch ex As Exception
                         m_Error.Description = ex.Message
                         bRetVal = False
@@ -407,8 +407,8 @@ Partial Public Class cRecordset
                     If bRetVal = True Then
                         If m_ID = -1 Then
                             ' The new key is read only after a successful save, so a failed add
-                            ' keeps m_ID at -1 and a retry adds the row again rather than editing
-                            ' it.
+                            ' keeps m_ID at -1 and a retry saves the new row again rather than
+                            ' editing it.
                             m_ID = GetID()
                         End If
                     End If
@@ -420,6 +420,9 @@ Partial Public Class cRecordset
                     End If
                 End If
             Catch ex As Exception
+                cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Ex: " & ex.Message & " Table = " & TableName)
+                m_Error.Description = ex.Message
+                bRetVal = False
             End Try
         End SyncLock
         Return bRetVal
