@@ -173,10 +173,10 @@ Partial Public Class cRecordset
         szConnection &= ";Trusted_Connection=" & szTrust
         szConnection &= ";MultipleActiveResultSets=" & "True;TrustServerCertificate=True;"
         If (szUser.Length > 0) Then
-            szConnection &= ";User=" & szUser
+            szConnection &= ";User=" & QuoteConnValue(szUser)
         End If
         If ((szUser.Length > 0) AndAlso (szPass.Length > 0)) Then
-            szConnection &= ";Pwd=" & szPass
+            szConnection &= ";Pwd=" & QuoteConnValue(szPass)
         End If
 
         If (String.IsNullOrEmpty(szUser)) AndAlso (String.IsNullOrEmpty(szPass)) Then
@@ -208,10 +208,10 @@ Partial Public Class cRecordset
         szConnection &= ";Trusted_Connection=" & szTrust
         szConnection &= ";MultipleActiveResultSets=" & "True;TrustServerCertificate=True;"
         If (szUser.Length > 0) Then
-            szConnection &= ";User=" & szUser
+            szConnection &= ";User=" & QuoteConnValue(szUser)
         End If
         If ((szUser.Length > 0) AndAlso (szPass.Length > 0)) Then
-            szConnection &= ";Pwd=" & szPass
+            szConnection &= ";Pwd=" & QuoteConnValue(szPass)
         End If
 
         If (String.IsNullOrEmpty(szUser)) AndAlso (String.IsNullOrEmpty(szPass)) Then
@@ -233,6 +233,10 @@ Partial Public Class cRecordset
         CloseSQLConnection(cnTest)
 
         Return bReturn
+    End Function
+
+    Private Function QuoteConnValue(szValue As String) As String
+        Return """" & szValue.Replace("""", """""") & """"
     End Function
 
 End Class
