@@ -308,6 +308,14 @@ Partial Public Class cRecordset
                 If Mid(SelectString, 1, 6).ToUpper = "SELECT" Then
                     'Release Select and Command objects
                     If Not m_ODBC_CommandBuilder Is Nothing Then
+                        Dim OdbcDa As OdbcDataAdapter = m_ODBC_CommandBuilder.DataAdapter
+                        If Not OdbcDa Is Nothing Then
+                            If Not OdbcDa.SelectCommand Is Nothing Then OdbcDa.SelectCommand.Dispose()
+                            If Not OdbcDa.InsertCommand Is Nothing Then OdbcDa.InsertCommand.Dispose()
+                            If Not OdbcDa.UpdateCommand Is Nothing Then OdbcDa.UpdateCommand.Dispose()
+                            If Not OdbcDa.DeleteCommand Is Nothing Then OdbcDa.DeleteCommand.Dispose()
+                            OdbcDa.Dispose()
+                        End If
                         m_ODBC_CommandBuilder.Dispose()
                         m_ODBC_CommandBuilder = Nothing
                     End If
@@ -329,7 +337,9 @@ Partial Public Class cRecordset
                         Try
                             m_ODBC_Da.Fill(m_ds, m_szTableName)
                         Catch ex As Exception
+                            cLog.Log(m_szAppPath, cLog.eLogType.eRecordSet, "Ex: " & ex.Message & " Table = " & TableName)
                             Close()
+                            m_Error.Description = ex.Message
                             Return False
                         End Try
                         m_dt = m_ds.Tables(m_szTableName)
@@ -395,7 +405,7 @@ Partial Public Class cRecordset
                 szFilterField = szFilterField.Substring(0, nPos - 1)
                 bLike = True
             End If
-            If GetFieldInfo(szFilterField).Type = cFieldInfo.enumdbFieldType.StringField Then
+            If bLike OrElse GetFieldInfo(szFilterField).Type = cFieldInfo.enumdbFieldType.StringField Then
                 szFilterType = "'"
             Else
                 szFilterType = String.Empty
