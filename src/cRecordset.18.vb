@@ -226,6 +226,8 @@ Partial Public Class cRecordset
                     Else
                         bRetVal = False
                     End If
+                Case eDatabase.eAccess
+                    bRetVal = Execute(szSQL, True)
             End Select
         Else
             bRetVal = False
