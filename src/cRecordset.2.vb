@@ -47,11 +47,11 @@ Partial Public Class cRecordset
                     szConnectionString &= ";MultipleActiveResultSets=True"
 
                     If m_szUser.Length > 0 Then
-                        szConnectionString &= ";User=" & m_szUser
+                        szConnectionString &= ";User=" & QuoteConnValue(m_szUser)
                     End If
 
                     If m_szUser.Length > 0 AndAlso m_szPass.Length > 0 Then
-                        szConnectionString &= ";Pwd=" & m_szPass
+                        szConnectionString &= ";Pwd=" & QuoteConnValue(m_szPass)
                     End If
 
                     If String.IsNullOrEmpty(m_szUser) AndAlso String.IsNullOrEmpty(m_szPass) Then
@@ -71,11 +71,11 @@ Partial Public Class cRecordset
                     szConnectionString &= ";MultipleActiveResultSets=True;TrustServerCertificate=True;"
 
                     If m_szUser.Length > 0 Then
-                        szConnectionString &= ";User=" & m_szUser
+                        szConnectionString &= ";User=" & QuoteConnValue(m_szUser)
                     End If
 
                     If m_szUser.Length > 0 AndAlso m_szPass.Length > 0 Then
-                        szConnectionString &= ";Pwd=" & m_szPass
+                        szConnectionString &= ";Pwd=" & QuoteConnValue(m_szPass)
                     End If
 
                     If String.IsNullOrEmpty(m_szUser) AndAlso String.IsNullOrEmpty(m_szPass) Then
@@ -111,7 +111,7 @@ Partial Public Class cRecordset
         Dim szKey As String = lKey.ToString()
         If Me.IndexInfo.Contains(szKey) Then
             Try
-                Return CType(CType(Me.IndexInfo.Item(0), cIndexRec).m_arrFields, String())
+                Return CType(CType(Me.IndexInfo.Item(szKey), cIndexRec).m_arrFields, String())
             Catch ex As Exception
 
             End Try
