@@ -28,15 +28,19 @@ Partial Public Class cRecordset
           ' fallback to the row.
           If Not m_ObjCompactDataReader Is Nothing Then
             If Not m_ObjCompactDataReader.IsClosed Then
-              If Not m_ObjCompactDataReader.Item(szFieldName) Is DBNull.Value Then
-                Try
-                  DoubleValue = CType(m_ObjCompactDataReader.Item(szFieldName), Double)
-                Catch ex As Exception
+              Try
+                If Not m_ObjCompactDataReader.Item(szFieldName) Is DBNull.Value Then
+                  Try
+                    DoubleValue = CType(m_ObjCompactDataReader.Item(szFieldName), Double)
+                  Catch ex As Exception
+                    DoubleValue = 0.0
+                  End Try
+                Else
                   DoubleValue = 0.0
-                End Try
-              Else
+                End If
+              Catch ex As Exception
                 DoubleValue = 0.0
-              End If
+              End Try
             End If
 
           Else
