@@ -615,10 +615,10 @@ Partial Public Class cRecordset
                     DisposeSQLCommand(objCmd)
 
                 Case eDatabase.eAccess
-                    ' The table counts as present if this query executes at all. The WHERE ID = -1
-                    ' filter keeps the result set small, so no rows need to be read. A table
-                    ' without an ID column also makes the query fail and reports False.
-                    szSQL = "SELECT * FROM " & Me.TableName & " WHERE ID = -1"
+                    ' The table counts as present if this query executes at all. The WHERE 1 = 0
+                    ' filter returns no rows, so no rows need to be read. The filter names no
+                    ' column, so it works for any table.
+                    szSQL = "SELECT * FROM " & Me.TableName & " WHERE 1 = 0"
                     Dim objCmd As New Odbc.OdbcCommand(szSQL, m_ODBC_Connection)
                     Dim objReader As System.Data.Odbc.OdbcDataReader
                     Try
