@@ -642,6 +642,8 @@ Partial Public Class cRecordset
                         bRetVal = False
                     End Try
                 End If
+            Else
+                bRetVal = True
             End If
         End If
 
@@ -677,7 +679,11 @@ Partial Public Class cRecordset
     Public Function ShrinkLog() As Boolean
         Dim szSQL As String = String.Empty
         szSQL = szSQL & "USE " & DatabaseName & vbCrLf
-        szSQL = szSQL & "BACKUP LOG " & DatabaseName & " WITH TRUNCATE_ONLY"
+        szSQL = szSQL & "DECLARE @rm NVARCHAR(60)" & vbCrLf
+        szSQL = szSQL & "SELECT @rm = recovery_model_desc FROM sys.databases WHERE database_id = DB_ID()" & vbCrLf
+        szSQL = szSQL & "ALTER DATABASE " & DatabaseName & " SET RECOVERY SIMPLE" & vbCrLf
+        szSQL = szSQL & "CHECKPOINT" & vbCrLf
+        szSQL = szSQL & "EXEC ('ALTER DATABASE " & Replace(DatabaseName, "'", "''") & " SET RECOVERY ' + @rm)"
         ' The result is ignored, so the shrink below runs even when this statement fails.
         Execute(szSQL, True)
         If m_eDatabase = eDatabase.eLocalDB Then
@@ -808,15 +814,15 @@ Partial Public Class cRecordset
                     szOut = szOut & ";Trusted_Connection=" & szSecurity
                     szOut = szOut & ";MultipleActiveResultSets=True"
                     If bWantDataBase Then
-                        If m_szUser.Length > 0 Then szOut = szOut & ";User=" & m_szUser
+                        If m_szUser.Length > 0 Then szOut = szOut & ";User=" & QuoteConnValue(m_szUser)
                     Else
-                        If m_szSAUser.Length > 0 Then szOut = szOut & ";User=" & m_szSAUser
+                        If m_szSAUser.Length > 0 Then szOut = szOut & ";User=" & QuoteConnValue(m_szSAUser)
                     End If
                     If bWantDataBase Then
                         ' A password is added only when a user name is also set.
-                        If m_szUser.Length > 0 AndAlso m_szPass.Length > 0 Then szOut = szOut & ";Pwd=" & m_szPass
+                        If m_szUser.Length > 0 AndAlso m_szPass.Length > 0 Then szOut = szOut & ";Pwd=" & QuoteConnValue(m_szPass)
                     Else
-                        If m_szSAUser.Length > 0 AndAlso m_szSAPassword.Length > 0 Then szOut = szOut & ";Pwd=" & m_szSAPassword
+                        If m_szSAUser.Length > 0 AndAlso m_szSAPassword.Length > 0 Then szOut = szOut & ";Pwd=" & QuoteConnValue(m_szSAPassword)
                     End If
                     ' With no database user and no password, Windows authentication is requested
                     ' for the database connection.
@@ -834,14 +840,14 @@ Partial Public Class cRecordset
                     szOut = szOut & ";Trusted_Connection=" & szSecurity
                     szOut = szOut & ";MultipleActiveResultSets=True;TrustServerCertificate=True;"
                     If bWantDataBase Then
-                        If m_szUser.Length > 0 Then szOut = szOut & ";User=" & m_szUser
+                        If m_szUser.Length > 0 Then szOut = szOut & ";User=" & QuoteConnValue(m_szUser)
                     Else
-                        If m_szSAUser.Length > 0 Then szOut = szOut & ";User=" & m_szSAUser
+                        If m_szSAUser.Length > 0 Then szOut = szOut & ";User=" & QuoteConnValue(m_szSAUser)
                     End If
                     If bWantDataBase Then
-                        If m_szUser.Length > 0 AndAlso m_szPass.Length > 0 Then szOut = szOut & ";Pwd=" & m_szPass
+                        If m_szUser.Length > 0 AndAlso m_szPass.Length > 0 Then szOut = szOut & ";Pwd=" & QuoteConnValue(m_szPass)
                     Else
-                        If m_szSAUser.Length > 0 AndAlso m_szSAPassword.Length > 0 Then szOut = szOut & ";Pwd=" & m_szSAPassword
+                        If m_szSAUser.Length > 0 AndAlso m_szSAPassword.Length > 0 Then szOut = szOut & ";Pwd=" & QuoteConnValue(m_szSAPassword)
                     End If
                     If bWantDataBase AndAlso String.IsNullOrEmpty(m_szUser) AndAlso String.IsNullOrEmpty(m_szPass) Then szOut = szOut & ";Integrated Security=True" 'Only ever any local database
                 Case eDatabase.eAccess
