@@ -102,10 +102,11 @@ Partial Public Class cReportSummary
 
                 objReportView.ColInfo(1, New ReportViewCol(-1, objReportView.ViewWidth, System.Drawing.StringAlignment.Near, iFontSize, szFontName))
                 objReportView.AddHeading(objBatchReportHeadRec.Description, szFontName)
+                Dim dtNow As DateTime = DateTime.Now
 
                 If objBatchReportHeadRec.m_bShowDateOnHeader Then
                     objReportView.ColInfo(1, New ReportViewCol(-1, objReportView.ViewWidth, System.Drawing.StringAlignment.Center, iFontSize, szFontName))
-                    arrText(0) = "Report Run On " & cUtilities.FormatDateString(DateTime.Now, True, "/") & " " & DateTime.Now.Hour.ToString.PadLeft(2, "0"c) & ":" & DateTime.Now.Minute.ToString.PadLeft(2, "0"c) & ":" & DateTime.Now.Second.ToString.PadLeft(2, "0"c)
+                    arrText(0) = "Report Run On " & cUtilities.FormatDateString(dtNow, True, "/") & " " & dtNow.Hour.ToString.PadLeft(2, "0"c) & ":" & dtNow.Minute.ToString.PadLeft(2, "0"c) & ":" & dtNow.Second.ToString.PadLeft(2, "0"c)
                     objReportView.AddLine(arrText, String.Empty, 8, System.Drawing.FontStyle.Bold, Nothing, ReportViewLine.enumPrinterLineTypes.Text, False)
                     bHeaderLines = True
                 End If
@@ -123,7 +124,7 @@ Partial Public Class cReportSummary
 
                 ' Both dates are at midnight, so the difference is a whole number of calendar
                 ' days. Example: last Z on the 3rd and today the 5th gives 2.
-                dtToday = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, 0, 0, 0)
+                dtToday = New DateTime(dtNow.Year, dtNow.Month, dtNow.Day, 0, 0, 0)
 
                 If dtLastZ.Year > 1900 Then
                     tsDiff = dtToday - dtLastZ
@@ -160,7 +161,7 @@ Partial Public Class cReportSummary
             objReport = Nothing
             objCustomReport = Nothing
 
-            If objDetScan.Find("ReportNo=" & CStr(objBatchReportHeadRec.m_lReportNo) & " ORDER BY ReportSeq", False) Then
+            If objBatchReportHeadRec IsNot Nothing AndAlso objDetScan.Find("ReportNo=" & CStr(objBatchReportHeadRec.m_lReportNo) & " ORDER BY ReportSeq", False) Then
 
                 Do While Not objDetScan.EOF
 
@@ -267,7 +268,7 @@ Partial Public Class cReportSummary
 
             objDetScan.Close()
 
-            If objDet.Find("ReportNo = " & CStr(objBatchReportHeadRec.m_lReportNo) & " ORDER BY ReportSeq", False) Then
+            If objBatchReportHeadRec IsNot Nothing AndAlso objDet.Find("ReportNo = " & CStr(objBatchReportHeadRec.m_lReportNo) & " ORDER BY ReportSeq", False) Then
 
                 Dim bFirst As Boolean = True
                 ' One record is refilled from the cursor for every row, so anything holding on to
@@ -349,7 +350,8 @@ Partial Public Class cReportSummary
             objReportView.AddLine(arrFooter, szFontName, iFontSize, System.Drawing.FontStyle.Bold, Nothing, ReportViewLine.enumPrinterLineTypes.Text, False)
 
             ' The timestamp line ends with "-X" or "-Z" to match the report type.
-            arrFooter(0) = cUtilities.FormatDateString(DateTime.Now, True, "/") & " " & DateTime.Now.Hour.ToString.PadLeft(2, "0"c) & ":" & DateTime.Now.Minute.ToString.PadLeft(2, "0"c) & ":" & DateTime.Now.Second.ToString.PadLeft(2, "0"c) & "-" & szType
+            Dim dtFooter As DateTime = DateTime.Now
+            arrFooter(0) = cUtilities.FormatDateString(dtFooter, True, "/") & " " & dtFooter.Hour.ToString.PadLeft(2, "0"c) & ":" & dtFooter.Minute.ToString.PadLeft(2, "0"c) & ":" & dtFooter.Second.ToString.PadLeft(2, "0"c) & "-" & szType
             m_arrFooterLines.Add(arrFooter(0))
             objReportView.AddLine(arrFooter, szFontName, iFontSize, System.Drawing.FontStyle.Bold, Nothing, ReportViewLine.enumPrinterLineTypes.Text, False)
 
