@@ -663,7 +663,7 @@ Partial Public Class cReportSummary
 
         Select Case eFunction
             Case cFunctions.FunctionKey.PluStockQtyReport
-                Dim szLine(3) As String
+                Dim szLine(2) As String
 
                 objReportView.ColInfo(1, New CustomControl.ReportViewCol(-1, objReportView.ViewWidth, StringAlignment.Near, lFontSize, szFontName))
                 objReportView.AddHeading("Plu Stock Qty Report", szFontName)
@@ -691,12 +691,11 @@ Partial Public Class cReportSummary
                             objPluStockRec = objPluStock.FindCache(cPluStockRec.eNumCountDownType.ePlu, objPluRec.m_lPluNo)
                         End If
 
-                        ' Only items with count-down enabled are listed. szLine(2) is never set,
-                        ' so it stays Nothing on every row.
+                        ' Only items with count-down enabled are listed.
                         If objPluStockRec Is Nothing = False AndAlso objPluStockRec.m_bEnablePluCountdown = True Then
                             szLine(0) = CStr(objPluRec.m_lPluNo)
                             szLine(1) = objPluRec.Description
-                            szLine(3) = CStr(objPluStockRec.m_dPluCountDownQty)
+                            szLine(2) = CStr(objPluStockRec.m_dPluCountDownQty)
 
                             objReportView.ColInfo(1, New CustomControl.ReportViewCol(-1, STD_QTY_WIDTH, StringAlignment.Near, lFontSize, szFontName))
                             objReportView.ColInfo(2, New CustomControl.ReportViewCol(-1, STD_DES_WIDTH, StringAlignment.Near, lFontSize, szFontName))
@@ -805,8 +804,8 @@ Partial Public Class cReportSummary
         szLines(0) = szCode
         objReportView.AddLine(szLines, szFontName, lFontSize, FontStyle.Bold, Color.Empty, CustomControl.ReportViewLine.enumPrinterLineTypes.CentredText, False)
 
-        ' Date.Now is read twice, so the date and the time come from two separate readings.
-        szLines(0) = cUtilities.FormatDateString(Date.Now, True, "/") & " " & Date.Now.ToShortTimeString & "-X"
+        Dim dtNow As Date = Date.Now
+        szLines(0) = cUtilities.FormatDateString(dtNow, True, "/") & " " & dtNow.ToShortTimeString & "-X"
         objReportView.AddLine(szLines, szFontName, lFontSize, FontStyle.Bold, Color.Empty, CustomControl.ReportViewLine.enumPrinterLineTypes.CentredText, False)
 
         objReportView.AddLine(Nothing, CustomControl.ReportViewLine.enumPrinterLineTypes.Divider)
