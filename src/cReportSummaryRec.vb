@@ -64,6 +64,10 @@ Public Class cReportSummaryRec
                 objRecX.RepWeight = objRecX.RepWeight - objRec.RepWeight
                 objRecX.CashDecMediaTotal = objRecX.CashDecMediaTotal - objRec.CashDecMediaTotal
             Else
+                objRec.RepQuantity = -objRec.RepQuantity
+                objRec.RepValue = -objRec.RepValue
+                objRec.RepWeight = -objRec.RepWeight
+                objRec.CashDecMediaTotal = -objRec.CashDecMediaTotal
                 m_ArrLines.AddItem(strKey, objRec)
             End If
         End If
