@@ -173,7 +173,7 @@ Partial Public Class cReportTotals
 
 	Private Function TimeZoneOffset(ByVal szTimeSold As String) As Integer
 		If szTimeSold.Length < 4 Then
-			szTimeSold.PadLeft(4, "0"c)
+			szTimeSold = szTimeSold.PadLeft(4, "0"c)
 		End If
 
 		' The hour comes from characters 1-2 and the minute from characters 4-5. For example,
@@ -185,7 +185,7 @@ Partial Public Class cReportTotals
 		Dim iReturn As Integer
 		Dim objBand As cTimeBand
 
-		For iBand = 1 To TimeBands.TimeBands.Length
+		For iBand = 1 To TimeBands.TimeBands.Length - 1
 			objBand = TimeBands.TimeBands(iBand)
 			' The band start is inclusive and the end exclusive, so a time equal to one band's end
 			' falls into the next band.
