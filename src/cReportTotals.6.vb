@@ -360,7 +360,7 @@ Partial Public Class cReportTotals
     End Sub
 
     ''' <summary>
-    ''' Does nothing unless it is called off the UI thread of objForm. Exceptions from Invoke are
+    ''' Called off the UI thread of objForm, it re-invokes itself there to show the message. Exceptions from Invoke are
     ''' swallowed, so a closed or disposed form drops the message.
     ''' </summary>
     Private Sub ShowMessage(ByVal objForm As Form, ByVal szAppPath As String, ByVal szTitle As String, ByVal szMsg As String)
@@ -379,6 +379,8 @@ Partial Public Class cReportTotals
             Catch ex As Exception
 
             End Try
+        Else
+            MessageBox.Show(objForm, szMsg, szTitle)
         End If
     End Sub
 
