@@ -124,7 +124,7 @@ Partial Public Class cReportTotals
                                 If bReset Then
 
                                     ' The report is looked up by its number used as a string key.
-                                    If Me.ReportArray.Contains(iRepNo) Then Rep = Me.ReportArray.Item(iRepNo.ToString)
+                                    If Me.ReportArray.Contains(iRepNo) Then Rep = Me.ReportArray.Item(iRepNo.ToString) Else Rep = Nothing
 
                                     If Not Rep Is Nothing Then ' This will also get fixed because of above report ordering.
                                         Select Case Rep.ReportNo
@@ -221,14 +221,15 @@ Partial Public Class cReportTotals
 
             Catch ex As Exception
                 ' well, that sucks
+                bError = True
             End Try
             ' Decremented after the Try so the count drops even when an exception was swallowed
             ' inside it.
             m_iProcessThreadCount -= 1
         End SyncLock
 
-        ' Returns False only when a clear, the periodic reset or the counter update reported
-        ' failure. An exception caught above leaves bError as it stood at that point.
+        ' Returns False when a clear, the periodic reset or the counter update reported
+        ' failure, or when an exception was caught above.
         CompleteReportData = Not bError
 
     End Function
