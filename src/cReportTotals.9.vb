@@ -274,6 +274,7 @@ Partial Public Class cReportTotals
             Dim NewList As New SortedList
             For Each de As DictionaryEntry In ArrLines
                 Dim RecTotals As cReportTotalsRec = de.Value
+                If RecTotals Is Nothing Then Continue For
                 Dim szKey As String = RecTotals.Key
                 Dim RecTotalsNew As cReportTotalsRec
                 ' Each key's total starts from a fresh record, so the records in ArrLines are only
