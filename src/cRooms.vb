@@ -391,10 +391,10 @@ Public Class cRoomShiftNumbersRec
         ' matches, but 17:01 does not.
         lCurrentTime = MakeLongTime(dtNow.Hour, dtNow.Minute, 0)
 
-        ' An end hour before the start hour means the shift runs past midnight, so it is split
+        ' An end time before the start time means the shift runs past midnight, so it is split
         ' into two ranges. For 22:00 to 06:00 the ranges are 220000 to 235959 and 0 to 60059, and
         ' 23:59 (235900) falls in the first.
-        If HH_To < HH_From Then
+        If HH_To < HH_From OrElse (HH_To = HH_From AndAlso MM_To < MM_From) Then
             Dim lFromToMidnight As Long, lFromMidnightTo As Long
 
             lFromToMidnight = MakeLongTime(HH_From, MM_From, 0)
