@@ -303,9 +303,10 @@ Public Class cSalesFileWriter
 
             ' The time comes from the clock, not the business date. The name is business date,
             ' terminal, session, then "-GUID-", then HHmmss.
-            m_szFileName &= Date.Now.Hour.ToString.PadLeft(2, "0")
-            m_szFileName &= Date.Now.Minute.ToString.PadLeft(2, "0")
-            m_szFileName &= Date.Now.Second.ToString.PadLeft(2, "0")
+            Dim dtNow As Date = Date.Now
+            m_szFileName &= dtNow.Hour.ToString.PadLeft(2, "0")
+            m_szFileName &= dtNow.Minute.ToString.PadLeft(2, "0")
+            m_szFileName &= dtNow.Second.ToString.PadLeft(2, "0")
 
             m_szFileNameNoExt = m_szAppPath & szFolder & m_szFileName
             'See If File Already Exists... If so, keep trying until we hit a file we can write to...
@@ -391,8 +392,10 @@ Public Class cSalesFileWriter
         'Reset Lines Written
         m_iLinesWritten = 0
         ' After a successful rename the temporary name no longer exists. After a failed rename
-        ' this removes the unrenamed file.
-        cUtilities.DeleteFile(m_szFileNameNoExt & "." & m_szTempFileExt)
+        ' the unrenamed file is kept so the written data is not lost.
+        If bReturn Then
+            cUtilities.DeleteFile(m_szFileNameNoExt & "." & m_szTempFileExt)
+        End If
 
         Return bReturn
     End Function
