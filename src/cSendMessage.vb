@@ -75,7 +75,7 @@ Public Class cSendMessage
         GetWindowClassName(Application, szWindow, szClassName)
 
         ' Unlike SendMessageToWindow, only the window title is matched here.
-        hWnd = NativeMethods.FindWindow(Nothing, szWindow)
+        If szWindow.Length > 0 Then hWnd = NativeMethods.FindWindow(Nothing, szWindow)
         SendMessageResult.bCommOK = False
         SendMessageResult.iResult = 0
         If hWnd.ToInt64 > 0 Then
@@ -175,7 +175,7 @@ Public Class cSendMessage
 
         GetWindowClassName(Application, szWindow, szClassName)
 
-        hWnd = NativeMethods.FindWindow(Nothing, szWindow)
+        If szWindow.Length > 0 Then hWnd = NativeMethods.FindWindow(Nothing, szWindow)
         If hWnd.ToInt64 > 0 Then
             WindowOpen = True
         End If
@@ -189,7 +189,7 @@ Public Class cSendMessage
                 Catch ex As Exception
                     szProcess = String.Empty
                 End Try
-                If szProcess IsNot Nothing AndAlso szProcess.Length > 0 Then
+                If szProcess IsNot Nothing AndAlso szProcess.Length > 0 AndAlso szClassName.Length > 0 Then
                     If szProcess.ToLower.Contains(szClassName.ToLower) Then
                         iOpenProc += 1
                     End If
@@ -213,7 +213,8 @@ Public Class cSendMessage
         WindowOpen = False
 
         GetWindowClassName(Application, szWindow, szClassName)
-        Dim hWnd As IntPtr = NativeMethods.FindWindow(Nothing, szWindow)
+        Dim hWnd As IntPtr
+        If szWindow.Length > 0 Then hWnd = NativeMethods.FindWindow(Nothing, szWindow)
         If hWnd.ToInt64 > 0 Then
             WindowOpen = True
         End If
