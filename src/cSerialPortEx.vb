@@ -186,8 +186,8 @@ Public Class cSerialPortEx
         Return GetPacketResult
     End Function
     ''' <summary>
-    ''' Accumulates received bytes and extracts the text between the markers. Marker positions are
-    ''' cached once found and never rescanned, so each packet needs a new instance.
+    ''' Accumulates received bytes and extracts the text between the markers. The start marker
+    ''' position is cached once found and never rescanned, so each packet needs a new instance.
     ''' </summary>
     Public Class cGetPacketResult
         Public m_eErrorCode As eErrorCode
@@ -292,8 +292,8 @@ Public Class cSerialPortEx
                     If m_iStartMarker > 0 Then
                         ' Need to find start marker
                         If m_iStartMarkerPos = -1 Then
-                            ' Both searches start at byte 0, so the first occurrence anywhere in
-                            ' the buffer is taken.
+                            ' The start search begins at byte 0, so the first occurrence anywhere
+                            ' in the buffer is taken.
                             For I As Integer = 0 To Me.m_arrBytes.Length - 1
                                 If (m_arrBytes(I) = m_iStartMarker) Then
                                     m_iStartMarkerPos = CInt(I)
@@ -311,8 +311,10 @@ Public Class cSerialPortEx
                     ' Get end marker
                     If m_iEndMarker > 0 Then
                         ' Need to find end marker
-                        If m_iEndMarkerPos = -1 Then
-                            For I As Integer = 0 To Me.m_arrBytes.Length - 1
+                        If m_iEndMarkerPos <= m_iStartMarkerPos Then
+                            ' Searched only after the start position, so the end follows the start.
+                            m_iEndMarkerPos = -1
+                            For I As Integer = m_iStartMarkerPos + 1 To Me.m_arrBytes.Length - 1
                                 If (m_arrBytes(I) = m_iEndMarker) Then
                                     m_iEndMarkerPos = CInt(I)
                                     Exit For
@@ -326,8 +328,8 @@ Public Class cSerialPortEx
 
 
                     If (m_iEndMarker > 0) Then
-                        ' An end marker at position 0 never completes the packet, because the
-                        ' cached 0 is not searched again.
+                        ' An end marker at position 0 does not complete the packet; it is
+                        ' searched again once a start marker is found after it.
                         If m_iEndMarkerPos > 0 Then
                             Dim iLen As Integer
                             Dim arrBytes() As Byte
