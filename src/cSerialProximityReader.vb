@@ -119,7 +119,7 @@ Public Class cSerialProximityReader
                         Case Else
                             eType = eReaderType.eSerialStandard
                             lStartIndex = 1
-                            lEndIndex = objRet.m_arrBytes.Length - 1
+                            lEndIndex = objRet.m_arrBytes.Length - 2
                     End Select
                 End If
                 ' After a checksum failure objRet(1) is left unset and the error is returned
@@ -236,6 +236,7 @@ Public Class cSerialProximityReader
                             iReadCount = 0
                         End Try
                         If iReadCount > 0 Then
+                            If iReadCount < arr.Length Then ReDim Preserve arr(iReadCount - 1)
                             cUtilities.AddToArray(arr, objRet.m_arrBytes)
                             ' The pause lets the rest of a frame arrive so that one card read
                             ' lands in a single buffer. Each call decodes only its own buffer, so
@@ -296,6 +297,7 @@ Public Class cSerialProximityReader
                 End If
             End While
         Catch ex As Exception
+            cLog.Log(m_szAppPath, cLog.eLogType.eProximityReader, "MonitorConnection Error " & ex.Message)
         Finally
             cLog.Log(m_szAppPath, cLog.eLogType.eProximityReader, "MonitorConnection End")
             _MonitorRunning = False
@@ -304,10 +306,13 @@ Public Class cSerialProximityReader
     End Sub
 
     Private Sub StartMonitor()
-        ' Only the first call creates the thread. _MonitorThread is never cleared afterwards, so
-        ' later calls do nothing.
-        If _MonitorThread Is Nothing Then
+        ' A thread stopped by CloseReader is waited for and replaced; a running one is kept.
+        If _MonitorThread IsNot Nothing AndAlso Not _MonitorRunning Then
+            _MonitorThread.Join()
+        End If
+        If _MonitorThread Is Nothing OrElse Not _MonitorThread.IsAlive Then
             _MonitorThread = New System.Threading.Thread(AddressOf MonitorConnection)
+            _MonitorRunning = True
             _MonitorThread.Start()
         End If
     End Sub
