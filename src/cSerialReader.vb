@@ -136,7 +136,7 @@ Public Class cSerialReader
                     Case Else
                         eType = eReaderType.eSerialStandard
                         nStartPoint = 1 ' Byte 0 appears to be the initial byte on next cards swiped ?? (  Have seen this when J2 reader is used to read a MIFare Tag)
-                        nEndPoint = objRet.m_arrBytes.Length - 1 ' Last Card appears to be a Carriage Return (Basic Reader monitoring tool show CR on new line). If we dont strip this off, then we have invalid lock events 
+                        nEndPoint = objRet.m_arrBytes.Length - 2 ' Last Card appears to be a Carriage Return (Basic Reader monitoring tool show CR on new line). If we dont strip this off, then we have invalid lock events 
                 End Select
             End If
 
@@ -270,6 +270,9 @@ Public Class cSerialReader
                             nBytesRead = 0
                         End Try
                         If nBytesRead > 0 Then
+                            If nBytesRead < arrBytes.Length Then
+                                ReDim Preserve arrBytes(nBytesRead - 1)
+                            End If
                             cUtilities.AddToArray(arrBytes, objRet.m_arrBytes)
 
                             ' The 60 ms pause lets the rest of a frame arrive before
