@@ -126,6 +126,7 @@ Public Class cStockTakingOrderDetail
                     objItem.item(2, 1) = objProdRec.m_szDescription
                     objOrderDet.m_szDescription = objProdRec.m_szDescription
                     objOrderDet.BarCode = objProdRec.Barcode
+                    objOrderDet.ProductChanged = False
                 Else
                     ' For example "Product 1234".
                     objItem.item(2, 1) = "Product " & CStr(Me.LongValue("ProdNum"))
