@@ -205,8 +205,7 @@ Public Class cStockTakingUnits
 
             SelItem = New ComboBoxExItem()
 
-            SelItem(1) = 0
-            SelItem(2) = szNoneText
+            SelItem(1) = szNoneText
             SelItem.ItemData = 0
             objCombo.Items.Add(SelItem)
         End If
