@@ -65,7 +65,7 @@ Public Class cTaxGroupsDetail
 
                 ' The format gives up to 39 decimals with no trailing zeros. A whole number has no
                 ' "." and so splits into one part.
-                Dim sValParts() As String = Split(dReturn.ToString("#0.#######################################"), ".", -1, CompareMethod.Binary)
+                Dim sValParts() As String = Split(dReturn.ToString("#0.#######################################", System.Globalization.CultureInfo.InvariantCulture), ".", -1, CompareMethod.Binary)
                 Dim strValDPs As String
                 If sValParts.Length = 2 Then
                     strValDPs = sValParts(1)
@@ -99,7 +99,7 @@ Public Class cTaxGroupsDetail
                     ' zero.
                     Dim strFinalValue As String = sValParts(0) & "." & strNewDPVal
                     Try
-                        dReturn = CDbl(strFinalValue)
+                        dReturn = Double.Parse(strFinalValue, System.Globalization.CultureInfo.InvariantCulture)
                     Catch
 
                     End Try
@@ -142,7 +142,7 @@ Public Class cTaxGroupsDetail
                         Else
                             dReturn = dVal
                         End If
-                        Dim sValParts() As String = Split(dReturn.ToString("#0.#######################################"), ".", -1, CompareMethod.Binary)
+                        Dim sValParts() As String = Split(dReturn.ToString("#0.#######################################", System.Globalization.CultureInfo.InvariantCulture), ".", -1, CompareMethod.Binary)
                         Dim strValDPs As String
                         If sValParts.Length = 2 Then
                             strValDPs = sValParts(1)
@@ -156,7 +156,7 @@ Public Class cTaxGroupsDetail
                         Dim strSecondDP As String = Mid(strValDPs, 1, 2)
                         Dim strRemainder As Long = Val(Mid(strValDPs, 3))
 
-                        Dim dValue As Double = CDbl(sValParts(0) & "." & strSecondDP)
+                        Dim dValue As Double = Double.Parse(sValParts(0) & "." & strSecondDP, System.Globalization.CultureInfo.InvariantCulture)
                         ' When nothing past the second decimal is nonzero, dReturn keeps the
                         ' unrounded magnitude, which already has at most two decimals.
                         If strRemainder > 0 Then dReturn = dValue + 0.01
@@ -172,7 +172,7 @@ Public Class cTaxGroupsDetail
                 ' inside the formatted string, so -1.239 gives -1.23.
                 Case cTaxRatesRec.eRoundMethod.eDiscarded
                     If Not dVal = 0 Then
-                        Dim sValParts() As String = Split(dVal.ToString("#0.#######################################"), ".", -1, CompareMethod.Binary)
+                        Dim sValParts() As String = Split(dVal.ToString("#0.#######################################", System.Globalization.CultureInfo.InvariantCulture), ".", -1, CompareMethod.Binary)
                         Dim strValDPs As String
                         If sValParts.Length = 2 Then
                             strValDPs = sValParts(1)
@@ -183,7 +183,7 @@ Public Class cTaxGroupsDetail
 
                         Dim strSecondDP As String = Mid(strValDPs, 1, 2)
 
-                        dVal = CDbl(sValParts(0) & "." & strSecondDP)
+                        dVal = Double.Parse(sValParts(0) & "." & strSecondDP, System.Globalization.CultureInfo.InvariantCulture)
 
                         dVal = System.Math.Round(dVal, 2)
 
@@ -357,8 +357,8 @@ Public Class cTaxGroupsDetail
                                     Case cFieldInfo.enumdbFieldType.DateTime
                                         Dim dateARR() As String = field.Split(Chr(32))
                                         ' A date is expected as "y/m/d h:m:s". A value without
-                                        ' exactly one space is not written, and parts that fail to
-                                        ' convert stay 0.
+                                        ' exactly one space is not written, and a part that fails
+                                        ' to convert skips the field.
                                         If (dateARR.Length = 2) Then
 
                                             ' GET DATES
@@ -372,14 +372,17 @@ Public Class cTaxGroupsDetail
                                                 Try
                                                     iYear = dARR(0)
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iMonth = dARR(1)
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iDay = dARR(2)
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                             End If
 
@@ -391,14 +394,17 @@ Public Class cTaxGroupsDetail
                                                 Try
                                                     iHour = tARR(0)
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iMinute = tARR(1)
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iSecond = tARR(2)
                                                 Catch ex As Exception
+                                                    Continue For
                                                 End Try
                                             End If
 
