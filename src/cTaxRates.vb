@@ -146,7 +146,7 @@ Public Class cTaxRates
     ''' 17.5 row to 20.
     ''' </summary>
     Public Function UpdateVat(ByVal dOldRate As Double, ByVal dNewRate As Double) As Boolean
-        Dim szSQL As String = "UPDATE " & TableName & " SET TaxRate=" & dNewRate & " WHERE TaxRate=" & dOldRate
+        Dim szSQL As String = "UPDATE " & TableName & " SET TaxRate=" & dNewRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE TaxRate=" & dOldRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
         Dim bSucess As Boolean = Execute(szSQL, True)
 
         ' The cache is reloaded only when the update succeeded, so it keeps matching the table.
