@@ -1108,7 +1108,9 @@ Public Class cTerminalConfig
                         End If
 
                     Next
+                    colNetAdaptors.Dispose()
                 End If
+                mClass.Dispose()
 
                 ' With no adaptor found for szIP, szRet stays empty. Callers must treat an
                 ' empty string as "no result".
