@@ -61,10 +61,18 @@ Public Class cTextFileListener
     ''' </summary>
     Public Sub AddListener(ByVal szPath As String, ByVal szMask As String)
         Dim szKey As String = szPath & ":" & szMask
-        If m_arrExtWatcher.ContainsKey(szKey) = False Then
-            m_arrExtWatcher.Add(szKey, New cListener(szPath, szMask))
-        End If
+        SyncLock m_arrExtWatcher.SyncRoot
+            If m_arrExtWatcher.ContainsKey(szKey) = False Then
+                m_arrExtWatcher.Add(szKey, New cListener(szPath, szMask))
+            End If
+        End SyncLock
     End Sub
+
+    Private Function GetListeners() As Hashtable
+        SyncLock m_arrExtWatcher.SyncRoot
+            Return CType(m_arrExtWatcher.Clone(), Hashtable)
+        End SyncLock
+    End Function
 
     ''' <summary>
     ''' Polls up to 11 times at 500 ms, about 5.5 seconds. The thread reference is then dropped
@@ -74,7 +82,7 @@ Public Class cTextFileListener
         m_bRunning = False
         Dim sCounter As Short = 0
         If m_objThread Is Nothing = False Then
-            While m_objThread.ThreadState = System.Threading.ThreadState.Running
+            While m_objThread.IsAlive
                 Thread.Sleep(500)
                 m_bRunning = False
                 sCounter = sCounter + 1
@@ -105,7 +113,7 @@ Public Class cTextFileListener
 
         ' Files already present when listening starts are deleted unread. Only files that arrive
         ' afterwards are reported.
-        For Each o As DictionaryEntry In m_arrExtWatcher
+        For Each o As DictionaryEntry In GetListeners()
             objListener = CType(o.Value, cListener)
             arrFiles = cUtilities.GetFiles(objListener.m_szPath, objListener.m_szExt, clsCompareFileInfo.eSortOrder.eOldestFirst)
             If arrFiles Is Nothing = False Then
@@ -116,7 +124,7 @@ Public Class cTextFileListener
         Next
 
         While m_bRunning
-            For Each o As DictionaryEntry In m_arrExtWatcher
+            For Each o As DictionaryEntry In GetListeners()
                 objListener = CType(o.Value, cListener)
                 arrFiles = cUtilities.GetFiles(objListener.m_szPath, objListener.m_szExt, clsCompareFileInfo.eSortOrder.eOldestFirst)
                 If arrFiles Is Nothing = False Then
