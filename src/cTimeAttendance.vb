@@ -15,8 +15,8 @@ Public Class cTimeAttendance
 
     ''' <summary>
     ''' Writes a header line starting with 0, then one line per row starting with 26, fields
-    ''' separated by ChrW(31). Write errors are swallowed, and the returned count includes rows
-    ''' whose line failed to write.
+    ''' separated by ChrW(31). Write errors are swallowed, and the returned count includes only
+    ''' rows whose line was written.
     ''' </summary>
     Public Function CreateBackOfficeFile(cThisEcr As cECRRec, objFs As System.IO.StreamWriter) As Long
         Dim sLine As New System.Text.StringBuilder
@@ -25,7 +25,8 @@ Public Class cTimeAttendance
         Try
             ' Header fields are 0, till number, till description, today's date and the short
             ' time.
-            objFs.WriteLine("0" & ChrW(31) & cThisEcr.EcrNo & ChrW(31) & cThisEcr.Description & ChrW(31) & cUtilities.FormatDateString(DateTime.Now, False, "/") & ChrW(31) & DateTime.Now.ToShortTimeString)
+            Dim dtNow As DateTime = DateTime.Now
+            objFs.WriteLine("0" & ChrW(31) & cThisEcr.EcrNo & ChrW(31) & cThisEcr.Description & ChrW(31) & cUtilities.FormatDateString(dtNow, False, "/") & ChrW(31) & dtNow.ToShortTimeString)
         Catch exc As Exception
         End Try
 
@@ -59,9 +60,9 @@ Public Class cTimeAttendance
                 sLine.Append(TARec.m_lSession)
                 Try
                     objFs.WriteLine(sLine.ToString)
+                    lCount += 1
                 Catch exc As Exception
                 End Try
-                lCount += 1
                 MoveNext()
             Loop
         End If
@@ -153,7 +154,8 @@ Public Class cTimeAttendance
         'Does clerk have an open login?
         Dim lSession As Long = LastSessionNo(lClerkID)
         ' Seconds are dropped so elapsed hours count whole minutes.
-        Dim dtNow As New DateTime(Date.Now.Year, Date.Now.Month, Date.Now.Day, Date.Now.Hour, Date.Now.Minute, 0)
+        Dim dtCur As DateTime = Date.Now
+        Dim dtNow As New DateTime(dtCur.Year, dtCur.Month, dtCur.Day, dtCur.Hour, dtCur.Minute, 0)
         If Me.Find("ClerkID=" & lClerkID & " AND Session=" & lSession, False) Then
             tRec.InitFromDataBase(Me)
             If tRec.m_dtTimeOff.Year > 1900 Then
@@ -292,6 +294,7 @@ Public Class cTimeAttendance
                 tRec.m_eCurrentType = cTimeAttendanceRec.eLogonLogOffType.eLogedOff
             End If
         End If
+        Close()
         Return tRec
     End Function
     ''' <summary>
