@@ -72,10 +72,20 @@ Public Class cTimeRestrictions
                     ClearCache(cTimeRestrictionsRec.eNumRestrictionTypes.eMedias)
 
                 ' This program clears two restriction types, the voucher-issue rules and the
-                ' voucher-redeem rules.
+                ' voucher-redeem rules. The voucher-redeem rules still in the table are then read
+                ' back into a loaded cache.
                 Case cProgramItems.enumProgramOptions.eReceiptVoucherDesign
                     ClearCache(cTimeRestrictionsRec.eNumRestrictionTypes.eReceiptVoucherIssue)
                     ClearCache(cTimeRestrictionsRec.eNumRestrictionTypes.eVoucherRedeemTimes)
+                    If Not m_Cache Is Nothing Then
+                        If Open("Select * From " & TableName & " WHERE RestrictionType=" & CStr(cTimeRestrictionsRec.eNumRestrictionTypes.eVoucherRedeemTimes), True) Then
+                            While Not EOF
+                                UpdateCache()
+                                MoveNext()
+                            End While
+                        End If
+                        Me.Close()
+                    End If
 
                 Case cProgramItems.enumProgramOptions.eLoyaltyBonusOffer
                     ClearCache(cTimeRestrictionsRec.eNumRestrictionTypes.eLoyaltyBonusOffers)
@@ -170,34 +180,39 @@ Public Class cTimeRestrictions
                                         arrTime = szDate.Split(":"c)
 
                                         If arrDate.Length = 3 Then
-                                            ' A part that does not parse keeps the value already
-                                            ' in the variable. That is 0 at first, or the value
-                                            ' from an earlier DateTime field on the same line.
+                                            ' A part that does not parse skips the field and
+                                            ' leaves it unset.
                                             Try
                                                 iStartDay = CInt(arrDate(0))
                                             Catch ex As Exception
+                                                Continue For
                                             End Try
                                             Try
                                                 iStartMon = CInt(arrDate(1))
                                             Catch ex As Exception
+                                                Continue For
                                             End Try
                                             Try
                                                 iStartYear = CInt(arrDate(2))
                                             Catch ex As Exception
+                                                Continue For
                                             End Try
                                         End If
                                         If arrTime.Length = 3 Then
                                             Try
                                                 iStartHour = CInt(arrTime(0))
                                             Catch ex As Exception
+                                                Continue For
                                             End Try
                                             Try
                                                 iStartMin = CInt(arrTime(1))
                                             Catch ex As Exception
+                                                Continue For
                                             End Try
                                             Try
                                                 iStartSecs = CInt(arrTime(2))
                                             Catch ex As Exception
+                                                Continue For
                                             End Try
                                         End If
 
