@@ -161,7 +161,7 @@ Public Class cTimedEventRec
                 End Select
                 If bDayToCheck Then
                     'Figure out if next day of week is bail out day
-                    If HH_To < HH_From Then
+                    If HH_To < HH_From Or (HH_To = HH_From And MM_To < MM_From) Then
                         dtTo = dtD.AddDays(1)
                     Else
                         dtTo = dtD
@@ -221,7 +221,7 @@ Public Class cTimedEventRec
 
 
             'Something could be a transaction count event without ever having a start/end time
-            If GetHourMin(m_StartTime, iHour, iMin) Then
+            If Not String.IsNullOrWhiteSpace(m_StartTime) AndAlso GetHourMin(m_StartTime, iHour, iMin) Then
                 If GetHourMin(m_EndTime, iHour2, iMin2) Then
                     If iHour = 0 And iHour = iHour2 And iMin = iMin2 Then
                         'Begin = End, which means that the thing is disabled...
