@@ -784,7 +784,7 @@ Public Class cTrackMasterRec
                 szDir += "\"
             End If
             If m_bIsBackup Then
-                szDir = szAppPath & "TrackMasterBackup\"
+                szDir += "TrackMasterBackup\"
             ElseIf m_bLocal Then
                 szDir += "Tracks\"
             Else
