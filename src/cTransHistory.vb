@@ -214,7 +214,11 @@ Public Class cTransHistory
                     If lLen > 0 Then
 
                         ' *** We can add the database record on a separate thread ***
-                        Dim thServerConnector As New System.Threading.Thread(AddressOf Me.StoreTransThread)
+                        Dim objRec As cTransHistoryRec = m_objRec
+                        Dim thServerConnector As New System.Threading.Thread(Sub()
+                                                                                 Thread.Sleep(1000)
+                                                                                 AddRecord(objRec)
+                                                                             End Sub)
 
                         thServerConnector.Name = "StoreTransThread"
                         ' IsBackground is left false, so the process stays alive until the thread
