@@ -218,7 +218,7 @@ Partial Public Class cTransItem
                             ' Property holds the running sequence number and Value holds the
                             ' condiment's Description. Unlike the other elements, this one has no
                             ' rt: prefix.
-                            sb.Append(szPad & "<UemlMetadataItem Property=" & Chr(34) & iIdx & Chr(34) & " Value=" & Chr(34) & oTItem.Description & Chr(34) & "/>" + szLF)
+                            sb.Append(szPad & "<UemlMetadataItem Property=" & Chr(34) & iIdx & Chr(34) & " Value=" & Chr(34) & System.Security.SecurityElement.Escape(oTItem.Description) & Chr(34) & "/>" + szLF)
                         End If
                     Next
                 End If
