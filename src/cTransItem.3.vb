@@ -690,7 +690,7 @@ Partial Public Class cTransItem
 
 
             If szQty.Length > 4 Then
-                szQty = Mid(szDesc, 1, 4)
+                szQty = Mid(szQty, 1, 4)
             End If
             If szDesc.Length > iMaxTextSize Then
                 szDesc = Mid(szDesc, 1, iMaxTextSize)
