@@ -237,7 +237,7 @@ Partial Public Class cTransItem
         Get
             Dim Temp As String = TimeSold
             If Temp.Length < 4 Then
-                Temp.PadLeft(4, "0"c)
+                Temp = Temp.PadLeft(4, "0"c)
             End If
             ' The hour comes from the first two characters only. "09:30:00" gives 9. Because Val
             ' stops at the ':', "9:30" also gives 9. An empty time gives 0.
