@@ -706,7 +706,8 @@ Partial Public Class cTransItem
                 ' strings differ in format.
                 Me.BusDateCorrected = objThisEcr.BusinessDate.Day & "/" & objThisEcr.BusinessDate.Month & "/" & objThisEcr.BusinessDate.Year
                 Me.EcrCorrectedItem = objThisEcr.EcrNo
-                Me.TimeCorrected = DateTime.Now.Day.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Month.ToString.PadLeft(2, "0"c) & "/" & Date.Now.Year & " " & Date.Now.Hour.ToString.PadLeft(2, "0"c) & ":" & Date.Now.Minute.ToString.PadLeft(2, "0"c) & ":" & Date.Now.Second.ToString.PadLeft(2, "0"c)
+                Dim dtNow As Date = Date.Now
+                Me.TimeCorrected = dtNow.Day.ToString.PadLeft(2, "0"c) & "/" & dtNow.Month.ToString.PadLeft(2, "0"c) & "/" & dtNow.Year & " " & dtNow.Hour.ToString.PadLeft(2, "0"c) & ":" & dtNow.Minute.ToString.PadLeft(2, "0"c) & ":" & dtNow.Second.ToString.PadLeft(2, "0"c)
             End If
         Else
             Me.ErrorCorrectReason = 0
@@ -817,30 +818,31 @@ Partial Public Class cTransItem
 
     ReadOnly Property XMLFriendlyDescription() As String
         Get
-            ' Reading this property rewrites m_szDescription itself. After one read, Description
-            ' also returns the cleaned text, and the removed punctuation cannot be recovered.
+            ' Reading this property cleans a copy of m_szDescription. Description keeps the
+            ' original text.
             If m_szDescription Is Nothing Then m_szDescription = String.Empty
-            If m_szDescription.Length > 0 Then
+            Dim szDesc As String = m_szDescription
+            If szDesc.Length > 0 Then
                 ' The ampersand must be replaced before the range loops run. Its code, 38, lies in
                 ' 33 to 47, so running the loops first would delete it instead of spelling it out.
-                m_szDescription = m_szDescription.Replace("&", " And ")
+                szDesc = szDesc.Replace("&", " And ")
                 ' These four ranges remove every printable ASCII character that is not a letter,
                 ' digit or space, plus 127. Characters above 127 are kept. For example, "Fish &
                 ' Chips!" becomes "Fish  And  Chips".
                 For i As Integer = 33 To 47
-                    m_szDescription = m_szDescription.Replace(CStr(Chr(i)), "")
+                    szDesc = szDesc.Replace(CStr(Chr(i)), "")
                 Next
                 For i As Integer = 58 To 64
-                    m_szDescription = m_szDescription.Replace(CStr(Chr(i)), "")
+                    szDesc = szDesc.Replace(CStr(Chr(i)), "")
                 Next
                 For i As Integer = 91 To 96
-                    m_szDescription = m_szDescription.Replace(CStr(Chr(i)), "")
+                    szDesc = szDesc.Replace(CStr(Chr(i)), "")
                 Next
                 For i As Integer = 123 To 127
-                    m_szDescription = m_szDescription.Replace(CStr(Chr(i)), "")
+                    szDesc = szDesc.Replace(CStr(Chr(i)), "")
                 Next
             End If
-            Return m_szDescription
+            Return szDesc
         End Get
     End Property
 
@@ -1080,7 +1082,7 @@ Partial Public Class cTransItem
         Get
             Dim dRval As Double = StockQuantity
             Try
-                dRval = StockQuantity / Quantity
+                If Quantity <> 0 Then dRval = StockQuantity / Quantity
             Catch ex As Exception
             End Try
             Return dRval
