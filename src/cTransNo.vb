@@ -66,9 +66,10 @@ Public Class cTransNo
 
             SyncLock m_objLock
 
+                Dim objTransNo As cTransNo = Nothing
                 Try
 
-                    Dim objTransNo As New cTransNo
+                    objTransNo = New cTransNo
                     If objTransNo.Open("Select * From " & objTransNo.TableName, False) = True Then
                         ' The reset only edits an existing row. If there is none, NextTransNo
                         ' creates it.
@@ -83,6 +84,13 @@ Public Class cTransNo
                     objTransNo = Nothing
 
                 Catch ex As Exception
+
+                    If objTransNo IsNot Nothing Then
+                        Try
+                            objTransNo.Close()
+                        Catch
+                        End Try
+                    End If
 
                 End Try
 
@@ -100,9 +108,10 @@ Public Class cTransNo
 
         SyncLock m_objLock
 
+            Dim objTransNo As cTransNo = Nothing
             Try
 
-                Dim objTransNo As New cTransNo
+                objTransNo = New cTransNo
                 If objTransNo.Open("Select * From " & objTransNo.TableName, False) = True Then
                     If objTransNo.EOF = False Then
                         objTransNo.Edit()
@@ -126,6 +135,14 @@ Public Class cTransNo
                 objTransNo = Nothing
 
             Catch ex As Exception
+
+                lRet = 0
+                If objTransNo IsNot Nothing Then
+                    Try
+                        objTransNo.Close()
+                    Catch
+                    End Try
+                End If
 
             End Try
 
