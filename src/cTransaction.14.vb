@@ -113,9 +113,9 @@ Partial Public Class cTransaction
                 sbJson.Append(cUtilities.AddJSONField("senttokv", (Not objPluConsolidatedRec.TransItem.NeedKVSend), False, True) + szLF)
                 sbJson.Append(cUtilities.AddJSONField("senttokp", (Not objPluConsolidatedRec.TransItem.NeedKPSend), False, True) + szLF)
                 If bAllDeleted Then
-                    sbJson.Append(cUtilities.AddJSONField("deleted", bAllDeleted, False, True) + szLF)
+                    sbJson.Append(cUtilities.AddJSONField("deleted", bAllDeleted, False, False) + szLF)
                 Else
-                    sbJson.Append(cUtilities.AddJSONField("deleted", objPluConsolidatedRec.TransItem.ErrorCorrected, False, True) + szLF)
+                    sbJson.Append(cUtilities.AddJSONField("deleted", objPluConsolidatedRec.TransItem.ErrorCorrected, False, False) + szLF)
                 End If
                 Dim sbTextLines As New System.Text.StringBuilder("")
                 If objPluConsolidatedRec.TransItem.PrintText1.Length > 0 Then
@@ -148,7 +148,7 @@ Partial Public Class cTransaction
                     ' comma (fourth argument False), so this field opens a raw array that the next
                     ' two appends fill and close. When every segment was empty, the textlines
                     ' field is left out altogether.
-                    sbJson.Append(cUtilities.AddJSONField("textlines", "[", False, False) + szLF)
+                    sbJson.Append("," + cUtilities.AddJSONField("textlines", "[", False, False) + szLF)
                     sbJson.Append(sbTextLines.ToString())
                     sbJson.Append("]" + szLF)
                 End If
@@ -158,9 +158,9 @@ Partial Public Class cTransaction
                 sbJson.Append("{" + szLF)
                 sbJson.Append(cUtilities.AddJSONField("linekey", objPluConsolidatedRec.TransItem.PepperLineKey, True, True) + szLF)
                 If bAllDeleted Then
-                    sbJson.Append(cUtilities.AddJSONField("deleted", bAllDeleted, False, True) + szLF)
+                    sbJson.Append(cUtilities.AddJSONField("deleted", bAllDeleted, False, False) + szLF)
                 Else
-                    sbJson.Append(cUtilities.AddJSONField("deleted", objPluConsolidatedRec.TransItem.ErrorCorrected, False, True) + szLF)
+                    sbJson.Append(cUtilities.AddJSONField("deleted", objPluConsolidatedRec.TransItem.ErrorCorrected, False, False) + szLF)
                 End If
                 Dim sbTextLines As New System.Text.StringBuilder("")
                 ' Same footer encoding and handling as the KP footer case above, without the sent
@@ -187,7 +187,7 @@ Partial Public Class cTransaction
                 End If
                 ' The array is omitted when no segment held text, as above.
                 If sbTextLines.Length > 0 Then
-                    sbJson.Append(cUtilities.AddJSONField("textlines", "[", False, False) + szLF)
+                    sbJson.Append("," + cUtilities.AddJSONField("textlines", "[", False, False) + szLF)
                     sbJson.Append(sbTextLines.ToString())
                     sbJson.Append("]" + szLF)
                 End If
