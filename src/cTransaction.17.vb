@@ -49,7 +49,7 @@ Partial Public Class cTransaction
             ' Main part of JSON for displaying on the menu.
             objStr.Append("{" + lf)
             ' The table number is this transaction's Offset.
-            objStr.Append("""tableId"": " & Offset & "," & lf)
+            objStr.Append("""tableId"": " & Offset & lf)
             For j = 0 To objBillList.Count - 1
                 objBills = CType(objBillList.Item(j), cTransactionItems)
 
@@ -70,6 +70,7 @@ Partial Public Class cTransaction
                 ' Now we can write info to the JSON file if any transaction and items exist
                 If objItemslist.Count > 0 Then
                     ' A bill with no such lines writes nothing at all, rather than an empty bill.
+                    objStr.Append("," & lf)
                     objStr.Append("""bill"": {" + lf)
                     objStr.Append("""total"": " & objBills.TransactionTotal & "," & lf)
                     objStr.Append("""outstanding"": " & objBills.SubTotal & "," & lf)
@@ -88,11 +89,6 @@ Partial Public Class cTransaction
                         objStr.Append(lf)
                     Next
                     objStr.Append("]}")
-
-                    ' Write a coma if necessary.
-                    If j <> objBillList.Count - 1 Then
-                        objStr.Append(",")
-                    End If
                     objStr.Append(lf)
                 End If
             Next
@@ -194,7 +190,7 @@ Partial Public Class cTransaction
 
         ' Now apportion the tax for each line
         hTTaxPerKey = New Hashtable
-        ' Each taxed PLU line except the last gets its per-unit tax rounded to 2 places. The last
+        ' Each taxed PLU line except the last gets its line tax rounded to 2 places. The last
         ' line takes whatever is left of dTotalTax, so the shares add up exactly to the TotalTax
         ' written below. Example: a total of 1.00 over three lines at 0.333 each gives 0.33, 0.33
         ' and 0.34. With a single line, that line gets the whole total.
@@ -206,8 +202,8 @@ Partial Public Class cTransaction
             If z = objPluLines.Count - 1 Then
                 dCurrentTax = dRunningTotal
             ElseIf objItem.Quantity <> 0 Then
-                ' This is tax per unit, not per line. TotalTax 0.60 on quantity 3 gives 0.20.
-                dCurrentTax = objItem.TotalTax / objItem.Quantity
+                ' This is tax per line, not per unit. TotalTax 0.60 on quantity 3 gives 0.60.
+                dCurrentTax = objItem.TotalTax
             Else
                 dCurrentTax = 0
             End If
@@ -298,9 +294,9 @@ Partial Public Class cTransaction
         ' below carries the sale start.
         objStr.Append(szTabs & "<EventCategory>4</EventCategory>" & lf)
         objStr.Append(szTabs & "<EventType>" & CStr(eEventType) & "</EventType>" & lf)
-        objStr.Append(szTabs & "<Where>" & objThisEcr.Description & "</Where>" & lf)
+        objStr.Append(szTabs & "<Where>" & System.Security.SecurityElement.Escape(objThisEcr.Description) & "</Where>" & lf)
         If objFinalClerk IsNot Nothing Then
-            objStr.Append(szTabs & "<Who>" & objFinalClerk.Description & "</Who>" & lf)
+            objStr.Append(szTabs & "<Who>" & System.Security.SecurityElement.Escape(objFinalClerk.Description) & "</Who>" & lf)
         End If
 
         objStr.Append(szTabs & "<UemlMetadata>" & lf)
@@ -376,8 +372,8 @@ Partial Public Class cTransaction
                 If bWriteRetailItems Then
 
                     ' Do not track if commission only
-                    If objItem.AddToSubTotal Then
-                        bWriteRetailItems = True
+                    If objItem.AddToSubTotal = False Then
+                        bWriteRetailItems = False
                     End If
 
                     ' Do not write condiment/modifier lines
@@ -460,9 +456,9 @@ Partial Public Class cTransaction
                     objStr.Append(szTabs & "<EventTimestamp>" & cUtilities.XMLTimeStamp(objVoidItem.DateTimeSold, True) & "</EventTimestamp>" & lf)
                     objStr.Append(szTabs & "<EventCategory>4</EventCategory>" & lf)
                     objStr.Append(szTabs & "<EventType>" & CStr(eUemlEventTypes.eErrorCorrection) & "</EventType>" & lf)
-                    objStr.Append(szTabs & "<Where>" & objThisEcr.Description & "</Where>" & lf)
+                    objStr.Append(szTabs & "<Where>" & System.Security.SecurityElement.Escape(objThisEcr.Description) & "</Where>" & lf)
                     If objFinalClerk IsNot Nothing Then
-                        objStr.Append(szTabs & "<Who>" & objFinalClerk.Description & "</Who>" & lf)
+                        objStr.Append(szTabs & "<Who>" & System.Security.SecurityElement.Escape(objFinalClerk.Description) & "</Who>" & lf)
                     End If
 
                     objStr.Append(szTabs & "<UemlMetadata>" & lf)
@@ -479,7 +475,7 @@ Partial Public Class cTransaction
                     ' clerk.
                     objStr.Append(szTabs & "<rt:ClerkId>" & CStr(objVoidItem.ClerkManagerOverride) & "</rt:ClerkId>" & lf)
                     objStr.Append(szTabs & "<rt:TillId>" & CStr(objThisEcr.EcrNo) & "</rt:TillId>" & lf)
-                    objStr.Append(szTabs & "<rt:ManagerName>" & objManagerRec.Description & "</rt:ManagerName>" & lf)
+                    objStr.Append(szTabs & "<rt:ManagerName>" & System.Security.SecurityElement.Escape(objManagerRec.Description) & "</rt:ManagerName>" & lf)
                     objStr.Append(szTabs & "<rt:ReceiptNumber>" & CStr(lCurrentTransNo) & "</rt:ReceiptNumber>" & lf)
                     objStr.Append(szTabs & "</rt:UemlRetail>" & lf)
 
@@ -503,9 +499,9 @@ Partial Public Class cTransaction
                 objStr.Append(szTabs & "<EventTimestamp>" & cUtilities.XMLTimeStamp(Me.RefundFlags.m_dtTimeSelected, True) & "</EventTimestamp>" & lf)
                 objStr.Append(szTabs & "<EventCategory>4</EventCategory>" & lf)
                 objStr.Append(szTabs & "<EventType>" & CStr(eUemlEventTypes.eErrorCorrection) & "</EventType>" & lf)
-                objStr.Append(szTabs & "<Where>" & objThisEcr.Description & "</Where>" & lf)
+                objStr.Append(szTabs & "<Where>" & System.Security.SecurityElement.Escape(objThisEcr.Description) & "</Where>" & lf)
                 If objFinalClerk IsNot Nothing Then
-                    objStr.Append(szTabs & "<Who>" & objFinalClerk.Description & "</Who>" & lf)
+                    objStr.Append(szTabs & "<Who>" & System.Security.SecurityElement.Escape(objFinalClerk.Description) & "</Who>" & lf)
                 End If
 
                 objStr.Append(szTabs & "<UemlMetadata>" & lf)
@@ -520,7 +516,7 @@ Partial Public Class cTransaction
                 End If
                 objStr.Append(szTabs & "<rt:ClerkId>" & CStr(Me.RefundFlags.m_lClerkManagerOverride) & "</rt:ClerkId>" & lf)
                 objStr.Append(szTabs & "<rt:TillId>" & CStr(objThisEcr.EcrNo) & "</rt:TillId>" & lf)
-                objStr.Append(szTabs & "<rt:ManagerName>" & objManagerRec.Description & "</rt:ManagerName>" & lf)
+                objStr.Append(szTabs & "<rt:ManagerName>" & System.Security.SecurityElement.Escape(objManagerRec.Description) & "</rt:ManagerName>" & lf)
                 objStr.Append(szTabs & "<rt:ReceiptNumber>" & CStr(lCurrentTransNo) & "</rt:ReceiptNumber>" & lf)
                 objStr.Append(szTabs & "</rt:UemlRetail>" & lf)
 
