@@ -418,7 +418,7 @@ Partial Public Class cTransaction
         objCC.CardNumber = szCardNo
         objCC.AuthVal = dAuthVal
         objCC.CardHolderName = szCardHolderName
-        objCC.CV2 = szCV2
+        objCC.CV2 = String.Empty
         objCC.StartDate = szStartDate
         objCC.CardExpiryDate = szEndDate
         objCC.Token = szToken
@@ -550,10 +550,7 @@ Partial Public Class cTransaction
                     dStockQty = -1
                     AddTrackPickupCard.RefundReason = Me.RefundFlags.m_lSelectedReason
             End Select
-            ' For eRefundNoStock and eRefundBackToStock the quantity is first set to -1 and this
-            ' flip makes it 1, while stock quantity stays -1. For any other refund type the
-            ' quantity goes from 1 to -1 and stock quantity stays 1.
-            iQty = iQty * -1
+            iQty = -1
         End If
         AddTrackPickupCard.LineType = cTransItem.eLineTypes.eTrackPickupCard
         AddTrackPickupCard.Offset = 0
