@@ -393,6 +393,7 @@ Partial Public Class cTransaction
                 'we have a new transaction
                 If (bCheckExists = True) Then
 
+                    Dim iMaxLoop As Integer = iHighestCheckNo - Math.Min(Me.TransactionPos, iLowestCheckNo) + 1
                     While (Not bFound)
                         'Incrementing only by 1
                         Me.TransactionPos = Me.TransactionPos + 1
@@ -408,7 +409,7 @@ Partial Public Class cTransaction
                         End If
 
                         iLoop = iLoop + 1
-                        If (iLoop > m_collTransactions.Count()) Then
+                        If (iLoop > iMaxLoop) Then
                             Exit While
                         End If
                     End While
@@ -447,6 +448,7 @@ Partial Public Class cTransaction
                 'we have a new transaction
                 If (bCheckExists = True) Then
 
+                    Dim iMaxLoop As Integer = Math.Max(Me.TransactionPos, iHighestCheckNo) + 1
                     While (Not (bFound))
 
                         Me.TransactionPos = Me.TransactionPos - 1
@@ -461,7 +463,7 @@ Partial Public Class cTransaction
                         End If
 
                         iLoop = iLoop + 1
-                        If (iLoop > m_collTransactions.Count()) Then
+                        If (iLoop > iMaxLoop) Then
                             Exit While
                         End If
                     End While
@@ -890,7 +892,7 @@ ByVal value As Integer)
                             dItemPortionTotal = New Decimal(RoundUp(dItemPortionTotal, 2))
                         End If
 
-                        If (dItemPortionTotal > dRemainingDisc) Then
+                        If (Math.Abs(dItemPortionTotal) > Math.Abs(dRemainingDisc)) Then
                             dItemPortionTotal = dRemainingDisc
                         End If
 
