@@ -449,15 +449,15 @@ Partial Public Class cTransaction
         objNewPlu.CondimentValue = dCondimentValue
 
         ' With bIgnoreChargeMins the passed value is kept for a timed item. Otherwise its value is
-        ' zeroed here, before ItemPrice is derived from it below.
+        ' zeroed here, while ItemPrice below is still derived from the signed total.
         If Not bIgnoreChargeMins AndAlso objNewPlu.ChargeMinutes > 0 Then
             objNewPlu.TotalValue = 0 ' Price will calculated during payTotal
         End If
 
-        ' When quantity is non-zero, the unit price comes from the final total rather than the
+        ' When quantity is non-zero, the unit price comes from the signed total rather than the
         ' passed price. A total of 7.50 for 3 gives 2.50, and a refund negates both so the price
         ' stays positive. With a zero quantity the passed dPluPrice is kept.
-        If iQty <> 0 Then dPluPrice = objNewPlu.TotalValue / iQty
+        If iQty <> 0 Then dPluPrice = dTotalValue / iQty
         objNewPlu.ItemPrice = dPluPrice
 
 
