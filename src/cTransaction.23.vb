@@ -106,10 +106,11 @@ Partial Public Class cTransaction
         sztext = ""
         ' Each part is padded to two digits, so 9 becomes "09". The description reads "<clerk>
         ' DD/MM hh:mm", and the hour comes from the 24-hour Hour property.
-        szMin = System.DateTime.Now.Minute.ToString.PadLeft(2, CChar("0"))
-        szDay = System.DateTime.Now.Day.ToString.PadLeft(2, CChar("0"))
-        szMonth = System.DateTime.Now.Month.ToString.PadLeft(2, CChar("0"))
-        szHour = System.DateTime.Now.Hour.ToString.PadLeft(2, CChar("0"))
+        Dim dtNow As DateTime = System.DateTime.Now
+        szMin = dtNow.Minute.ToString.PadLeft(2, CChar("0"))
+        szDay = dtNow.Day.ToString.PadLeft(2, CChar("0"))
+        szMonth = dtNow.Month.ToString.PadLeft(2, CChar("0"))
+        szHour = dtNow.Hour.ToString.PadLeft(2, CChar("0"))
         sztext = sztext & szDay & "/" & szMonth
         sztext = sztext & " " & szHour & ":" & szMin
         objTransItem.Description = objClerk.Description & " " & sztext
@@ -183,10 +184,11 @@ Partial Public Class cTransaction
         End If
 
         sztext = ""
-        szMin = System.DateTime.Now.Minute.ToString.PadLeft(2, CChar("0"))
-        szDay = System.DateTime.Now.Day.ToString.PadLeft(2, CChar("0"))
-        szMonth = System.DateTime.Now.Month.ToString.PadLeft(2, CChar("0"))
-        szHour = System.DateTime.Now.Hour.ToString.PadLeft(2, CChar("0"))
+        Dim dtNow As DateTime = System.DateTime.Now
+        szMin = dtNow.Minute.ToString.PadLeft(2, CChar("0"))
+        szDay = dtNow.Day.ToString.PadLeft(2, CChar("0"))
+        szMonth = dtNow.Month.ToString.PadLeft(2, CChar("0"))
+        szHour = dtNow.Hour.ToString.PadLeft(2, CChar("0"))
         sztext = sztext & szDay & "/" & szMonth
         sztext = sztext & " " & szHour & ":" & szMin
         objTransItem.Description = objClerk.Description & " " & sztext
@@ -259,10 +261,11 @@ Partial Public Class cTransaction
         End If
 
         sztext = ""
-        szMin = System.DateTime.Now.Minute.ToString.PadLeft(2, CChar("0"))
-        szDay = System.DateTime.Now.Day.ToString.PadLeft(2, CChar("0"))
-        szMonth = System.DateTime.Now.Month.ToString.PadLeft(2, CChar("0"))
-        szHour = System.DateTime.Now.Hour.ToString.PadLeft(2, CChar("0"))
+        Dim dtNow As DateTime = System.DateTime.Now
+        szMin = dtNow.Minute.ToString.PadLeft(2, CChar("0"))
+        szDay = dtNow.Day.ToString.PadLeft(2, CChar("0"))
+        szMonth = dtNow.Month.ToString.PadLeft(2, CChar("0"))
+        szHour = dtNow.Hour.ToString.PadLeft(2, CChar("0"))
         sztext = sztext & szDay & "/" & szMonth
         sztext = sztext & " " & szHour & ":" & szMin
         objTransItem.Description = objClerk.Description & " " & sztext
