@@ -1025,7 +1025,7 @@ Partial Public Class cTransaction
         objTransItem.TotalValue = dTotalValue
         objTransItem.Description = szDescription
         objTransItem.ClerkManagerOverride = lClerkManagerOverride
-        objTransItem.PriceLevel = PriceLevel
+        objTransItem.PriceLevel = iPriceLevel
         objTransItem.Quantity = iQty
         objTransItem.StockQuantity = dStockQuantity
         objTransItem.ClerkSoldItem = GetClerkSoldItem(objClerk)
