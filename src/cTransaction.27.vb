@@ -213,7 +213,7 @@ Partial Public Class cTransaction
         Else
             If TransItems IsNot Nothing AndAlso TransItems.Items IsNot Nothing Then
                 For Each x As cTransItem In TransItems.Items
-                    If x IsNot Nothing AndAlso x.ErrorCorrected = False Then
+                    If x IsNot Nothing AndAlso x.ErrorCorrected = False AndAlso x.Taxes IsNot Nothing Then
                         For Each objTaxRec In x.Taxes.Items
                             objRet.m_dTotalAddOnTax += objTaxRec.m_dTotalAddOnTax
                             objRet.m_dTotalNonAddOnTax += objTaxRec.m_dTotalNonAddOnTax
