@@ -566,10 +566,9 @@ Partial Public Class cTransaction
                 If dOverAmount < dMaxAmount Then
                     dVal2Per = (dOverAmount - dMaxAmount)
 
-                End If
-
-                If RefundFlags.IsRefund = False Then
-                    dVal2Per = (dVal2Per * -1)
+                    If RefundFlags.IsRefund = False Then
+                        dVal2Per = (dVal2Per * -1)
+                    End If
                 End If
             End If
         End If
