@@ -197,7 +197,7 @@ Partial Public Class cTransaction
                                 ' This applies only to open amount discounts and open set prices.
                                 ' On a refund the sign is flipped first so that it compares like
                                 ' with like against the subtotal.
-                                If decAdjVal > dTotal Then
+                                If (Me.RefundFlags.IsRefund = False AndAlso decAdjVal > dTotal) OrElse (Me.RefundFlags.IsRefund AndAlso decAdjVal < dTotal) Then
                                     objResult.bError = True
                                     objResult.szError = "Discount Cannot Be More Than " & Format(dTotal, "#0.00")
                                 End If
@@ -411,10 +411,10 @@ Partial Public Class cTransaction
             If dVal2 <> 0D Then
                 If dVal2 < dVal1 Then
                     dTempTotal = Convert.ToDecimal(dVal2 - dVal1)
-                End If
 
-                If Me.RefundFlags.IsRefund = False Then
-                    dTempTotal = dTempTotal * -1D
+                    If Me.RefundFlags.IsRefund = False Then
+                        dTempTotal = dTempTotal * -1D
+                    End If
                 End If
             End If
         End If
@@ -579,7 +579,7 @@ Partial Public Class cTransaction
                 dPercent = decAdjustValue / decWorkingAdjustmentTotal
                 decOptionAdjVal = dPercent * dTempTotal
                 '
-                If iFirstLoop = iCounter Then
+                If iFirstLoop = lLastEntry Then
                     decOptionAdjVal = decOptionBalance
                 Else
                     decOptionAdjVal = RoundDown(decOptionAdjVal, 2)
