@@ -270,16 +270,17 @@ Partial Public Class cTransaction
                                 For Each objAdd In objReturn.ItemsAdded.Items
                                     objItemQty = objAdd.m_objTranItem
                                     If objItemQty.AdjustMentKeys.Contains(szAdjustGUID) Then
-                                        objReturn.m_iActualQty = objReturn.m_iActualQty - objItemQty.AdjustedQty
+                                        objReturn.m_iActualQty = objReturn.m_iActualQty - objAdd.m_XQty
                                         objReturn.m_iJournalCount = objReturn.m_iJournalCount - 1
-                                        If objAdjustment.DontIncludeOtherDiscountValues = True Then
-                                            dActualValue = objItemQty.AdjustedValue(objAdjustment.m_lAdjustMentNo, True)
+                                        If Me.RefundFlags.IsRefund() Then
+                                            dActualValue = objAdd.m_XQty * (objItemQty.ItemPrice * -1)
                                         Else
-                                            dActualValue = objItemQty.AdjustedValue(True)
+                                            dActualValue = objAdd.m_XQty * objItemQty.ItemPrice
                                         End If
                                         objReturn.m_dSubTotal = objReturn.m_dSubTotal - dActualValue
                                         objItemQty.AdjustMentKeys.Remove(szAdjustGUID)
-                                        objAdd.m_XQty = objAdd.m_XQty - (objReturn.m_iActualQty - objItemQty.AdjustedQty)
+                                        objItemQty.QtyToAdjust = objItemQty.QtyToAdjust - objAdd.m_XQty
+                                        objAdd.m_XQty = 0
                                     End If
                                 Next
                             End If
@@ -327,16 +328,17 @@ Partial Public Class cTransaction
                         For Each objAdd In objReturn.ItemsAdded.Items
                             Dim objItem As cTransItem = objAdd.m_objTranItem
                             If objItem.AdjustMentKeys.Contains(szAdjustGUID) Then
-                                objReturn.m_iActualQty = objReturn.m_iActualQty - objItem.AdjustedQty
+                                objReturn.m_iActualQty = objReturn.m_iActualQty - objAdd.m_XQty
                                 objReturn.m_iJournalCount = objReturn.m_iJournalCount - 1
-                                If objAdjustment.DontIncludeOtherDiscountValues = True Then
-                                    dActualValue = objItem.AdjustedValue(objAdjustment.m_lAdjustMentNo, True)
+                                If Me.RefundFlags.IsRefund() Then
+                                    dActualValue = objAdd.m_XQty * (objItem.ItemPrice * -1)
                                 Else
-                                    dActualValue = objItem.AdjustedValue(True)
+                                    dActualValue = objAdd.m_XQty * objItem.ItemPrice
                                 End If
                                 objReturn.m_dSubTotal = objReturn.m_dSubTotal - dActualValue
                                 objItem.AdjustMentKeys.Remove(szAdjustGUID)
-                                objAdd.m_XQty = objAdd.m_XQty - (objReturn.m_iActualQty - objItem.AdjustedQty)
+                                objItem.QtyToAdjust = objItem.QtyToAdjust - objAdd.m_XQty
+                                objAdd.m_XQty = 0
                             End If
                         Next
                     End If
