@@ -45,11 +45,10 @@ Partial Public Class cTransaction
                                 SalesGroup = cSgDb.FindCache(oTrItem.SalesGroup)
                                 If SalesGroup IsNot Nothing Then
                                     If SalesGroup.CompulsoryTrackNumbers = True Then
-                                        ' When bOnlyIfNotSentToKP is True, the first live PLU line
-                                        ' whose sales group demands a track number settles the
-                                        ' result. It returns True if that line is flagged for any
-                                        ' of printer slots 1 to 16, else False. No later line and
-                                        ' no current plu is looked at.
+                                        ' When bOnlyIfNotSentToKP is True, a live PLU line whose
+                                        ' sales group demands a track number returns True if that
+                                        ' line is flagged for any of printer slots 1 to 16;
+                                        ' otherwise later lines and the current plu are checked.
                                         If bOnlyIfNotSentToKP = True Then
                                             'check if any printers wants it
                                             Dim bWantKP As Boolean = False
@@ -58,7 +57,7 @@ Partial Public Class cTransaction
                                             For x As Integer = 1 To 16
                                                 If oTrItem.WantKPSend(x) Then bWantKP = True
                                             Next
-                                            Return bWantKP
+                                            If bWantKP Then Return True
                                         Else
                                             Return True
                                         End If
@@ -69,15 +68,15 @@ Partial Public Class cTransaction
                                     If MajorGroup IsNot Nothing Then
                                         If MajorGroup.CompulsoryTrackNumbers = True Then
                                             ' The same rule applies when the major group demands
-                                            ' it. The first such line decides, whether or not it
-                                            ' is flagged for a printer.
+                                            ' it. A line not flagged for a printer does not
+                                            ' decide the result.
                                             If bOnlyIfNotSentToKP = True Then
                                                 'check if any printers wants it
                                                 Dim bWantKP As Boolean = False
                                                 For x As Integer = 1 To 16
                                                     If oTrItem.WantKPSend(x) Then bWantKP = True
                                                 Next
-                                                Return bWantKP
+                                                If bWantKP Then Return True
                                             Else
                                                 Return True
                                             End If
@@ -162,17 +161,17 @@ Partial Public Class cTransaction
                                 SalesGroup = cSgDb.FindCache(oTrItem.SalesGroup)
                                 If SalesGroup IsNot Nothing Then
                                     If SalesGroup.CompulsoryPagerNo = True Then
-                                        ' The first live PLU line whose sales group demands a
-                                        ' pager number decides the result when bOnlyIfNotSentToKP
-                                        ' is True. Later lines and the current plu are not
-                                        ' checked.
+                                        ' When bOnlyIfNotSentToKP is True, a live PLU line whose
+                                        ' sales group demands a pager number returns True if that
+                                        ' line is flagged for any of printer slots 1 to 16;
+                                        ' otherwise later lines and the current plu are checked.
                                         If bOnlyIfNotSentToKP = True Then
                                             'check if any printers wants it
                                             Dim bWantKP As Boolean = False
                                             For x As Integer = 1 To 16
                                                 If oTrItem.WantKPSend(x) Then bWantKP = True
                                             Next
-                                            Return bWantKP
+                                            If bWantKP Then Return True
                                         Else
                                             Return True
                                         End If
@@ -188,7 +187,7 @@ Partial Public Class cTransaction
                                                 For x As Integer = 1 To 16
                                                     If oTrItem.WantKPSend(x) Then bWantKP = True
                                                 Next
-                                                Return bWantKP
+                                                If bWantKP Then Return True
                                             Else
                                                 Return True
                                             End If
@@ -272,17 +271,17 @@ Partial Public Class cTransaction
                                 SalesGroup = cSgDb.FindCache(oTrItem.SalesGroup)
                                 If SalesGroup IsNot Nothing Then
                                     If SalesGroup.CompulsoryMobileNo = True Then
-                                        ' The first live PLU line whose sales group demands a
-                                        ' mobile number decides the result when bOnlyIfNotSentToKP
-                                        ' is True. Later lines and the current plu are not
-                                        ' checked.
+                                        ' When bOnlyIfNotSentToKP is True, a live PLU line whose
+                                        ' sales group demands a mobile number returns True if that
+                                        ' line is flagged for any of printer slots 1 to 16;
+                                        ' otherwise later lines and the current plu are checked.
                                         If bOnlyIfNotSentToKP = True Then
                                             'check if any printers wants it
                                             Dim bWantKP As Boolean = False
                                             For x As Integer = 1 To 16
                                                 If oTrItem.WantKPSend(x) Then bWantKP = True
                                             Next
-                                            Return bWantKP
+                                            If bWantKP Then Return True
                                         Else
                                             Return True
                                         End If
@@ -298,7 +297,7 @@ Partial Public Class cTransaction
                                                 For x As Integer = 1 To 16
                                                     If oTrItem.WantKPSend(x) Then bWantKP = True
                                                 Next
-                                                Return bWantKP
+                                                If bWantKP Then Return True
                                             Else
                                                 Return True
                                             End If
