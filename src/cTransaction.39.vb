@@ -40,7 +40,7 @@ Partial Public Class cTransaction
                 ' or is cleared on success.
                 For n As Integer = 1 To 5
                     Try
-                        objFile = New System.IO.FileStream(szFileName, IO.FileMode.Open)
+                        objFile = New System.IO.FileStream(szFileName, IO.FileMode.Open, IO.FileAccess.Read)
                     Catch ex As Exception
                         objFile = Nothing
                         szErr = "Cannot Open File: " & szFileName & " Error: " & ex.Message
@@ -420,8 +420,8 @@ Partial Public Class cTransaction
 
                     ' Example: 8 still available and a requirement of 5 takes 5, raising
                     ' QtyToAdjust by 5 and adding 5 unit prices to the calculated subtotal.
-                    If (iStockQuantity >= iRequireMentValue) Then
-                        iAdjust = iRequireMentValue
+                    If (iStockQuantity >= iRequireMentValue - iAddToStock) Then
+                        iAdjust = iRequireMentValue - iAddToStock
                     Else
                         iAdjust = iStockQuantity
                     End If
@@ -537,10 +537,10 @@ Partial Public Class cTransaction
                 'values for the adjustment
                 If (iAddtoPriority - iAlreadyDeducted) >= lNeeded Then
 
-                    ' On success the whole running total for the key is recorded as claimed.
+                    ' On success the quantity needed is added to what is recorded as claimed for the key.
                     ' Example: items of 2 and 3 with key A and 4 needed succeed at the second item
-                    ' and record 5. A second call needing 4 then sees 2-5 and 5-5, and fails.
-                    iAlreadyDeducted += iAddtoPriority
+                    ' and record 4. A second call needing 4 then sees 2-4 and 5-4, and fails.
+                    iAlreadyDeducted += CInt(lNeeded)
                     Me.m_CollTempDeduction(objWatchItem.m_objItem.ItemModifierKey) = iAlreadyDeducted
                     collItems.Clear()
 
@@ -589,7 +589,7 @@ Partial Public Class cTransaction
 
                 'values for the adjustment
                 If (iAddtoPriority - iAlreadyDeducted) >= lNeeded Then
-                    iAlreadyDeducted += iAddtoPriority
+                    iAlreadyDeducted += CInt(lNeeded)
                     Me.m_CollTempDeduction(objWatchItem.m_objItem.ItemModifierKey) = iAlreadyDeducted
                     collItems.Clear()
                     Return True
@@ -706,7 +706,7 @@ Partial Public Class cTransaction
                         ' rounded to two decimals. Example: price 3.20, threshold 2.50, quantity 2
                         ' gives 1.40, or -1.40 for a refund.
                         m_dExtraCharge = CDec((m_objTranItem.ItemPrice - m_objWatch.m_dChargeExtraOver) * m_XQty)
-                        m_dExtraCharge = CDec(Val(Format(m_dExtraCharge, "#0.00")))
+                        m_dExtraCharge = Math.Round(m_dExtraCharge, 2, MidpointRounding.AwayFromZero)
                         If m_objTranItem.Refunded Then
                             m_dExtraCharge *= -1
                         End If
