@@ -109,7 +109,7 @@ Partial Public Class cTransaction
             m_eRefundType = eType
 
             If m_eRefundType = cTransItem.eRefundType.eNotRefunded Then
-                m_arrOnlyAllowMedias.Clear()
+                If Not m_arrOnlyAllowMedias Is Nothing Then m_arrOnlyAllowMedias.Clear()
                 m_bExtraReceipt = False
                 m_lSelectedReason = 0
                 m_bRefundnByTransaction = False
@@ -148,6 +148,7 @@ Partial Public Class cTransaction
         ''' equal. Returns Nothing when none match.
         ''' </summary>
         Public Function FindMediaRec(eMediaType As cMediaRec.eNumMediaTypes, dValue As Double) As cRefundMediaRec
+            If m_arrOnlyAllowMedias Is Nothing Then Return Nothing
             For Each objRefundMedia As cRefundMediaRec In m_arrOnlyAllowMedias
                 If objRefundMedia.m_eMediaType = eMediaType AndAlso objRefundMedia.m_dValue = dValue Then Return objRefundMedia
             Next
