@@ -63,6 +63,7 @@ Partial Public Class cTransaction
                                         ' Service charges and discounts are split above, but both
                                         ' also go into the combined adjustment total.
                                         oTotalsResult.m_dAdjustmentTotal += oTransLine.TotalValue
+                                        oTotalsResult.m_dTotalToPayNoAdjustments -= oTransLine.TotalValue
 
                                     Case eLineTypes.ePlusTax
 
@@ -154,7 +155,7 @@ Partial Public Class cTransaction
 
                                         ' Builds a comma-terminated list of distinct media offsets
                                         ' in first-use order, e.g. media 3, 5, 3 gives "3,5,".
-                                        If Not oTotalsResult.AllMediaString.Contains(oTransLine.Offset & ",") Then
+                                        If Not ("," & oTotalsResult.AllMediaString).Contains("," & oTransLine.Offset & ",") Then
                                             oTotalsResult.AllMediaString += oTransLine.Offset & ","
                                         End If
 
@@ -366,7 +367,7 @@ Partial Public Class cTransaction
                                             oTotalsResult.m_lMainMedia = oTransLine.Offset
                                         End If
 
-                                        If Not oTotalsResult.AllMediaString.Contains(oTransLine.Offset & ",") Then
+                                        If Not ("," & oTotalsResult.AllMediaString).Contains("," & oTransLine.Offset & ",") Then
                                             oTotalsResult.AllMediaString += oTransLine.Offset & ","
                                         End If
 
@@ -534,7 +535,7 @@ Partial Public Class cTransaction
                                     oTotalsResult.m_lMainMedia = oTransLine.Offset
                                 End If
 
-                                If Not oTotalsResult.AllMediaString.Contains(oTransLine.Offset & ",") Then
+                                If Not ("," & oTotalsResult.AllMediaString).Contains("," & oTransLine.Offset & ",") Then
                                     oTotalsResult.AllMediaString += oTransLine.Offset & ","
                                 End If
 
