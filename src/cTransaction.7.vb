@@ -43,6 +43,7 @@ Partial Public Class cTransaction
                                         res.m_dTotalDiscountsExServiceCharge += item.TotalValue
                                     End If
                                     res.m_dAdjustmentTotal += item.TotalValue
+                                    res.m_dTotalToPayNoAdjustments -= item.TotalValue
 
                                 Case cTransItem.eLineTypes.ePlusTax
                                     res.m_dPlusTax += item.TotalValue
@@ -100,7 +101,7 @@ Partial Public Class cTransaction
                                     End If
                                     ' AllMediaString holds each media offset once, each followed
                                     ' by a comma.
-                                    If Not res.AllMediaString.Contains(item.Offset & ",") Then res.AllMediaString &= item.Offset & ","
+                                    If Not ("," & res.AllMediaString).Contains("," & item.Offset & ",") Then res.AllMediaString &= item.Offset & ","
                                     res.m_dTotalTakings += item.MediaBaseValue
                                     ' Media lines reduce both to-pay figures by MediaBaseValue, so
                                     ' an overpaid sale leaves them negative. For example, a 10.00
@@ -304,7 +305,7 @@ Partial Public Class cTransaction
             Dim res As New SortedList
             Dim sKey As String
             For Each item As Object In Me.TransItems.Items
-                If Not item.ErrorCorrected AndAlso item.AddToSubTotal AndAlso item.SeatNo > 0 Then
+                If Not (item Is Nothing) AndAlso Not item.ErrorCorrected AndAlso item.AddToSubTotal AndAlso item.SeatNo > 0 Then
                     'don't add the same seat more than once
                     sKey = item.SeatNo.ToString.PadLeft(10, "0"c)
                     If Not res.ContainsKey(sKey) Then
