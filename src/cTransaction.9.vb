@@ -455,7 +455,7 @@ Partial Public Class cTransaction
                 End If
 
             Case cTransactionItems.cLoyaltyInfo.eNumSchemeType.eUnknown
-                objItem.ValueColoumHidden = True
+                bHideBalance = True
             Case Else
                 objItem.TotalValue = objLoyDetails.PointsAvailable
                 'This can be formatted as long, as all pelvivio points are whole numbers.
