@@ -236,6 +236,9 @@ Public Class cTransactionItems
         End Try
         dtEnd = cUtilities.MakeDate(Me.CustomerAddedTime.Day, Me.CustomerAddedTime.Month, Me.CustomerAddedTime.Year, hh, MM, 0)
 
+        If dtEnd < dtStart Then
+          Return Not (Me.CustomerAddedTime > dtStart OrElse Me.CustomerAddedTime < dtEnd)
+        End If
         If Me.CustomerAddedTime > dtStart AndAlso Me.CustomerAddedTime < dtEnd Then
           Return False
         Else
@@ -563,6 +566,14 @@ Public Class cTransactionItems
 
             Me.m_arrAdjustments(X).m_bOnlyAllowedIfEmailValidated = objFromInfo.m_arrAdjustments(X).m_bOnlyAllowedIfEmailValidated
             Me.m_arrAdjustments(X).m_bMulti = objFromInfo.m_arrAdjustments(X).m_bMulti
+            Me.m_arrAdjustments(X).m_dValueAllowed = objFromInfo.m_arrAdjustments(X).m_dValueAllowed
+            Me.m_arrAdjustments(X).m_dValueUsed = objFromInfo.m_arrAdjustments(X).m_dValueUsed
+            Me.m_arrAdjustments(X).m_lCost = objFromInfo.m_arrAdjustments(X).m_lCost
+            Me.m_arrAdjustments(X).m_bAutoApply = objFromInfo.m_arrAdjustments(X).m_bAutoApply
+            Me.m_arrAdjustments(X).Description = objFromInfo.m_arrAdjustments(X).Description
+            Me.m_arrAdjustments(X).ID = objFromInfo.m_arrAdjustments(X).ID
+            Me.m_arrAdjustments(X).RewardType = objFromInfo.m_arrAdjustments(X).RewardType
+            Me.m_arrAdjustments(X).RedemptionType = objFromInfo.m_arrAdjustments(X).RedemptionType
           Next
 
         End If
@@ -594,7 +605,15 @@ Public Class cTransactionItems
               .m_lLongData = objFromInfo.m_arrStampRewards(X).m_lLongData,
               .m_lStampOffset = objFromInfo.m_arrStampRewards(X).m_lStampOffset,
               .m_bOnlyAllowedIfEmailValidated = objFromInfo.m_arrStampRewards(X).m_bOnlyAllowedIfEmailValidated,
-              .m_bMulti = objFromInfo.m_arrStampRewards(X).m_bMulti
+              .m_bMulti = objFromInfo.m_arrStampRewards(X).m_bMulti,
+              .m_dValueAllowed = objFromInfo.m_arrStampRewards(X).m_dValueAllowed,
+              .m_dValueUsed = objFromInfo.m_arrStampRewards(X).m_dValueUsed,
+              .m_lCost = objFromInfo.m_arrStampRewards(X).m_lCost,
+              .m_bAutoApply = objFromInfo.m_arrStampRewards(X).m_bAutoApply,
+              .Description = objFromInfo.m_arrStampRewards(X).Description,
+              .ID = objFromInfo.m_arrStampRewards(X).ID,
+              .RewardType = objFromInfo.m_arrStampRewards(X).RewardType,
+              .RedemptionType = objFromInfo.m_arrStampRewards(X).RedemptionType
             }
           Next
         End If
@@ -656,6 +675,14 @@ Public Class cTransactionItems
             Me.m_arrLoyaltyRewards(lTmpCurrentSize).m_lStampOffset = objFromInfo.m_arrLoyaltyRewards(X).m_lStampOffset
             Me.m_arrLoyaltyRewards(lTmpCurrentSize).m_bOnlyAllowedIfEmailValidated = objFromInfo.m_arrLoyaltyRewards(X).m_bOnlyAllowedIfEmailValidated
             Me.m_arrLoyaltyRewards(lTmpCurrentSize).m_bMulti = objFromInfo.m_arrLoyaltyRewards(X).m_bMulti
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).m_dValueAllowed = objFromInfo.m_arrLoyaltyRewards(X).m_dValueAllowed
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).m_dValueUsed = objFromInfo.m_arrLoyaltyRewards(X).m_dValueUsed
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).m_lCost = objFromInfo.m_arrLoyaltyRewards(X).m_lCost
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).m_bAutoApply = objFromInfo.m_arrLoyaltyRewards(X).m_bAutoApply
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).Description = objFromInfo.m_arrLoyaltyRewards(X).Description
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).ID = objFromInfo.m_arrLoyaltyRewards(X).ID
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).RewardType = objFromInfo.m_arrLoyaltyRewards(X).RewardType
+            Me.m_arrLoyaltyRewards(lTmpCurrentSize).RedemptionType = objFromInfo.m_arrLoyaltyRewards(X).RedemptionType
           Next
         End If
 
@@ -861,12 +888,12 @@ Public Class cTransactionItems
 
         ' The long pattern keeps every significant decimal digit, so even a tiny fraction shows a
         ' point and still rounds up. A whole value prints with no point.
-        szTmpVal = dblValue.ToString("#0.#######################################")
+        szTmpVal = dblValue.ToString("#0.#######################################", System.Globalization.CultureInfo.InvariantCulture)
         lPos = InStr(1, szTmpVal, ".", vbTextCompare)
         If lPos > 0 Then
           ' Mid$ keeps the text up to and including the point, e.g. "7." from "7.5", which
           ' converts to 7 before one is added.
-          dblRtnValue = CDbl(Mid$(szTmpVal, 1, lPos)) + 1
+          dblRtnValue = Double.Parse(Mid$(szTmpVal, 1, lPos), System.Globalization.CultureInfo.InvariantCulture) + 1
         Else
           dblRtnValue = dblValue
         End If
@@ -948,7 +975,8 @@ Public Class cTransactionItems
       Return bResult
     End Function
     ''' <summary>
-    ''' True when CustomerAddedTime falls strictly between the from and to times on that same day.
+    ''' True when CustomerAddedTime falls strictly between the from and to times on that same day,
+    ''' or, when the to-time is earlier than the from-time, after the from-time or before the to-time.
     ''' Always True when no window is set. Reading this property can write CustomerAddedTime.
     ''' </summary>
     Public ReadOnly Property InTime() As Boolean
@@ -1004,6 +1032,10 @@ Public Class cTransactionItems
         End Try
         dtEnd = cUtilities.MakeDate(Me.CustomerAddedTime.Day, Me.CustomerAddedTime.Month, Me.CustomerAddedTime.Year, hh, MM, 0)
 
+        ' A to-time earlier than the from-time means the window runs past midnight.
+        If dtEnd < dtStart Then
+          Return Me.CustomerAddedTime > dtStart OrElse Me.CustomerAddedTime < dtEnd
+        End If
         ' Both ends are exclusive: a time equal to the start or the end is outside the window.
         If Me.CustomerAddedTime > dtStart AndAlso Me.CustomerAddedTime < dtEnd Then
           Return True
