@@ -341,7 +341,7 @@ Partial Public Class cTransaction
                         objTaxItems.TimeComped = objJournalLineItem.m_objItem.TimeComped
                         objTaxItems.ClerkCompedItem = objJournalLineItem.m_objItem.ClerkCompedItem
 
-                        dItemTax += objJournalLineItem.m_objItem.TotalTax
+                        dItemTax += objTaxRate.TotalTax
 
                         If arrRet.Count = 0 Then 'If we haven't written the header yet.
                             arrRet.Add(CreateJournalDataLine(objThisEcr, iTransPos, lCurrentTransNo, iTotalLines, dPluTotal, dDiscTotal, _
@@ -392,18 +392,18 @@ Partial Public Class cTransaction
         sbXML.Append("  <Covers>" & Covers(True) & "</Covers>" & szLF)
         sbXML.Append("  <Refund>" & cRecordset.BoolToInt(RefundFlags.IsRefund) & "</Refund>" & szLF)
         sbXML.Append("  <TransactionType>" & TransactionSaleType() & "</TransactionType>" & szLF)
-        sbXML.Append("  <TrackName>" & TrackName & "</TrackName>" & szLF)
+        sbXML.Append("  <TrackName>" & System.Security.SecurityElement.Escape(TrackName) & "</TrackName>" & szLF)
         sbXML.Append("  <TrackType>" & TrackType & "</TrackType>" & szLF)
         sbXML.Append("  <TrackOffset>" & Offset & "</TrackOffset>" & szLF)
         sbXML.Append("  <Training>" & cRecordset.BoolToInt(TrainingTrack) & "</Training>" & szLF)
 
         sbXML.Append("  <Total>" & SaleTotal(True, True) & "</Total>" & szLF)
 
-        sbXML.Append("  <ResBookingRef>" & Me.ResBookingRef & "</ResBookingRef>" & szLF)
+        sbXML.Append("  <ResBookingRef>" & System.Security.SecurityElement.Escape(Me.ResBookingRef) & "</ResBookingRef>" & szLF)
 
         ' FeedBackID is written only when an ID is present.
         If Me.CustomerFeedBackID.Length > 0 Then
-            sbXML.Append("  <FeedBackID>" & Me.CustomerFeedBackID & "</FeedBackID>" & szLF)
+            sbXML.Append("  <FeedBackID>" & System.Security.SecurityElement.Escape(Me.CustomerFeedBackID) & "</FeedBackID>" & szLF)
         End If
 
         Return sbXML.ToString
@@ -495,7 +495,7 @@ Partial Public Class cTransaction
         ' Truncates toward zero by cutting the text after the decimal point to dp digits. Example:
         ' 2.34567 with dp 2 gives "2." & "34" = 2.34, and -2.34567 gives -2.34. With dp 0 the
         ' result is the whole part, because "2." & "0" parses as 2.
-        Dim strVal As String = Val(Format$(dblValue, "#0.00000000"))
+        Dim strVal As String = Math.Round(dblValue, 8, MidpointRounding.AwayFromZero).ToString(System.Globalization.CultureInfo.InvariantCulture)
         Dim iLoc As Long = InStr(1, strVal, ".", CompareMethod.Text)
 
         If iLoc > 0 Then
@@ -511,7 +511,7 @@ Partial Public Class cTransaction
             Dim strAdjValue As String = strNew & strNew2
 
             Try
-                dblCalcVal = CDbl(strAdjValue)
+                dblCalcVal = Double.Parse(strAdjValue, System.Globalization.CultureInfo.InvariantCulture)
 
             Catch ex As Exception
 
@@ -530,7 +530,7 @@ Partial Public Class cTransaction
 
         Else
             ' Text with no decimal point is a whole number, so it is returned as parsed.
-            dblCalcVal = Val(Format$(dblValue, "#0.00000000"))
+            dblCalcVal = Val(strVal)
         End If
         Return dblCalcVal
     End Function
