@@ -16,9 +16,8 @@ Partial Public Class cUtilities
 			' file is absent or every attempt fails.
 			For i = 1 To 5
 				Try
-					' FileMode alone opens with read and write access, so a read-only file
-					' fails every attempt.
-					fs = New FileStream(szFileName, FileMode.Open)
+					' The file is opened for reading only, so a read-only file can be opened.
+					fs = New FileStream(szFileName, FileMode.Open, FileAccess.Read)
 				Catch ex As Exception
 					fs = Nothing
 				End Try
@@ -493,7 +492,10 @@ Partial Public Class cUtilities
 		Dim ms As MemoryStream = New MemoryStream(arrBytes)
 
 		Try
-			objImage = New Drawing.Bitmap(ms)
+			Using objTemp As New Drawing.Bitmap(ms)
+				objImage = New Drawing.Bitmap(objTemp)
+				objImage.SetResolution(objTemp.HorizontalResolution, objTemp.VerticalResolution)
+			End Using
 		Catch ex As Exception
 
 		End Try
@@ -1014,7 +1016,7 @@ Partial Public Class cUtilities
 						Dim iStartPos As Integer
 						' With ixPos 0, width 200 and a 80-pixel-wide image, the image starts
 						' at 100 - 40 = 60.
-						iCentre = ((rect.X + rect.Width) / 2)
+						iCentre = rect.X + (rect.Width / 2)
 						iHC = (objImage.Width / 2)
 						iStartPos = iCentre - iHC
 						e.DrawImage(objImage, iStartPos, iYpos)
