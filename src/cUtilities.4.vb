@@ -36,7 +36,7 @@ Partial Public Class cUtilities
                         For Each szTemp As String In arrApps
 
                             ' 23Jul13 - szTemp may contain the full path
-                            If (szApp.ToLower = szTemp.ToLower) Then
+                            If (szApp.ToLower = Path.GetFileName(szTemp).ToLower) Then
 
                                 ' activate
                                 Try
@@ -87,7 +87,7 @@ Partial Public Class cUtilities
                         For Each szTemp As String In arrApps
 
                             ' 23Jul13 - szTemp may contain the full path
-                            If (szApp.ToLower = szTemp.ToLower) Then
+                            If (szApp.ToLower = Path.GetFileName(szTemp).ToLower) Then
 
                                 ' store
                                 Try
