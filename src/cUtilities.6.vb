@@ -225,6 +225,7 @@ Partial Public Class cUtilities
             Try
                 objStream = New System.IO.MemoryStream
                 objStream.Write(arrBytes, 0, arrBytes.Length)
+                objStream.Position = 0
             Catch ex As Exception
                 objStream = Nothing
             End Try
@@ -232,7 +233,9 @@ Partial Public Class cUtilities
 
             If objStream IsNot Nothing Then
                 Try
-                    bmp = New Bitmap(objStream)
+                    Using bmpTmp As New Bitmap(objStream)
+                        bmp = New Bitmap(bmpTmp)
+                    End Using
                 Catch ex As Exception
                     bmp = Nothing
                 End Try
@@ -356,6 +359,7 @@ Partial Public Class cUtilities
                 iPos = szDecode.IndexOf(",""")
                 If iPos > -1 Then
                     szDecode = Mid(szDecode, 1, iPos)
+                    If szDecode.EndsWith("""") Then szDecode = Mid(szDecode, 1, szDecode.Length - 1)
                     szDecode = szDecode.Replace("""}", "")
                 End If
                 szRet = szDecode
@@ -522,7 +526,7 @@ Partial Public Class cUtilities
                 End If
                 szLine &= szWord
             Else
-                alstRet.Add(szLine)
+                If szLine.Length > 0 Then alstRet.Add(szLine)
                 szLine = szWord
             End If
         Next szWord
@@ -556,6 +560,9 @@ Partial Public Class cUtilities
                 End If
             Next char1
 
+            If szCurr.EndsWith(szTerm) Then
+                szCurr = Mid(szCurr, 1, szCurr.Length - szTerm.Length)
+            End If
             If szCurr.Length > 0 Then
                 arrList.Add(szCurr)
                 szCurr = String.Empty
@@ -648,8 +655,9 @@ Partial Public Class cUtilities
         ' A year at or before 1900 means no time is set, so the check always passes. Otherwise
         ' only the time of day is compared against today.
         If dtDate.Year > 1900 Then
-            Dim dtRemote As Date = New Date(Date.Now.Year, Date.Now.Month, Date.Now.Day, dtDate.Hour, dtDate.Minute, dtDate.Second)
-            If Date.Now >= dtRemote Then
+            Dim dtNow As Date = Date.Now
+            Dim dtRemote As Date = New Date(dtNow.Year, dtNow.Month, dtNow.Day, dtDate.Hour, dtDate.Minute, dtDate.Second)
+            If dtNow >= dtRemote Then
                 Return True
             End If
         Else
