@@ -337,6 +337,7 @@ Partial Public Class cUtilities
         Dim szUTC As String = String.Empty
         If bUTC = True Then
             dtWorking = dtWorking.ToUniversalTime()
+            szUTC = "Z"
         End If
         Dim szXML As String = dtWorking.Year & "-" & dtWorking.Month.ToString.PadLeft(2, "0") & "-" & dtWorking.Day.ToString.PadLeft(2, "0") & "T" & dtWorking.Hour.ToString.PadLeft(2, "0") & ":" & dtWorking.Minute.ToString.PadLeft(2, "0") & ":" & dtWorking.Second.ToString.PadLeft(2, "0") & szUTC
         Return szXML
@@ -393,7 +394,9 @@ Partial Public Class cUtilities
         Else
 
             ' Both ends are exclusive, so the exact start and end minutes do not count as inside.
-            If dtNow > datestart AndAlso dtNow < dateend Then
+            If dateend < datestart Then
+                inTimeRange = (dtNow > datestart OrElse dtNow < dateend)
+            ElseIf dtNow > datestart AndAlso dtNow < dateend Then
                 inTimeRange = True
             Else
                 inTimeRange = False
@@ -410,7 +413,7 @@ Partial Public Class cUtilities
 
         '-- round the incoming value
         dHours = Math.Round(dHours, 2)
-        Dim szNum As String = dHours.ToString
+        Dim szNum As String = dHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
         Dim sVal As Integer = szNum.IndexOf(".")
         ' A whole number has no decimal point in its string form, so one is appended and the
         ' fraction then reads as zero.
@@ -901,9 +904,9 @@ Partial Public Class cUtilities
             End Try
             If rb Is Nothing = False Then
                 Try
-                    ' The bytes are read as ASCII, so any byte above 0x7F becomes "?". Invalid
+                    ' The bytes are read as UTF-8, matching ToBase64String. Invalid
                     ' Base64 returns an empty string.
-                    FromBase64String = Encoding.ASCII.GetString(rb)
+                    FromBase64String = Encoding.UTF8.GetString(rb)
                 Catch
                     FromBase64String = String.Empty
                 End Try
