@@ -58,8 +58,8 @@ Public Class cVoucherPrintCount
         Dim lNextNo As Long = 0
 
         SyncLock m_objLock
+            Dim myVoucherPrintCount As New cVoucherPrintCount
             Try
-                Dim myVoucherPrintCount As New cVoucherPrintCount
                 If (iIncBy = 0) Then
                     ' A request to retrieve the current value without updating it.
                     If myVoucherPrintCount.Open("Select * From " & myVoucherPrintCount.TableName & " Where VoucherNo=" & lVoucherNo, False) AndAlso (myVoucherPrintCount.EOF = False) Then
@@ -87,7 +87,7 @@ Public Class cVoucherPrintCount
                     If (lNextNo > (Long.MaxValue - 2)) Then
                         If (myVoucherPrintCount.Open("Select * From " & myVoucherPrintCount.TableName & " Where VoucherNo=" & lVoucherNo, False) = True) AndAlso (myVoucherPrintCount.EOF = False) Then
                             myVoucherPrintCount.Edit()
-                            myVoucherPrintCount.Fields("NextNo", Nothing) = iIncBy
+                            myVoucherPrintCount.Fields("Counter", Nothing) = iIncBy
                             myVoucherPrintCount.Update()
                         End If
                         myVoucherPrintCount.Close()
@@ -96,7 +96,9 @@ Public Class cVoucherPrintCount
 
                 myVoucherPrintCount = Nothing
             Catch ex As Exception
-
+                Throw
+            Finally
+                If (myVoucherPrintCount IsNot Nothing) Then myVoucherPrintCount.Close()
             End Try
         End SyncLock
 
