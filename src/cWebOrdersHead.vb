@@ -586,7 +586,7 @@ Public Class cWebOrdersHead
 				Me.Edit()
 				Me.SetField("AcceptStatus", eStatus)
 
-				Return Me.Update
+				UpdateAcceptStatus = Me.Update
 			End If
 		End If
 		Me.Close()
@@ -601,7 +601,7 @@ Public Class cWebOrdersHead
 				Me.Edit()
 				Me.SetField("OrderStatus", CInt(eOrderStatus))
 
-				Return Me.Update
+				UpdateOrderStatus = Me.Update
 			End If
 		End If
 		Me.Close()
