@@ -65,8 +65,13 @@ Public Class cWindowsService
             szDependancy = m_szDependancy + Chr(0)
         End If
         '
+        Dim szBinaryPath As String = m_szEXELocation
+        If szBinaryPath IsNot Nothing AndAlso szBinaryPath.Length > 0 AndAlso Not szBinaryPath.StartsWith("""") Then
+            szBinaryPath = """" & szBinaryPath & """"
+        End If
+        '
         hService = NativeMethods.CreateService(hSCM, ServiceName, DisplayName, SERVICE_ALL_ACCESS, SERVICE_WIN32_OWN_PROCESS, SERVICE_AUTO_START, SERVICE_ERROR_NORMAL, _
-                                               m_szEXELocation, Nothing, Nothing, szDependancy, Nothing, Nothing)
+                                               szBinaryPath, Nothing, Nothing, szDependancy, Nothing, Nothing)
         '
         If hService = IntPtr.Zero Then
             ' Each exit closes the handles it opened, the service handle before the manager
