@@ -70,6 +70,13 @@ Public Class InputDeviceTests
         Assert.Equal("2500", objConfig.OffsetString)
         Assert.Equal(9103L, objConfig.GetRuleFromNumberRange(cMagCardConfig.eNumCardTypes.eSellPlu, "1999").m_lRuleNo)
         Assert.Null(objConfig.GetRuleFromNumberRange(cMagCardConfig.eNumCardTypes.eSellPlu, "2000"))
+
+        ' A rule checking to the end of each track finds its string on a track longer than track 1.
+        AddRule(9104, cMagCardConfig.eNumCardTypes.eOpenTable, "TBL", 0, 0, 0, 0)
+        objConfig.Cache()
+        szT1 = "AB"
+        szT2 = "0042TBL"
+        Assert.Equal(9104L, objConfig.GetCardType(szPath, cKeyboardWedge.ReaderTypes.eMagCard, szT1, szT2, szT3, objEcr, cMagCardConfig.eNumCardTypes.eNone).m_lRuleNo)
     End Sub
 
     <Fact>
@@ -114,7 +121,8 @@ Public Class InputDeviceTests
         Assert.Equal("0123456789", arrPackets(3)(1))
         objWedge.ProcessStream("7", True, False)
         objWedge.ProcessStream("12#", True, False)
-        Assert.Equal(New String() {"key 7", "data 12#"}, arrOther.ToArray())
+        objWedge.ProcessStream("ab'", True, False)
+        Assert.Equal(New String() {"key 7", "data 12#", "data ab'"}, arrOther.ToArray())
     End Sub
 
     <Fact>
@@ -183,6 +191,12 @@ Public Class InputDeviceTests
         Assert.Equal(12.0, objPacket.ReplyDouble(2))
         Assert.Equal("", objPacket(3))
 
+        ' A stray end marker ahead of the start marker is passed over.
+        objPacket = New cSerialPortEx.cGetPacketResult With {.StartMarker = 2, .EndMarker = 3, .Encoder = cUtilities.EncodingFormat.eAscII}
+        objPacket.AddData(New Byte() {Asc("x"), 3, 2, Asc("B"), 3}, 5)
+        Assert.True(objPacket.PacketComplete)
+        Assert.Equal("B", objPacket.Data)
+
         ' A port that is not open reads nothing.
         Dim objPort As New cSerialPortEx("InputDeviceTests", IO.Path.GetTempPath())
         Assert.Equal(cSerialPortEx.eErrorCode.eDisconnected, objPort.GetPacket(1, 2, 3, cUtilities.EncodingFormat.eAscII).m_eErrorCode)
@@ -211,6 +225,16 @@ Public Class InputDeviceTests
         objCard.m_arrBytes = New Byte() {2, &H25, &H30, &H30, &H41, &H42, &H3F, 3, &H55}
         CallHidden(objReader, "DecodeData", objCard)
         Assert.Equal("171", objCard.AllTrackData)
+
+        ' A standard reader's frame loses its lead byte and closing carriage return.
+        objCard = New cProximityReaders.cGetCardDataResult
+        objCard.m_arrBytes = Text.Encoding.ASCII.GetBytes("X1234" & vbCr)
+        CallHidden(objReader, "DecodeData", objCard)
+        Assert.Equal("1234", objCard.AllTrackData)
+        objCard = New cProximityReaders.cGetCardDataResult
+        objCard.m_arrBytes = Text.Encoding.ASCII.GetBytes("X1234" & vbCr)
+        GetType(cSerialReader).GetMethod("DecodeData", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, New Object() {objCard})
+        Assert.Equal("1234", objCard.AllTrackData)
 
         Assert.Equal("Port Not Open", objReader.GetCardData(False).m_szError)
         Dim objRec As New cExternalDevicesRec
