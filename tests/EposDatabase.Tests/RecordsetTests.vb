@@ -113,6 +113,10 @@ Public Class RecordsetTests
         objUnits.AddNew()
         objUnits.Fields("UnitName") = "Case9001"
         Assert.False(objUnits.Update())
+        ' Saved again under a free name, the refused row goes in.
+        objUnits.Fields("UnitName") = "Case9002"
+        Assert.True(objUnits.Update(), objUnits.ErrorDescription)
+        Assert.Equal(2L, objUnits.GetRecordCount())
         objUnits.Close()
         objUnits.DeleteALL()
     End Sub
