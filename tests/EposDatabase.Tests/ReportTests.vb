@@ -153,6 +153,9 @@ Public Class ReportTests
 
         cJournalFile.AddJournalEntry(szPath, "Report entry 4004", cTransaction.eManualJournalTypes.eZReport, ReportData.Ecr(), ReportData.Clerk(), Nothing, False, 0, 0, Nothing, 0, 0)
         Assert.Contains(File.ReadAllLines(szJournal), Function(s) s.Contains("Report entry 4004"))
+        ' Lines added as an array carry the transaction number they are given.
+        cJournalFile.AddJournalEntryArray(szPath, New ArrayList({"Report array entry"}), cTransaction.eManualJournalTypes.eZReport, ReportData.Ecr(), ReportData.Clerk(), False, Nothing, 4005, 0)
+        Assert.Contains(ChrW(31) & "4005" & ChrW(31), File.ReadAllLines(szJournal).Single(Function(s) s.Contains("Report array entry")))
 
         ' The reset moves the journal under the copy folder, named by the business date, and
         ' starts a new one with the reset line (written on a thread).
