@@ -35,6 +35,8 @@ Public Class FillHelperTests
         Dim objView As New RoundedListview
         Call New cSalesGroups().InitProgramView(objView, cProgramItems.enumProgramOptions.eSalesGroups, "MajorGroupNo", "3001", TestDatabase.AppPath)
         Assert.Equal(New String() {"3001|Ui2 Beer|3001", "3002|Ui2 Wine|3002"}, Rows(objView.Items))
+        Call New cSalesGroups().InitProgramView(objView, cProgramItems.enumProgramOptions.eSalesGroups, "Description LIKE", "Ui2 W", TestDatabase.AppPath)
+        Assert.Equal(New String() {"3002|Ui2 Wine|3002"}, Rows(objView.Items))
     End Sub
 
     <Fact>
