@@ -359,6 +359,13 @@ Public Class RecordsetTests
         objReasons.MoveNext()
         Assert.True(objReasons.EOF)
         objReasons.Close()
+
+        ' A dump cut short before its last record's terminator is reported, not read as whole.
+        Using objFs As FileStream = File.Create(szFile)
+            Assert.True(objReasons.CreateProgramSQL(objFs, 0, objProg))
+            objFs.SetLength(objFs.Length - 1)
+        End Using
+        Assert.Equal(1L, objReasons.ReadDump(szFile, Nothing, Nothing, Nothing, True, Nothing, True).lErrors)
         objReasons.DeleteALL(szRange)
     End Sub
 
