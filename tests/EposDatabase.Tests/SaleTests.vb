@@ -32,6 +32,18 @@ Public Class SaleTests
                           SaleBuilder.Ecr(), "£", SaleBuilder.Clerk(), Nothing, Nothing, Nothing, Nothing, "GB")
         Dim objVat As cTaxRatesRec = CType(objSale.GetTaxTotals().Item(CStr(SaleBuilder.TAX_NO)), cTaxRatesRec)
         Assert.Equal(1.71D, Math.Round(objVat.m_dTotalNonAddOnTax, 2))
+
+        ' A timed cola (30 charge minutes) rings at 0 and is priced for its first 30 minutes.
+        Dim objColaPlu As cPluRec = New cPlu().FindCache(SaleBuilder.PLU_COLA)
+        objColaPlu.ChargeMinutes = 30
+        Try
+            Dim objTimed As cTransaction = SaleBuilder.NewSale()
+            SaleBuilder.RingPlu(objTimed, objJournal, SaleBuilder.PLU_COLA, 1)
+            objTimed.CalcTimedPlus(objJournal, Nothing, Nothing, SaleBuilder.Clerk(), SaleBuilder.Ecr())
+            Assert.Equal(1.25D, objTimed.GetTotals(False).m_dSaleTotal)
+        Finally
+            objColaPlu.ChargeMinutes = 0
+        End Try
     End Sub
 
     ''' <summary>
