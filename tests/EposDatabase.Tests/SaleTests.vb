@@ -78,6 +78,15 @@ Public Class SaleTests
         SaleBuilder.EndSale(objSale, objJournal)
         Assert.Equal({1.0, -0.5}, SaleBuilder.RowChange(dAutoBefore, cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_FRIES, 0))
         Assert.Equal({1.0, -1.0}, SaleBuilder.RowChange(dStaffBefore, cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_STAFF, 0))
+
+        ' A 3.50 charge over a 4.50 burger and 2.50 of cola is spread in proportion to them.
+        Dim objCharged As cTransaction = SaleBuilder.NewSale()
+        Dim objBurger As cTransItem = SaleBuilder.RingPlu(objCharged, objJournal, SaleBuilder.PLU_BURGER, 1)
+        Dim objCola As cTransItem = SaleBuilder.RingPlu(objCharged, objJournal, SaleBuilder.PLU_COLA, 2)
+        objCharged.AddDiscount2(objJournal, SaleBuilder.Clerk(), SaleBuilder.ADJ_STAFF, "Charge", 3.5, SaleBuilder.Ecr(), objRear, Nothing, Nothing, Nothing, _
+            Nothing, 1, cTransItem.eAddSource.ePosLink, "£", String.Empty, FunctionFlags.cRedeemWebVoucher.enumVoucherSystem.eNone, String.Empty, _
+            cTransItem.enumAdjustmentRewardType.eNone, True, szPath, "test")
+        Assert.Equal({6.75D, 3.75D}, {objBurger.AdjustedValue(True), objCola.AdjustedValue(True)})
     End Sub
 
     ''' <summary>
