@@ -295,6 +295,16 @@ Public Class SaleTests
         Assert.Equal("10.25", objXml.Element("Total").Value)
         Assert.Equal("7", objXml.Element("TransNo").Value)
         Assert.Equal({"9.00", "1.25", "10.25"}, objXml.Elements("Item").Select(Function(objItem) objItem.Element("TotalValue").Value))
+
+        ' As UEML, on a till named "Bar & Grill": the two burgers carry their line's 1.50 VAT.
+        objSale.CalcTaxes(objJournal, False, 0, cOptionsRec.eTaxCalcSystem.eUseLastTerminalSeatArea, False, True, 0, False, _
+                          SaleBuilder.Ecr(), "£", SaleBuilder.Clerk(), Nothing, Nothing, Nothing, Nothing, "GB")
+        Dim objTill As cECRRec = SaleBuilder.Ecr()
+        objTill.Description = "Bar & Grill"
+        Dim objUeml As XDocument = XDocument.Parse(objSale.CreateUemlMetadata(szPath, objTill, SaleBuilder.Clerk(), 7, String.Empty))
+        Dim nsRt As XNamespace = "http://com.vigilancepro/schemas/policyenforce/v1.2/ueml-extensions/retail.xsd"
+        Dim objUemlBurger As XElement = objUeml.Descendants(nsRt + "UemlRetailItem").First(Function(objItem) objItem.Element(nsRt + "Code").Value = CStr(SaleBuilder.PLU_BURGER))
+        Assert.Equal(1.5, CDbl(objUemlBurger.Element(nsRt + "Tax").Value))
     End Sub
 
     ''' <summary>
