@@ -2,8 +2,8 @@
 ''' The store data the sale tests ring up, kept in their own number range (5000-5999): a 20%
 ''' VAT rate (tax 51, included in prices) in tax group 51 for sales group 5001 and a 10% sales
 ''' tax (52, added on top) for sales group 5002; PLUs 5001 Burger 4.50, 5002 Cola 1.25, 5003
-''' Fries 2.00 (with its adjustments) and 5004 Book 10.00; clerk 5001, cash media 51 and
-''' terminal 51. RingPlu, PayCash and EndSale make the host's calls.
+''' Fries 2.00 (with its adjustments) and 5004 Book 10.00; clerk 5001, cash media 51, voucher
+''' media 5051 and terminal 51. RingPlu, PayCash and EndSale make the host's calls.
 ''' </summary>
 Public Module SaleBuilder
 
@@ -13,6 +13,7 @@ Public Module SaleBuilder
     Public Const ADJ_FRIES As Integer = 5001
     Public Const ADJ_STAFF As Integer = 5002
     Public Const MEDIA_CASH As Integer = 51
+    Public Const MEDIA_VOUCHER As Integer = 5051
     Public Const SALES_GROUP As Integer = 5001
     Public Const PLU_BOOK As Long = 5004
     Public Const ADDON_SALES_GROUP As Integer = 5002
@@ -55,6 +56,7 @@ Public Module SaleBuilder
             StoreRows.InsertRow(New cAdjustments, "AdjustMentNo", ADJ_FRIES, "Description", "Fries Deal", "AutoApplyMethod", CInt(cAdjustmentsItem.eAutoApplyMethod.eAutoApply))
             StoreRows.InsertRow(New cAdjustments, "AdjustMentNo", ADJ_STAFF, "Description", "Staff Discount")
             StoreRows.InsertRow(New cMedia, "MediaNo", MEDIA_CASH, "Description", "Sale Cash", "MediaType", CInt(cMediaRec.eNumMediaTypes.CASH), "ChangeMediaNo", MEDIA_CASH)
+            StoreRows.InsertRow(New cMedia, "MediaNo", MEDIA_VOUCHER, "Description", "Sale Voucher", "MediaType", CInt(cMediaRec.eNumMediaTypes.CASH), "ChangeMediaNo", MEDIA_CASH)
             StoreRows.InsertRow(New cClerk, "ClerkID", CLERK_ID, "Description", "Sale Clerk", "SignOnCode", CLERK_ID, "SecurityLevel", 1)
             m_bReady = True
         End If
@@ -99,9 +101,9 @@ Public Module SaleBuilder
             False, Date.MinValue, False, String.Empty, 1, 0, 0D)
     End Function
 
-    ''' <summary>Tenders dValue of the cash media, as the cash key does.</summary>
-    Public Function PayCash(ByVal objTrans As cTransaction, ByVal objJournal As CustomControl.CustomJournal, ByVal dValue As Double) As cTransItem
-        Dim objCash As cMediaRec = New cMedia().FindCache(MEDIA_CASH)
+    ''' <summary>Tenders dValue of the cash media, or of lMediaNo when given, as the media key does.</summary>
+    Public Function PayCash(ByVal objTrans As cTransaction, ByVal objJournal As CustomControl.CustomJournal, ByVal dValue As Double, Optional ByVal lMediaNo As Integer = MEDIA_CASH) As cTransItem
+        Dim objCash As cMediaRec = New cMedia().FindCache(lMediaNo)
         Dim objRear As CustomControl.frmRearScreen = Nothing
         Return objTrans.AddMedia(objJournal, "£", objCash, dValue, Clerk(), Ecr(), objRear, Nothing, Nothing, 0, String.Empty, 0, Nothing, _
             Date.MinValue, String.Empty, 0, String.Empty, String.Empty, String.Empty, 0, 0, 0, 0, String.Empty, 1, False, 1, 0, _

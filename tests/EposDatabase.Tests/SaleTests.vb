@@ -74,7 +74,10 @@ Public Class SaleTests
 
         Dim dAutoBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_FRIES, 0)
         Dim dStaffBefore() As Double = SaleBuilder.ReportRow(cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_STAFF, 0)
-        SaleBuilder.PayCash(objSale, objJournal, 5)
+        ' A voucher (media 5051) then cash (media 51): each offset is listed once.
+        SaleBuilder.PayCash(objSale, objJournal, 1, SaleBuilder.MEDIA_VOUCHER)
+        SaleBuilder.PayCash(objSale, objJournal, 4)
+        Assert.Equal("5051,51,", objSale.GetTotals(False).AllMediaString)
         SaleBuilder.EndSale(objSale, objJournal)
         Assert.Equal({1.0, -0.5}, SaleBuilder.RowChange(dAutoBefore, cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_FRIES, 0))
         Assert.Equal({1.0, -1.0}, SaleBuilder.RowChange(dStaffBefore, cReportTotals.eNumReports.Adjustments, SaleBuilder.ADJ_STAFF, 0))
