@@ -73,8 +73,8 @@ Public Class cTimeAttendanceRec
         ''' <summary>
         ''' Reads the digits after the point as hundredths of an hour and turns them into minutes.
         ''' For example, 1.5 becomes "1.5", the fraction pads to 50, and 50/100*60 gives "1h 30m". A
-        ''' value of 3 becomes "3." and gives "3h 00m". The split expects ToString to write '.' as
-        ''' the decimal separator.
+        ''' value of 3 becomes "3." and gives "3h 00m". ToString uses the invariant culture, so the
+        ''' decimal separator is always '.'.
         ''' </summary>
         Private Function DoubleToTime(ByVal dHours As Double) As String
             Dim szRet As String
@@ -83,7 +83,7 @@ Public Class cTimeAttendanceRec
             Dim iWholeNumber As Integer
 
             dHours = Math.Round(dHours, 2)
-            szRet = dHours.ToString
+            szRet = dHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
             iDecimal = szRet.IndexOf(".")
             If (iDecimal = -1) Then
                 szRet = szRet & "."
@@ -361,7 +361,7 @@ Public Class cTimeAttendanceRec
         Dim iWholeNumber As Integer
 
         dHours = Math.Round(dHours, 2)
-        szRet = dHours.ToString
+        szRet = dHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
         iDecimal = szRet.IndexOf(".")
         If (iDecimal = -1) Then
             szRet = szRet & "."
