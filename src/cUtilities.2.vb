@@ -805,7 +805,7 @@ Partial Public Class cUtilities
         dblRet = dblValue
 
         If dblValue <> 0 Then
-            Dim szNbr As String = Val(Format(dblValue, "#0.00000000"))
+            Dim szNbr As String = Math.Round(dblValue, 8, MidpointRounding.AwayFromZero).ToString(System.Globalization.CultureInfo.InvariantCulture)
             Dim iDecPos As Long = InStr(1, szNbr, ".", CompareMethod.Text)
             If iDecPos > 0 Then
                 dblRet = Left(szNbr, iDecPos)
@@ -818,7 +818,7 @@ Partial Public Class cUtilities
                 End If
                 Dim szNew As String = szStart & szEnd
                 Try
-                    dblRet = CDbl(szNew)
+                    dblRet = Double.Parse(szNew, System.Globalization.CultureInfo.InvariantCulture)
                 Catch ex As Exception
                     dblRet = System.Math.Round(dblValue, dp)
 
@@ -834,7 +834,7 @@ Partial Public Class cUtilities
 
                 End Try
             Else
-                dblRet = Val(Format(dblValue, "#0.00000000"))
+                dblRet = Val(szNbr)
             End If
         Else
             dblRet = 0
@@ -1002,7 +1002,7 @@ Partial Public Class cUtilities
 
         If dblValue <> 0 Then
             Dim arrCheck() As String
-            arrCheck = dblValue.ToString("#0.################").Split(New Char() {"."c})
+            arrCheck = dblValue.ToString("#0.################", System.Globalization.CultureInfo.InvariantCulture).Split(New Char() {"."c})
             If arrCheck.Length = 2 Then
                 If Not arrCheck(1) Is Nothing Then
                     ' Values that already have no more than dp decimals are returned unchanged.
