@@ -73,6 +73,13 @@ Public Class UtilityTests
         Assert.Equal(3.5, objDec.GetDouble("total"))
         Assert.Equal(New Date(2024, 3, 5, 10, 7, 2), objDec.GetDate("at"))
         Assert.Equal("", objDec.GetString("note"))
+
+        objDec = New cJSONDecoderEx("{""a"":[{""id"":""1""},{""id"":""2""},{""id"":""3""}],""o"":{""tags"":[1,2],""id"":""7""},""ok"": true,""at"": ""\/Date(0-0100)\/""}")
+        Assert.True(objDec.Decode())
+        Assert.Equal("3", objDec.GetString("id", "a.3"))
+        Assert.Equal("7", objDec.GetString("id", "o"))
+        Assert.True(objDec.GetBoolean("ok"))
+        Assert.Equal(New Date(1969, 12, 31, 23, 0, 0), objDec.GetDate("at"))
     End Sub
 
     <Fact>
@@ -95,6 +102,7 @@ Public Class UtilityTests
     Public Sub EncodingsAndHashesMatchTheirStandards()
         Assert.Equal("a%20b%2F%E9~-_.", cUtilities.UrlEncode("a b/é~-_."))
         Assert.Equal("Pz8-w6k", cUtilities.Base64UrlEncode("??>é"))
+        Assert.Equal("Café", cUtilities.FromBase64String(cUtilities.ToBase64String("Café")))
 
         Dim arrTen As Byte() = {1, 2, 3, 4, 5, 6, 7, 8, 9, 10}
         Assert.Equal("AEBAGBAFAYDQQCIK", cUtilities.ToBase32String(arrTen))
