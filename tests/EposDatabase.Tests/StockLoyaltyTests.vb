@@ -173,6 +173,10 @@ Public Class StockLoyaltyTests
         Dim objCard As New cTransactionItems.cLoyaltyInfo
         objCard.CardNo = "CARD6501"
         objCard.m_lSchemeNo = 6501
+        ' A daily allowance window from 22:00 to 06:00 runs past midnight, so 23:00 is inside it.
+        objCard.PeriodAllowanceFromTime = 2200
+        objCard.PeriodAllowanceToTime = 600
+        objCard.CustomerAddedTime = New Date(2024, 6, 5, 23, 0, 0)
         Dim dtBus As New Date(2024, 6, 5)
 
         Dim objResult As cLoyaltyScheme.RedeemStruct = objScheme.UsePointsLocal(szPath, "£", objCard, 5.25, dtBus, 10, 61, 6, 1, False, False)
@@ -182,6 +186,7 @@ Public Class StockLoyaltyTests
         Dim arrFiles() As String = IO.Directory.GetFiles(szPath & "LoyaltyDataToSend", "20240605061001-*.USE")
         Assert.Single(arrFiles)
         Assert.StartsWith("USE" & ChrW(31) & "CARD6501" & ChrW(31) & "5.5" & ChrW(31) & "11" & ChrW(31) & "5" & ChrW(31) & "6" & ChrW(31) & "2024", IO.File.ReadAllText(arrFiles(0)))
+        Assert.EndsWith("23" & ChrW(31) & "0" & ChrW(31) & "False" & ChrW(31), IO.File.ReadAllText(arrFiles(0)).TrimEnd())
 
         Assert.True(objScheme.UsePointsLocal(szPath, "£", objCard, 12, dtBus, 10, 61, 6, 1, False, False).bError)
         objCard.m_lSchemeNo = 6599
