@@ -242,6 +242,9 @@ Public Class InterfaceTests
         objCharge.AddItem(1, 0, 2.5D, "Wine", "9")
         objCharge.AddItem(1, 0, 1.25D, "Service", "2")
         Assert.Equal(12.5, objCharge.m_dCatTotal1)
+        Dim objTwo As New cPoslinkRoomsPacket.cRoomCharge
+        objTwo.AddItem(2, 0, 10D, "Dinner", "1")
+        Assert.Equal(20.0, objTwo.m_dCatTotal1)
 
         Dim objGot As New cPoslinkRoomsPacket.cRoomCharge
         objGot.DecodePacketFromPosLink(objCharge.PosLinkSendString())
