@@ -104,6 +104,12 @@ Public Class ReportTests
         Assert.True(New cBatchReportCounters().UpdateCounters(BATCH_NO, objHead.m_lLevelNo, False))
         Assert.Equal(lX + 1, ReportData.Counter(BATCH_NO, 2, False))
 
+        ' A custom total that first takes a line away starts below zero.
+        Dim objLess As New cReportTotalsRec
+        objLess.RepValue = 4.0
+        objSummary.SubtractRec(objTotals(cReportTotals.eNumReports.CustomTotal1), objLess, 9)
+        Assert.Equal(-4.0, objSummary.GetRec(cReportTotals.eNumReports.CustomTotal1, 9, 0, 0, 0).RepValue)
+
         ' One line of the batch report alone, as BuildSingleReport renders it (it reads level 1).
         Dim objDet As New cBatchReportsDetRec
         objDet.m_lReportNo = BATCH_NO
@@ -324,6 +330,11 @@ Public Class ReportTests
         Assert.Contains("4003|Report Old|", arrLines)
         Assert.DoesNotContain("4001|Report Tea|", arrLines)
         Assert.Contains("Report Clerk", arrLines)
+
+        ' The stock quantity report shows each count-down item's quantity in its third column.
+        Call New cPluStock().SetQty(cPluStockRec.eNumCountDownType.ePlu, 4003, 12)
+        Assert.True(New cReportSummary().ProduceFixedReport(ReportData.Clerk(), ReportData.Ecr(), cFunctions.FunctionKey.PluStockQtyReport, objView, False))
+        Assert.Contains("4003|Report Old|12", ReportData.Texts(objView))
     End Sub
 
 End Class
