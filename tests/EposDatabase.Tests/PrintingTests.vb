@@ -31,6 +31,7 @@ Public Class PrintingTests
         Assert.Equal(New Byte() {27, 117, 9}, cPrinters.GetCodePageRec(cPrinters.eCodePageOption.RUSSIAN_866).PrinterSendArray)
         Assert.Equal(New Byte() {27, 29, 116, 1}, cPrinters.GetCodePageRec(cPrinters.eCodePageOption.USA).PrinterSendArray_Star)
         Assert.Null(cPrinters.GetCodePageRec(cPrinters.eCodePageOption.None).PrinterSendArray)
+        Assert.Equal(New Byte() {27, 117, 7}, cPrinters.GetCodePageRec(cPrinters.eCodePageOption.BALTIC_775).PrinterSendArray)
     End Sub
 
     <Fact>
