@@ -65,7 +65,7 @@ Public Class PrinterTests
     <Fact>
     Public Sub ReceiptDesignRowsCollectTheirFieldsByColumn()
         Dim szPath As String = TestDatabase.AppPath
-        InsertRow(New cReceiptDesignHead, "TemplateNo", 79, "Description", "Narrow", "Zone1Row", 1, "Zone2Row", 4, "Zone1Height", 3, "TotalCols", 32)
+        InsertRow(New cReceiptDesignHead, "TemplateNo", 79, "Description", "Narrow", "Zone1Row", 1, "Zone2Row", 4, "Zone6Row", 9, "Zone1Height", 3, "Zone6Height", 2, "TotalCols", 32)
         For Each arrField() As Object In {New Object() {1, 1, "Date", 1}, New Object() {1, 20, "Time", 2}, New Object() {1, 1, "Again", 1}}
             InsertRow(New cReceiptDesignDet, "TemplateNo", 79, "ObjectRow", arrField(0), "ObjectCol", arrField(1), "ObjectText", arrField(2), "Zone", arrField(3), "DoubleWidth", 1)
         Next
@@ -75,6 +75,8 @@ Public Class PrinterTests
         objHead.InitFromDatabase(objHeads)
         objHeads.Close()
         Assert.Equal(4, objHead.m_arrZoneRows(1))
+        Assert.Equal(9, objHead.m_arrZoneRows(5))
+        Assert.Equal(2, objHead.m_arrZoneHeights(5))
         Assert.Equal(32, objHead.m_lCols)
 
         Dim objRow As New cReceiptDesignRowRec(1)
