@@ -269,6 +269,9 @@ Public Class StockLoyaltyTests
         Assert.Equal(New Date(2024, 6, 15), New Date(objResult.m_iExpireYear, objResult.m_iExpireMonth, objResult.m_iExpireDay))
         Assert.Equal("9291257009", objVouchers.OnIssueVoucher("ABC1020", 61, 6801, "L6", 0, 5, 6, 2024, 10, 0, 1).m_szVoucherCode)
         Assert.Equal("No VREF From RenvaDex", objVouchers.OnIssueVoucher("ABC1020", 62, 6801, "L6", 0, 5, 6, 2024, 10, 0, 1).m_szError)
+        ' No limit on redemptions: the voucher is still issued.
+        Assert.True(objVouchers.Execute("Update ReceiptVoucherHead Set TimesAllowed=0 Where VoucherNo=6801", True))
+        Assert.Equal("9291257010", objVouchers.OnIssueVoucher("ABC1020", 61, 6801, "L6", 0, 5, 6, 2024, 10, 0, 1).m_szVoucherCode)
 
         Assert.Equal(0L, cVoucherPrintCount.NextCount(6801, 0))
         Assert.Equal(1L, cVoucherPrintCount.NextCount(6801, 1))
