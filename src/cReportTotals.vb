@@ -100,8 +100,7 @@ Imports Newtonsoft.Json
 
     ''' <summary>
     ''' Writes to a stream the caller opened and still owns. Only the recordset is closed here,
-    ''' never objFs. Returns the number of detail lines, not counting the header. lCount rises even
-    ''' when WriteLine threw.
+    ''' never objFs. Returns the number of detail lines written, not counting the header.
     ''' </summary>
     Function CreateBackOfficeFile(ByVal cThisEcr As cECRRec, ByVal objFs As StreamWriter, ByVal eReport As eNumReports, ByVal bOutPutOffset3 As Boolean) As Long
         Dim oSB As New System.Text.StringBuilder
@@ -110,8 +109,9 @@ Imports Newtonsoft.Json
         Try
             ' The header record is marked by "0" in its first field, while detail lines start with
             ' ReportType. A failed write is ignored and the export carries on without a header.
+            Dim dtNow As Date = Date.Now
             objFs.WriteLine("0" & cUtilities.CH_RECORDSET_FIELD & cThisEcr.EcrNo & cUtilities.CH_RECORDSET_FIELD & cThisEcr.Description & cUtilities.CH_RECORDSET_FIELD _
-                            & cUtilities.FormatDateString(Date.Now, False, "/") & cUtilities.CH_RECORDSET_FIELD & Date.Now.ToShortTimeString)
+                            & cUtilities.FormatDateString(dtNow, False, "/") & cUtilities.CH_RECORDSET_FIELD & dtNow.ToShortTimeString)
         Catch ex As Exception
 
         End Try
@@ -145,10 +145,9 @@ Imports Newtonsoft.Json
 
                     Try
                         objFs.WriteLine(oSB.ToString)
+                        lCount += 1
                     Catch ex As Exception
                     End Try
-
-                    lCount += 1
 
                 End If
 
@@ -172,8 +171,9 @@ Imports Newtonsoft.Json
         Dim iMaxLevels As Integer = 20
 
         Try
+            Dim dtNow As Date = Date.Now
             objFs.WriteLine("0" & cUtilities.CH_RECORDSET_FIELD & cThisEcr.EcrNo & cUtilities.CH_RECORDSET_FIELD & cThisEcr.Description & cUtilities.CH_RECORDSET_FIELD _
-                            & cUtilities.FormatDateString(Date.Now, False, "/") & cUtilities.CH_RECORDSET_FIELD & Date.Now.ToShortTimeString)
+                            & cUtilities.FormatDateString(dtNow, False, "/") & cUtilities.CH_RECORDSET_FIELD & dtNow.ToShortTimeString)
         Catch ex As Exception
 
         End Try
@@ -234,10 +234,9 @@ Imports Newtonsoft.Json
 
             Try
                 objFs.WriteLine(oSB.ToString)
+                lCount += 1
             Catch ex As Exception
             End Try
-
-            lCount += 1
         Next
 
         collTotals.Clear()
