@@ -180,7 +180,7 @@ Public Class cEFTCardSchemeTotals
 
     ''' <summary>
     ''' Writes a header line, then one line per scheme total. Returns the number of total rows
-    ''' read, not counting the header.
+    ''' written, not counting the header.
     ''' </summary>
     Public Function CreateBackOfficeFile(cThisEcr As cECRRec, objFs As System.IO.StreamWriter) As Long
         Dim bu As New System.Text.StringBuilder
@@ -190,7 +190,8 @@ Public Class cEFTCardSchemeTotals
         Try
             ' Header layout: 0, till number, till description, date with "/" separators and
             ' short time. Unlike the total lines, it has no trailing delimiter.
-            objFs.WriteLine("0" & ChrW(31) & cThisEcr.EcrNo & ChrW(31) & cThisEcr.Description & ChrW(31) & cUtilities.FormatDateString(System.DateTime.Now, False, "/") & ChrW(31) & System.DateTime.Now.ToShortTimeString)
+            Dim dtNow As DateTime = System.DateTime.Now
+            objFs.WriteLine("0" & ChrW(31) & cThisEcr.EcrNo & ChrW(31) & cThisEcr.Description & ChrW(31) & cUtilities.FormatDateString(dtNow, False, "/") & ChrW(31) & dtNow.ToShortTimeString)
 
         Catch ex As Exception
 
@@ -214,12 +215,11 @@ Public Class cEFTCardSchemeTotals
                 ' after it.
                 Try
                     objFs.WriteLine(bu.ToString)
-
+                    lTotalCount += 1
                 Catch ex As Exception
 
                 End Try
 
-                lTotalCount += 1
                 Me.MoveNext()
             End While
 
