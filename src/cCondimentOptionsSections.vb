@@ -33,9 +33,7 @@ Public Class cCondimentOptionsSections : Inherits cRecordset
             m_szDescription = dbRec.StringValue("Description")
             m_BackColour = dbRec.LongValue("BackColour")
             m_FontFamily = dbRec.StringValue("FontFamily")
-            ' FontSize is read through IntValue, so the stored value arrives as a whole
-            ' number.
-            m_FontSize = dbRec.IntValue("FontSize")
+            m_FontSize = CSng(dbRec.DoubleValue("FontSize"))
             m_bFontBold = dbRec.BoolValue("FontBold")
             m_TextColour = dbRec.LongValue("TextColour")
             m_szImageFileName = dbRec.StringValue("ImageFileName")
