@@ -322,7 +322,7 @@ Partial Public Class cReportTotals
 
             dSave = arrVal.Item(iCount)
 
-            Execute("UPDATE " & TableName & " SET RepValueL" & iLevel & " = " & dSave & " WHERE ID=" & lSave, True)
+            Execute("UPDATE " & TableName & " SET RepValueL" & iLevel & " = " & dSave.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE ID=" & lSave, True)
 
         Next
 
