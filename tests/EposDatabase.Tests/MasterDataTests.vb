@@ -43,11 +43,15 @@ Public Class MasterDataTests
         Assert.Equal(2, objBarcodes.FindBarCodes("720100000").Count)
         Assert.Null(objBarcodes.FindCache("7201000000099"))
 
-        ' Deleting a barcode deletes every barcode row of its PLU.
+        ' Deleting a barcode deletes only its own row; the PLU's other barcode stays and is listed.
         objBarcodes.DeleteBarCode(objBarcodes.FindCache("7201000000011"))
         Assert.Null(objBarcodes.FindCache("7201000000011"))
-        Assert.False(objBarcodes.Find("PluNo=7201", True))
+        Assert.True(objBarcodes.Find("PluNo=7201", True))
+        Assert.Equal("7201000000028", objBarcodes.StringValue("Barcode"))
         objBarcodes.Close()
+        Dim objList As New CustomControl.ListBoxEx
+        objBarcodes.InitListView(7201, objList)
+        Assert.Single(objList.Items)
 
         ' The check digit is dropped before the price digits are read from position 8.
         Dim objPrice As cBarcodes.cPriceFromBarCodeResult = cBarcodes.PriceFromBarCode(szPath, 8, "2012340012504", 7201, cOptionsRec.eEmbeddedBarCodeType.ePrice)
