@@ -74,6 +74,9 @@ Public Class MasterDataTests
         ' Scheme 7399 does not exist, so its range finds nothing and the clean-up drops it.
         Assert.Null(objRanges.GetSchemeFromCard("73010000"))
         Assert.Null(objRanges.GetSchemeFromCard("card"))
+        Dim objList As New CustomControl.ListBoxEx
+        objRanges.InitListView(7301, objList)
+        Assert.Single(objList.Items)
         objRanges.CleanUpRecords(szPath)
         Assert.False(objRanges.Find("SchemeNo=7399", True))
         objRanges.Close()
