@@ -26,6 +26,7 @@ Public Class RestrictionTests
         Dim eRear As cDateRestrictionsRec.eNumRestrictionTypes = cDateRestrictionsRec.eNumRestrictionTypes.eRearImages
         InsertRow(New cDateRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "LineNum", 1, "Enabled", True,
                "DateFrom", New DateTime(2024, 12, 1), "DateTo", New DateTime(2024, 12, 26))
+        InsertRow(New cDateRestrictions, "RestrictionType", eRear, "TypeOffset", 7902, "LineNum", 1, "Enabled", True)
         Dim objDates As New cDateRestrictions
         objDates.Cache()
         Dim szValid As String = Nothing
@@ -33,6 +34,8 @@ Public Class RestrictionTests
         Assert.False(objDates.IsAllowed(eRear, 7900, New DateTime(2024, 12, 27), szValid))
         Assert.Equal("01/12/2024 - 26/12/2024", szValid)
         Assert.True(objDates.IsAllowed(eRear, 7999, New DateTime(2024, 12, 27), szValid))
+        ' An enabled line with neither date set restricts nothing.
+        Assert.True(objDates.IsAllowed(eRear, 7902, New DateTime(2024, 12, 27), szValid))
     End Sub
 
     <Fact>
