@@ -173,7 +173,7 @@ Public Class InterfaceTests
         Assert.Equal("http://127.0.0.1:5001/orders/v1/basket", objMgr.MakeUrl(cInterfaces.cPelviVioInterface.UrlType.OrdersApi, "http", "v1/basket", "https://127.0.0.1:8443/PelviVio"))
         Assert.Equal("ws://127.0.0.1:5001/orders/", objMgr.MakeUrl(cInterfaces.cPelviVioInterface.UrlType.OrdersApi, "ws", "", ""))
         ' Unset: the manager address's scheme, host and own port, then the service name.
-        Assert.Equal("wss://127.0.0.1:8443/access.epos.posservice/hub", objMgr.MakeUrl(cInterfaces.cPelviVioInterface.UrlType.PosLinkService, "wss", "hub", "https://127.0.0.1:8443/PelviVio/api"))
+        Assert.Equal("wss://127.0.0.1:8443/Access.Epos.PosService/hub", objMgr.MakeUrl(cInterfaces.cPelviVioInterface.UrlType.PosLinkService, "wss", "hub", "https://127.0.0.1:8443/PelviVio/api"))
         Assert.Equal("https://127.0.0.1/RenvaDexApi/", objMgr.MakeUrl(cInterfaces.cPelviVioInterface.UrlType.RenvaDexApi, "", "", "https://127.0.0.1:443/x"))
         Assert.Equal("", objMgr.MakeUrl(cInterfaces.cPelviVioInterface.UrlType.EposManager, "", "status", ""))
         ' A configured address that is not absolute gives nothing, with no fallback.
