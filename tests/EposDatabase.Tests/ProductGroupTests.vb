@@ -146,10 +146,16 @@ Public Class ProductGroupTests
         InsertRow(New cPluCountDownGroups, "Offset", 7710, "Description", "Desserts")
         InsertRow(New cPLUCountDownGroupsDet, "Offset", 7710, "PluNo", 7711)
         InsertRow(New cPLUCountDownGroupsDet, "Offset", 7710, "PluNo", 7712)
+        InsertRow(New cPlu, "PluNo", 7711, "Description", "Trifle", "Flag2", 2)
+        InsertRow(New cPlu, "PluNo", 7712, "Description", "Sundae")
         Call New cPluCountDownGroups().Cache()
         Dim objMembers As New cPLUCountDownGroupsDet
         objMembers.Cache()
         Assert.Equal("Desserts", New cPluCountDownGroups().FindCache(objMembers.FindCache(7712).m_lOffset).m_szDescription)
+        ' Filtered by the PLU search flag, the stock list leaves out the PLU hidden from the search.
+        Dim objView As New CustomControl.RoundedListview
+        objMembers.InitListViewForStockCountDown(objView, 7710, True)
+        Assert.Single(objView.Items)
         objMembers.RemoveAllCacheDets("7710")
         Assert.Null(objMembers.FindCache(7711))
         Assert.Null(objMembers.FindCache(7712))
