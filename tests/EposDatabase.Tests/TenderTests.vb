@@ -72,6 +72,18 @@ Public Class TenderTests
         objHeads.Close()
         Assert.True(New cEFTTransactionsComplete().AddFinal("eft-7201", 33D))
         Assert.False(New cEFTTransactionsComplete().AddFinal("eft-7299", 1D))
+
+        ' A till whose culture writes a decimal comma gives the unprocessed line the new total too.
+        Dim objCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(objHead.UpdateTotalValue(30.5D, New cTransaction()))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = objCulture
+        End Try
+        objLoaded = New cEFTTransactionsHead.cEFTTransactionHeadRec With {.m_lID = objHead.m_lID}
+        Assert.True(objLoaded.InitDetails())
+        Assert.Equal(30.5D, objLoaded.m_arrDetails(2).m_dTransactionValue)
     End Sub
 
 End Class
