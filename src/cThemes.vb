@@ -470,29 +470,29 @@ Public Class cThemes
                                 ' Single quotes are doubled for the SQL literal: O'Neil becomes
                                 ' 'O''Neil'.
                                 oKeyDet.Execute("UPDATE " & oKeyDet.TableName & " SET FontFamily='" & szFontName.Replace("'", "''") & "'", True)
-                                oKeyDet.Execute("UPDATE " & oKeyDet.TableName & " SET FontSize=" & fSize, True)
+                                oKeyDet.Execute("UPDATE " & oKeyDet.TableName & " SET FontSize=" & fSize.ToString(System.Globalization.CultureInfo.InvariantCulture), True)
                                 ' FontBold receives the whole FontStyle value: Regular is 0, Bold
                                 ' 1, Italic 2, Bold with Italic 3.
                                 oKeyDet.Execute("UPDATE " & oKeyDet.TableName & " SET FontBold=" & eFontStyle, True)
                                 oKeyDet.Cache()
 
                                 oMainMenu.Execute("UPDATE " & oMainMenu.TableName & " SET FontFamily='" & szFontName.Replace("'", "''") & "'", True)
-                                oMainMenu.Execute("UPDATE " & oMainMenu.TableName & " SET FontSize=" & fSize, True)
+                                oMainMenu.Execute("UPDATE " & oMainMenu.TableName & " SET FontSize=" & fSize.ToString(System.Globalization.CultureInfo.InvariantCulture), True)
                                 oMainMenu.Execute("UPDATE " & oMainMenu.TableName & " SET FontBold=" & eFontStyle, True)
                                 oMainMenu.Cache()
 
                                 oFBarDet.Execute("UPDATE " & oFBarDet.TableName & " SET FontFamily='" & szFontName.Replace("'", "''") & "'", True)
-                                oFBarDet.Execute("UPDATE " & oFBarDet.TableName & " SET FontSize=" & fSize, True)
+                                oFBarDet.Execute("UPDATE " & oFBarDet.TableName & " SET FontSize=" & fSize.ToString(System.Globalization.CultureInfo.InvariantCulture), True)
                                 oFBarDet.Execute("UPDATE " & oFBarDet.TableName & " SET FontBold=" & eFontStyle, True)
                                 oFBarDet.Cache()
 
                                 oPayDet.Execute("UPDATE " & oPayDet.TableName & " SET FontFamily='" & szFontName.Replace("'", "''") & "'", True)
-                                oPayDet.Execute("UPDATE " & oPayDet.TableName & " SET FontSize=" & fSize, True)
+                                oPayDet.Execute("UPDATE " & oPayDet.TableName & " SET FontSize=" & fSize.ToString(System.Globalization.CultureInfo.InvariantCulture), True)
                                 oPayDet.Execute("UPDATE " & oPayDet.TableName & " SET FontBold=" & eFontStyle, True)
                                 oPayDet.Cache()
 
                                 oRepDet.Execute("UPDATE " & oRepDet.TableName & " SET FontFamily='" & szFontName.Replace("'", "''") & "'", True)
-                                oRepDet.Execute("UPDATE " & oRepDet.TableName & " SET FontSize=" & fSize, True)
+                                oRepDet.Execute("UPDATE " & oRepDet.TableName & " SET FontSize=" & fSize.ToString(System.Globalization.CultureInfo.InvariantCulture), True)
                                 oRepDet.Execute("UPDATE " & oRepDet.TableName & " SET FontBold=" & eFontStyle, True)
                                 oRepDet.Cache()
 
