@@ -26,6 +26,10 @@ Public Class TenderTests
         Assert.Equal(8.0, objEuro.TenderAmountExact(10, dRounding, False), 9)
         Assert.Equal(-8.0, objEuro.TenderAmountExact(10, dRounding, True), 9)
         Assert.Equal(9.0, objEuro.TenderAmountNext100(10.2D, False), 9)
+        Assert.Equal(-9.0, objEuro.TenderAmountNext100(-10.2D, False), 9)
+        Dim objView As New CustomControl.RoundedListview
+        objMedias.InitProgramView(objView, cProgramItems.enumProgramOptions.eMedias, "MediaNo", "7201", szPath)
+        Assert.Equal(1, objView.Items.Count)
 
         InsertRow(New cEFTCardMappings, "MappingNo", 7203, "MediaString", "AMEX", "MediaNo", 7202, "Flags1", cRecordset.ConvertFlagToDecimal(True))
         Dim objMappings As New cEFTCardMappings
