@@ -178,7 +178,7 @@ Public Class cTimeRestrictionsRec
                 If (bApply = True) Then
                     'See if the restriction crosses midnight and needs
                     'adding a day to the thing
-                    If (HH_To < HH_From) Then
+                    If (HH_To < HH_From) Or (HH_To = HH_From And MM_To < MM_From) Then
                         dt_To = dt_From.AddDays(1)
                     Else
                         dt_To = dt_From
