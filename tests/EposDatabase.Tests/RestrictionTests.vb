@@ -12,12 +12,15 @@ Public Class RestrictionTests
         ' Friday night runs past midnight into Saturday.
         InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7900, "LineNum", 2, "Fri", True, "Enabled", True, "StartTime", "22:00", "EndTime", "02:00")
         InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7901, "LineNum", 1, "Tue", True, "Enabled", False, "StartTime", "09:00", "EndTime", "10:00")
+        ' Wednesday night ends the next morning in the hour it started.
+        InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7902, "LineNum", 1, "Wed", True, "Enabled", True, "StartTime", "22:30", "EndTime", "22:10")
         Dim objTimes As New cTimeRestrictions
         objTimes.Cache()
         Assert.True(objTimes.IsAllowed(eMacros, 7900, New DateTime(2024, 3, 4, 18, 0, 0)))
         Assert.False(objTimes.IsAllowed(eMacros, 7900, New DateTime(2024, 3, 4, 12, 0, 0)))
         Assert.True(objTimes.IsAllowed(eMacros, 7900, New DateTime(2024, 3, 9, 1, 30, 0)))
         Assert.False(objTimes.IsAllowed(eMacros, 7900, New DateTime(2024, 3, 9, 22, 30, 0)))
+        Assert.True(objTimes.IsAllowed(eMacros, 7902, New DateTime(2024, 3, 6, 23, 0, 0)))
         ' Disabled rules and offsets without rules restrict nothing.
         Assert.True(objTimes.IsAllowed(eMacros, 7901, New DateTime(2024, 3, 4, 12, 0, 0)))
         Assert.True(objTimes.IsAllowed(eMacros, 7999, New DateTime(2024, 3, 4, 12, 0, 0)))
