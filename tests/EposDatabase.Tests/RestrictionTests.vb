@@ -86,6 +86,11 @@ Public Class RestrictionTests
         objEvent.m_EventNo = 7902
         objEvent.m_EventType = cTimedEventRec.eEventTypes.SuppressEFTCharitableDonation
         Assert.True(objEvents.Save(objEvent))
+        ' A transaction-count event has no window and is always due.
+        objEvent.m_EventNo = 7903
+        objEvent.m_EventType = cTimedEventRec.eEventTypes.AgeCheckOnTransactionCount
+        objEvent.m_StartTime = "" : objEvent.m_EndTime = ""
+        Assert.True(objEvents.Save(objEvent))
         InsertRow(New cLocationsRestrict, "LocationNo", 79, "RestrictType", cLocationsRestrict.eRestrictType.eNumTimedEvents, "Offset", 7900)
         Call New cLocationsRestrict().Cache()
         objEvents.Cache()
@@ -94,6 +99,7 @@ Public Class RestrictionTests
         Dim arrDue() As cTimedEventRec = objEvents.InEvents(cTimedEventRec.eEventTypes.SuppressEFTGratuity, 1)
         Assert.Equal({7900L}, arrDue.Select(Function(o) o.m_EventNo).ToArray())
         Assert.Null(objEvents.InEvents(cTimedEventRec.eEventTypes.SuppressEFTGratuity, 79))
+        Assert.Equal({7903L}, objEvents.InEvents(cTimedEventRec.eEventTypes.AgeCheckOnTransactionCount, 1).Select(Function(o) o.m_EventNo).ToArray())
         Assert.Equal(7900L, objEvents(cTimedEventRec.eEventTypes.SuppressEFTGratuity, 1, dtNow).m_EventNo)
         ' Events of the type, whether due or not, less those kept from the location.
         Dim arrAll() As cTimedEventRec = objEvents.GetEvents(cTimedEventRec.eEventTypes.SuppressEFTGratuity, 0)
