@@ -14,6 +14,8 @@ Public Class RestrictionTests
         InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7901, "LineNum", 1, "Tue", True, "Enabled", False, "StartTime", "09:00", "EndTime", "10:00")
         ' Wednesday night ends the next morning in the hour it started.
         InsertRow(New cTimeRestrictions, "RestrictionType", eMacros, "TypeOffset", 7902, "LineNum", 1, "Wed", True, "Enabled", True, "StartTime", "22:30", "EndTime", "22:10")
+        Dim eRedeem As cTimeRestrictionsRec.eNumRestrictionTypes = cTimeRestrictionsRec.eNumRestrictionTypes.eVoucherRedeemTimes
+        InsertRow(New cTimeRestrictions, "RestrictionType", eRedeem, "TypeOffset", 7900, "LineNum", 1, "Mon", True, "Enabled", True, "StartTime", "17:00", "EndTime", "23:00")
         Dim objTimes As New cTimeRestrictions
         objTimes.Cache()
         Assert.True(objTimes.IsAllowed(eMacros, 7900, New DateTime(2024, 3, 4, 18, 0, 0)))
@@ -25,6 +27,9 @@ Public Class RestrictionTests
         Assert.True(objTimes.IsAllowed(eMacros, 7901, New DateTime(2024, 3, 4, 12, 0, 0)))
         Assert.True(objTimes.IsAllowed(eMacros, 7999, New DateTime(2024, 3, 4, 12, 0, 0)))
         Assert.Equal(2, objTimes.GetRestrictions(eMacros, 7900).Count)
+        ' Fetching the voucher designs' issue times again leaves the redeem times in force.
+        Assert.True(objTimes.RenvaDexGetDataPreFetch(objTimes.HasProgramIncLinked(cProgramItems.enumProgramOptions.eReceiptVoucherDesign)))
+        Assert.False(objTimes.IsAllowed(eRedeem, 7900, New DateTime(2024, 3, 4, 12, 0, 0)))
 
         Dim eRear As cDateRestrictionsRec.eNumRestrictionTypes = cDateRestrictionsRec.eNumRestrictionTypes.eRearImages
         InsertRow(New cDateRestrictions, "RestrictionType", eRear, "TypeOffset", 7900, "LineNum", 1, "Enabled", True,
