@@ -208,6 +208,7 @@ Public Class StockLoyaltyTests
             Dim objRewards As New cLoyaltyStampCardRewards
             objRewards.Cache()
         End If
+        objHeaders.ClearCache()
         Dim objCard As cLoyaltyStampCardHeaderRec = objHeaders.FindCache(6601)
 
         Dim objTrans As New cTransaction
