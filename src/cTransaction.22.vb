@@ -563,10 +563,11 @@ Partial Public Class cTransaction
 
         Dim szDate As String = String.Empty
         ' Each part is zero-padded to two digits, giving a DD/MM HH:MM stamp after the clerk name.
-        Dim szMin As String = Date.Now.Minute.ToString.PadLeft(2, "0")
-        Dim szDay As String = Date.Now.Day.ToString.PadLeft(2, "0")
-        Dim szMonth As String = Date.Now.Month.ToString.PadLeft(2, "0")
-        Dim szHour As String = Date.Now.Hour.ToString.PadLeft(2, "0")
+        Dim dtNow As Date = Date.Now
+        Dim szMin As String = dtNow.Minute.ToString.PadLeft(2, "0")
+        Dim szDay As String = dtNow.Day.ToString.PadLeft(2, "0")
+        Dim szMonth As String = dtNow.Month.ToString.PadLeft(2, "0")
+        Dim szHour As String = dtNow.Hour.ToString.PadLeft(2, "0")
 
 
         szDate &= szDay & "/" & szMonth
@@ -654,10 +655,11 @@ Partial Public Class cTransaction
                 objNewItem.TrackType = objTrans.TrackType
 
                 Dim szDate As String = String.Empty
-                Dim szMin As String = Date.Now.Minute.ToString.PadLeft(2, "0")
-                Dim szDay As String = Date.Now.Day.ToString.PadLeft(2, "0")
-                Dim szMonth As String = Date.Now.Month.ToString.PadLeft(2, "0")
-                Dim szHour As String = Date.Now.Hour.ToString.PadLeft(2, "0")
+                Dim dtNow As Date = Date.Now
+                Dim szMin As String = dtNow.Minute.ToString.PadLeft(2, "0")
+                Dim szDay As String = dtNow.Day.ToString.PadLeft(2, "0")
+                Dim szMonth As String = dtNow.Month.ToString.PadLeft(2, "0")
+                Dim szHour As String = dtNow.Hour.ToString.PadLeft(2, "0")
 
 
                 szDate &= szDay & "/" & szMonth
