@@ -508,7 +508,8 @@ Partial Public Class cTransaction
 			szFilename &= iSessionNo.ToString.PadLeft(3, "0")
 			szFilename &= iTransPos.ToString.PadLeft(3, "0")
 			szFilename &= "-" & System.Guid.NewGuid.ToString
-			szFilename &= "-" & Date.Now.Hour.ToString.PadLeft(2, "0") & Date.Now.Minute.ToString.PadLeft(2, "0") & Date.Now.Second.ToString.PadLeft(2, "0")
+			Dim dtNow As Date = Date.Now
+			szFilename &= "-" & dtNow.Hour.ToString.PadLeft(2, "0") & dtNow.Minute.ToString.PadLeft(2, "0") & dtNow.Second.ToString.PadLeft(2, "0")
 
 			Dim szFullFilename As String = szAppPath & "NoneRoomsSales\" & szFilename & "." & szExt
 			Serialize(szFullFilename, Nothing)
