@@ -408,8 +408,9 @@ Partial Public Class cTransItem
         'Add comp time. ************
         If m_dCompValue <> 0 Then
             '*** Add time item was comped. ********************
-            TimeComped = DateTime.Now.Day.ToString.PadLeft(2, "0"c) & "/" & DateTime.Now.Month.ToString.PadLeft(2, "0"c) & "/" & DateTime.Now.Year & " " & _
-                         DateTime.Now.Hour.ToString.PadLeft(2, "0"c) & ":" & DateTime.Now.Minute.ToString.PadLeft(2, "0"c) & ":" & DateTime.Now.Second.ToString.PadLeft(2, "0"c)
+            Dim dtNow As DateTime = DateTime.Now
+            TimeComped = dtNow.Day.ToString.PadLeft(2, "0"c) & "/" & dtNow.Month.ToString.PadLeft(2, "0"c) & "/" & dtNow.Year & " " & _
+                         dtNow.Hour.ToString.PadLeft(2, "0"c) & ":" & dtNow.Minute.ToString.PadLeft(2, "0"c) & ":" & dtNow.Second.ToString.PadLeft(2, "0"c)
             '*** Add time item was comped. ********************
 
             '*** Add the clerk's number to the item that is being comped. ********
