@@ -60,10 +60,11 @@ Public Class cPlayLinkTimeSlots
             iEndMin = 59
         End If
 
-        Dim dtStartSlot As DateTime = cUtilities.MakeDate(DateTime.Now.Day, DateTime.Now.Month, DateTime.Now.Year, iStartHour, cGlobalOptions.GetOption.PlayLinkStartMin)
+        Dim dtNow As DateTime = DateTime.Now
+        Dim dtStartSlot As DateTime = cUtilities.MakeDate(dtNow.Day, dtNow.Month, dtNow.Year, iStartHour, cGlobalOptions.GetOption.PlayLinkStartMin)
         Dim objSlot As cPlayLinkSlot
         Dim dtEndSlot As DateTime
-        Dim dtEndOfDay As DateTime = cUtilities.MakeDate(DateTime.Now.Day, DateTime.Now.Month, DateTime.Now.Year, iEndHour, iEndMin, 59)
+        Dim dtEndOfDay As DateTime = cUtilities.MakeDate(dtNow.Day, dtNow.Month, dtNow.Year, iEndHour, iEndMin, 59)
         Dim iBandNo As Integer = 1
         Dim iColNo As Integer = 0
         Dim arrColours As New ArrayList
@@ -106,7 +107,7 @@ Public Class cPlayLinkTimeSlots
             dtStartSlot = dtStartSlot.AddMinutes(iSlotDuration)
             ' Stops once the next start rolls past midnight, so every slot stays on today's
             ' date.
-            If dtStartSlot.Day <> DateTime.Now.Day Then
+            If dtStartSlot.Day <> dtNow.Day Then
                 Exit Do
             End If
         Loop
@@ -178,7 +179,8 @@ Public Class cPlayLinkTimeSlots
         Dim iLoop As Integer = 0
         Dim dtArrive As DateTime
 
-        dtArrive = cUtilities.MakeDate(DateTime.Now.Day, DateTime.Now.Month, DateTime.Now.Year, dtAriveDateTime.Hour, dtAriveDateTime.Minute, _
+        Dim dtNow As DateTime = DateTime.Now
+        dtArrive = cUtilities.MakeDate(dtNow.Day, dtNow.Month, dtNow.Year, dtAriveDateTime.Hour, dtAriveDateTime.Minute, _
                                     dtAriveDateTime.Second)
 
         For iLoop = 0 To m_arrSlots.Count - 1
