@@ -35,7 +35,8 @@ Public Class cReceiptFields
         arrFields.Add(New cReceiptFieldsRec(ReceiptDesign.eLineType.Normal, ReceiptDesign.eFieldType.Clerk, "Clerk", 15, StringAlignment.Near, "Clerk 001"))
         ' The preview date and time are taken once, when the list is built, and do not change
         ' afterwards.
-        arrFields.Add(New cReceiptFieldsRec(ReceiptDesign.eLineType.Normal, ReceiptDesign.eFieldType.DateTime, "DateTime", 10, StringAlignment.Near, cUtilities.FormatDateString(Date.Now, False, "/") & " " & Date.Now.ToShortTimeString))
+        Dim dtNow As Date = Date.Now
+        arrFields.Add(New cReceiptFieldsRec(ReceiptDesign.eLineType.Normal, ReceiptDesign.eFieldType.DateTime, "DateTime", 10, StringAlignment.Near, cUtilities.FormatDateString(dtNow, False, "/") & " " & dtNow.ToShortTimeString))
         arrFields.Add(New cReceiptFieldsRec(ReceiptDesign.eLineType.Normal, ReceiptDesign.eFieldType.Change, "Change", 10, StringAlignment.Far, "0.00"))
         arrFields.Add(New cReceiptFieldsRec(ReceiptDesign.eLineType.Normal, ReceiptDesign.eFieldType.Total, "Total Value", 10, StringAlignment.Far, "0.00"))
         arrFields.Add(New cReceiptFieldsRec(ReceiptDesign.eLineType.Normal, ReceiptDesign.eFieldType.TotalItems, "Total Items", 10, StringAlignment.Far, "1"))
