@@ -24,12 +24,13 @@ Public Class cPluStockRec
     ''' Until SetDate, InitFromDatabase or DecodeFileString runs, the last-updated parts hold the
     ''' time the object was created.
     ''' </summary>
-    Private m_iLastDay As Integer = Date.Now.Day
-    Private m_iLastMonth As Integer = Date.Now.Month
-    Private m_iLastYear As Integer = Date.Now.Year
-    Private m_iLastHour As Integer = Date.Now.Hour
-    Private m_iLastMin As Integer = Date.Now.Minute
-    Private m_iLastSec As Integer = Date.Now.Second
+    Private m_dtCreated As Date = Date.Now
+    Private m_iLastDay As Integer = m_dtCreated.Day
+    Private m_iLastMonth As Integer = m_dtCreated.Month
+    Private m_iLastYear As Integer = m_dtCreated.Year
+    Private m_iLastHour As Integer = m_dtCreated.Hour
+    Private m_iLastMin As Integer = m_dtCreated.Minute
+    Private m_iLastSec As Integer = m_dtCreated.Second
 
     Public Sub SetDate(ByVal dtDate As Date)
         m_iLastDay = dtDate.Day
