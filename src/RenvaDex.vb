@@ -194,10 +194,10 @@ Public Class cMainMenuKeybDet
 
                                         ' Expects the form "dd/mm/yyyy hh:mm:ss". If the text does
                                         ' not split into exactly two parts on a space, the field
-                                        ' keeps its current value. A date or time piece that does
-                                        ' not split into three parts, or a part that fails
-                                        ' conversion, is not read and goes into MakeDate as 0 (or
-                                        ' whatever it held).
+                                        ' keeps its current value, as it does when a part fails
+                                        ' conversion. A date or time piece that does not split
+                                        ' into three parts is not read and goes into MakeDate as 0
+                                        ' (or whatever it held).
                                         arrParts2 = szThis.Split(" ")
                                         If arrParts2.Length = 2 Then
 
@@ -209,17 +209,17 @@ Public Class cMainMenuKeybDet
                                                 Try
                                                     iDay = (arrDate(0))
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iMonth = (arrDate(1))
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iYear = (arrDate(2))
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                             End If
 
@@ -227,17 +227,17 @@ Public Class cMainMenuKeybDet
                                                 Try
                                                     iHours = (arrTime(0))
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iMins = (arrTime(1))
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                                 Try
                                                     iSecs = (arrTime(2))
                                                 Catch ex As Exception
-
+                                                    Continue For
                                                 End Try
                                             End If
 
