@@ -101,8 +101,9 @@ Partial Public Class cRecordset
                                     szTimePart = szSplit(1)
                                     szDateBits = szDatePart.Split("/"c)
                                     szTimeBits = szTimePart.Split(":"c)
-                                    ' A part that fails CInt, or a date or time without exactly
-                                    ' three parts, keeps the variable's earlier value. These
+                                    ' A part that fails CInt skips the field and leaves it
+                                    ' unset. A date or time without exactly three parts keeps
+                                    ' the variable's earlier value. These
                                     ' locals have no initializer, so that value is 0 for the first
                                     ' DateTime field and the previous DateTime field's part for
                                     ' later ones in the same line. Example: "31/12/24 10:00" has
@@ -112,34 +113,34 @@ Partial Public Class cRecordset
                                         Try
                                             iDDay = CInt(szDateBits(0))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
                                         Try
                                             iDMonth = CInt(szDateBits(1))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
                                         Try
                                             iDyear = CInt(szDateBits(2))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
                                     End If
                                     If szTimeBits.Length = 3 Then
                                         Try
                                             iTHour = CInt(szTimeBits(0))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
                                         Try
                                             iTMinute = CInt(szTimeBits(1))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
                                         Try
                                             iTSecond = CInt(szTimeBits(2))
                                         Catch ex As Exception
-
+                                            Continue For
                                         End Try
                                     End If
                                     objDate = cUtilities.MakeDate(iDDay, iDMonth, iDyear, iTHour, iTMinute, iTSecond)
