@@ -678,7 +678,7 @@ Partial Public Class cTransItem
         If CorrectedStatus <> cTransItem.eCorrectionType.eNotCorrected AndAlso ClerkCorrectedItem > 0 Then
             szTemp2.Append("    <ClerkIDCorrectedItem>" + CStr(ClerkCorrectedItem) + "</ClerkIDCorrectedItem>" + szLF)
             objClerkRec = objClerk.FindCache(ClerkCorrectedItem)
-            If Not objClerkRec Is Nothing Then szTemp2.Append("    <ClerkNameCorrectedItem>" + objClerkRec.Description + "</ClerkNameCorrectedItem>" + szLF)
+            If Not objClerkRec Is Nothing Then szTemp2.Append("    <ClerkNameCorrectedItem>" + System.Security.SecurityElement.Escape(objClerkRec.Description) + "</ClerkNameCorrectedItem>" + szLF)
         End If
 
         szTemp2.Append("    <Qty>" + CStr(Quantity) + "</Qty>" + szLF)
@@ -700,7 +700,7 @@ Partial Public Class cTransItem
         ' an ID above zero that the cache knows.
         If ClerkSoldItem > 0 Then
             objClerkRec = objClerk.FindCache(ClerkSoldItem)
-            If Not objClerkRec Is Nothing Then szTemp2.Append("    <ClerkName>" + objClerkRec.Description + "</ClerkName>" + szLF)
+            If Not objClerkRec Is Nothing Then szTemp2.Append("    <ClerkName>" + System.Security.SecurityElement.Escape(objClerkRec.Description) + "</ClerkName>" + szLF)
         End If
         ' The voucher system is written only together with a voucher code, never on its own.
         If VoucherCodeUsed.Length > 0 Then
