@@ -41,9 +41,8 @@ Public Class cSalesGroupRec
     End Property
 
     ''' <summary>
-    ''' The stripped text is written back to m_szDescription, so Description returns the stripped
-    ''' form after this property is read. Spaces (32), digits and letters are kept. A null
-    ''' description becomes an empty string.
+    ''' The stripped text is made from a copy, so Description keeps the original text. Spaces
+    ''' (32), digits and letters are kept. A null description becomes an empty string.
     ''' </summary>
     Public ReadOnly Property XMLFriendlyDescription() As String
         Get
@@ -52,25 +51,26 @@ Public Class cSalesGroupRec
             If m_szDescription Is Nothing Then
                 m_szDescription = ""
             End If
-            If m_szDescription.Length > 0 Then
+            Dim szDesc As String = m_szDescription
+            If szDesc.Length > 0 Then
                 ' "&" is character 38, inside the 33 to 47 range removed below, so it must be
                 ' replaced before the loops. For example "Fish & Chips!" becomes "Fish  And
                 ' Chips".
-                m_szDescription = m_szDescription.Replace("&", " And ")
+                szDesc = szDesc.Replace("&", " And ")
                 For iLoop = 33 To 47
-                    m_szDescription = m_szDescription.Replace(Chr(iLoop), "")
+                    szDesc = szDesc.Replace(Chr(iLoop), "")
                 Next
                 For iLoop = 58 To 64
-                    m_szDescription = m_szDescription.Replace(Chr(iLoop), "")
+                    szDesc = szDesc.Replace(Chr(iLoop), "")
                 Next
                 For iLoop = 91 To 96
-                    m_szDescription = m_szDescription.Replace(Chr(iLoop), "")
+                    szDesc = szDesc.Replace(Chr(iLoop), "")
                 Next
                 For iLoop = 123 To 127
-                    m_szDescription = m_szDescription.Replace(Chr(iLoop), "")
+                    szDesc = szDesc.Replace(Chr(iLoop), "")
                 Next
             End If
-            XMLFriendlyDescription = m_szDescription
+            XMLFriendlyDescription = szDesc
 
         End Get
     End Property
