@@ -52,35 +52,35 @@ Public Class cPrimaryGroupsRec
     End Property
 
     ''' <summary>
-    ''' Reading this property rewrites the stored description in place, so Description returns the
-    ''' stripped text afterwards. Nothing becomes empty, and Description then falls back to "Primary
-    ''' Group n".
+    ''' Reading this property strips a copy of the stored description, so Description keeps the
+    ''' original text. Nothing becomes empty, and Description then falls back to "Primary Group n".
     ''' </summary>
     Public ReadOnly Property XMLFriendlyDescription() As String
         Get
             If (String.IsNullOrEmpty(Me.m_szDescription) = True) Then
                 m_szDescription = String.Empty
             End If
-            If (Me.m_szDescription.Length > 0) Then
+            Dim szDesc As String = Me.m_szDescription
+            If (szDesc.Length > 0) Then
                 ' Runs before the punctuation loops because "&" (38) falls in the first range and
                 ' would otherwise be dropped. Example: "Food & Drink!" becomes "Food  And  Drink".
-                Me.m_szDescription = Me.m_szDescription.Replace("&", " And ")
+                szDesc = szDesc.Replace("&", " And ")
                 ' These four ranges cover all printable ASCII punctuation plus DEL, so letters,
                 ' digits and spaces remain.
                 For Asc As Integer = 33 To 47
-                    Me.m_szDescription = Me.m_szDescription.Replace(Chr(Asc), "")
+                    szDesc = szDesc.Replace(Chr(Asc), "")
                 Next
                 For Asc As Integer = 58 To 64
-                    Me.m_szDescription = Me.m_szDescription.Replace(Chr(Asc), "")
+                    szDesc = szDesc.Replace(Chr(Asc), "")
                 Next
                 For Asc As Integer = 91 To 96
-                    Me.m_szDescription = Me.m_szDescription.Replace(Chr(Asc), "")
+                    szDesc = szDesc.Replace(Chr(Asc), "")
                 Next
                 For Asc As Integer = 123 To 127
-                    Me.m_szDescription = Me.m_szDescription.Replace(Chr(Asc), "")
+                    szDesc = szDesc.Replace(Chr(Asc), "")
                 Next
             End If
-            Return Me.m_szDescription
+            Return szDesc
         End Get
     End Property
 
