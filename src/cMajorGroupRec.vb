@@ -86,8 +86,8 @@ Public Class cMajorGroupRec
 
 
   ''' <summary>
-  ''' Reading this property also replaces the stored description with the stripped text, so
-  ''' Description returns the stripped form afterwards.
+  ''' Reading this property strips a copy of the stored description, so Description keeps the
+  ''' original text.
   ''' </summary>
   ReadOnly Property XMLFriendlyDescription() As String
     Get
@@ -98,24 +98,25 @@ Public Class cMajorGroupRec
 
       ' An empty or missing description stays empty here, while Description still falls back to
       ' "Major Group N".
-      If m_szDescription.Length > 0 Then
+      Dim szDesc As String = m_szDescription
+      If szDesc.Length > 0 Then
         'replace all '&' characters with ' And '
-        m_szDescription = m_szDescription.Replace("&", " And ")
+        szDesc = szDesc.Replace("&", " And ")
         'Punctuation
         For i = &H21 To &H2F
-          m_szDescription = m_szDescription.Replace(Chr(i), "")
+          szDesc = szDesc.Replace(Chr(i), "")
         Next
         For i = &H3A To &H40
-          m_szDescription = m_szDescription.Replace(Chr(i), "")
+          szDesc = szDesc.Replace(Chr(i), "")
         Next
         For i = &H5B To &H60
-          m_szDescription = m_szDescription.Replace(Chr(i), "")
+          szDesc = szDesc.Replace(Chr(i), "")
         Next
         For i = &H7B To &H7F
-          m_szDescription = m_szDescription.Replace(Chr(i), "")
+          szDesc = szDesc.Replace(Chr(i), "")
         Next
       End If
-      Return m_szDescription
+      Return szDesc
     End Get
   End Property
 
