@@ -124,9 +124,12 @@ Public Class cPhidgetsReader
   End Sub
 
   Private Sub StartMonitor()
-    If _MonitorThread Is Nothing Then
+    If _MonitorThread IsNot Nothing AndAlso Not _MonitorRunning Then
+      _MonitorThread.Join()
+    End If
+    If _MonitorThread Is Nothing OrElse Not _MonitorThread.IsAlive Then
       _MonitorThread = New Thread(AddressOf MonitorConnection)
-
+      _MonitorRunning = True
       _MonitorThread.Start()
     End If
   End Sub
