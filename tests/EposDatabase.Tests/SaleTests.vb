@@ -294,11 +294,19 @@ Public Class SaleTests
         Assert.Contains(szData.Split(ChrW(10)), Function(szLine) szLine.Contains(ChrW(31) & "Burger" & ChrW(31)))
 
         objSale.TrackName = "Smith & Jones"
-        Dim szXml As String = String.Concat(objSale.CreateTransactionXML(szPath, "CO", "0001", SaleBuilder.Ecr(), 7, objSale.TransactionPos, vbLf).ToArray())
+        ' The selling clerk's name holds '&' too, for this export only.
+        SaleBuilder.Clerk().Description = "Sale & Clerk"
+        Dim szXml As String
+        Try
+            szXml = String.Concat(objSale.CreateTransactionXML(szPath, "CO", "0001", SaleBuilder.Ecr(), 7, objSale.TransactionPos, vbLf).ToArray())
+        Finally
+            SaleBuilder.Clerk().Description = "Sale Clerk"
+        End Try
         Dim objXml As XElement = XElement.Parse(szXml)
         Assert.Equal("10.25", objXml.Element("Total").Value)
         Assert.Equal("7", objXml.Element("TransNo").Value)
         Assert.Equal("Smith & Jones", objXml.Element("TrackName").Value)
+        Assert.Equal("Sale & Clerk", objXml.Element("Item").Element("ClerkName").Value)
         Assert.Equal({"9.00", "1.25", "10.25"}, objXml.Elements("Item").Select(Function(objItem) objItem.Element("TotalValue").Value))
 
         ' As UEML, on a till named "Bar & Grill": the two burgers carry their line's 1.50 VAT.
