@@ -183,6 +183,14 @@ Public Class MasterDataTests
         Assert.Equal(2.35, cTaxGroupsDetail.cTaxGroupsDetailRec.Round54(2.345))
         Assert.Equal(1.23, cTaxGroupsDetail.cTaxGroupsDetailRec.Round54(1.2349))
         Assert.Equal(-2.35, cTaxGroupsDetail.cTaxGroupsDetailRec.Round54(-2.345))
+        ' A till whose culture writes a decimal comma rounds the same way.
+        Dim objCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(2.35, cTaxGroupsDetail.cTaxGroupsDetailRec.Round54(2.345))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = objCulture
+        End Try
         Assert.Equal(1.24, cTaxGroupsDetail.cTaxGroupsDetailRec.RoundTaxValue(1.231, cTaxRatesRec.eRoundMethod.eRoundedUp))
         Assert.Equal(1.23, cTaxGroupsDetail.cTaxGroupsDetailRec.RoundTaxValue(1.239, cTaxRatesRec.eRoundMethod.eDiscarded))
 
