@@ -39,7 +39,7 @@ Partial Public Class cTransaction
 
             i = 0
             Do
-                arrValue = Format(dblValue, "#0.00000000").Split(New [Char]() {Microsoft.VisualBasic.ChrW(46)})
+                arrValue = dblValue.ToString("#0.00000000", System.Globalization.CultureInfo.InvariantCulture).Split(New [Char]() {Microsoft.VisualBasic.ChrW(46)})
                 If arrValue.Length <> 2 Then Exit Do
                 Dim szDP As String = arrValue(1)
                 szDP = szDP.PadLeft(2, Microsoft.VisualBasic.ChrW(48))
@@ -78,7 +78,7 @@ Partial Public Class cTransaction
 
         'Check the dp in the value provided.  If the number of decimal
         'places is equal to or less than dp, then return the value passed in.
-        szValue = dblValue.ToString("#0.################")
+        szValue = dblValue.ToString("#0.################", System.Globalization.CultureInfo.InvariantCulture)
         arrValue = szValue.Split(New [Char]() {Microsoft.VisualBasic.ChrW(46)}) 'Split value on decimal point
         If arrValue.Length = 2 Then
             If arrValue(1) IsNot Nothing AndAlso arrValue(1).Length <= dp Then
