@@ -124,20 +124,22 @@ Public Class cKeyboardDet
                                                     Try
                                                         ' Date text is read as day/month/year
                                                         ' hour:minute:second. A part that fails to convert
-                                                        ' keeps the value from an earlier DateTime field on
-                                                        ' this line, or 0.
+                                                        ' skips the field and leaves it unset.
                                                         iDay = arrDateParts(0)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
 
                                                     Try
                                                         iMonth = arrDateParts(1)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
 
                                                     Try
                                                         iYear = arrDateParts(2)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                 End If
 
@@ -145,16 +147,19 @@ Public Class cKeyboardDet
                                                     Try
                                                         iHour = arrTimeParts(0)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
 
                                                     Try
                                                         iMinute = arrTimeParts(1)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
 
                                                     Try
                                                         iSecond = arrTimeParts(2)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                 End If
                                                 dteNow = cUtilities.MakeDate(iDay, iMonth, iYear, iHour, iMinute, iSecond)
