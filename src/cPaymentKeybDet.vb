@@ -151,22 +151,23 @@ Public Class cPaymentKeybDet
                                                 arrItems = szDate.Split("/"c)
                                                 arrValues = szTime.Split(":"c)
 
-                                                ' A part that fails to convert is swallowed, and its
-                                                ' variable keeps its previous value. That is zero,
-                                                ' or whatever an earlier date field on this line
-                                                ' set.
+                                                ' A part that fails to convert skips the field and
+                                                ' leaves it unchanged.
                                                 If arrItems.Length = 3 Then
                                                     Try
                                                         iDay = arrItems(0)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iMonth = arrItems(1)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iYear = arrItems(2)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                 End If
 
@@ -174,14 +175,17 @@ Public Class cPaymentKeybDet
                                                     Try
                                                         iHour = arrValues(0)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iMinute = arrValues(1)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                     Try
                                                         iSecond = arrValues(2)
                                                     Catch ex As Exception
+                                                        Continue For
                                                     End Try
                                                 End If
 
