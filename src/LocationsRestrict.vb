@@ -134,8 +134,8 @@ Public Class cLocationsRestrict
                                     szSplitTime = szTime.Split(":"c)
 
                                     ' Date parts are read as year/month/day and time parts as
-                                    ' hours:minutes:seconds. If a part fails to parse, or a
-                                    ' date or time lacks three parts, the value from the
+                                    ' hours:minutes:seconds. A part that fails to parse skips
+                                    ' the field. If a date or time lacks three parts, the value from the
                                     ' previous DateTime field on the same line is kept, or 0
                                     ' for the first one.
                                     If (szSplitDate.Length = 3) Then
@@ -143,16 +143,19 @@ Public Class cLocationsRestrict
                                         Try
                                             lYear = CInt(szSplitDate(0))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
                                         Try
                                             lMonth = CInt(szSplitDate(1))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
                                         Try
                                             lDay = CInt(szSplitDate(2))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
                                     End If
@@ -162,16 +165,19 @@ Public Class cLocationsRestrict
                                         Try
                                             lHour = CInt(szSplitTime(0))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
                                         Try
                                             lMin = CInt(szSplitTime(1))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
                                         Try
                                             lSec = CInt(szSplitTime(2))
                                         Catch ex As Exception
+                                            Continue For
                                         End Try
 
                                     End If
