@@ -160,34 +160,39 @@ Public Class cSeatingAreaRestrictions
 											szTimeFields = szTime.Split(":"c)
 											szDateFields = szDate.Split("/"c)
 											If Not szDateFields Is Nothing AndAlso szDateFields.Length = 3 Then
-												' A part that fails to convert keeps its previous
-												' value: 0, or what an earlier date column on the
-												' same line set.
+												' A part that fails to convert skips the field and
+												' leaves it unset.
 												Try
 													iYear = CType(szDateFields(0), Integer)
 												Catch excp As Exception
+													Continue For
 												End Try
 												Try
 													iMonth = CType(szDateFields(1), Integer)
 												Catch excp As Exception
+													Continue For
 												End Try
 												Try
 													iDay = CType(szDateFields(2), Integer)
 												Catch excp As Exception
+													Continue For
 												End Try
 											End If
 											If Not szTimeFields Is Nothing AndAlso szTimeFields.Length = 3 Then
 												Try
 													iHour = CType(szTimeFields(0), Integer)
 												Catch excp As Exception
+													Continue For
 												End Try
 												Try
 													iMinute = CType(szTimeFields(1), Integer)
 												Catch excp As Exception
+													Continue For
 												End Try
 												Try
 													iSecond = CType(szTimeFields(2), Integer)
 												Catch excp As Exception
+													Continue For
 												End Try
 											End If
 											dtDate = cUtilities.MakeDate(iYear, iMonth, iDay, iHour, iMinute, iSecond)
