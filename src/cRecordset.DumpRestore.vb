@@ -8,7 +8,7 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Data.SqlServerCe
 
-Imports Access.AccessZipLib
+Imports ICSharpCode.SharpZipLib
 
 
 Partial Public Class cRecordset

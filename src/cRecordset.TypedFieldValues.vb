@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Data.Odbc
 Imports System.Drawing
 Imports System.Security.Cryptography
-Imports Access.AccessZipLib
+Imports ICSharpCode.SharpZipLib
 Imports EposDatabase.cComboItem.eDatatype
 
 Partial Public Class cRecordset

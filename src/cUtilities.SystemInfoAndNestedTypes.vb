@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports Access.AccessZipLib
+Imports ICSharpCode.SharpZipLib
 Imports Microsoft.Win32
 Imports CustomControl
 Imports System.Text

@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 Imports System.IO
 Imports System.Reflection
 Imports System.Data.SqlServerCe
-Imports Access.AccessZipLib
+Imports ICSharpCode.SharpZipLib
 Imports System.Data.Odbc
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Security.Cryptography

@@ -1,7 +1,7 @@
-Imports Access.AccessZipLib
-Imports Access.AccessZipLib.Core
-Imports Access.AccessZipLib.Zip
-Imports Access.AccessZipLib.Zip.Compression.Streams
+Imports ICSharpCode.SharpZipLib
+Imports ICSharpCode.SharpZipLib.Core
+Imports ICSharpCode.SharpZipLib.Zip
+Imports ICSharpCode.SharpZipLib.Zip.Compression.Streams
 Imports System.IO
 
 
