@@ -95,8 +95,6 @@ Public Class cVoucherPrintCount
                 End If
 
                 myVoucherPrintCount = Nothing
-            Catch ex As Exception
-                Throw
             Finally
                 If (myVoucherPrintCount IsNot Nothing) Then myVoucherPrintCount.Close()
             End Try
