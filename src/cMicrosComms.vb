@@ -122,7 +122,7 @@ Public Class cMicrosComms
         Try
             ' Share mode 3 allows other readers and writers. Disposition 3 opens the driver only
             ' if it exists and never creates it.
-            m_ptr = CreateFile("\\.\PCWSAPI.VXD", &HC0000000, 3, IntPtr.Zero, 3, If(bOverLapped, 128 Or &H40000000, 128), IntPtr.Zero)
+            m_ptr = CreateFile("\\.\PCWSAPI.VXD", &HC0000000, 3, IntPtr.Zero, 3, If(bOverLapped, 128 Or NativeMethods.FILE_FLAG_OVERLAPPED, 128), IntPtr.Zero)
         Catch ex As Exception
             R.m_bError = True
             R.m_szError = ex.Message
