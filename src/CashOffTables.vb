@@ -632,6 +632,7 @@ Public Class cCashOffTables
                 szBoBatchLine.Append(ChrW(31))
                 szBoBatchLine.Append(cRec.BookingRef)
 
+                ' Counts only the rows whose line was written.
                 Try
                     objFs.WriteLine(szBoBatchLine.ToString)
                     lBoRecs = lBoRecs + 1
@@ -639,7 +640,6 @@ Public Class cCashOffTables
 
                 End Try
 
-                ' Counts only the rows whose line was written.
                 Me.MoveNext()
             Loop
         End If

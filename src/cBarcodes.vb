@@ -184,8 +184,8 @@ Public Class cBarcodes
     End Sub
 
     Public Sub DeleteBarCode(ByVal objRec As cBarcodeRec)
-        ' The Where clause matches PluNo and the barcode, so only objRec's barcode row is deleted.
-        ' Only objRec's barcode is dropped from the cache.
+        ' The Where clause matches PluNo and the barcode, so only objRec's barcode row is deleted,
+        ' from the table and from the cache.
         If Execute("Delete From " & TableName & " Where PluNo=" & objRec.m_lPluNo & " And Barcode='" & Replace(objRec.m_szBarCode, "'", "''") & "'", True) Then
             RemoveCacheRecWithOffset(objRec.m_lPluNo, objRec.m_szBarCode)
         End If

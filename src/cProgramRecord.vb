@@ -163,11 +163,10 @@ Public Class cMacroHead
             End While
             Close()
         Else
+            ' A failed Open returns False; an empty list still returns True.
             Return False
         End If
 
-        ' Returns False when Open fails, so callers can tell an empty list from a
-        ' failed query.
         Return True
     End Function
 

@@ -202,7 +202,6 @@ Partial Public Class cTransaction
             If z = objPluLines.Count - 1 Then
                 dCurrentTax = dRunningTotal
             ElseIf objItem.Quantity <> 0 Then
-                ' This is tax per line, not per unit. TotalTax 0.60 on quantity 3 gives 0.60.
                 dCurrentTax = objItem.TotalTax
             Else
                 dCurrentTax = 0
