@@ -458,6 +458,17 @@ Public Class RecordsetTests
         objGroups.Close()
         objGroups.DeleteALL("MajorGroupNo BETWEEN 9000 AND 9099")
 
+        ' A date part that is not a number leaves the date field as it was.
+        Dim objMedias As New cMedia
+        Dim arrMediaFields As New ArrayList From {objMedias.GetFieldInfo("MediaNo"), objMedias.GetFieldInfo("ExchUpdateDate")}
+        Dim objMediaProg As cRecordset.cProgInfo = objMedias.HasProgram(cProgramItems.enumProgramOptions.eMedias)
+        objMedias.DecodeRenvaDexLine(arrMediaFields, objMediaProg, "9052" & szSep & "31/12/2024 10:00:00")
+        objMedias.DecodeRenvaDexLine(arrMediaFields, objMediaProg, "9052" & szSep & "31/xx/2024 10:00:00")
+        Assert.True(objMedias.Open("Select * From Medias Where MediaNo = 9052", True))
+        Assert.Equal(New DateTime(2024, 12, 31, 10, 0, 0), objMedias.DateValue("ExchUpdateDate"))
+        objMedias.Close()
+        objMedias.DeleteALL("MediaNo = 9052")
+
         ' Reason codes clear the program's rows, and their cache, before the lines come in.
         Dim objReasons As New cReasonCodes
         AddReason(objReasons, 9020, "Old")
