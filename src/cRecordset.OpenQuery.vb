@@ -308,14 +308,7 @@ Partial Public Class cRecordset
                 If Mid(SelectString, 1, 6).ToUpper = "SELECT" Then
                     'Release Select and Command objects
                     If Not m_ODBC_CommandBuilder Is Nothing Then
-                        Dim OdbcDa As OdbcDataAdapter = m_ODBC_CommandBuilder.DataAdapter
-                        If Not OdbcDa Is Nothing Then
-                            If Not OdbcDa.SelectCommand Is Nothing Then OdbcDa.SelectCommand.Dispose()
-                            If Not OdbcDa.InsertCommand Is Nothing Then OdbcDa.InsertCommand.Dispose()
-                            If Not OdbcDa.UpdateCommand Is Nothing Then OdbcDa.UpdateCommand.Dispose()
-                            If Not OdbcDa.DeleteCommand Is Nothing Then OdbcDa.DeleteCommand.Dispose()
-                            OdbcDa.Dispose()
-                        End If
+                        DisposeDataAdaptor(m_ODBC_CommandBuilder.DataAdapter)
                         m_ODBC_CommandBuilder.Dispose()
                         m_ODBC_CommandBuilder = Nothing
                     End If
