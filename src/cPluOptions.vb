@@ -136,19 +136,26 @@ Public Class cPluOptions
     Public Overrides Sub UpdateCache()
         Dim objRec As cPluOptionsRec
         Dim lPluNo As Long = CType(Me.LongValue("PluNo"), Long)
+        Dim szGroupGUID As String = Me.StringValue("GroupGUID")
+        Dim arrGroups As System.Collections.Hashtable
 
         If m_Cache Is Nothing Then
             m_Cache = New System.Collections.Hashtable
         End If
 
         If m_Cache IsNot Nothing Then
-            ' One record is kept per PLU. When a PLU has several group rows, each overwrites
-            ' the last, so the cache holds only the last row read for that PLU.
+            ' Each PLU holds its group rows by GroupGUID, one record per group.
             If m_Cache.ContainsKey(lPluNo) Then
-                objRec = m_Cache(lPluNo)
+                arrGroups = m_Cache(lPluNo)
+            Else
+                arrGroups = New System.Collections.Hashtable
+                m_Cache.Add(lPluNo, arrGroups)
+            End If
+            If arrGroups.ContainsKey(szGroupGUID) Then
+                objRec = arrGroups(szGroupGUID)
             Else
                 objRec = New cPluOptionsRec
-                m_Cache.Add(lPluNo, objRec)
+                arrGroups.Add(szGroupGUID, objRec)
             End If
 
             objRec.InitFromDatabase(Me)
@@ -173,16 +180,16 @@ Public Class cPluOptions
     End Sub
 
     ''' <summary>
-    ''' The argument is matched against the PluNo key. Nothing is returned for a PLU without
-    ''' options.
+    ''' The arguments are matched against the PluNo and GroupGUID keys. Nothing is returned for a
+    ''' PLU without options in that group.
     ''' </summary>
-    Public Function FindCache(ByVal lOffset As Long) As cPluOptionsRec
+    Public Function FindCache(ByVal lOffset As Long, ByVal szGroupGUID As String) As cPluOptionsRec
         If m_Cache Is Nothing Then
             Me.Cache()
         End If
 
-        If m_Cache.ContainsKey(lOffset) Then
-            Return m_Cache(lOffset)
+        If m_Cache.ContainsKey(lOffset) AndAlso m_Cache(lOffset).ContainsKey(szGroupGUID) Then
+            Return m_Cache(lOffset)(szGroupGUID)
         Else
             Return Nothing
         End If

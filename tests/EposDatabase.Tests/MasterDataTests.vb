@@ -151,13 +151,15 @@ Public Class MasterDataTests
     Public Sub PluOptionsInfoAndVariantsAreFoundByPlu()
         Dim szPath As String = TestDatabase.AppPath
         InsertRow(New cPluOptions, "PluNo", 7402, "GroupGUID", "g-7402", "ButtonNo", 4)
+        InsertRow(New cPluOptions, "PluNo", 7402, "GroupGUID", "g-7402b", "ButtonNo", 6)
         InsertRow(New cPluInfo, "PluNo", 7402, "PluNotes", "Contains nuts", "PluImage", "latte.png")
         InsertRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7401)
         InsertRow(New cPLUVariants, "PluNo", 7402, "VariantPlu", 7403)
         Dim objOptions As New cPluOptions
         objOptions.Cache()
-        Assert.Equal("g-7402", objOptions.FindCache(7402).m_szGroupGUID)
-        Assert.Equal(4L, objOptions.FindCache(7402).m_lButtonNo)
+        Assert.Equal("g-7402", objOptions.FindCache(7402, "g-7402").m_szGroupGUID)
+        Assert.Equal(4L, objOptions.FindCache(7402, "g-7402").m_lButtonNo)
+        Assert.Equal(6L, objOptions.FindCache(7402, "g-7402b").m_lButtonNo)
         Dim objInfo As New cPluInfo
         objInfo.Cache()
         Assert.Equal("Contains nuts", objInfo.FindCache(7402).m_szPluNotes)
