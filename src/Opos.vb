@@ -53,10 +53,10 @@ Public Class cOpos
             eNone = 0
             eCashDrawer = 1
             ''' <summary>
-            ''' eKeyLock shares the value 1 with eCashDrawer, so every Select Case and ProgID lookup
-            ''' here treats a key lock as a cash drawer.
+            ''' No ProgID or registry lookup here handles eKeyLock, so FillCombo lists nothing for it
+            ''' and Open reports "Device Not Supported".
             ''' </summary>
-            eKeyLock = 1
+            eKeyLock = 7
             eLineDisplay = 2
             eMSR = 3
             ePOSPower = 4
@@ -1242,9 +1242,9 @@ Public Class cOpos
     ''' <summary>
     ''' Returns the ProgIDs to try for a device type. The plain name comes first, then every ProgID
     ''' or VersionIndependentProgID registered under CLSID that contains it, ignoring case, but is
-    ''' not equal to it, e.g. "Opos.POSPrinter.1". ePOSPower and eNone give an empty list, which
-    ''' Open reports as "Device Not Supported". Registry errors are swallowed and leave just the
-    ''' plain name.
+    ''' not equal to it, e.g. "Opos.POSPrinter.1". ePOSPower, eKeyLock and eNone give an empty
+    ''' list, which Open reports as "Device Not Supported". Registry errors are swallowed and leave
+    ''' just the plain name.
     ''' </summary>
     Public Shared Function GetCCODescriptions(ByVal eDeviceType As cOposDevice.eOposDeviceType) As ArrayList
 

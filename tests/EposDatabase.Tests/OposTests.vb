@@ -124,6 +124,8 @@ Public Class OposTests
             cOpos.FillCombo(cOpos.cOposDevice.eOposDeviceType.eCashDrawer, objCombo)
             Assert.Equal(0, objCombo.Items.Count)
             Assert.Equal(New String() {"Opos.POSPrinter"}, cOpos.GetCCODescriptions(cOpos.cOposDevice.eOposDeviceType.ePOSPrinter).ToArray())
+            ' A key lock has no ProgID here; it is no cash drawer.
+            Assert.Equal(0, cOpos.GetCCODescriptions(cOpos.cOposDevice.eOposDeviceType.eKeyLock).Count)
         Finally
             Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(szKey)
         End Try
