@@ -532,6 +532,9 @@ Public Class cRearDisplay
                             objResult.m_bError = True
                             objResult.m_szError = "Failed To Open USB Port"
                         End If
+                    Else
+                        objResult.m_bError = True
+                        objResult.m_szError = "Failed To Open USB Port"
                     End If
                 End If
             Case cExternalDevicesRec.eCommsMode.eOPOS

@@ -167,6 +167,9 @@ Public Class OposTests
             objRear.ClosePort()
         End Try
         Assert.False(objRear.IsPortOpen)
+        ' A USB port with no mapping opens nothing and says so.
+        objRec.m_eCommsMode = cExternalDevicesRec.eCommsMode.eUSB
+        Assert.True(objRear.Init(m_szPath, objRec, False).m_bError)
     End Sub
 
 End Class
