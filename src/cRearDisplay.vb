@@ -188,7 +188,7 @@ Public Class cRearDisplay
         If IsPortOpen Then
             Try
                 If m_objSerialPort.BytesToRead > 0 Then
-                    ReDim pchRetVal(m_objSerialPort.BytesToRead)
+                    ReDim pchRetVal(m_objSerialPort.BytesToRead - 1)
                     m_objSerialPort.Read(pchRetVal, 0, pchRetVal.Length)
                 End If
             Catch ex As Exception
