@@ -303,9 +303,8 @@ Public Class cSerialPortEx
                         End If
 
                     Else
-                        ' With no start marker, position 0 is treated as the marker, so the first
-                        ' received byte is also left out of Data.
-                        m_iStartMarkerPos = 0
+                        ' With no start marker, Data starts at the first received byte.
+                        m_iStartMarkerPos = -1
                     End If
 
                     ' Get end marker
@@ -328,9 +327,9 @@ Public Class cSerialPortEx
 
 
                     If (m_iEndMarker > 0) Then
-                        ' An end marker at position 0 does not complete the packet; it is
-                        ' searched again once a start marker is found after it.
-                        If m_iEndMarkerPos > 0 Then
+                        ' With a start marker, an end marker at position 0 does not complete the
+                        ' packet; it is searched again once a start marker is found after it.
+                        If m_iEndMarkerPos > 0 OrElse (m_iEndMarkerPos = 0 AndAlso m_iStartMarker = 0) Then
                             Dim iLen As Integer
                             Dim arrBytes() As Byte
                             ' Data is the bytes strictly between the two positions: iLen + 1 = end

@@ -197,6 +197,17 @@ Public Class InputDeviceTests
         Assert.True(objPacket.PacketComplete)
         Assert.Equal("B", objPacket.Data)
 
+        ' With the default markers (no start, line feed end) a line is read from its first byte,
+        ' and a bare line feed is an empty line.
+        objPacket = New cSerialPortEx.cGetPacketResult With {.Encoder = cUtilities.EncodingFormat.eAscII}
+        objPacket.AddData(New Byte() {Asc("A"), Asc("B"), 10}, 3)
+        Assert.True(objPacket.PacketComplete)
+        Assert.Equal("AB", objPacket.Data)
+        objPacket = New cSerialPortEx.cGetPacketResult With {.Encoder = cUtilities.EncodingFormat.eAscII}
+        objPacket.AddData(New Byte() {10}, 1)
+        Assert.True(objPacket.PacketComplete)
+        Assert.Equal("", objPacket.Data)
+
         ' A port that is not open reads nothing.
         Dim objPort As New cSerialPortEx("InputDeviceTests", IO.Path.GetTempPath())
         Assert.Equal(cSerialPortEx.eErrorCode.eDisconnected, objPort.GetPacket(1, 2, 3, cUtilities.EncodingFormat.eAscII).m_eErrorCode)
