@@ -327,9 +327,9 @@ Public Class cSerialPortEx
 
 
                     If (m_iEndMarker > 0) Then
-                        ' With a start marker, an end marker at position 0 does not complete the
-                        ' packet; it is searched again once a start marker is found after it.
-                        If m_iEndMarkerPos > 0 OrElse (m_iEndMarkerPos = 0 AndAlso m_iStartMarker = 0) Then
+                        ' With a start marker, an end marker completes the packet only once the
+                        ' start marker is found before it; an earlier one is searched again.
+                        If m_iEndMarkerPos > m_iStartMarkerPos AndAlso (m_iStartMarkerPos >= 0 OrElse m_iStartMarker = 0) Then
                             Dim iLen As Integer
                             Dim arrBytes() As Byte
                             ' Data is the bytes strictly between the two positions: iLen + 1 = end

@@ -196,6 +196,12 @@ Public Class InputDeviceTests
         objPacket.AddData(New Byte() {Asc("x"), 3, 2, Asc("B"), 3}, 5)
         Assert.True(objPacket.PacketComplete)
         Assert.Equal("B", objPacket.Data)
+        objPacket = New cSerialPortEx.cGetPacketResult With {.StartMarker = 2, .EndMarker = 3, .Encoder = cUtilities.EncodingFormat.eAscII}
+        objPacket.AddData(New Byte() {Asc("x"), 3}, 2)
+        Assert.False(objPacket.PacketComplete)
+        objPacket.AddData(New Byte() {2, Asc("B"), 3}, 3)
+        Assert.True(objPacket.PacketComplete)
+        Assert.Equal("B", objPacket.Data)
 
         ' With the default markers (no start, line feed end) a line is read from its first byte,
         ' and a bare line feed is an empty line.
