@@ -392,17 +392,21 @@ Partial Public Class cRecordset
         Dim szFilterType As String = String.Empty
         Dim bLike As Boolean = False
         Dim szThisFilter As String = String.Empty
+        Dim dFilterValue As Decimal
         If Not szFilter Is Nothing AndAlso szFilterField <> String.Empty Then
             Dim nPos As Integer = szFilterField.IndexOf("LIKE")
             If nPos > -1 Then
                 szFilterField = szFilterField.Substring(0, nPos - 1)
                 bLike = True
             End If
-            If bLike OrElse GetFieldInfo(szFilterField).Type = cFieldInfo.enumdbFieldType.StringField Then
-                szFilterType = "'"
-            Else
-                szFilterType = String.Empty
-            End If
+            ' Text and date fields always take the value quoted. Any other field takes it unquoted
+            ' only as a number; text that is no number is quoted too, so it never runs as SQL.
+            Select Case If(bLike, cFieldInfo.enumdbFieldType.StringField, GetFieldInfo(szFilterField).Type)
+                Case cFieldInfo.enumdbFieldType.StringField, cFieldInfo.enumdbFieldType.nVarCharField, cFieldInfo.enumdbFieldType.VarCharField, cFieldInfo.enumdbFieldType.DateTime, cFieldInfo.enumdbFieldType.SmallDateTime
+                    szFilterType = "'"
+                Case Else
+                    szFilterType = If(Decimal.TryParse(szFilter, dFilterValue), String.Empty, "'")
+            End Select
             If Not bLike Then
                 szThisFilter &= " WHERE " & szFilterField & " = "
             Else
@@ -417,7 +421,7 @@ Partial Public Class cRecordset
             If szFilterType = "'" Then
                 szThisFilter &= szFilter.Replace("'", "''")
             Else
-                szThisFilter &= szFilter
+                szThisFilter &= dFilterValue.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             If bLike Then
                 szThisFilter &= "%"

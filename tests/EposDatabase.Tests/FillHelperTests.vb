@@ -37,6 +37,8 @@ Public Class FillHelperTests
         Assert.Equal(New String() {"3001|Ui2 Beer|3001", "3002|Ui2 Wine|3002"}, Rows(objView.Items))
         Call New cSalesGroups().InitProgramView(objView, cProgramItems.enumProgramOptions.eSalesGroups, "Description LIKE", "Ui2 W", TestDatabase.AppPath)
         Assert.Equal(New String() {"3002|Ui2 Wine|3002"}, Rows(objView.Items))
+        Call New cSalesGroups().InitProgramView(objView, cProgramItems.enumProgramOptions.eSalesGroups, "Description", "Ui2 Wine", TestDatabase.AppPath)
+        Assert.Equal(New String() {"3002|Ui2 Wine|3002"}, Rows(objView.Items))
     End Sub
 
     <Fact>
