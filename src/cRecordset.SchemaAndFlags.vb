@@ -238,8 +238,9 @@ Partial Public Class cRecordset
 
             Case cFieldInfo.enumdbFieldType.MoneyField
 
+                ' MONEY has a fixed precision and scale, so it never takes a size.
                 If objField.DecimalPlaces > 0 And bAllowSize = True Then
-                    szReturnValue = objField.FieldName & " " & GetColumnType(objField.Type, objField.DecimalPlaces) & "(" & objField.FieldLength & "," & objField.DecimalPlaces & ")"
+                    szReturnValue = objField.FieldName & " " & GetColumnType(objField.Type, objField.DecimalPlaces)
                 Else
                     szReturnValue = objField.FieldName & " " & GetColumnType(objField.Type, objField.DecimalPlaces)
                 End If

@@ -94,6 +94,8 @@ Public Class RecordsetTests
             colExpected.Add(objField.FieldName)
         Next
         Assert.Equal(colExpected, colNames)
+        ' A money column is defined without a size, as the engines refuse one on MONEY.
+        Assert.Equal("Total MONEY", objUnits.FormatCol(New cFieldInfo With {.FieldName = "Total", .Type = cFieldInfo.enumdbFieldType.MoneyField, .FieldLength = 10, .DecimalPlaces = 2}))
 
         ' The unique index on UnitName refuses a second unit of the same name.
         AddRow(objUnits, "UnitName", "Case9001", "UnitType", "V", "Factor", 12.5)
