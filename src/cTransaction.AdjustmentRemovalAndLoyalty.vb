@@ -915,18 +915,18 @@ Partial Public Class cTransaction
                                 Else
                                     nAdjValToUse = nAdjVal
                                 End If
-                                ' The hidden discount line and the adjustment line are reduced for
-                                ' every share. Only shares other than the source record the
-                                ' adjustment part, because the source line already carries the
-                                ' total.
+                                ' The hidden discount line is reduced for every share. Only shares
+                                ' other than the source record the adjustment part and take it off
+                                ' the adjustment line and the remainder, because the source's part
+                                ' stays on the line and was taken off nLastAdj up front.
                                 ReducePlusDiscount(szAppPath, cLog.eLogType.eSplitBillByItem, objCurrentClerk, objTotal, nAdjValToUse, objAdjustment, objThisEcr)
                                 If itm.m_bSource = False Then
                                     itm.AddAdjustment(objTotal, CDec(nAdjValToUse), objAdjustment)
+                                    ReduceItemValue(objAdjustment, CDec(nAdjValToUse))
                                 End If
-                                ReduceItemValue(objAdjustment, CDec(nAdjValToUse))
 
                                 iShare += 1
-                                nLastAdj -= nAdjValToUse
+                                If itm.m_bSource = False Then nLastAdj -= nAdjValToUse
 
                             Next
 

@@ -264,6 +264,18 @@ Public Class SaleTests
         Assert.Equal(1.5, objShared.TotalValue)
         Assert.Equal({1.5, 1.5}, objShares.m_arrSharedItems.Values.Cast(Of cTransaction.cShareItemResult.cShareItem)() _
                      .Where(Function(objShare) Not objShare.m_bSource).Select(Function(objShare) objShare.m_objNewPLU.TotalValue))
+
+        ' A burger with 1.00 off shared three ways: 0.33 stays on the table's adjustment line and
+        ' the new shares take 0.33 and the remaining 0.34.
+        Dim objDiscounted As New cTransaction(cTransaction.eTrackType.eTable, 5003, SaleBuilder.CLERK_ID, 51, False, 1, False, 0)
+        Dim objBurger As cTransItem = SaleBuilder.RingPlu(objDiscounted, objJournal, SaleBuilder.PLU_BURGER, 1)
+        objDiscounted.AddDiscount(objJournal, SaleBuilder.Clerk(), SaleBuilder.ADJ_STAFF, "Staff Discount", -1.0, SaleBuilder.Ecr(), Nothing, Nothing, Nothing, Nothing, _
+            Nothing, 1, cTransItem.eAddSource.ePosLink, "£", String.Empty, FunctionFlags.cRedeemWebVoucher.enumVoucherSystem.eNone, String.Empty, _
+            cTransItem.enumAdjustmentRewardType.eNone, False, TestDatabase.AppPath, "test")
+        objShares = objDiscounted.ShareItem(TestDatabase.AppPath, SaleBuilder.Clerk(), objBurger, 3, SaleBuilder.Ecr())
+        Assert.Equal(-0.33D, objDiscounted.GetTotals(False).m_dAdjustmentTotal)
+        Assert.Equal({-0.33, -0.34}, objShares.m_arrSharedItems.Values.Cast(Of cTransaction.cShareItemResult.cShareItem)() _
+                     .Where(Function(objShare) Not objShare.m_bSource).Select(Function(objShare) objShare.m_objNewPLU.AdjustMentKeys.Items.Cast(Of cAdjustmentTotal)().Last().dValue))
     End Sub
 
     ''' <summary>
