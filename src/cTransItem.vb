@@ -617,7 +617,7 @@ Partial Public Class cTransItem
         ' culture.
         szTemp.Append("""itemId"": " + CStr(Offset) + "," + szLF)
         szTemp.Append("""quantity"": " + CStr(Quantity) + "," + szLF)
-        szTemp.Append("""price"": " + CStr(ItemPrice) + "," + szLF)
+        szTemp.Append("""price"": " + CStr(ItemPrice) + szLF)
         Dim arrListDiscounts As New System.Collections.ArrayList
         ' Only live, non-zero adjustments that are not service charges are sent as discounts.
         ' Corrected adjustments and service charges are left out of the payment request. The
@@ -632,14 +632,14 @@ Partial Public Class cTransItem
             End If
         Next
         ' When nothing qualifies, the "discounts" key is left out entirely rather than sent as an
-        ' empty array.
+        ' empty array, and price is the last field. Otherwise the comma after price opens it.
         If arrListDiscounts.Count > 0 Then
-            szTemp.Append("""discounts"": [" + szLF)
+            szTemp.Append(",""discounts"": [" + szLF)
             For iIndex As Integer = 0 To arrListDiscounts.Count - 1
                 objItem = arrListDiscounts.Item(iIndex)
                 szTemp.Append("{" + szLF)
                 szTemp.Append("""discountId"": " + CStr(objItem.lAdjustMentNo) + "," + szLF)
-                szTemp.Append("""adjustment"": " + CStr(objItem.dValue) + "," + szLF)
+                szTemp.Append("""adjustment"": " + CStr(objItem.dValue) + szLF)
                 szTemp.Append("}")
                 ' A comma goes between discount objects but not after the last one.
                 If iIndex <> (arrListDiscounts.Count - 1) Then
@@ -647,7 +647,7 @@ Partial Public Class cTransItem
                 End If
                 szTemp.Append(szLF)
             Next
-            szTemp.Append("],")
+            szTemp.Append("]")
         End If
         szTemp.Append("}")
         Return szTemp.ToString

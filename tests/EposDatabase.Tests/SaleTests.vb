@@ -55,11 +55,18 @@ Public Class SaleTests
         Dim szPath As String = SaleBuilder.Setup()
         Dim objJournal As New CustomJournal
         Dim objSale As cTransaction = SaleBuilder.NewSale()
-        SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 1)
+        Dim objPlain As cTransItem = SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_BURGER, 1)
         Assert.Equal(0D, objSale.GetTotals(False).m_dAdjustmentTotal)
         Dim objFries As cTransItem = SaleBuilder.RingPlu(objSale, objJournal, SaleBuilder.PLU_FRIES, 1)
         Assert.Contains(SaleBuilder.ADJ_FRIES, objFries.AssignedBaskets.Cast(Of Integer))
         Assert.Equal(-0.5D, objSale.GetTotals(False).m_dAdjustmentTotal)
+        ' The payment JSON of each line, the burger's with no discounts and the fries' with theirs,
+        ' has no comma before a closing brace or bracket (Json.NET would let one through).
+        Dim szPlainJson As String = objPlain.CreateFlyPayJSON(vbLf)
+        Dim szFriesJson As String = objFries.CreateFlyPayJSON(vbLf)
+        Assert.DoesNotMatch(",\s*[}\]]", szPlainJson & szFriesJson)
+        Assert.Null(Newtonsoft.Json.Linq.JObject.Parse(szPlainJson)("discounts"))
+        Assert.Equal(-0.5, CDbl(Newtonsoft.Json.Linq.JObject.Parse(szFriesJson)("discounts")(0)("adjustment")))
 
         Dim objRear As frmRearScreen = Nothing
         Dim objResult As cTransaction.AddDiscountResult = objSale.AddDiscount(objJournal, SaleBuilder.Clerk(), SaleBuilder.ADJ_STAFF, "Staff Discount", -1.0, _
