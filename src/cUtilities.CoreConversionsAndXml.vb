@@ -308,8 +308,8 @@ Partial Public Class cUtilities
 
     ''' <summary>
     ''' Reads objResult from objStream, from its current position, with the BinaryFormatter and
-    ''' CustomBinder, so only this program's and the framework's types are made. On an error
-    ''' objResult is left as it was.
+    ''' CustomBinder, so only this program's types and the framework's ArrayList and Object are
+    ''' made. On an error objResult is left as it was.
     ''' </summary>
     Public Shared Function Deserialize(Of T)(ByRef objResult As T, ByVal objStream As System.IO.Stream) As DeSerializeResult
         Dim objRet As New DeSerializeResult

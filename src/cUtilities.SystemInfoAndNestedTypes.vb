@@ -758,10 +758,13 @@ Partial Public Class cUtilities
         Public m_lFileLen As Long
     End Class
     ''' <summary>
-    ''' Only types whose name starts with "eposdatabase", "system", "poslink" or "customcontrol",
-    ''' ignoring case, are resolved; any other type throws SerializationException. These are plain
-    ''' prefix tests on the name, not namespace matches. Types in a new namespace must be added here
-    ''' or their deserialisation fails.
+    ''' Only types whose name starts with "eposdatabase", "poslink" or "customcontrol", ignoring
+    ''' case, and the framework's System.Collections.ArrayList and System.Object that this program's
+    ''' objects hold, are resolved; any other type throws SerializationException. The prefixes are
+    ''' plain tests on the name, not namespace matches. A type is taken only from an assembly already
+    ''' loaded in the process under the name the stream gives; no assembly is loaded for the stream.
+    ''' Types in a new namespace, or other framework types, must be added here or their
+    ''' deserialisation fails.
     ''' </summary>
     Public NotInheritable Class CustomBinder
         Inherits SerializationBinder
@@ -772,7 +775,7 @@ Partial Public Class cUtilities
             If (typeName.ToLower().StartsWith("eposdatabase")) Then
                 bSys = True
             End If
-            If (typeName.ToLower().StartsWith("system")) Then
+            If (typeName = "System.Collections.ArrayList" OrElse typeName = "System.Object") Then
                 bSys = True
             End If
             If (typeName.ToLower().StartsWith("poslink")) Then
@@ -785,9 +788,19 @@ Partial Public Class cUtilities
                 Throw New SerializationException("Type not allowed: " & typeName)
             End If
 
-            ' The assembly named in the stream is loaded. Assembly.Load throws if it cannot be
-            ' found, and GetType returns Nothing for a type it lacks.
-            objType = [Assembly].Load(assemblyName).GetType(typeName)
+            ' The type is looked up only in the loaded assemblies with the name the stream gives,
+            ' whatever its version. A type not found there throws, as Nothing would let the
+            ' formatter load the stream's assembly itself.
+            objType = Nothing
+            Dim szAssembly As String = New AssemblyName(assemblyName).Name
+            For Each objAssembly As [Assembly] In AppDomain.CurrentDomain.GetAssemblies()
+                If (objType Is Nothing AndAlso String.Equals(objAssembly.GetName().Name, szAssembly, StringComparison.OrdinalIgnoreCase)) Then
+                    objType = objAssembly.GetType(typeName)
+                End If
+            Next
+            If (objType Is Nothing) Then
+                Throw New SerializationException("Type not found: " & typeName)
+            End If
             Return (objType)
         End Function
     End Class

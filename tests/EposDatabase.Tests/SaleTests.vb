@@ -246,6 +246,13 @@ Public Class SaleTests
         Assert.Equal(objTable.TransactionGUID, objRecalled.TransactionGUID)
         Assert.Equal(7D, objRecalled.GetTotals(False).m_dSaleTotal)
         Assert.Equal(3L, objRecalled.GetTotals(False).m_lPluCount)
+        ' A stream of a framework type the program never stores is not read back.
+        Using objStream As New IO.MemoryStream()
+            Assert.False(cUtilities.Serialize(New Hashtable(), objStream).m_bError)
+            objStream.Position = 0
+            Dim objHash As Hashtable = Nothing
+            Assert.True(cUtilities.Deserialize(objHash, objStream).m_bError)
+        End Using
     End Sub
 
     ''' <summary>
