@@ -442,8 +442,8 @@ Partial Public Class cUtilities
 
     ''' <summary>
     ''' Cuts an HTML error page down to the text inside its body, with CR and LF removed. If there
-    ''' is no body, it falls back to a "&lt;p xmlns=""&gt;" element. When neither is found, szError
-    ''' is left as it was.
+    ''' is no body, or it is not closed, it falls back to a "&lt;p xmlns=""&gt;" element. When
+    ''' neither is found whole, szError is left as it was.
     ''' </summary>
     Public Shared Sub DecodeXMLError(ByRef szError As String)
 
@@ -461,8 +461,9 @@ Partial Public Class cUtilities
                 ' keeps the length.
                 t = Mid(tSrch, iPos + szSrch1.Length + 1)
                 iPos = t.ToLower.IndexOf(szSrch2)
-                ' Takes the iPos characters before "</body>".
-                tSrch = Mid(t, 1, iPos)
+                ' Takes the iPos characters before "</body>". With no "</body>" the fallback below is
+                ' tried on the whole text.
+                If iPos > -1 Then tSrch = Mid(t, 1, iPos)
             End If
 
             If iPos = -1 Then
@@ -472,7 +473,7 @@ Partial Public Class cUtilities
                 If iPos > -1 Then
                     t = Mid(tSrcht, iPos)
                     iPos = t.ToLower.IndexOf("</p>")
-                    szError = Mid(t, 1, iPos - 1)
+                    If iPos > -1 Then szError = Mid(t, 1, iPos - 1)
                 End If
                 Exit Sub
             Else

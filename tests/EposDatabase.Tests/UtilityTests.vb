@@ -96,6 +96,10 @@ Public Class UtilityTests
         Dim objEl As Xml.XmlElement = cUtilities.CreateXMLElement("<Sale No=""7""><Total>1.50</Total></Sale>")
         Assert.Equal("7", objEl.GetAttribute("No"))
         Assert.Equal("1.50", objEl("Total").InnerText)
+        ' An error page cut short before its closing tags is left as it came.
+        Dim szErr As String = "<html><body><p xmlns="""">Not found"
+        cUtilities.DecodeXMLError(szErr)
+        Assert.Equal("<html><body><p xmlns="""">Not found", szErr)
     End Sub
 
     <Fact>
