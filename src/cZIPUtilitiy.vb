@@ -242,10 +242,15 @@ Public Class cZIPUtilitiy
                                     objRet.m_szError = ex.Message
                                     objRet.m_bError = True
                                 End Try
-                                Do While iBytesRead > 0
-                                    fsOut.Write(pZipBuffer, 0, iBytesRead)
-                                    iBytesRead = objMyZipInputStream.Read(pZipBuffer, 0, 4096)
-                                Loop
+                                Try
+                                    Do While iBytesRead > 0
+                                        fsOut.Write(pZipBuffer, 0, iBytesRead)
+                                        iBytesRead = objMyZipInputStream.Read(pZipBuffer, 0, 4096)
+                                    Loop
+                                Catch ex As Exception
+                                    objRet.m_szError = ex.Message
+                                    objRet.m_bError = True
+                                End Try
                                 CloseFileStream(fsOut)
                                 If objRet.m_bError Then
                                     Exit While
@@ -259,6 +264,8 @@ Public Class cZIPUtilitiy
                             objMyZipEntry = objMyZipInputStream.GetNextEntry
                         Catch ex As Exception
                             objMyZipEntry = Nothing
+                            objRet.m_szError = "Failed To Get MyZipEntry: " & ex.Message
+                            objRet.m_bError = True
                         End Try
                     End While
                 End If

@@ -45,6 +45,20 @@ Public Class UtilityTests
         Assert.True(objRes.m_bError)
         Assert.StartsWith("Invalid Entry Name", objRes.m_szError)
         Assert.False(IO.File.Exists(szDir & "evil.txt"))
+
+        ' An archive cut short in its second entry's header is an error, not the end of the archive.
+        Dim arrZip As Byte() = IO.File.ReadAllBytes(szDir & "x.zip")
+        Array.Resize(arrZip, Text.Encoding.GetEncoding(28591).GetString(arrZip).IndexOf("PK" & ChrW(3) & ChrW(4), 4) + 10)
+        IO.File.WriteAllBytes(szDir & "bad.zip", arrZip)
+        objZip.Password = "s3cret"
+        objRes = objZip.ExtractArchive(szDir & "bad.zip", szDir & "out4")
+        Assert.True(objRes.m_bError)
+        Assert.Single(objRes.m_arrFiles)
+        ' One cut short at the end of its first entry's data is an error too.
+        arrZip = IO.File.ReadAllBytes(szDir & "x.zip")
+        Array.Resize(arrZip, Text.Encoding.GetEncoding(28591).GetString(arrZip).IndexOf("PK" & ChrW(7) & ChrW(8)) + 8)
+        IO.File.WriteAllBytes(szDir & "bad.zip", arrZip)
+        Assert.True(objZip.ExtractArchive(szDir & "bad.zip", szDir & "out5").m_bError)
     End Sub
 
     <Fact>
