@@ -20,6 +20,7 @@ Public Class cTextFileListener
     Private m_bRunning As Boolean = False
     Private m_objThread As System.Threading.Thread = Nothing
     Private m_bDontDeleteFile As Boolean
+    Private m_arrReported As New Hashtable
 
     Public Class TextFileEventArgs
         Inherits System.EventArgs
@@ -129,6 +130,8 @@ Public Class cTextFileListener
                 arrFiles = cUtilities.GetFiles(objListener.m_szPath, objListener.m_szExt, clsCompareFileInfo.eSortOrder.eOldestFirst)
                 If arrFiles Is Nothing = False Then
                     For Each szFile As String In arrFiles
+                        Dim szReported As String = szFile & "|" & File.GetLastWriteTimeUtc(szFile).Ticks
+                        If m_arrReported.ContainsKey(szReported) Then Continue For
                         Dim objReader As StreamReader = cUtilities.OpenFileStreamReader(szFile)
                         Dim arrLines As New ArrayList
                         If objReader Is Nothing = False Then
@@ -145,10 +148,12 @@ Public Class cTextFileListener
                         cUtilities.CloseStreamReader(objReader)
 
                         ' The file is deleted before GotFile is raised, so handlers get the lines
-                        ' but cannot reopen the file. Nothing here records which files were
-                        ' already reported.
+                        ' but cannot reopen the file. A file kept by DontDeleteFile is recorded with
+                        ' its write time, so it is read again only once it is rewritten.
                         If Me.DontDeleteFile = False Then
                             cUtilities.DeleteFile(szFile)
+                        Else
+                            m_arrReported(szReported) = True
                         End If
 
                         ' A file with no non-empty lines raises no event, but it is still deleted

@@ -19,8 +19,9 @@ Public Class FileMessagingTests
         Dim objListener As New cTextFileListener
         Dim objGot As cTextFileListener.TextFileEventArgs = Nothing
         Dim objDone As New ManualResetEvent(False)
+        Dim iGot As Integer = 0
         AddHandler objListener.GotFile, Sub(sender, e)
-                                            objGot = e
+                                            If Interlocked.Increment(iGot) = 1 Then objGot = e
                                             objDone.Set()
                                         End Sub
         objListener.AddListener(szPath, "*.txt")
@@ -35,9 +36,18 @@ Public Class FileMessagingTests
             File.WriteAllText(szPath & "order.tmp", "PLU 12" & vbCrLf & vbCrLf & "QTY 2" & vbCrLf)
             File.Move(szPath & "order.tmp", szPath & "order.txt")
             Assert.True(objDone.WaitOne(5000))
+            ' A file left in place is reported once, not again on every pass.
+            objListener.DontDeleteFile = True
+            objDone.Reset()
+            File.WriteAllText(szPath & "kept.tmp", "PLU 13" & vbCrLf)
+            File.Move(szPath & "kept.tmp", szPath & "kept.txt")
+            Assert.True(objDone.WaitOne(5000))
+            Thread.Sleep(200)
         Finally
             objListener.StopListen()
         End Try
+        Assert.Equal(2, iGot)
+        Assert.True(File.Exists(szPath & "kept.txt"))
         Assert.Equal(szPath & "order.txt", objGot.FileName)
         Assert.Equal(New Object() {"PLU 12", "QTY 2"}, objGot.LinesArray.ToArray())
         Assert.False(File.Exists(szPath & "order.txt"))
