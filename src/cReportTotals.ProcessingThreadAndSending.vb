@@ -90,6 +90,7 @@ Partial Public Class cReportTotals
                 Dim bWrittenOK As Boolean
 
                 Dim colReportTotals As New Hashtable
+                Dim arrAddedToDatabase As New ArrayList
 
                 Dim objDataBaseRec As cReportTotals.cReportTotalsDatabaseRec
 
@@ -178,10 +179,22 @@ Partial Public Class cReportTotals
                             If (objDataBaseRec.ReportOffset = cReports.eGrossTotalReports.GT2CollInOutUnit) Then
                                 bOK = False
                                 ' GT2CollInOutUnit records are never written through the generic
-                                ' write below. A line is written only when an UpdateQtyVal result
-                                ' is already held in objReturn, and that line carries the
-                                ' accumulated level 1 totals from objReturn, not this record's
-                                ' increment.
+                                ' write below. A record with figures is added to the database
+                                ' here, and the database pass below then skips it. Its line
+                                ' carries the accumulated level 1 totals that UpdateQtyVal returns
+                                ' in objReturn, not this record's increment. An all-zero record, or
+                                ' one whose add failed, writes no line and is left to that pass.
+                                objReturn = Nothing
+                                If (objDataBaseRec.Quantity <> 0) OrElse (objDataBaseRec.Value <> 0) OrElse (objDataBaseRec.StockQuantity <> 0) OrElse (objDataBaseRec.Weight <> 0) Then
+                                    objReturn = UpdateQtyVal(objDataBaseRec.ReportType, objDataBaseRec.TerminalNo, objDataBaseRec.ReportOffset,
+                                                                objDataBaseRec.SubReportOffset, objDataBaseRec.SubReportOffset2,
+                                                                objDataBaseRec.Quantity, objDataBaseRec.Value, objDataBaseRec.StockQuantity, objDataBaseRec.Weight)
+                                    If (objReturn.m_szError.Length = 0) Then
+                                        arrAddedToDatabase.Add(objDataBaseRec)
+                                    Else
+                                        objReturn = Nothing
+                                    End If
+                                End If
                                 If (objSalesFileWriter IsNot Nothing) AndAlso (objReturn IsNot Nothing) Then     'Set initial terminal data
 
                                     Dim objNewRec As New cReportTotals.cReportTotalsDatabaseRec
@@ -241,7 +254,8 @@ Partial Public Class cReportTotals
                 End If
 
                 ' The second pass either writes each total to the handheld file or adds it to the
-                ' database, never both. The mode depends on m_iSendSalesToTerminal.
+                ' database, never both. The mode depends on m_iSendSalesToTerminal. A total the
+                ' send-file pass above already added to the database is not added again.
                 For Each dbr As DictionaryEntry In colReportTotals
                     objDataBaseRec = CType(dbr.Value, cReportTotals.cReportTotalsDatabaseRec)
 
@@ -256,7 +270,7 @@ Partial Public Class cReportTotals
                                 szErrorPreProc = ex.Message
                             End Try
                         End If
-                    Else
+                    ElseIf (arrAddedToDatabase.Contains(objDataBaseRec) = False) Then
                         bWrittenOK = False
                         szErrorPreProc = String.Empty
                         ' Each record gets up to 4 attempts with no pause between them. Success

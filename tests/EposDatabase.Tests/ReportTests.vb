@@ -189,6 +189,8 @@ Public Class ReportTests
         Dim iBefore As Integer = ReportData.Files(szSales, "*.txt").Count
         Assert.False(cReportTotals.CreateSendFile(Today, szPath, ReportData.ECR_NO, objRec, 0))
         Assert.Equal(iBefore, ReportData.Files(szSales, "*.txt").Count)
+        ReportData.RingSale(szPath, 5004, {PLU_TEA})
+        Dim dGT2 As Double = ReportData.Value(cReportTotals.eNumReports.GrossTotals, 2, 0, 1)
 
         Try
             cGlobalFlags.UpdateFlag(cGlobalFlags.eFlagOptions.SendTransactionsViaInternet, True)
@@ -201,6 +203,12 @@ Public Class ReportTests
             Assert.Single(arrNew)
             Assert.StartsWith(Today.ToString("yyyyMMdd") & "044000-", Path.GetFileName(arrNew(0)))
             Assert.Contains(objRec.RenvaDexFileString, File.ReadAllLines(arrNew(0)))
+            ' The second gross total is added to the database once and goes as its running total.
+            Assert.Equal(dGT2 + 2.5, ReportData.Value(cReportTotals.eNumReports.GrossTotals, 2, 0, 1), 6)
+            Dim objGT2 As New cReportTotals.cReportTotalsDatabaseRec(cReportTotals.eNumReports.GrossTotals, 2, 0, 0, ReportData.ECR_NO)
+            objGT2.Value = dGT2 + 2.5
+            objGT2.Quantity = ReportData.Levels(cReportTotals.eNumReports.GrossTotals, 2, 0)(0)
+            Assert.Contains(objGT2.RenvaDexFileString, File.ReadAllLines(arrNew(0)))
             Dim arrJnl As List(Of String) = ReportData.Files(szPath & "JournalDataToSend", "*.jnl").Except(arrOldJnl).ToList()
             Assert.Single(arrJnl)
             Assert.Contains("Report Tea", File.ReadAllText(arrJnl(0)))
