@@ -26,6 +26,10 @@ Public Class cCCTVDevice
     ''' </summary>
     Private m_bReconnecting As Boolean
     ''' <summary>
+    ''' Cleared by ClosePort and set again when this device opens; each queued item takes a copy.
+    ''' </summary>
+    Private m_bRunning As Boolean = True
+    ''' <summary>
     ''' Returns False for Nothing or if reading Connected throws. Connected only reflects the state
     ''' as of the last socket operation.
     ''' </summary>
@@ -117,7 +121,7 @@ Public Class cCCTVDevice
 
     ''' <summary>
     ''' On failure the caller's socket is always closed and set to Nothing, with the reason in
-    ''' m_szError. On success the shared Running flag is switched back on.
+    ''' m_szError. On success the device's running flag is switched back on.
     ''' </summary>
     Private Function OpenSocket(ByRef objSocket As System.Net.Sockets.Socket, ByVal szIP As String, ByVal iPort As Integer) As cOpenSocketResult
         Dim objResult As New cOpenSocketResult
@@ -179,8 +183,7 @@ Public Class cCCTVDevice
         If objResult.m_bConnected = False Then
             CloseSocket(objSocket)
         Else
-            ' Running is shared, so a successful open re-enables output for every device instance.
-            cOutputThread.Running = True
+            m_bRunning = True
         End If
 
         Return objResult
@@ -220,6 +223,7 @@ Public Class cCCTVDevice
                 ' The thread keeps the socket and port references as they are now, so a later
                 ' reconnect does not affect output already queued.
                 Dim objThread As New cOutputThread(m_objSerialPort, m_objSocket, objItem, m_szLocationCode, objTrans, m_iWidth, Me.m_objThisDeviceRec.m_eCommsMode, m_szAppPath, m_szIP, m_iPort)
+                objThread.Running = m_bRunning
                 objThread.Start()
             End If
         End If
@@ -243,7 +247,7 @@ Public Class cCCTVDevice
         m_szLocationCode = cGlobalOptions.GetOption.LocationCode
         m_szAppPath = szAppPath
         m_objBaseForm = objBaseForm
-        ' Sets the shared Running flag to False; each successful branch below sets it back to
+        ' Sets this device's running flag to False; each successful branch below sets it back to
         ' True.
         ClosePort()
 
@@ -262,7 +266,7 @@ Public Class cCCTVDevice
                 Case cExternalDevicesRec.eCommsMode.eTextFile
                     ' The pattern must match the file name built in OutPutDisplay.
                     cUtilities.DeleteFilesFromFolder(Me.m_szAppPath, "*_CCTV.txt", 7)
-                    cCCTVDevice.cOutputThread.Running = True
+                    m_bRunning = True
                     bResult = True
             End Select
 
@@ -273,10 +277,10 @@ Public Class cCCTVDevice
     End Function
 
     ''' <summary>
-    ''' Clearing the shared Running flag stops output for every instance, not just this one.
+    ''' Clearing the running flag stops output for this device only.
     ''' </summary>
     Public Sub ClosePort()
-        cOutputThread.Running = False
+        m_bRunning = False
 
         If Me.m_objSerialPort Is Nothing = False Then
             Try
@@ -356,7 +360,7 @@ Public Class cCCTVDevice
         If bResult = False Then
             ClosePort()
         Else
-            cOutputThread.Running = True
+            m_bRunning = True
         End If
 
         Return bResult
@@ -394,11 +398,11 @@ Public Class cCCTVDevice
     ''' </summary>
     Private Class cOutputThread
         ''' <summary>
-        ''' Shared across all devices, so ClosePort on any instance silences all of them until
-        ''' something sets it back to True.
+        ''' Taken from the device when the item is queued, so closing one device does not silence
+        ''' another.
         ''' </summary>
-        Private Shared m_bRunning As Boolean = True
-        Public Shared Property Running() As Boolean
+        Private m_bRunning As Boolean = True
+        Public Property Running() As Boolean
             Get
                 Return m_bRunning
             End Get

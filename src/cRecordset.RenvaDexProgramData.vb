@@ -204,15 +204,17 @@ Partial Public Class cRecordset
         For lField = 0 To col.Count - 1
             objField = CType(col.Item(lField), cFieldInfo)
             If objField.Type <> cFieldInfo.enumdbFieldType.KeyField Then
-                szSQLString = szSQLString & objField.FieldName
-                szFields = szFields & objField.FieldName
-                ' TYPES carries each column's SQLType in the same order as FIELDS.
-                szDelim = szDelim & CStr(objField.SQLType)
-                If lField <> col.Count - 1 Then
+                ' The comma goes before each field after the first, so a key field last leaves none
+                ' behind.
+                If szFields.Length > 0 Then
                     szSQLString = szSQLString & ","
                     szFields = szFields & ","
                     szDelim = szDelim & ","
                 End If
+                szSQLString = szSQLString & objField.FieldName
+                szFields = szFields & objField.FieldName
+                ' TYPES carries each column's SQLType in the same order as FIELDS.
+                szDelim = szDelim & CStr(objField.SQLType)
             End If
             ' Offset fields are counted even when they are key fields, and the last one found
             ' names the filter column.
@@ -433,11 +435,12 @@ Partial Public Class cRecordset
                             sbLine.Append(lOffset)
                             sbLine.Append(Chr(31))
                             bFirstPass = False
-                        End If
-                        sbLine.Append(szRenvaDexFieldValue)
-                        If i <> col.Count - 1 Then
+                        Else
+                            ' The separator goes before each value after the first, so a key
+                            ' field last leaves none behind.
                             sbLine.Append(Chr(31))
                         End If
+                        sbLine.Append(szRenvaDexFieldValue)
                     End If
                 Next
                 'Check for change in offset field.
@@ -594,11 +597,12 @@ Partial Public Class cRecordset
                             sbLine.Append(Me.RenvaDexSendTableName()) 'Destination Tablename.
                             sbLine.Append(Chr(31))
                             bFirstPass = False
-                        End If
-                        sbLine.Append(szRenvaDexFieldValue)
-                        If i <> col.Count - 1 Then
+                        Else
+                            ' The separator goes before each value after the first, so a key
+                            ' field last leaves none behind.
                             sbLine.Append(Chr(31))
                         End If
+                        sbLine.Append(szRenvaDexFieldValue)
                     End If
                 Next
 

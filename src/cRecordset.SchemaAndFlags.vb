@@ -620,6 +620,8 @@ Partial Public Class cRecordset
                     If rec.m_bUnique = True Then
 
                         sCommand = "CREATE UNIQUE NONCLUSTERED INDEX "
+                        ' Access has no NONCLUSTERED keyword.
+                        If m_eDatabase = eDatabase.eAccess Then sCommand = "CREATE UNIQUE INDEX "
 
                     Else
 

@@ -974,10 +974,20 @@ Partial Public Class cUtilities
         ' loop through each mast
         If (Not objDir Is Nothing) Then
 
+            ' object
+            Dim objCompare As New clsCompareFileInfo
+
+            ' sort order
+            objCompare.SortOrder = eSortOrder
+
             For Each szMask As String In arrMasks
 
                 Try
                     arrTemp = objDir.GetFiles(szMask)
+                    ' Each mask's files are sorted on their own, so the masks keep their order.
+                    ' Array.Sort is not stable, so files the comparer treats as equal can come out
+                    ' in any order.
+                    Array.Sort(arrTemp, objCompare)
                 Catch ex As Exception
                     arrTemp = Nothing
                 End Try
@@ -1014,20 +1024,9 @@ Partial Public Class cUtilities
 
             Next
 
-            ' now we have all the files - we can sort
+            ' now we have all the files, each mask's sorted
             If (Not arrFiles Is Nothing) Then
-                ' Array.Sort is not stable, so files the comparer treats as equal can come out in
-                ' any order.
                 If (arrFiles.Length > 0) Then
-
-                    ' object
-                    Dim objCompare As New clsCompareFileInfo
-
-                    ' sort order
-                    objCompare.SortOrder = eSortOrder
-
-                    ' sort array
-                    Array.Sort(arrFiles, objCompare)
 
                     ' now look through the array so we can produce our own version as normal strings
                     For Each objFile In arrFiles

@@ -433,7 +433,9 @@ Partial Public Class cUtilities
                 objphotogif = Nothing
             End If
 
-            CloseMemoryStream(objmsphotoNew)
+            ' GDI+ reads the image from its stream for as long as the Bitmap lives, so the stream
+            ' is closed only when no Bitmap was made from it.
+            If objphotogif Is Nothing Then CloseMemoryStream(objmsphotoNew)
         End If
         Return objphotogif
 
@@ -442,8 +444,8 @@ Partial Public Class cUtilities
 
     ''' <summary>
     ''' Cuts an HTML error page down to the text inside its body, with CR and LF removed. If there
-    ''' is no body, or it is not closed, it falls back to a "&lt;p xmlns=""&gt;" element. When
-    ''' neither is found whole, szError is left as it was.
+    ''' is no body, or it is not closed, it falls back to the text of a "&lt;p xmlns=""&gt;"
+    ''' element. When neither is found whole, szError is left as it was.
     ''' </summary>
     Public Shared Sub DecodeXMLError(ByRef szError As String)
 
@@ -471,9 +473,10 @@ Partial Public Class cUtilities
                 Dim tSrch2 As String = "<p xmlns="""">"
                 iPos = tSrcht.ToLower.IndexOf(tSrch2)
                 If iPos > -1 Then
-                    t = Mid(tSrcht, iPos)
+                    ' As with "<body>", the text starts just past the tag and ends before "</p>".
+                    t = Mid(tSrcht, iPos + tSrch2.Length + 1)
                     iPos = t.ToLower.IndexOf("</p>")
-                    If iPos > -1 Then szError = Mid(t, 1, iPos - 1)
+                    If iPos > -1 Then szError = Mid(t, 1, iPos)
                 End If
                 Exit Sub
             Else

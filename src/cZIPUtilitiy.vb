@@ -104,6 +104,11 @@ Public Class cZIPUtilitiy
                         StreamUtils.Copy(fs, zipStream, buffer)
                         bOK = True
                         CloseFileStream(fs)
+                    Else
+                        ' A file that can't be read fails the archive, as a missing one does.
+                        bOK = False
+                        bFoundError = True
+                        Exit For
                     End If
                     zipStream.CloseEntry()
                 Else

@@ -54,6 +54,9 @@ Public Class DeviceFeedTests
         objCctv = New cCCTVDevice
         Assert.True(objCctv.Init(objRec, szPath, Nothing))
         Assert.False(IO.File.Exists(szPath & "20000101_CCTV.txt"))
+        ' Closing another device leaves this one sending.
+        Dim objOther As New cCCTVDevice
+        objOther.Dispose()
         objCctv.Process(SoldItem(), New cTransaction)
         Dim dtEnd As DateTime = Now.AddSeconds(5)
         While Not IO.File.Exists(szFile) AndAlso Now < dtEnd

@@ -22,6 +22,9 @@ Public Class HelperClassTests
         Assert.Equal(New Object() {"T-NEW", "T-MID", "T-OLD"}, objView.Items.Select(Function(o) o.ItemData2).ToArray())
         Assert.Equal(New String() {"T-OLD.txt", "T-MID.txt", "T-NEW.txt"},
                      cUtilities.GetFiles(szPath & "Themes", "*.txt", clsCompareFileInfo.eSortOrder.eOldestFirst).Cast(Of String).Select(Function(s) Path.GetFileName(s)).ToArray())
+        ' Given several masks, each mask's files come in turn, sorted among themselves.
+        Assert.Equal(New String() {"T-NEW.txt", "T-OLD.txt", "T-MID.txt"},
+                     cUtilities.GetFiles(szPath & "Themes", New ArrayList({"T-NEW.txt", "T-*D.txt"}), clsCompareFileInfo.eSortOrder.eOldestFirst).Cast(Of String).Select(Function(s) Path.GetFileName(s)).ToArray())
     End Sub
 
     <Fact>

@@ -25,6 +25,11 @@ Public Class UtilityTests
         Dim objZip As New cZIPUtilitiy()
         Assert.True(objZip.CreateZIP(szDir & "x.zip", "s3cret", Entries(szDir & "a.txt", "a.txt", szDir & "b.txt", "sub/b.txt")))
         Assert.False(objZip.CreateZIP(szDir & "y.zip", "", Entries(szDir & "missing.txt", "m.txt")))
+        ' A listed file that can't be read fails the archive as well, after one that could be.
+        Using objLock As New IO.FileStream(szDir & "b.txt", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            Assert.False(objZip.CreateZIP(szDir & "y.zip", "", Entries(szDir & "a.txt", "a.txt", szDir & "b.txt", "b.txt")))
+        End Using
+        Assert.False(IO.File.Exists(szDir & "y.zip"))
 
         objZip.Password = "s3cret"
         Dim objRes As cZIPUtilitiy.cExtractArchiveResult = objZip.ExtractArchive(szDir & "x.zip", szDir & "out")
@@ -114,6 +119,10 @@ Public Class UtilityTests
         Dim szErr As String = "<html><body><p xmlns="""">Not found"
         cUtilities.DecodeXMLError(szErr)
         Assert.Equal("<html><body><p xmlns="""">Not found", szErr)
+        ' With no body, the text of the element is kept, also when the page starts with it.
+        szErr = "<p xmlns="""">Not found</p>"
+        cUtilities.DecodeXMLError(szErr)
+        Assert.Equal("Not found", szErr)
     End Sub
 
     <Fact>
